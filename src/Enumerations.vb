@@ -1,0 +1,3 @@
+Imports System.Windows.Forms
+Imports System.Xml.Serialization
+Imports FenvoRix.Foundation

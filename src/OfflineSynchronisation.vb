@@ -1,0 +1,64 @@
+Public Class OfflineSynchronisation : Inherits OnSiteBusinessEntityBase
+
+    Public Shared Function Options() As OfflineSynchronisationOptions
+        ' A Static local is initialised once, so every caller shares one options instance.
+        Static value As New OfflineSynchronisationOptions
+        Return value
+    End Function
+
+    Public Class OfflineSynchronisationOptions
+        Inherits OnSiteBusinessEntityBaseOptions
+
+        Protected Friend Sub New()
+        End Sub
+
+        Public ReadOnly Property AllowSyncReminder As Boolean
+            Get
+                ' Read from code 1. A missing value means reminders are off.
+                Return Me.GetCode(DomainEnum.OfflineSynchronisation, 1).Boolean2.GetValueOrDefault
+            End Get
+        End Property
+
+        Public ReadOnly Property AcceptableNonSyncInterval As Integer
+            Get
+                ' An empty Integer1 gives 172800.
+                Return Me.GetCode(DomainEnum.OfflineSynchronisation, 1).Integer1 _
+                    .GetValueOrDefault(2 * 24 * 60 * 60) ' 2 days
+            End Get
+        End Property
+
+        Public Const INTERVAL_TYPE_HOURS As String = "h"
+        Public Const INTERVAL_TYPE_MINUTES As String = "m"
+
+        Public ReadOnly Property AcceptableNonSyncIntervalType As String
+            Get
+                ' If() only replaces Nothing, so an empty Field2 is returned as it is rather than
+                ' "h".
+                Return If(Me.GetCode(DomainEnum.OfflineSynchronisation, 1).Field2, INTERVAL_TYPE_HOURS)
+            End Get
+        End Property
+
+        Public ReadOnly Property SyncReminderSnoozeInterval As Integer
+            Get
+                ' An empty Integer2 gives 3600.
+                Return Me.GetCode(DomainEnum.OfflineSynchronisation, 1).Integer2 _
+                    .GetValueOrDefault(1 * 60 * 60) ' 1 hour
+            End Get
+        End Property
+
+        Public ReadOnly Property SyncReminderSnoozeIntervalType As String
+            Get
+                Return If(Me.GetCode(DomainEnum.OfflineSynchronisation, 1).Field3, INTERVAL_TYPE_HOURS)
+            End Get
+        End Property
+
+        Public ReadOnly Property MinimumNetworkSpeed As Integer
+            Get
+                '' The integer value will default to 30 in case the Code is incorrectly setup (has no value)
+                Return Me.GetCode(DomainEnum.OfflineSynchronisation, 3).Integer1.GetValueOrDefault(30)
+            End Get
+        End Property
+
+    End Class
+
+End Class
