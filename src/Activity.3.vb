@@ -221,12 +221,6 @@ Partial Public MustInherit Class Activity
         End Set
     End Property
 
-    ''' <summary>
-    ''' WithEvents means any Handles clauses on this field attach to whichever activity is assigned
-    ''' at the time.
-    ''' </summary>
-    Private WithEvents m_WorkChainNextActivity As Activity
-
 #End Region
 
 #Region "WorkChainPreviousActivity Property"
@@ -266,8 +260,6 @@ Partial Public MustInherit Class Activity
             End If
         End Set
     End Property
-
-    Private WithEvents m_WorkChainPreviousActivity As Activity
 
 #End Region
 

@@ -365,6 +365,14 @@ Partial Public MustInherit Class Activity
     Return New QuestionAnswer(Me, questionToAnswer, True)
   End Function
 
+  ''' <summary>
+  ''' Takes an answer out of QuestionAnswers. A persisted answer goes to the collection's delete
+  ''' bucket, so the next save deletes its row.
+  ''' </summary>
+  Protected Sub RemoveQuestionAnswer(questionAnswerToRemove As QuestionAnswer)
+    m_QuestionAnswers.Remove(questionAnswerToRemove)
+  End Sub
+
   Protected Overridable Sub OnPredecessorItemAddedOrRemoved(item As ActivityStartLink, type As ActivityStartLinksChangedEventArgs.LinkChangeTypeEnum)
     If PredecessorListAddedOrRemovedEvent IsNot Nothing Then
       RaiseEvent PredecessorListAddedOrRemoved(Me, New ActivityStartLinksChangedEventArgs(item, type))

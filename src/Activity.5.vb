@@ -81,6 +81,51 @@ Partial Public MustInherit Class Activity
     End Function
 
     ''' <summary>
+    ''' Adds no new entities. Every row is matched to an activity already in the lookup, and its
+    ''' WorkChainPreviousActivityID links it to the previous activity of its work chain. A previous
+    ''' activity that is not among the loaded ones leaves the link empty. The caller sets the table
+    ''' and the filter join.
+    ''' </summary>
+    Private Shared Function GetWorkChainLoadBuilder(Of TActivity As Activity)(activityLookupDictionary As Dictionary(Of Guid, TActivity)) As NewOnSiteSqlLoadBuilder(Of TActivity)
+        Dim lb As New NewOnSiteSqlLoadBuilder(Of TActivity)
+        With lb
+            .SetBusinessEntityConstructorFunction(ActivityIDDescriptor, Function(activityID) activityLookupDictionary(activityID))
+            ' The activities are already loading, and their caller ends the load.
+            .BeginLoadEntity = False
+            .EndLoadEntity = False
+            .AddColumn(Of TActivity, Guid?)(WorkChainPreviousActivityDescriptor, Sub(a, previousActivityID) a.WorkChainPreviousActivity = IDictionary_Of.GetValueOrDefault(activityLookupDictionary, previousActivityID.GetValueOrDefault))
+            .WhereBuilder.Where(WorkChainPreviousActivityDescriptor, NullOp.IsNotNull)
+        End With
+        Return lb
+    End Function
+
+    ''' <summary>
+    ''' Adds no new entities. For every activity of the filter table already in the lookup it reads
+    ''' the message indicator that GetMessageIndicatorSqlColumn works out for the current user. The
+    ''' indicator is a computed column, so it is selected through a CROSS APPLY aliased mi.
+    ''' </summary>
+    Private Shared Function GetMessageIndicatorLoadBuilder(Of TActivity As Activity)(activityLookupDictionary As Dictionary(Of Guid, TActivity), activityDatabaseTable As String, activityMessageDatabaseTableName As String, activityFilterIdentifierDatabaseColumnName As String, activityFilterTableName As String, activityFilterTableIdentifierColumn As String) As NewOnSiteSqlLoadBuilder(Of TActivity)
+        Dim lb As New NewOnSiteSqlLoadBuilder(Of TActivity)
+        With lb
+            .SqlTable = activityDatabaseTable
+            .SetBusinessEntityConstructorFunction(ActivityIDDescriptor, Function(activityID) activityLookupDictionary(activityID))
+            .BeginLoadEntity = False
+            .EndLoadEntity = False
+            Dim joinStatement = New StringBuilder(1024)
+            joinStatement.AppendLine(" INNER JOIN <FilterTableName> cw on <DatabaseTableAlias>.<ActivityFilterIdentifier> = cw.<ActivityFilterTableIdentifier>")
+            joinStatement.AppendLine(" CROSS APPLY (SELECT <MessageIndicatorColumn>) mi")
+            joinStatement.Replace("<FilterTableName>", activityFilterTableName)
+            joinStatement.Replace("<ActivityFilterIdentifier>", activityFilterIdentifierDatabaseColumnName)
+            joinStatement.Replace("<ActivityFilterTableIdentifier>", activityFilterTableIdentifierColumn)
+            joinStatement.Replace("<MessageIndicatorColumn>", GetMessageIndicatorSqlColumn(activityMessageDatabaseTableName, "<DatabaseTableAlias>"))
+            joinStatement.Replace("<DatabaseTableAlias>", .SqlTableAlias)
+            .SqlTableJoinQuery = joinStatement.ToString
+            .AddColumn(Of TActivity, Integer)(MessageIndicatorDescriptor, Sub(a, indicator) a.m_MessageIndicator = CType(indicator, MessageIndicatorEnum)).TableAlias = "mi"
+        End With
+        Return lb
+    End Function
+
+    ''' <summary>
     ''' Subclasses may report a different parent workflow. By default it is the key of Workflow.
     ''' </summary>
     Public Overridable Function GetParentWorkflowID() As Guid

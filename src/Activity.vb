@@ -474,6 +474,7 @@ Partial Public MustInherit Class Activity
 
 #Region " User (JobActivity)"
   Public Shared ReadOnly UserDescriptor As BusinessEntityPropertyDescriptor
+  Private m_User As User
 #End Region
 
 #Region "Predecessors"
@@ -666,8 +667,8 @@ Partial Public MustInherit Class Activity
 #End Region
 
 #Region " Methods "
-  Private Shared ReadOnly CompleteRangeDescriptor As BusinessEntityMethodDescriptor
-  Private Shared ReadOnly CarbonCopyDescriptor As BusinessEntityMethodDescriptor
+  Private Shared ReadOnly CompleteRangeDescriptor As New BusinessEntityMethodDescriptor(NameOf(CompleteRange))
+  Private Shared ReadOnly CarbonCopyDescriptor As New BusinessEntityMethodDescriptor(NameOf(CarbonCopy))
 #End Region
 #Region " Sequence "
   Public Shared ReadOnly SequenceDescriptor As BusinessEntityPropertyDescriptor
@@ -712,8 +713,8 @@ Partial Public MustInherit Class Activity
 
   'Mapper Entry
 #Region " Successor Predecessor Link "
-  Public Shared ReadOnly Predecessor_SuccessorIDDescriptor As BusinessEntityPropertyDescriptor
-  Public Shared ReadOnly Predecessor_PredecessorIDDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly Predecessor_SuccessorIDDescriptor As New BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier) With {.DatabaseColumnName = "ActivityID"}
+  Public Shared ReadOnly Predecessor_PredecessorIDDescriptor As New BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier) With {.DatabaseColumnName = "PredecessorID"}
 #End Region
 
 #Region " IsLate "

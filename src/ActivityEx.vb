@@ -143,6 +143,14 @@ Partial Public MustInherit Class Activity
     End Set
   End Property
 
+  ''' <summary>
+  ''' Takes the sequence pushed from a linked activity. The field is written directly, so the value
+  ''' is not pushed on again to this activity's own links, and the entity is not marked dirty.
+  ''' </summary>
+  Public Sub SetSequence(ByVal newSequence As Integer)
+    m_Sequence = newSequence
+  End Sub
+
   Public Function ShouldResequenceAfterInsert() As Boolean Implements ISequencedItem.ShouldResequenceAfterInsert
     ' Items added while loading keep their stored sequence.
     Return Not IsLoading
@@ -162,36 +170,36 @@ Partial Public MustInherit Class Activity
     End Get
   End Property
 
-  ReadOnly Property Documents() As DocumentCollection_Base
+  ReadOnly Property Documents() As DocumentCollection_Base Implements IDocumentContainer.Documents
     Get
       Return Service.Documents
     End Get
   End Property
 
-  ReadOnly Property DocumentContainerDescription() As String
+  ReadOnly Property DocumentContainerDescription() As String Implements IDocumentContainer.DocumentContainerDescription
     Get
       Return "Documents for Activity [" & Description & "]"
     End Get
   End Property
 
-  ReadOnly Property DocumentContainerId As String
+  ReadOnly Property DocumentContainerId As String Implements IDocumentContainer.DocumentContainerId
     Get
       Return Description
     End Get
   End Property
 
-  ReadOnly Property DocumentContainerPrimaryKeyName() As String
+  ReadOnly Property DocumentContainerPrimaryKeyName() As String Implements IDocumentContainer.DocumentContainerPrimaryKeyName
     Get
       Throw New NotImplementedException
     End Get
   End Property
-  ReadOnly Property DocumentContainerPrefix As String
+  ReadOnly Property DocumentContainerPrefix As String Implements IDocumentContainer.DocumentContainerPrefix
     Get
       Throw New NotImplementedException
     End Get
   End Property
 
-  ReadOnly Property DocumentReferenceTable() As String
+  ReadOnly Property DocumentReferenceTable() As String Implements IDocumentContainer.DocumentReferenceTable
     Get
       Throw New NotImplementedException
     End Get

@@ -1,4 +1,8 @@
 Public Interface IActivityLink
+    ReadOnly Property SourceActivity As Activity
+
+    ReadOnly Property DestinationActivity As Activity
+
     Sub AssociateSourceToDestination()
 
     Sub DisassociateSourceToDestination()

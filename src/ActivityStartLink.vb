@@ -42,14 +42,14 @@ Public Class ActivityStartLink
   End Function
 
   <BusinessEntityPropertyDescriptor(Data.SqlDbType.UniqueIdentifier, IsForeignKey:=True, DatabaseColumnName:="ActivityID")>
-  Public ReadOnly Property SourceActivity As Activity
+  Public ReadOnly Property SourceActivity As Activity Implements IActivityLink.SourceActivity
     Get
       Return m_Successor
     End Get
   End Property
 
   <BusinessEntityPropertyDescriptor(Data.SqlDbType.UniqueIdentifier, IsForeignKey:=True, DatabaseColumnName:="PredecessorID")>
-  Public ReadOnly Property DestinationActivity As Activity
+  Public ReadOnly Property DestinationActivity As Activity Implements IActivityLink.DestinationActivity
     Get
       Return m_Predecessor
     End Get
@@ -87,6 +87,13 @@ Public Class ActivityStartLink
 
     End Get
   End Property
+
+  ''' <summary>
+  ''' For loaders that read the predecessor column themselves (the activities' load).
+  ''' </summary>
+  Friend Sub SetPredecessor(predecessorActivity As Activity)
+    m_Predecessor = predecessorActivity
+  End Sub
 
   Public Sub AssociateSourceToDestination() Implements IActivityLink.AssociateSourceToDestination
     ' Both ends hold the link, so each activity sees it from its own side.

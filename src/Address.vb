@@ -32,7 +32,7 @@ Partial Public Class Address
     ''' </summary>
     Public Const ADDRESS_DATABASE_TABLE As String = "[Address]"
 
-    Protected Overrides ReadOnly Property DatabaseTableName As String
+    Protected Overrides ReadOnly Property DatabaseTableName As String Implements OfflineSyncLog.IOfflineSynchronisable.OfflineSyncTableName
         Get
             Return ADDRESS_DATABASE_TABLE
         End Get
@@ -50,7 +50,7 @@ Partial Public Class Address
     ''' </summary>
     Private m_AddressID As Guid? = Nothing
     <BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier)>
-    Public ReadOnly Property PrimaryKey As Guid
+    Public ReadOnly Property PrimaryKey As Guid Implements IPrimaryKey(Of Guid).PrimaryKey
         Get
             ' The ID is fixed on first read and cached. An initialised data key supplies it;
             ' otherwise a new Guid is created once. Every later read, including GetNewDataKey

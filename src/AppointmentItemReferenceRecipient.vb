@@ -115,7 +115,7 @@ Public Class AppointmentItemReferenceRecipient
 
 	Public Const APPOINTMENT_ITEM_REFERENCE_RECIPIENT_DATABASE_TABLE = "AppointmentItemReferenceRecipient"
 
-	Protected Overrides ReadOnly Property DatabaseTableName As String
+	Protected Overrides ReadOnly Property DatabaseTableName As String Implements OfflineSyncLog.IOfflineSynchronisable.OfflineSyncTableName
 		Get
 			Return APPOINTMENT_ITEM_REFERENCE_RECIPIENT_DATABASE_TABLE
 		End Get

@@ -296,7 +296,7 @@ Public Class Client
     End Get
   End Property
 
-  Public ReadOnly Property DocumentDirectoryNumber As Integer
+  Public ReadOnly Property DocumentDirectoryNumber As Integer Implements IRootDocumentContainer.DocumentDirectoryNumber
     Get
       ' Computed once on first read, then kept. This opens its own connection, so the
       ' calculation runs outside any transaction the caller holds.
@@ -377,7 +377,7 @@ Public Class Client
   ''' Supports IRootDocumentContainer containers so we can have different levels of roots.
   ''' </summary>
   ''' <returns></returns>
-  Public ReadOnly Property IdentifyingString As String Implements IEmailRecipientContainer.IdentifyingString, IRootDocumentContainer.IdentifyingString
+  Public ReadOnly Property IdentifyingString As String Implements IEmailRecipientContainer.IdentifyingString
     Get
       Return OrganisationPreferredName
     End Get
@@ -403,13 +403,13 @@ Public Class Client
     Return result.Value
   End Function
 
-  Public Function CalculateAssignedCategorySuffixes(emailRecipientWithContainer As EmailRecipientWithContainer) As EmailRecipientWithContainer.CategorySuffixType
+  Public Function CalculateAssignedCategorySuffixes(emailRecipientWithContainer As EmailRecipientWithContainer) As EmailRecipientWithContainer.CategorySuffixType Implements IEmailRecipientContainer.CalculateAssignedCategorySuffixes
     Dim result = PersonRelationships.Select(Function(pr) pr.CalculateAssignedCategorySuffixes(emailRecipientWithContainer.EmailRecipient)).FirstOrDefault(Function(ac) ac.HasValue)
     If Not result.HasValue Then Return EmailRecipientWithContainer.CategorySuffixType.None
     Return result.Value
   End Function
 
-  Public Overrides Function CalculateEmailRecipientEmailSource(emailRecipient As EmailRecipient) As EmailRecipient.EmailSource Implements IEmailRecipientContainer.CalculateEmailRecipientEmailSource
+  Public Overrides Function CalculateEmailRecipientEmailSource(emailRecipient As EmailRecipient) As EmailRecipient.EmailSource
     ' Recipients owned directly by this client are ClientContact. When no relationship matches,
     ' the result is Integer.MaxValue cast to EmailSource.
     If Equals(emailRecipient.ParentObject.DataKey, Me.DataKey) Then Return EmailRecipient.EmailSource.ClientContact

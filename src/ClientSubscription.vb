@@ -60,7 +60,7 @@ Public Class ClientSubscription
 
 #Region " Sql Load Methods "
 
-  Protected Shared Function GetLoadBuilder() As SqlLoadBuilderWithContext(Of ClientSubscription)
+  Protected Overloads Shared Function GetLoadBuilder() As SqlLoadBuilderWithContext(Of ClientSubscription)
 
     Dim loadBuilder As SqlLoadBuilderWithContext(Of ClientSubscription) = GetLoadBuilder(Of ClientSubscription)()
     loadBuilder.DatabaseTable = CLIENT_SUBSCRIPTION_DATABASE_TABLE

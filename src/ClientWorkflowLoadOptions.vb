@@ -48,8 +48,8 @@ Public Class ClientWorkflowLoadOptions
             filterCondition.Replace("<AddressParameter>", queryBuilder.AddSqlParameter(MobileApiFilter.Replace(",", String.Empty)).ParameterName)
             filterCondition.Replace("<AddressTable>", "[Address]")
             filterCondition.Replace("<Address>", ProductionWorkflow(Of ContactActivity).AddressDescriptor.DatabaseColumnName)
-            filterCondition.Replace("<AddressID>", Address.AddressIDDescriptor.DatabaseColumnName)
-            filterCondition.Replace("<SingleLineAddress>", Address.GetSingleLineAddressQuery("a"))
+            filterCondition.Replace("<AddressID>", OnSiteBusinessEntities.Address.AddressIDDescriptor.DatabaseColumnName)
+            filterCondition.Replace("<SingleLineAddress>", OnSiteBusinessEntities.Address.GetSingleLineAddressQuery("a"))
 
             ' Staff are matched in memory by full name, ignoring case under the current culture.
             ' Each matching user adds one SQL parameter.

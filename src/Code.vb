@@ -869,7 +869,7 @@ Public Class [Code]
     Private Sub ValidateDatabuildAuthPercentages()
 
         If Me.Domain IsNot Nothing Then
-            If Me.Domain.DomainNumber.Equals(DomainEnum.DatabuildAuthorisationPercentages) Then
+            If Me.Domain.DomainNumber.Equals(DomainEnum.DatabuildAuthPercentages) Then
 
                 If Not HasError(Integer1Descriptor) Then
 

@@ -105,6 +105,7 @@ Partial Public MustInherit Class Contact
     ''' <remarks></remarks>
     Public Shared ReadOnly SalespersonDescriptor As BusinessEntityPropertyDescriptor
     Protected m_SalespersonID As System.Nullable(Of System.Guid)
+    Protected m_Salesperson As Person
     ''' <summary>
     ''' This is the main salesperson for the contact. Only Permissions Authorised users that are not 
     ''' clients are available to be selected.
@@ -605,8 +606,8 @@ Partial Public MustInherit Class Contact
             ' The sorted list is taken before any Sequence is rewritten. Example: sequences 2,
             ' 5, 9 become 1, 2, 3. OrderBy is stable, so equal sequences keep their collection
             ' order.
-            For Each item In Me.OrderBy(Function(s) s.Sequence).ToList
-                item.Sequence = counter
+            For Each sequencedWorkflow In Me.OrderBy(Function(s) s.Sequence).ToList
+                sequencedWorkflow.Sequence = counter
                 counter += 1
             Next
         End Sub
@@ -707,6 +708,13 @@ Partial Public MustInherit Class Contact
     Public ReadOnly Property DocumentContainerId As String Implements IDocumentContainer.DocumentContainerId
         Get
             Return DisplayName
+        End Get
+    End Property
+
+    Public ReadOnly Property DocumentContainerPrimaryKeyName As String Implements IDocumentContainer.DocumentContainerPrimaryKeyName
+        Get
+            ' The contact's key column, as in its message reference table.
+            Return MessageContainerPrimaryKeyName
         End Get
     End Property
 
@@ -822,8 +830,8 @@ Partial Public MustInherit Class Contact
             container.AddMessageRecipient(userToAdd)
         Next
         If activitiesToSearch IsNot Nothing Then
-            For Each item In activitiesToSearch
-                item.AddUserToAlertMessageContainingUser(userToCompare, userToAdd)
+            For Each activityToSearch In activitiesToSearch
+                activityToSearch.AddUserToAlertMessageContainingUser(userToCompare, userToAdd)
             Next
         End If
     End Sub
@@ -1234,7 +1242,7 @@ Partial Public MustInherit Class Contact
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Protected Overrides ReadOnly Property DatabaseTableName As String
+    Protected Overrides ReadOnly Property DatabaseTableName As String Implements OfflineSyncLog.IOfflineSynchronisable.OfflineSyncTableName
         Get
             Return MyBase.DatabaseTableName
         End Get
@@ -1470,13 +1478,13 @@ Partial Public MustInherit Class Contact
                 End Using
             End Using
         End Using
-        For Each item In contactsToInitialise
+        For Each contactToInitialise In contactsToInitialise
             Dim y As List(Of ContactCategory) = Nothing
             ' Contacts with no link rows are passed Nothing. InitialiseContactCategories does
             ' nothing for a contact whose categories are already set, so this never replaces
             ' them.
-            dict.TryGetValue(item.PrimaryKey, y)
-            item.InitialiseContactCategories(y)
+            dict.TryGetValue(contactToInitialise.PrimaryKey, y)
+            contactToInitialise.InitialiseContactCategories(y)
         Next
     End Sub
 
@@ -1701,10 +1709,10 @@ Partial Public MustInherit Class Contact
         ' Addresses are deleted last, after the base call, because the contact row points at
         ' them through WorkAddressID and PostalAddressID.
         EnsurePostalAddressIsLateLoaded(sqlConn, sqlTrans)
-        SaveCount += OnSiteBusinessEntityBaseWithSavePattern.SaveDeleted(Of Address)(Me.PostalAddress, sqlConn, sqlTrans)
+        SaveCount += OnSiteBusinessEntityBaseWithSavePattern.SaveDeleted(Me.PostalAddress, sqlConn, sqlTrans)
 
         EnsureWorkAddressIsLateLoaded(sqlConn, sqlTrans)
-        SaveCount += OnSiteBusinessEntityBaseWithSavePattern.SaveDeleted(Of Address)(Me.WorkAddress, sqlConn, sqlTrans)
+        SaveCount += OnSiteBusinessEntityBaseWithSavePattern.SaveDeleted(Me.WorkAddress, sqlConn, sqlTrans)
 
         Return SaveCount
     End Function

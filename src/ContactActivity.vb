@@ -56,7 +56,7 @@ Public MustInherit Class ContactActivity
 
     End Function
 
-    Protected Overrides ReadOnly Property DatabaseTableName As String
+    Protected Overrides ReadOnly Property DatabaseTableName As String Implements OfflineSyncLog.IOfflineSynchronisable.OfflineSyncTableName
         Get
             Return MyBase.DatabaseTableName()
         End Get

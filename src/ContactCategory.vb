@@ -332,3 +332,23 @@ Public Class ContactCategoryCollection
         Return MyBase.EndSaveDeletedEntities
     End Function
 End Class
+
+''' <summary>
+''' Contact categories given as text, as a file import has them.
+''' </summary>
+Public Module ContactCategoryCollectionExtensions
+
+    ''' <summary>
+    ''' Adds the categories named in ';'-separated text, matched on Description without regard to
+    ''' case, as the client import does. Unknown names are skipped.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Sub LoadDescriptions(categories As BusinessEntityReferenceCollection(Of ContactCategory), descriptions As String)
+        Dim names As New HashSet(Of String)(descriptions.ToLower.Split(";"c))
+        Using sqlConn = OnSiteBusinessEntityBase.Connectivity.GetSqlConnection
+            sqlConn.Open()
+            categories.AddRange(ContactCategory.Load(sqlConn).Where(Function(cc) names.Contains(cc.Description.ToLower)))
+        End Using
+    End Sub
+
+End Module

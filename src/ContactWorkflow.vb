@@ -283,7 +283,7 @@ Public MustInherit Class ContactWorkflow
 		Return eRrt
 	End Function
 	Public Overrides Function CalculateAssignedCategorySuffixes(emailRecipient As EmailRecipientWithContainer) As EmailRecipientWithContainer.CategorySuffixType
-		Dim categorySuffixes = EmailRecipientWithContainer.CategorySuffixType.NoCategorySuffixType
+		Dim categorySuffixes = EmailRecipientWithContainer.CategorySuffixType.None
 		If TypeOf OwningContact Is IEmailRecipientContainer Then
 			Dim contactEmailRecipientContainer As IEmailRecipientContainer = CType(OwningContact, IEmailRecipientContainer)
 			categorySuffixes = contactEmailRecipientContainer.CalculateAssignedCategorySuffixes(emailRecipient)

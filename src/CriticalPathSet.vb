@@ -55,7 +55,7 @@ Public Class CriticalPathSet
     End Get
     Set(value As Service)
       ' An equivalent value exits early, so no change notification is raised.
-      If Equivalent(Me.m_StartService, value) Then Exit Property
+      If IDataKeySupport.Equivalent(Me.m_StartService, value) Then Exit Property
       Me.m_StartService = value
       Me.OnPropertyChanged(StartServiceDescriptor)
     End Set
@@ -69,7 +69,7 @@ Public Class CriticalPathSet
       Return Me.m_EndService
     End Get
     Set(value As Service)
-      If Equivalent(Me.m_EndService, value) Then Exit Property
+      If IDataKeySupport.Equivalent(Me.m_EndService, value) Then Exit Property
       Me.m_EndService = value
       Me.OnPropertyChanged(EndServiceDescriptor)
     End Set

@@ -731,6 +731,13 @@ Partial Public Class CustomControl
         End If
     End Function
 
+    ''' <summary>
+    ''' Only a function-call field holds a function (see [Function]), so only there can it be changed.
+    ''' </summary>
+    Public Function CanChangeFunction() As Boolean Implements IServiceFunction.CanChangeFunction
+        Return ValueType = CustomControlValueTypeEnum.FunctionCall
+    End Function
+
     Public Function GetServiceReferenceDatabaseTableServiceIdBepd() As BusinessEntityPropertyDescriptor Implements IServiceFunction.GetServiceReferenceDatabaseTableServiceIdBepd
         Return ServiceReferenceCollectionDescriptor
     End Function

@@ -778,7 +778,7 @@ Public Class CustomFunction
 
                 Dim newReturnType As Type = DirectCast(propertyPermissionAssister.Value, Type)
 
-                If Not PersistenceState = Common.PersistenceStateEnum.NotSet Then
+                If Not PersistenceState = IPersistenceState.PersistenceStateEnum.NotSet Then
 
                     Dim equalType As Boolean = Object.Equals(propertyPermissionAssister.Value, ReturnType)
                     Dim bothNumbers As Boolean = TypeReturnsAsNumber(newReturnType) And TypeReturnsAsNumber(ReturnType)

@@ -105,7 +105,7 @@ Public Class DefectActivityLoadOptions
         End If
 
         If returnSql.FilterConditions.Any Then
-            returnSql.AddEqualityFilter(Of Integer)(JobActivity.JobActivityTypeDescriptor, JobActivityTypeEnum.DefectActivity)
+            returnSql.AddEqualityFilter(Of Integer)(JobActivity.JobActivityTypeDescriptor, JobActivity.JobActivityTypeEnum.DefectActivity)
         End If
 
         Return returnSql

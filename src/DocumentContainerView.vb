@@ -1,5 +1,4 @@
 Imports FenvoRix.Foundation
-Imports FenvoRix.OnSiteBusinessEntities.IDocumentContainer
 
 ''' <summary>
 ''' Represents a collection of containers. Can be recursive when using nodes.
@@ -187,7 +186,7 @@ Public MustInherit Class DocumentContainerView
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
-    Public Overridable ReadOnly Property ContainsPrimaryContainersView() As Boolean Implements IDocumentContainer.ContainsPrimaryContainersView
+    Public Overridable ReadOnly Property ContainsPrimaryContainersView() As Boolean
         Get
             ' True if any descendant is a single view whose referenced container is its source. A
             ' node with no sub nodes gives False.
@@ -210,7 +209,7 @@ Public MustInherit Class DocumentContainerView
     ''' Fills the cached flag for this view first, then recursively for each sub node, all on the
     ''' caller's connection.
     ''' </summary>
-    Public Sub EnsureDocumentContainerHasDocumentsIsLoaded(sqlConn As SqlClient.SqlConnection, Optional sqlTrans As SqlClient.SqlTransaction = Nothing) Implements IDocumentContainer.EnsureDocumentContainerHasDocumentsIsLoaded
+    Public Sub EnsureDocumentContainerHasDocumentsIsLoaded(sqlConn As SqlClient.SqlConnection, Optional sqlTrans As SqlClient.SqlTransaction = Nothing)
         'Get the documents first.
         DoesDocumentContainerHaveDocuments(sqlConn, sqlTrans)
 
@@ -226,7 +225,7 @@ Public MustInherit Class DocumentContainerView
     ''' Returns whether a document container has a document. This is called once and then should be used as a cached value since it does a database lookup.
     ''' </summary>
     ''' <returns></returns>
-    Public Function DoesDocumentContainerHaveDocuments(Optional sqlConn As SqlClient.SqlConnection = Nothing, Optional sqlTrans As SqlClient.SqlTransaction = Nothing) As Boolean Implements IDocumentContainer.DoesDocumentContainerHaveDocuments
+    Public Function DoesDocumentContainerHaveDocuments(Optional sqlConn As SqlClient.SqlConnection = Nothing, Optional sqlTrans As SqlClient.SqlTransaction = Nothing) As Boolean
 
         'Use the cached value if availabe.
         If m_DoesDocumentContainerHaveDocuments.HasValue Then

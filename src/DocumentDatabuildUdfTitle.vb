@@ -99,7 +99,7 @@ Public Class DocumentDatabuildUdfTitle
     End Get
   End Property
 
-  Public Shared Function GetLoadBuilder3g() As SqlLoadBuilderWithContext(Of DocumentDatabuildUdfTitle)
+  Public Overloads Shared Function GetLoadBuilder3g() As SqlLoadBuilderWithContext(Of DocumentDatabuildUdfTitle)
     Dim loader = GetLoadBuilder3G(Of DocumentDatabuildUdfTitle)()
     loader.DatabaseTable = DOCUMENT_DATABUILD_UDF_TITLE_TABLE
 

@@ -26,11 +26,17 @@ Partial Public MustInherit Class DocumentTemplate : Inherits OnSiteBusinessEntit
     Public Shared ReadOnly TemplateIDDescriptor As BusinessEntityPropertyDescriptor
     Private m_TemplateID As Guid?
 
-    Protected Shared s_OscBookmarkRegex As System.Text.RegularExpressions.Regex
+    ''' <summary>
+    ''' System bookmarks (OSC_...) are filled by the program and hidden from users.
+    ''' </summary>
+    Protected Shared s_OscBookmarkRegex As New System.Text.RegularExpressions.Regex("^OSC_")
 
-    Private Shared s_WordTemplateRegex As System.Text.RegularExpressions.Regex
-    Private Shared s_ExcelTemplateRegex As System.Text.RegularExpressions.Regex
-    Private Shared s_OutlookTemplateRegex As System.Text.RegularExpressions.Regex
+    ''' <summary>
+    ''' Template kinds by (lower-case) file extension; the Excel ones are those ExcelDocumentTemplate saves from.
+    ''' </summary>
+    Private Shared s_WordTemplateRegex As New System.Text.RegularExpressions.Regex("\.(doc|docx|docm|dot|dotx|dotm)$")
+    Private Shared s_ExcelTemplateRegex As New System.Text.RegularExpressions.Regex("\.(xls|xlsx|xlsm|xlm|xlt|xltx|xltm)$")
+    Private Shared s_OutlookTemplateRegex As New System.Text.RegularExpressions.Regex("\.(oft|msg)$")
 
     Public Const BLANK_EMAIL_TEMPLATE_SYSTEM_CODE As String = "BlankEmailTemplate"
     Private _TryGetReferenceValueFunction As Func(Of String, String)
@@ -826,6 +832,24 @@ Partial Public MustInherit Class DocumentTemplate : Inherits OnSiteBusinessEntit
         reportTitle.Append(" " & DateTime.Now.ToShortTimeString())
         reportTitle.Append("." & Me.GetDocumentFileExtension)
         Return IO.Path.Combine(CsDirectory.TryGetTempPath(), reportTitle.ToString().GetSafeFileName)
+    End Function
+
+    ''' <summary>
+    ''' The Document that receives the generated file, placed in the first relevant container's
+    ''' document directory. Nothing when there is no container to save to: the file then goes to
+    ''' the temp folder.
+    ''' </summary>
+    Private Function InitalizeDocumentFile(options As DocumentTemplateGenerationOptions, documentDescription As String) As Document
+        If Not GetRelevantDocumentContainersToSaveTo(options).Any() Then Return Nothing
+
+        Dim document As New Document With {
+            .Description = documentDescription,
+            .AvailableOffline = Me.DefaultAvailableOffline,
+            .IsSynchronisedWithClientPortal = Me.SendToClientPortal
+        }
+        document.DocumentType = Me.Type
+        document.Path = GetDocumentFilePath(documentDescription, options)
+        Return document
     End Function
 
     Private Function GetDocumentFilePath(documentDescription As String, options As DocumentTemplateGenerationOptions) As String

@@ -175,37 +175,37 @@ Partial Public MustInherit Class DocumentTemplateReference
             ' ToShortDateString follows the current culture's short date pattern, so this sample
             ' can put the month before the day. Short Date 1 is the field that fixes
             ' day-month-year order.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonBirthdayShortSystemDate, "Person's Birthday, Short System Date (eg " & Date.Today.ToShortDateString & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonDateOfBirthSystemDateShort, "Person's Birthday, Short System Date (eg " & Date.Today.ToShortDateString & ")"))
             ' In a .NET custom format "/" is not a literal slash but the current culture's date
             ' separator, and MM always gives two digits. Day 5 of month 3 prints as 05/03/ plus
             ' the year under a culture whose separator is "/", and as 05.03. plus the year under
             ' one whose separator is ".". Only the day-month-year order is fixed by the pattern.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonBirthdayShortDate1, "Person's Birthday, Short Date 1 (eg " & Date.Today.ToString("dd/MM/yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonDateOfBirthDate1Short, "Person's Birthday, Short Date 1 (eg " & Date.Today.ToString("dd/MM/yyyy") & ")"))
             ' MMM takes the current culture's abbreviated month name, so the sample for month 3
             ' reads 05/Mar/ plus the year under English cultures and uses other abbreviations
             ' elsewhere. The "/" still follows the culture's date separator.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonBirthdayShortDate2, "Person's Birthday, Short Date 2 (eg " & Date.Today.ToString("dd/MMM/yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonDateOfBirthDate2Short, "Person's Birthday, Short Date 2 (eg " & Date.Today.ToString("dd/MMM/yyyy") & ")"))
             ' ToLongDateString uses the current culture's long date pattern as a whole. Long Date
             ' 1 to 4 fix their own layout and take only the weekday and month names from the
             ' culture.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonBirthdayLongSystemDate, "Person's Birthday, Long System Date (eg " & Date.Today.ToLongDateString & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonDateOfBirthSystemDateLong, "Person's Birthday, Long System Date (eg " & Date.Today.ToLongDateString & ")"))
             ' dddd is the full weekday name and MMMM the full month name, both from the current
             ' culture. dd pads the day to two digits, so day 5 prints as 05.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonBirthdayLongDate1, "Person's Birthday, Long Date 1 (eg " & Date.Today.ToString("dddd, dd MMMM yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonDateOfBirthDate1Long, "Person's Birthday, Long Date 1 (eg " & Date.Today.ToString("dddd, dd MMMM yyyy") & ")"))
             ' The day of the month comes from Day(Now) and goes through ToStringWithSuffix. It is
             ' wrapped in single quotes so the custom format parser copies it verbatim. Unquoted,
             ' any letters in that text such as d, h, m, s, t or y would be read as format
             ' specifiers and replaced by date parts. The pattern has no d or dd of its own, so the
             ' day appears only through this quoted text. The text is built into the format string
             ' before ToString runs on Date.Today.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonBirthdayLongDate2, "Person's Birthday, Long Date 2 (eg " & Date.Today.ToString("dddd, '" & Day(Now).ToStringWithSuffix() & "' MMMM, yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonDateOfBirthDate2Long, "Person's Birthday, Long Date 2 (eg " & Date.Today.ToString("dddd, '" & Day(Now).ToStringWithSuffix() & "' MMMM, yyyy") & ")"))
             ' Long Date 1 without the weekday and commas. Day 5 gives 05, then the full month
             ' name, then the four-digit year.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonBirthdayLongDate3, "Person's Birthday, Long Date 3 (eg " & Date.Today.ToString("dd MMMM yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonDateOfBirthDate3Long, "Person's Birthday, Long Date 3 (eg " & Date.Today.ToString("dd MMMM yyyy") & ")"))
             ' Long Date 2 without the weekday: the quoted day text, then the full month name, a
             ' comma and the four-digit year. The quotes are needed for the same reason, since
             ' everything outside them is parsed as format specifiers.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonBirthdayLongDate4, "Person's Birthday, Long Date 4 (eg " & Date.Today.ToString("'" & Day(Now).ToStringWithSuffix() & "' MMMM, yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.PersonDateOfBirthDate4Long, "Person's Birthday, Long Date 4 (eg " & Date.Today.ToString("'" & Day(Now).ToStringWithSuffix() & "' MMMM, yyyy") & ")"))
             ' The person custom-control region is fetched with Nothing for both arguments, as
             ' every region lookup in this method is. Its fields carry PersonCustomControl and the
             ' pattern "Person <Label>" exactly as given, and they are appended after all fixed
@@ -318,11 +318,11 @@ Partial Public MustInherit Class DocumentTemplateReference
             ' The date part comes from Date.Today and the time part from Date.Now. Date.Today
             ' always carries a midnight time, so taking the time from it would show the start of
             ' the day in every sample. These are two separate reads of the clock.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.JobVariationCreatedDateTime, "Creation Time (eg " & Date.Today.ToShortDateString & " " & Date.Now.ToShortTimeString & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.JobVariationCreationTime, "Creation Time (eg " & Date.Today.ToShortDateString & " " & Date.Now.ToShortTimeString & ")"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.JobVariationCreatedBy, "Created By"))
             ' Built the same way as the creation time sample: the date from Date.Today and the
             ' time from Date.Now, both in the current culture's short patterns.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.JobVariationLastUpdatedDateTime, "Last Updated Time (eg " & Date.Today.ToShortDateString & " " & Date.Now.ToShortTimeString & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.JobVariationLastUpdatedTime, "Last Updated Time (eg " & Date.Today.ToShortDateString & " " & Date.Now.ToShortTimeString & ")"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.JobVariationLastUpdatedBy, "Last Updated By"))
         End With
 
@@ -338,7 +338,7 @@ Partial Public MustInherit Class DocumentTemplateReference
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ActivityCompletionDate, "Completion Date (eg " & Date.Today.ToShortDateString & ")"))
             ' This sample, like the Preferred Completion Date one, shows either a date or the
             ' literal text N/A. The other activity date samples show only a date.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.ActivityNACompletionDisplay, "N/A Completion Display (eg " & Date.Today.ToShortDateString & " OR N/A)"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.ActivityNaCompletionDisplay, "N/A Completion Display (eg " & Date.Today.ToShortDateString & " OR N/A)"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ActivityPreferredStartDate, "Preferred Start Date (eg " & Date.Today.ToShortDateString & ")"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ActivityPreferredCompletionDate, "Preferred Completion Date (eg " & Date.Today.ToShortDateString & " OR N/A)"))
 
@@ -944,29 +944,29 @@ Partial Public MustInherit Class DocumentTemplateReference
         With CreationDatePropertyGroup
             ' ToShortDateString follows the current culture's short date pattern, so day and month
             ' order depends on the culture at build time.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDateShortSystemDate, "Short System Date (eg " & Date.Today.ToShortDateString & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationSystemDateShort, "Short System Date (eg " & Date.Today.ToShortDateString & ")"))
             ' Same pattern as the birthday Short Date 1. The "/" follows the current culture's
             ' date separator, so the sample can show dots or dashes instead of slashes.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDateShortDate1, "Short Date 1 (eg " & Date.Today.ToString("dd/MM/yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDate1Short, "Short Date 1 (eg " & Date.Today.ToString("dd/MM/yyyy") & ")"))
             ' Same as the birthday Short Date 2: a padded day, the culture's abbreviated month
             ' name and the year, joined by the culture's date separator.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDateShortDate2, "Short Date 2 (eg " & Date.Today.ToString("dd/MMM/yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDate2Short, "Short Date 2 (eg " & Date.Today.ToString("dd/MMM/yyyy") & ")"))
             ' ToLongDateString follows the current culture's long date pattern as a whole, unlike
             ' the fixed patterns of Long Date 1 to 4.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDateLongSystemDate, "Long System Date (eg " & Date.Today.ToLongDateString & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationSystemDateLong, "Long System Date (eg " & Date.Today.ToLongDateString & ")"))
             ' dddd gives the full weekday name and MMMM the full month name from the current
             ' culture, and dd pads day 5 to 05.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDateLongDate1, "Long Date 1 (eg " & Date.Today.ToString("dddd, dd MMMM yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDate1Long, "Long Date 1 (eg " & Date.Today.ToString("dddd, dd MMMM yyyy") & ")"))
             ' Same construction as the birthday Long Date 2. The day text comes from Day(Now) and
             ' is quoted so it is copied literally, and the pattern holds no day specifier of its
             ' own.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDateLongDate2, "Long Date 2 (eg " & Date.Today.ToString("dddd, '" & Day(Now).ToStringWithSuffix() & "' MMMM, yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDate2Long, "Long Date 2 (eg " & Date.Today.ToString("dddd, '" & Day(Now).ToStringWithSuffix() & "' MMMM, yyyy") & ")"))
             ' Long Date 1 without the weekday and commas: the padded day, the full month name and
             ' the four-digit year.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDateLongDate3, "Long Date 3 (eg " & Date.Today.ToString("dd MMMM yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDate3Long, "Long Date 3 (eg " & Date.Today.ToString("dd MMMM yyyy") & ")"))
             ' Same construction as the birthday Long Date 4: the quoted day text, the full month
             ' name, a comma and the year.
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDateLongDate4, "Long Date 4 (eg " & Date.Today.ToString("'" & Day(Now).ToStringWithSuffix() & "' MMMM, yyyy") & ")"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.CreationDate4Long, "Long Date 4 (eg " & Date.Today.ToString("'" & Day(Now).ToStringWithSuffix() & "' MMMM, yyyy") & ")"))
         End With
 
     End Sub

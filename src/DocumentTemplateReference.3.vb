@@ -13,57 +13,32 @@ Partial Public MustInherit Class DocumentTemplateReference
 #Region "PRIVATE METHODS"
 
     ''' <summary>
-    ''' Returns one row per child custom field. A nameTemplate without ControlPlaceholder gives
-    ''' every row the same FieldName.
+    ''' Returns one row per child custom field. A nameTemplate without "<Label>" gives every row
+    ''' the same Name.
     ''' </summary>
     Private Shared Function ReportableCustomControls(ByVal rootCustomControl As CustomControl, ByVal reportablePropertyID As ReportablePropertyEnum, Optional ByVal nameTemplate As String = "<Label>") As List(Of ReportablePropertyClass)
         'Note that the "table text description" in the Table ReportableProperty for these rows should be a template, with || replacing the name of the custom control.
-        Dim matchingCustomControls = rootCustomControl.GetAllChildCustomFields.Select(Function(childCustomControl) New ReportablePropertyClass() With {.ReportablePropertyId = reportablePropertyID,
-            .FieldName = nameTemplate.Replace(ControlPlaceholder, childCustomControl.Name),
-            .VariableName = childCustomControl.VariableName,
-            .ReportTextDisplay = ReportPropertyValues.CustomFieldValue})
+        Dim matchingCustomControls = rootCustomControl.GetAllChildCustomFields.Select(Function(childCustomControl) New ReportablePropertyClass(reportablePropertyID, nameTemplate.Replace("<Label>", childCustomControl.Label), childCustomControl))
         Return matchingCustomControls.ToList()
 
 
     End Function
 
     ''' <summary>
-    ''' Activity and non-activity ranges build identical rows apart from ReportablePropertyId. Every
-    ''' row carries the passed range as its id, while the requirement's own Id goes into
-    ''' ReportPropertyEmbeddedEnumId.
+    ''' Activity and non-activity ranges build identical rows apart from ReportablePropertyId. Each
+    ''' row's id is the passed range start plus the requirement's code number, which GetValue
+    ''' subtracts again to find the requirement (e.g. 6000 + 5 = 6005 for requirement 5).
     ''' </summary>
     Private Shared Function ReportableStatutoryRequirements(ByVal statutoryRequirementStartRange As ReportablePropertyEnum) As List(Of ReportablePropertyClass)
         'determine what type of statutory requirement we must iterate over.
         Dim statutoryRequirementsCodes = DomainCollection.Instance.Item(DomainEnum.ServiceProviderStatutoryRequirements).GetActiveCodes
         Select Case statutoryRequirementStartRange
-            Case ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Expiry, ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Expiry
-                'Expiry
-                Return statutoryRequirementsCodes.Select(Function(src) New ReportablePropertyClass() With {.ReportablePropertyId = statutoryRequirementStartRange,
-            .FieldName = src.TextChecked(60),
-            .VariableName = src.ExternalId,
-            .ReportPropertyEmbeddedEnumId = src.Id,
-            .ReportTextDisplay = ReportPropertyValues.SpRequirementExpiry}).ToList()
-            Case ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Comment, ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Comment
-                'Comment
-                Return statutoryRequirementsCodes.Select(Function(src) New ReportablePropertyClass() With {.ReportablePropertyId = statutoryRequirementStartRange,
-            .FieldName = src.TextChecked(60),
-            .VariableName = src.ExternalId,
-            .ReportPropertyEmbeddedEnumId = src.Id,
-            .ReportTextDisplay = ReportPropertyValues.SpRequirementComment}).ToList()
-            Case ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Company, ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Company
-                'Company
-                Return statutoryRequirementsCodes.Select(Function(src) New ReportablePropertyClass() With {.ReportablePropertyId = statutoryRequirementStartRange,
-            .FieldName = src.TextChecked(60),
-            .VariableName = src.ExternalId,
-            .ReportPropertyEmbeddedEnumId = src.Id,
-            .ReportTextDisplay = ReportPropertyValues.SpRequirementCompany}).ToList()
-            Case ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_PolicyNumber, ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_PolicyNumber
-                'Policy Number
-                Return statutoryRequirementsCodes.Select(Function(src) New ReportablePropertyClass() With {.ReportablePropertyId = statutoryRequirementStartRange,
-            .FieldName = src.TextChecked(60),
-            .VariableName = src.ExternalId,
-            .ReportPropertyEmbeddedEnumId = src.Id,
-            .ReportTextDisplay = ReportPropertyValues.SpRequirementPolicyNumber}).ToList()
+            Case ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Expiry, ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Expiry,
+                 ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Comment, ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Comment,
+                 ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Company, ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Company,
+                 ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_PolicyNumber, ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_PolicyNumber
+                'Expiry, Comment, Company or Policy Number
+                Return statutoryRequirementsCodes.Select(Function(src) New ReportablePropertyClass(CType(statutoryRequirementStartRange + src.CodeNumber, ReportablePropertyEnum), src.Name)).ToList()
             ' Any range other than the eight listed is rejected.
             Case Else
                 Throw New ArgumentException("Invalid Statutory Requirement Start Range.")
@@ -79,11 +54,10 @@ Partial Public MustInherit Class DocumentTemplateReference
         For Each statutoryRequirementStartRange In statutoryRequirementStartRanges
             returnList.AddRange(ReportableStatutoryRequirements(statutoryRequirementStartRange))
         Next
-        ' Each row's key is (id Mod 1000) * 100 + id \ 1000, so ranges sort first by their last
-        ' three digits and then by the thousands part. For example, an id of 3012 gives 12 * 100 +
-        ' 3 = 1203. This holds only while id \ 1000 stays below 100. All rows from one range share
-        ' one key, and OrderBy keeps their existing order, which is the order the active codes
-        ' were returned in.
+        ' Each row's key is (id Mod 1000) * 100 + id \ 1000, so rows sort first by their last
+        ' three digits (the requirement's code number) and then by the thousands part (the range).
+        ' For example, an id of 6012 gives 12 * 100 + 6 = 1206. This holds only while id \ 1000
+        ' stays below 100.
         Return returnList.OrderBy(Function(rpc) (CInt(rpc.ReportablePropertyId) Mod 1000) * 100 + CInt(rpc.ReportablePropertyId) \ 1000).ToList()
     End Function
 

@@ -421,14 +421,14 @@ Partial Public MustInherit Class DocumentTemplateReference
                     Case ReportablePropertyEnum.JobNonReportableStoppageCount
                         value = options.Job.TotalStoppageCount(JobActivity.StoppageTypeEnum.NonReportableStoppage).ToString
                     Case ReportablePropertyEnum.JobTotalStoppageWorkDays
-                        ' The work-day total uses the default of excludeWeekends; the calendar-day
+                        ' The work-day total uses the default of asWorkDays; the calendar-day
                         ' variants below pass False explicitly. Changing the default in
                         ' TotalStoppageDayCount would change this figure.
                         value = options.Job.TotalStoppageDayCount().ToString
                     Case ReportablePropertyEnum.JobTotalStoppageCalendarDays
-                        ' Passing excludeWeekends:=False counts every day in the stoppages,
+                        ' Passing asWorkDays:=False counts every day in the stoppages,
                         ' weekends included.
-                        value = options.Job.TotalStoppageDayCount(excludeWeekends:=False).ToString
+                        value = options.Job.TotalStoppageDayCount(asWorkDays:=False).ToString
                     Case ReportablePropertyEnum.JobTotalClaimableStoppageWorkDays
                         ' This is the sum of both claimable stoppage types in work days. For
                         ' example, 3 days of one type and 2 of the other give "5".
@@ -437,11 +437,11 @@ Partial Public MustInherit Class DocumentTemplateReference
                         value = options.Job.TotalStoppageDayCount(JobActivity.StoppageTypeEnum.NonReportableStoppage).ToString
                     Case ReportablePropertyEnum.JobTotalClaimableStoppageCalendarDays
                         ' This is the same sum with weekends counted. Each call must pass
-                        ' excludeWeekends:=False; if either call omitted it, that call would
+                        ' asWorkDays:=False; if either call omitted it, that call would
                         ' switch back to work days and the two figures would be mixed.
-                        value = (options.Job.TotalStoppageDayCount(JobActivity.StoppageTypeEnum.ClaimableStoppageIncEot, excludeWeekends:=False) + options.Job.TotalStoppageDayCount(JobActivity.StoppageTypeEnum.ClaimableStoppageNotIncEot, excludeWeekends:=False)).ToString
+                        value = (options.Job.TotalStoppageDayCount(JobActivity.StoppageTypeEnum.ClaimableStoppageIncEot, asWorkDays:=False) + options.Job.TotalStoppageDayCount(JobActivity.StoppageTypeEnum.ClaimableStoppageNotIncEot, asWorkDays:=False)).ToString
                     Case ReportablePropertyEnum.JobTotalNonReportableStoppageCalendarDays
-                        value = options.Job.TotalStoppageDayCount(JobActivity.StoppageTypeEnum.NonReportableStoppage, excludeWeekends:=False).ToString
+                        value = options.Job.TotalStoppageDayCount(JobActivity.StoppageTypeEnum.NonReportableStoppage, asWorkDays:=False).ToString
                     Case ReportablePropertyEnum.JobRunningTotalActualDays
                         value = options.Job.RunningTotalActualDays.ToString
                     Case ReportablePropertyEnum.JobTotalBaselineDays
@@ -546,11 +546,11 @@ Partial Public MustInherit Class DocumentTemplateReference
             ' case options.Activity is ignored, even if no activity in the workflow uses the
             ' service, and the whole group then yields empty strings. options.Activity is used
             ' only when either the workflow or the reference service is missing.
-            If options.Workflow IsNot Nothing AndAlso DocumentTemplateReference.ReferenceService IsNot Nothing Then
+            If options.Workflow IsNot Nothing AndAlso Me.ReferenceService IsNot Nothing Then
                 ' Activities are matched on the primary key of their Service, not by object
                 ' identity, and the first match wins. Every activity in the workflow is
                 ' dereferenced through a.Service, so each one must have a Service set.
-                currentActivity = options.Workflow.Activities.FirstOrDefault(Function(a As Activity) a.Service.PrimaryKey = DocumentTemplateReference.ReferenceService.PrimaryKey)
+                currentActivity = options.Workflow.Activities.FirstOrDefault(Function(a As Activity) a.Service.PrimaryKey = Me.ReferenceService.PrimaryKey)
             Else
                 currentActivity = options.Activity
             End If
@@ -741,17 +741,17 @@ Partial Public MustInherit Class DocumentTemplateReference
                     ' This case covers a block of 999 consecutive ids. The requirement number is
                     ' recovered by subtracting 6000 from the id, so id 6005 looks up requirement
                     ' number 5. The rule depends on
-                    ' ActivityServiceProviderStatutoryRequirementExpiry1 being 6001 and the block
-                    ' being contiguous up to Expiry999. Renumbering the enum silently changes
+                    ' the block running from StartRange_Expiry + 1 (6001) to EndRange_Expiry
+                    ' (6999). Renumbering the enum silently changes
                     ' which requirement is read. When no requirement with that number is assigned,
                     ' the result is "No Date Supplied". When the requirement exists but has no
                     ' expiry date, the result is an empty string, so the two cases can be told
                     ' apart in the document.
-                    Case CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementExpiry1, Integer) To CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementExpiry999, Integer)
+                    Case CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Expiry, Integer) + 1 To CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementEndRange_Expiry, Integer)
                         If currentActivity.ServiceProvider IsNot Nothing Then
-                            ' Only the first requirement whose RequirementNumber matches is used.
+                            ' Only the first requirement whose code number matches is used.
                             ' Duplicates with the same number are ignored.
-                            Dim expiryRequirement As ServiceProvider.StatutoryRequirement = currentActivity.ServiceProvider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirement.RequirementNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 6000)
+                            Dim expiryRequirement As ServiceProvider.StatutoryRequirement = currentActivity.ServiceProvider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirementCode.CodeNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 6000)
                             If expiryRequirement IsNot Nothing Then
                                 value = If(expiryRequirement.ExpiryDate.HasValue, expiryRequirement.ExpiryDate.Value.ToShortDateString, String.Empty)
                             Else
@@ -759,12 +759,12 @@ Partial Public MustInherit Class DocumentTemplateReference
                             End If
                         End If
                     ' This uses the same range rule as the expiry block with an offset of 8000, so
-                    ' id 8012 reads requirement 12. The block must start at Comment1 = 8001. An
+                    ' id 8012 reads requirement 12. The block must start at StartRange_Comment + 1 = 8001. An
                     ' unassigned requirement yields the literal "Statutory Requirement not
                     ' assigned", not an empty string.
-                    Case CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementComment1, Integer) To CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementComment999, Integer)
+                    Case CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Comment, Integer) + 1 To CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementEndRange_Comment, Integer)
                         If currentActivity.ServiceProvider IsNot Nothing Then
-                            Dim requirement As ServiceProvider.StatutoryRequirement = currentActivity.ServiceProvider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirement.RequirementNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 8000)
+                            Dim requirement As ServiceProvider.StatutoryRequirement = currentActivity.ServiceProvider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirementCode.CodeNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 8000)
                             If requirement IsNot Nothing Then
                                 value = requirement.Comment
                             Else
@@ -772,10 +772,10 @@ Partial Public MustInherit Class DocumentTemplateReference
                             End If
                         End If
                     ' This uses the same range rule with an offset of 10000, so id 10003 reads
-                    ' requirement 3. The Company1..Company999 ids must stay contiguous from 10001.
-                    Case CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementCompany1, Integer) To CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementCompany999, Integer)
+                    ' requirement 3. The ids must stay contiguous from StartRange_Company + 1 = 10001.
+                    Case CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_Company, Integer) + 1 To CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementEndRange_Company, Integer)
                         If currentActivity.ServiceProvider IsNot Nothing Then
-                            Dim requirement As ServiceProvider.StatutoryRequirement = currentActivity.ServiceProvider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirement.RequirementNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 10000)
+                            Dim requirement As ServiceProvider.StatutoryRequirement = currentActivity.ServiceProvider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirementCode.CodeNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 10000)
                             If requirement IsNot Nothing Then
                                 value = requirement.Company
                             Else
@@ -783,11 +783,11 @@ Partial Public MustInherit Class DocumentTemplateReference
                             End If
                         End If
                     ' This uses the same range rule with an offset of 12000, so id 12007 reads
-                    ' requirement 7. The PolicyNumber1..PolicyNumber999 ids must stay contiguous
-                    ' from 12001.
-                    Case CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementPolicyNumber1, Integer) To CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementPolicyNumber999, Integer)
+                    ' requirement 7. The ids must stay contiguous from
+                    ' StartRange_PolicyNumber + 1 = 12001.
+                    Case CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementStartRange_PolicyNumber, Integer) + 1 To CType(ReportablePropertyEnum.ActivityServiceProviderStatutoryRequirementEndRange_PolicyNumber, Integer)
                         If currentActivity.ServiceProvider IsNot Nothing Then
-                            Dim requirement As ServiceProvider.StatutoryRequirement = currentActivity.ServiceProvider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirement.RequirementNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 12000)
+                            Dim requirement As ServiceProvider.StatutoryRequirement = currentActivity.ServiceProvider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirementCode.CodeNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 12000)
                             If requirement IsNot Nothing Then
                                 value = requirement.PolicyNumber
                             Else
@@ -1779,11 +1779,11 @@ Partial Public MustInherit Class DocumentTemplateReference
                 Dim currentActivity As Activity = Nothing
                 ' Unlike the activity group, this branch searches the job's activities rather than
                 ' a workflow's. When the lookup finds nothing it falls back to options.Activity.
-                If options.Job IsNot Nothing AndAlso DocumentTemplateReference.ReferenceService IsNot Nothing Then
+                If options.Job IsNot Nothing AndAlso Me.ReferenceService IsNot Nothing Then
                     ' Activities are matched on the service primary key, and the first match is
                     ' taken. The lambda is typed as JobActivity, so the elements of Job.Activities
                     ' must be JobActivity instances.
-                    currentActivity = options.Job.Activities.Where(Function(a As JobActivity) a.Service.PrimaryKey = DocumentTemplateReference.ReferenceService.PrimaryKey).FirstOrDefault
+                    currentActivity = options.Job.Activities.Where(Function(a As JobActivity) a.Service.PrimaryKey = Me.ReferenceService.PrimaryKey).FirstOrDefault
                 End If
                 ' This fallback also runs when there was no job or no reference service.
                 ' options.Activity therefore supplies the provider whenever the job lookup did
@@ -1815,40 +1815,40 @@ Partial Public MustInherit Class DocumentTemplateReference
                     ' requirement 5. Each group has its own offsets: 7000, 9000, 11000 and 13000
                     ' here, against 6000, 8000, 10000 and 12000 in the activity group. Copying a
                     ' case between the two groups requires changing the offset as well.
-                    Case CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementExpiry1, Integer) To CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementExpiry999, Integer)
+                    Case CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Expiry, Integer) + 1 To CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementEndRange_Expiry, Integer)
                         ' FirstOrDefault takes the first requirement with a matching number. If a
                         ' provider holds two requirements with the same number, the later one is
                         ' never shown.
-                        Dim expiryRequirement As ServiceProvider.StatutoryRequirement = provider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirement.RequirementNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 7000)
+                        Dim expiryRequirement As ServiceProvider.StatutoryRequirement = provider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirementCode.CodeNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 7000)
                         If expiryRequirement IsNot Nothing Then
                             value = If(expiryRequirement.ExpiryDate.HasValue, expiryRequirement.ExpiryDate.Value.ToShortDateString, String.Empty)
                         Else
                             value = "No Date Supplied"
                         End If
-                    Case CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementComment1, Integer) To CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementComment999, Integer)
+                    Case CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Comment, Integer) + 1 To CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementEndRange_Comment, Integer)
                         ' The offset is 9000, so id 9004 reads requirement 4. The block must start
-                        ' at ServiceProviderStatutoryRequirementComment1 = 9001.
-                        Dim requirement As ServiceProvider.StatutoryRequirement = provider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirement.RequirementNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 9000)
+                        ' at ServiceProviderStatutoryRequirementStartRange_Comment + 1 = 9001.
+                        Dim requirement As ServiceProvider.StatutoryRequirement = provider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirementCode.CodeNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 9000)
                         If requirement IsNot Nothing Then
                             value = requirement.Comment
                         Else
                             value = "Statutory Requirement not assigned"
                         End If
 
-                    Case CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementCompany1, Integer) To CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementCompany999, Integer)
+                    Case CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_Company, Integer) + 1 To CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementEndRange_Company, Integer)
                         ' The offset is 11000, so id 11002 reads requirement 2. The block must
-                        ' start at ServiceProviderStatutoryRequirementCompany1 = 11001.
-                        Dim requirement As ServiceProvider.StatutoryRequirement = provider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirement.RequirementNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 11000)
+                        ' start at ServiceProviderStatutoryRequirementStartRange_Company + 1 = 11001.
+                        Dim requirement As ServiceProvider.StatutoryRequirement = provider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirementCode.CodeNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 11000)
                         If requirement IsNot Nothing Then
                             value = requirement.Company
                         Else
                             value = "Statutory Requirement not assigned"
                         End If
 
-                    Case CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementPolicyNumber1, Integer) To CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementPolicyNumber999, Integer)
+                    Case CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementStartRange_PolicyNumber, Integer) + 1 To CType(ReportablePropertyEnum.ServiceProviderStatutoryRequirementEndRange_PolicyNumber, Integer)
                         ' The offset is 13000, so id 13010 reads requirement 10. The block must
-                        ' start at ServiceProviderStatutoryRequirementPolicyNumber1 = 13001.
-                        Dim requirement As ServiceProvider.StatutoryRequirement = provider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirement.RequirementNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 13000)
+                        ' start at ServiceProviderStatutoryRequirementStartRange_PolicyNumber + 1 = 13001.
+                        Dim requirement As ServiceProvider.StatutoryRequirement = provider.StatutoryRequirements.FirstOrDefault(Function(sr As ServiceProvider.StatutoryRequirement) sr.StatutoryRequirementCode.CodeNumber = CInt(Me.ReportableProperty.ReportablePropertyId) - 13000)
                         If requirement IsNot Nothing Then
                             value = requirement.PolicyNumber
                         Else

@@ -370,7 +370,7 @@ Partial Public MustInherit Class DocumentTemplateReference
                                                 ' matches. If none matches, ReportableProperty is
                                                 ' left as Nothing.
                                                 Dim customControlPrimaryKey As Guid? = rpWithCustomControlDict(r)
-                                                r.ReportableProperty = rpList.Find(Function(dtc) dtc.CustomControl?.PrimaryKey = customControlPrimaryKey)
+                                                r.ReportableProperty = rpList.Find(Function(dtc) dtc.CustomControl?.CustomControlID = customControlPrimaryKey)
                                               End If
                                             End Sub)
     Return lb.GetSelf

@@ -13,6 +13,17 @@ Partial Public MustInherit Class DocumentTemplateReference
     'do nothing
   End Sub
 
+  Shared Sub New()
+    ReferenceIDDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DocumentTemplateReference, Guid)(Function(x) x.PrimaryKey)
+    ReferenceDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DocumentTemplateReference, String)(Function(x) x.Reference)
+    ReportablePropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DocumentTemplateReference, ReportablePropertyClass)(Function(x) x.ReportableProperty)
+    ReportablePropertyCustomControlIDDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DocumentTemplateReference, Guid?)(Function(x) x.ReportablePropertyCustomControlID)
+    ReportablePropertyGroupNameDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DocumentTemplateReference, String)(Function(x) x.ReportablePropertyGroupName)
+    ReportablePropertyNameDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DocumentTemplateReference, String)(Function(x) x.ReportablePropertyName)
+    ReferenceServiceDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DocumentTemplateReference, Service)(Function(x) x.ReferenceService)
+    ReferenceServiceDescriptionDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DocumentTemplateReference, String)(Function(x) x.ReferenceServiceDescription)
+  End Sub
+
   Protected Overrides Function GetNewDataKey() As DataKey
 
     Dim DataKey As DataKey(Of Guid) = New DataKey(Of Guid)

@@ -439,16 +439,16 @@ Public Class DocumentType
   Public Shared Sub AddNewDocumentMessageToJobIfRequired(job As Job, newDocument As Document, Optional previousVersion As DocumentHistoricFile = Nothing)
     If job Is Nothing Then Exit Sub
     If newDocument Is Nothing Then Exit Sub
-    If newDocument(True) Is Nothing Then Exit Sub
+    If newDocument.DocumentType Is Nothing Then Exit Sub
 
-    Dim documentNotificationType As NotificationTypeEnum = newDocument(True).NotificationType
+    Dim documentNotificationType As NotificationTypeEnum = newDocument.DocumentType.NotificationType
     If documentNotificationType = NotificationTypeEnum.None Then Exit Sub
     ' NewDocuments alerts only when there is no previous version, and ReversionedDocuments only
     ' when there is one. BothNewAndReversionedDocuments passes both checks.
     If documentNotificationType = NotificationTypeEnum.NewDocuments And previousVersion IsNot Nothing Then Exit Sub
     If documentNotificationType = NotificationTypeEnum.ReversionedDocuments And previousVersion Is Nothing Then Exit Sub
 
-    Dim recipients = newDocument(True).GetMessageRecipients(job).ToList
+    Dim recipients = newDocument.DocumentType.GetMessageRecipients(job).ToList
     ' No message is created when nobody qualifies.
     If recipients.IsNullOrEmpty Then Exit Sub
 
@@ -470,7 +470,7 @@ Public Class DocumentType
     text.Replace("<NewDocumentDescription>", newDocument.Description)
     text.Replace("<NewVersionNumber>", newDocument.Version.ToString)
     text.Replace("<DocumentVersionNote>", newDocument.Note)
-    text.Replace("<DocumentTypeRevisionAlertText>", newDocument(True).RevisionAlertText)
+    text.Replace("<DocumentTypeRevisionAlertText>", newDocument.DocumentType.RevisionAlertText)
 
     message.MessageText = text.ToString
     message.Documents.Add(newDocument)
@@ -484,7 +484,7 @@ Public Class DocumentType
     ' Validate exception therefore stops SMS while the message stays in the job's list.
     message.ParentContainer.Messages.Add(message)
     message.Validate()
-    If newDocument(True).SendNotificationSMS Then SendSMS(message, recipients)
+    If newDocument.DocumentType.SendNotificationSMS Then SendSMS(message, recipients)
 
   End Sub
 

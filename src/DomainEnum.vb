@@ -34,4 +34,18 @@ Public Enum DomainEnum
     OnSiteServiceOptions
     SMS
     DefectReportColumnStates
+    ' Domains that Code's permission rules name but that this program keeps no codes in.
+    Workbenches
+    WebsitePositions
+    WebsiteStylings
+    WebsiteNavigation
+    Background
+    Significance
+    Dimension
+    Value
+    Uncertainty
+    Timeframe
+    Underpinning
+    Concern
+    StoreScanResultStage
 End Enum

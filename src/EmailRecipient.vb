@@ -34,6 +34,14 @@ Public Class EmailRecipient
         m_Email = email
     End Sub
 
+    ''' <summary>
+    ''' Whether two emailable objects are the same entity (the same instance or equal data keys).
+    ''' Nothing equals only Nothing.
+    ''' </summary>
+    Public Shared Function ObjectEquality(x As IEmailRecipient, y As IEmailRecipient) As Boolean
+        Return IDataKeySupport.Equivalent(x, y)
+    End Function
+
     Public ReadOnly Property ParentObject As IEmailRecipient
         Get
             Return m_EmailableObject

@@ -4,7 +4,6 @@ Imports FenvoRix.Foundation
 
 #End Region
 
-<CLSCompliant(False)>
 Partial Public Class Email
     ''' <summary>Queues all Emails, whether with Status = Failed, or just the ones not yet processed.</summary>
     Public Shared Sub LogAllEmails()

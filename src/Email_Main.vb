@@ -1,7 +1,6 @@
 Imports FenvoRix.Foundation
 Imports Microsoft.Office.Interop
 
-<CLSCompliant(False)>
 Partial Public Class Email
     ''' <summary>Raised whenever an Email is first queued.</summary>
     Public Shared Event EmailQueued As EventHandler
@@ -375,6 +374,56 @@ Partial Public Class Email
 
 #End Region
 
+#Region " Generate "
+
+    ''' <summary>Makes the Outlook item for the Email and sends it straight away (quick send) or shows it for editing. A sent Email is then saved to its Document Containers.</summary>
+    Private Sub GenerateEmail(ByVal quickSend As Boolean)
+        Try
+            Using outlookApp = MsOffice.GetOutlookApplicationInstance.Wrap
+                Using mailItem As OutlookObjectWrapper = GenerateNewMailItemForEmail(outlookApp.WrappedObject)
+                    ' No item could be made, e.g. its temporary file is missing.
+                    If mailItem Is Nothing Then
+                        EmailState = EmailStateEnum.Failed
+                        Return
+                    End If
+                    AddRecipientsAndAttachmentsToMailItem(mailItem)
+                    If quickSend Then
+                        SaveMailItemBeforeSend(mailItem)
+                        mailItem.Send()
+                        m_HasBeenSent = True
+                    Else
+                        ' The item stays open until the user sends or closes it; the send event keeps a copy first.
+                        Dim sendHandler As EventHandler(Of ComponentModel.CancelEventArgs) = Sub(sender, e)
+                                                                                                  SaveMailItemBeforeSend(mailItem)
+                                                                                                  m_HasBeenSent = True
+                                                                                              End Sub
+                        AddHandler mailItem.OutlookDocumentSend, sendHandler
+                        mailItem.Display(True)
+                        RemoveHandler mailItem.OutlookDocumentSend, sendHandler
+                    End If
+                End Using
+            End Using
+        Finally
+            TryCleanAttachmentsToClean()
+        End Try
+
+        If m_HasBeenSent Then
+            If quickSend Then EmailState = EmailStateEnum.Sent
+            TrySaveEmailToDocumentContainers(m_DocumentContainersToSaveTo)
+        End If
+    End Sub
+
+    ''' <summary>Takes the subject and recipients back from the item, marks it with the Identifier and saves it as the Email's .msg file.</summary>
+    Private Sub SaveMailItemBeforeSend(ByVal mailItem As OutlookObjectWrapper)
+        UpdateUIPropertiesFromMailItem(mailItem)
+        mailItem.InsertIdentifier(Identifier)
+        mailItem.FinalizeItemSentEvent(GenerationOptions)
+        GenerateFullSourcePath()
+        mailItem.SaveAs(SourceFullPath, Outlook.OlSaveAsType.olMSG)
+    End Sub
+
+#End Region
+
 #Region " Quick Send "
 
     Public Sub QueueForQuickSend()
@@ -578,7 +627,7 @@ Partial Public Class Email
         e.Item.Item1.EmailState = EmailStateEnum.SentFailedSave
     End Sub
 
-    Private Function SaveDocument(ByVal documentContainer As IDocumentContainer, ByVal sqlConn As SqlClient.SqlConnection, Optional ByVal sqlTrans As SqlClient.SqlTransaction = Nothing) As Integer
+    Private Overloads Function SaveDocument(ByVal documentContainer As IDocumentContainer, ByVal sqlConn As SqlClient.SqlConnection, Optional ByVal sqlTrans As SqlClient.SqlTransaction = Nothing) As Integer
         ' The result adds the counts returned by the document save and by the reference save.
         Return Me.SaveDocument(sqlConn, sqlTrans) + Me.SaveCreatedReference(documentContainer, sqlConn, sqlTrans)
     End Function

@@ -382,8 +382,8 @@ Public Class ExcelDocumentTemplate
   Private Sub SetRow(xlRow As Microsoft.Office.Interop.Excel.Range, columnStart As Integer, valuesInRow As IEnumerable(Of String))
     ' Index i starts at 0, so a bookmark in column 3 with three columns writes to columns 3, 4
     ' and 5.
-    For Each val In valuesInRow.Select(Function(v, i) New With {.Value = v, .Index = i})
-      SetCell(xlRow, val.Value, columnStart + val.Index)
+    For Each cell In valuesInRow.Select(Function(v, i) New With {.Value = v, .Index = i})
+      SetCell(xlRow, cell.Value, columnStart + cell.Index)
     Next
   End Sub
 

@@ -230,7 +230,7 @@ Public Class ExecutiveReportColumnCustom
     End Function
 
     Public Function GetMessageSubjectError() As String Implements IServiceFunction.GetMessageSubjectError
-        Return Me.Item(MessageSubjectDescriptor.Name)
+        Return Me(MessageSubjectDescriptor.Name)
     End Function
 
     Public Overrides Function ReturnType() As Type

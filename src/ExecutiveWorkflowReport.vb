@@ -685,7 +685,7 @@ Public Class ExecutiveWorkflowReport
     ' Only the revenue column domain is supported, and any other domain throws. The column code
     ' is read as a revenue column code.
     Select Case column.SystemColumnDomain
-      Case ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueColumnCode
+      Case ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueReport
         ' The display name is the enum member name split into words.
         Return CType(column.SystemColumnCode, ExecutiveWorkflowRevenueReport.RevenueColumnCodeEnum).ToString.ToSpaceSeperatedPascalCaseString
       Case Else
@@ -695,7 +695,7 @@ Public Class ExecutiveWorkflowReport
 
   Public Function GetSystemColumnValue(workflow As Workflow, column As ExecutiveReportColumnSystem) As Object
     Select Case column.SystemColumnDomain
-      Case ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueColumnCode
+      Case ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueReport
         Return Me.RevenueReport.GetValue(workflow, CType(column.SystemColumnCode, ExecutiveWorkflowRevenueReport.RevenueColumnCodeEnum), column.DateRangePickerState)
       Case Else
         Throw New NotImplementedException("System Column Domain """ + column.SystemColumnDomain.ToString + """ is not implemented.")
@@ -704,7 +704,7 @@ Public Class ExecutiveWorkflowReport
 
   Public Function GetSystemColumnReturnType(column As ExecutiveReportColumnSystem) As Type
     Select Case column.SystemColumnDomain
-      Case ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueColumnCode
+      Case ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueReport
         Return Me.RevenueReport.GetReturnType(CType(column.SystemColumnCode, ExecutiveWorkflowRevenueReport.RevenueColumnCodeEnum))
       Case Else
         Throw New NotImplementedException("System Column Domain """ + column.SystemColumnDomain.ToString + """ is not implemented.")
@@ -713,7 +713,7 @@ Public Class ExecutiveWorkflowReport
 
   Public Function GetSystemColumnNumberOutputFormat(column As ExecutiveReportColumnSystem) As IFunctionOutputFormat.NumberOutputFormatEnum
     Select Case column.SystemColumnDomain
-      Case ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueColumnCode
+      Case ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueReport
         Return Me.RevenueReport.GetNumberOutputFormat(CType(column.SystemColumnCode, ExecutiveWorkflowRevenueReport.RevenueColumnCodeEnum))
       Case Else
         Throw New NotImplementedException("System Column Domain """ + column.SystemColumnDomain.ToString + """ is not implemented.")

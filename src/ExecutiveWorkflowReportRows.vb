@@ -26,6 +26,20 @@ Public Class ExecutiveWorkflowReportRows
         RebuildPublicList()
     End Sub
 
+    ''' <summary>
+    ''' Only the workflows that meet every active column filter become rows.
+    ''' </summary>
+    Protected Sub New(internalItems As IEnumerable(Of Workflow), columnFilters As IEnumerable(Of WorkflowColumnFilter), columnsToDisplay As IEnumerable(Of ExecutiveReportColumnWrapper))
+        Me.New(internalItems.Where(Function(w) columnFilters.All(Function(cf) Not cf.Active OrElse cf.WorkflowMeetsFilter(w))).ToList, columnsToDisplay)
+    End Sub
+
+    ''' <summary>
+    ''' Rows of another collection (e.g. one group), rebuilt so that this collection owns them.
+    ''' </summary>
+    Protected Sub New(internalItems As IEnumerable(Of WorkflowReportDataRow), columnsToDisplay As IEnumerable(Of ExecutiveReportColumnWrapper))
+        Me.New(internalItems.Select(Function(r) r.ReferencedWorkflow).ToList, columnsToDisplay)
+    End Sub
+
 
     ''' <summary>
     ''' Gets the Columns that can be displayed in this report.

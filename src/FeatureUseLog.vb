@@ -64,7 +64,7 @@ Public Class FeatureUseLog
     End Get
   End Property
   Public Const FEATURE_USE_LOG_DATABASE_TABLE_NAME As String = "FeatureUseLogs"
-  Protected Overrides ReadOnly Property DatabaseTableName As String
+  Protected Overrides ReadOnly Property DatabaseTableName As String Implements OfflineSyncLog.IOfflineSynchronisable.OfflineSyncTableName
     Get
       Return FEATURE_USE_LOG_DATABASE_TABLE_NAME
     End Get

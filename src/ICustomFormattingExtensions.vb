@@ -3,6 +3,7 @@ Imports FenvoRix.Foundation.TypeExtensions
 <HideModuleName>
 Public Module ICustomFormattingExtensions
 
+    <Runtime.CompilerServices.Extension()>
     Public Function ReturnsAsDate(thisIServiceFunction As IFunctionOutputFormat) As Boolean
         ' A null return type counts as not a date.
         If thisIServiceFunction.GetReturnType() Is Nothing Then Return False
@@ -12,6 +13,7 @@ Public Module ICustomFormattingExtensions
         Return If(Nullable.GetUnderlyingType(referenceType), referenceType) Is GetType(System.DateTime)
     End Function
 
+    <Runtime.CompilerServices.Extension()>
     Public Function GetDateTimeFormatting(thisIExecutiveReportColumnFormat As IFunctionOutputFormat) As String
         Return GetDateTimeFormatting(thisIExecutiveReportColumnFormat.DateTimeFormat)
     End Function
@@ -28,11 +30,13 @@ Public Module ICustomFormattingExtensions
         End Select
     End Function
 
+    <Runtime.CompilerServices.Extension()>
     Public Function ReturnsAsNumber(thisIExecutiveReportColumnFormat As IFunctionOutputFormat) As Boolean
         If thisIExecutiveReportColumnFormat.GetReturnType() Is Nothing Then Return False
         Return thisIExecutiveReportColumnFormat.GetReturnType().IsNumber()
     End Function
 
+    <Runtime.CompilerServices.Extension()>
     Public Function GetNumberFormatting(thisIExecutiveReportColumnFormat As IFunctionOutputFormat) As String
         Return GetNumberFormatting(thisIExecutiveReportColumnFormat.NumberOutputFormat, thisIExecutiveReportColumnFormat.NumberPrecision)
     End Function

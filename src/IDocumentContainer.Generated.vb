@@ -1,6 +1,6 @@
 Imports FenvoRix.Foundation
 
-Public Interface IDocumentContainer
+Partial Public Interface IDocumentContainer
   Inherits Foundation.IAlias
   Inherits IPrimaryKey(Of Guid)
 

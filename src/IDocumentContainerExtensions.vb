@@ -93,4 +93,12 @@ Public Module IDocumentContainerExtensions
         Return containers.Select(Function(x) (x, containerHasDocumentPks.Contains(x.PrimaryKey)))
     End Function
 
+    ''' <summary>
+    ''' A view of this container's documents, seen from <paramref name="sourceDocumentContainer"/>.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()> _
+    Public Function GetSingleContainerView(thisContainer As IDocumentContainer, sourceDocumentContainer As IDocumentContainer) As DocumentContainerView
+        Return DocumentContainerViewSingle.GetSingleContainerView(sourceDocumentContainer, thisContainer)
+    End Function
+
 End Module

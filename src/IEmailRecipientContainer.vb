@@ -6,6 +6,11 @@ Public Interface IEmailRecipientContainer
     Inherits Foundation.IDataKey
     Inherits Foundation.IAlias
 
+    ''' <summary>
+    ''' The name that identifies the container to the user, e.g. in a recipient's description.
+    ''' </summary>
+    ReadOnly Property IdentifyingString As String
+
     Function GenerateEmailRecipientsWithContainer() As IEnumerable(Of EmailRecipientWithContainer)
 
     Function CalculateEmailRecipientRelationshipDescription(emailRecipient As EmailRecipientWithContainer) As String

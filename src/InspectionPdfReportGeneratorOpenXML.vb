@@ -389,7 +389,7 @@ Module InspectionPdfReportGeneratorOpenXML
                                     Function(x, i) Tuple.Create(x, i)
                                  ).
                                  GroupBy(
-                                    Function(x) Math.Floor(x.Item2 / InspectionPdfReportGeneratorOpenXML.IMAGES_PER_ROW)
+                                    Function(x) System.Math.Floor(x.Item2 / InspectionPdfReportGeneratorOpenXML.IMAGES_PER_ROW)
                                  ).
                                  Select(
                                     Function(x) x.ToList
@@ -643,7 +643,7 @@ Module InspectionPdfReportGeneratorOpenXML
             ' Width is fixed at 1650000 EMU, about 1.8 inches at 914400 EMU per inch, and height
             ' follows the aspect ratio. For example, a 4000 by 3000 image gives 1.333, so height
             ' is 1650000 / 1.333 = 1237500.
-            Dim pictureHeight As Int64Value = pictureWidth / aspektW
+            Dim pictureHeight As Int64Value = pictureWidth.Value / aspektW
 
             'Add Image To mainDocumentPart
             Dim imgPart As ImagePart = mainDocumentPart.AddImagePart(ImagePartType.Jpeg)

@@ -247,6 +247,80 @@ Partial Public Class Job
     End Function
 
     ''' <summary>
+    ''' Adds each job's own non-work-day events to its workflow calendar. Rows whose job is not in
+    ''' jobDictionary are skipped. Columns that the repeat cycle or end type leave unused hold NULL
+    ''' and are read the way NonWorkDayEvent.GetLoadBuilder reads them. Returns the number of events
+    ''' added, or 0 when cancelled.
+    ''' </summary>
+    Private Shared Function LoadJobNonWorkDayEvents(sqlReader As SqlDataReader, jobDictionary As Dictionary(Of Guid, Job), cancellationTokenSource As CancellationTokenSource) As Integer
+        Dim loadedCount As Integer = 0
+
+        With sqlReader
+            Dim eventIdOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.EventIDDescriptor)
+            Dim jobIdOrdinal As Integer = .GetOrdinal(JobIDDescriptor)
+            Dim nameOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.NameDescriptor)
+            Dim nonWorkDayOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.NonWorkDayDescriptor)
+            Dim startDateOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.StartDateDescriptor)
+            Dim repeatCycleOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.RepeatCycleDescriptor)
+            Dim repeatEveryOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.RepeatEveryDescriptor)
+            Dim endOccurencesOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.EndOccurencesDescriptor)
+            Dim endDateOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.EndDateDescriptor)
+            Dim mondayOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.MondayDescriptor)
+            Dim tuesdayOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.TuesdayDescriptor)
+            Dim wednesdayOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.WednesdayDescriptor)
+            Dim thursdayOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.ThursdayDescriptor)
+            Dim fridayOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.FridayDescriptor)
+            Dim saturdayOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.SaturdayDescriptor)
+            Dim sundayOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.SundayDescriptor)
+            Dim monthlyOptionOrdinal As Integer = .GetOrdinal(NonWorkDayEvent.MonthlyOptionDescriptor)
+
+            While .Read()
+                If cancellationTokenSource IsNot Nothing AndAlso cancellationTokenSource.IsCancellationRequested Then
+                    Return 0
+                End If
+
+                Dim parentJob As Job = Nothing
+                If jobDictionary.TryGetValue(.GetGuid(jobIdOrdinal), parentJob) Then
+                    Dim jobEvent As New NonWorkDayJobEvent
+                    jobEvent.BeginLoadEntity()
+                    jobEvent.DataKey = New DataKey(Of Guid) With {.Element1 = .GetNewElement(Of Guid)(NonWorkDayEvent.EventIDDescriptor, sqlReader.GetGuid(eventIdOrdinal))}
+                    jobEvent.Name = .GetString(nameOrdinal, String.Empty)
+                    jobEvent.NonWorkDay = .GetBoolean(nonWorkDayOrdinal)
+                    jobEvent.StartDate = .GetDateTime(startDateOrdinal)
+                    ' The cycle is read first: it decides which of the following columns apply.
+                    jobEvent.RepeatCycle = CType(.GetInt32(repeatCycleOrdinal), NonWorkDayEvent.RepeatCycleEnum)
+                    If jobEvent.RepeatCycle <> NonWorkDayEvent.RepeatCycleEnum.None Then jobEvent.RepeatEvery = .GetNullableInt32(repeatEveryOrdinal).GetValueOrDefault
+                    If jobEvent.RepeatCycle = NonWorkDayEvent.RepeatCycleEnum.Weekly Then
+                        jobEvent.Monday = .GetNullableBoolean(mondayOrdinal).GetValueOrDefault
+                        jobEvent.Tuesday = .GetNullableBoolean(tuesdayOrdinal).GetValueOrDefault
+                        jobEvent.Wednesday = .GetNullableBoolean(wednesdayOrdinal).GetValueOrDefault
+                        jobEvent.Thursday = .GetNullableBoolean(thursdayOrdinal).GetValueOrDefault
+                        jobEvent.Friday = .GetNullableBoolean(fridayOrdinal).GetValueOrDefault
+                        jobEvent.Saturday = .GetNullableBoolean(saturdayOrdinal).GetValueOrDefault
+                        jobEvent.Sunday = .GetNullableBoolean(sundayOrdinal).GetValueOrDefault
+                    End If
+                    If jobEvent.RepeatCycle = NonWorkDayEvent.RepeatCycleEnum.Monthly Then jobEvent.MonthlyOption = CType(.GetNullableInt32(monthlyOptionOrdinal).GetValueOrDefault(NonWorkDayEvent.MonthlyOptionEnum.DayOfMonth), NonWorkDayEvent.MonthlyOptionEnum)
+                    ' The end type has no column of its own: it follows from which end column is
+                    ' filled, and with neither it stays Never.
+                    If Not .IsDBNull(endOccurencesOrdinal) Then
+                        jobEvent.EndOccurences = .GetInt32(endOccurencesOrdinal)
+                        jobEvent.EndType = NonWorkDayEvent.EndTypeEnum.AfterOccurences
+                    End If
+                    If Not .IsDBNull(endDateOrdinal) Then
+                        jobEvent.EndDate = .GetDateTime(endDateOrdinal)
+                        jobEvent.EndType = NonWorkDayEvent.EndTypeEnum.OnDate
+                    End If
+                    jobEvent.Calendar = parentJob.WorkflowCalendar
+                    parentJob.WorkflowCalendar.Events.AddFromDataBase(jobEvent)
+                    loadedCount += 1
+                End If
+            End While
+        End With
+
+        Return loadedCount
+    End Function
+
+    ''' <summary>
     ''' Creates a JobVariation for each row whose parent job is loaded and adds it to the job's
     ''' Variations and to variationDictionary. LoadActivities needs that dictionary for variation
     ''' activities. Returns the dictionary size, which includes earlier entries, or 0 when

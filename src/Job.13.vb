@@ -446,7 +446,7 @@ Partial Public Class Job
         ' key. Distinct keeps the first occurrence, so a document reached through several jobs is
         ' kept from the job with the lowest ContractNo.
         Documents.AddRange(ExaminedJobsTemp.OrderBy(Function(j) j.ContractNo).SelectMany(Function(j)
-                                                                                           Dim JobDocumentWrappers = j.Documents.Select(Function(d) New JobDocumentWrapper(d)).ToList
+                                                                                           Dim JobDocumentWrappers = j.Documents.Select(Function(d) New JobDocumentWrapper(j, d)).ToList
                                                                                            ' Every wrapper is begun before any wrapper is
                                                                                            ' ended.
                                                                                            JobDocumentWrappers.ForEach(Sub(x) x.BeginLoadEntity())
@@ -582,7 +582,7 @@ Partial Public Class Job
 
 #Region "IMessageContainer"
 
-  Private ReadOnly Property GetContainerViewForMessage(m As Message) As Foundation.DocumentContainerView
+  Private ReadOnly Property GetContainerViewForMessage(m As Message) As DocumentContainerView
     Get
       Return m.GetSingleContainerView(Me)
     End Get
@@ -593,7 +593,7 @@ Partial Public Class Job
   ''' <summary>
   ''' The node is labelled "Master" followed by the given number, for example "Master 2" for i = 2.
   ''' </summary>
-  Private ReadOnly Property CreateMasterJobViewNode(mjc As Job, i As Integer) As Foundation.DocumentContainerView
+  Private ReadOnly Property CreateMasterJobViewNode(mjc As Job, i As Integer) As DocumentContainerView
     Get
       Return DocumentContainerViewNodes.GetIdenfitierNode(Me, {DocumentContainerViewSingle.GetSingleContainerView(Me, mjc)}, {MyBase.GetType()}, $"Master {i.ToString}")
     End Get

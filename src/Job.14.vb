@@ -4,7 +4,7 @@ Imports System.IO
 Partial Public Class Job
     Inherits ProductionWorkflow(Of JobActivity)
     Implements IMessageContainer
-    Implements Foundation.OfflineSyncLog.IOfflineSynchronisable
+    Implements OfflineSyncLog.IOfflineSynchronisable
     Implements ICustomControlValueContainer
     Implements IRootDocumentContainer
 
@@ -32,7 +32,7 @@ Partial Public Class Job
             Return ExaminedJobs.Select(Function(j) j.CalculateEmailRecipientRelationshipType(emailRecipient)).FirstOrDefault(Function(x) x <> EmailRecipient.EmailSource.NoContactType)
         End Function
 
-        Public Function CalculateAssignedCategorySuffixes(emailRecipient As EmailRecipientWithContainer) As EmailRecipientWithContainer.CategorySuffixType Implements IDocumentContainer.CalculateAssignedCategorySuffixes
+        Public Function CalculateAssignedCategorySuffixes(emailRecipient As EmailRecipientWithContainer) As EmailRecipientWithContainer.CategorySuffixType Implements IEmailRecipientContainer.CalculateAssignedCategorySuffixes
             ' Takes the first job answer other than NoValueSet. When none exists, the result is
             ' the enum's zero value.
             Return ExaminedJobs.Select(Function(j) j.CalculateAssignedCategorySuffixes(emailRecipient)).FirstOrDefault(Function(x) x <> EmailRecipientWithContainer.CategorySuffixType.NoValueSet)
@@ -58,7 +58,7 @@ Partial Public Class Job
 
         End Class
 
-        Public Function GetDocumentContainerView() As Foundation.DocumentContainerView Implements IDocumentContainerView.GetDocumentContainerView
+        Public Function GetDocumentContainerView() As DocumentContainerView Implements IDocumentContainerView.GetDocumentContainerView
             Return DocumentContainerViewSingle.GetSingleContainerView(Me, Me)
         End Function
 
@@ -148,12 +148,16 @@ Partial Public Class Job
             End Set
         End Property
 
-        Public Overloads Overrides ReadOnly Property DocumentType(Optional raiseEvents As Boolean = True) As DocumentType
+        Public Overloads Overrides Property DocumentType(Optional raiseEvents As Boolean = True) As DocumentType
             <DebuggerStepThrough>
             Get
                 ' The raiseEvents argument is ignored; True is always passed on.
                 Return m_Document.DocumentType(True)
             End Get
+            <DebuggerStepThrough>
+            Set(value As DocumentType)
+                m_Document.DocumentType(raiseEvents) = value
+            End Set
         End Property
 
         Public Overrides ReadOnly Property DocumentTypeDescription As String

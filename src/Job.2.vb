@@ -172,7 +172,7 @@ Partial Public Class Job
                 ' GetValueOrDefault treats it as not on time.
                 Dim isOnTime As Boolean? = PreferredRelativeToContractInWorkDays <= 0
                 If ContractComparisonActivity IsNot Nothing AndAlso ContractComparisonActivity.IsComplete Then
-                    Return If(isOnTime.GetValueOrDefault, TimelineProgressStatusEnum.CompletedOnTime, TimelineProgressStatusEnum.CompletedLate)
+                    Return If(isOnTime.GetValueOrDefault, TimelineProgressStatusEnum.FinishedOnTime, TimelineProgressStatusEnum.FinishedLate)
                 Else
                     Return If(isOnTime.GetValueOrDefault, TimelineProgressStatusEnum.OnTime, TimelineProgressStatusEnum.Late)
                 End If
@@ -443,7 +443,7 @@ Partial Public Class Job
 
         ' Defects with no service provider are skipped. Providers are de-duplicated by data key so
         ' each appears once.
-        subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, DefectActivities.Where(Function(da) da.ServiceProvider IsNot Nothing).Select(Function(da) da.ServiceProvider).Distinct(Of ServiceProvider)(IDataKeySupport.GetComparerByDataKey).Select(Function(s) s.GetSingleContainerView(sourceDocContainer)), New Type() {GetType(DefectActivity), GetType(ServiceProvider)}, Nothing))
+        subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, DefectActivities.Where(Function(da) da.ServiceProvider IsNot Nothing).Select(Function(da) da.ServiceProvider).Distinct(IDataKeySupport.GetComparerByDataKey).Select(Function(s) s.GetSingleContainerView(sourceDocContainer)), New Type() {GetType(DefectActivity), GetType(ServiceProvider)}, Nothing))
         subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, Messages.Select(Function(m) m.GetSingleContainerView(sourceDocContainer)), New Type() {GetType(Job), GetType(Message)}, Nothing))
         subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, DefectActivities.SelectMany(Function(da) da.Messages).Select(Function(m) m.GetSingleContainerView(Me)), New Type() {GetType(DefectActivity), GetType(Message)}, Nothing))
 

@@ -108,7 +108,7 @@ Partial Public Class Job
 
     Public Overrides Function CalculateAssignedCategorySuffixes(emailRecipientWithContainer As EmailRecipientWithContainer) As EmailRecipientWithContainer.CategorySuffixType
         ' The first relationship that returns a value wins.
-        Dim selfCategorySuffix = PersonRelationships.Select(Function(r) r.CalculateAssignedCategorySuffixes(emailRecipientWithContainer)).FirstOrDefault(Function(acs) acs.HasValue)
+        Dim selfCategorySuffix = PersonRelationships.Select(Function(r) r.CalculateAssignedCategorySuffixes(emailRecipientWithContainer.EmailRecipient)).FirstOrDefault(Function(acs) acs.HasValue)
         ' A person relationship's suffix replaces everything else. Only when none gives one are
         ' the base and client suffixes combined with a bitwise Or.
         If Not selfCategorySuffix.HasValue Then Return MyBase.CalculateAssignedCategorySuffixes(emailRecipientWithContainer) Or Client.CalculateAssignedCategorySuffixes(emailRecipientWithContainer)
@@ -134,6 +134,17 @@ Partial Public Class Job
     Public Function AreCustomControlValuesReadOnly() As Boolean Implements ICustomControlValueContainer.AreCustomControlValuesReadOnly
         Return False
     End Function
+
+    ''' <summary>
+    ''' Runs the action on every custom control value the job holds. Values never loaded are not
+    ''' loaded by this.
+    ''' </summary>
+    Private Sub EnumerateAllCustomControls(action As Action(Of CustomControlValue))
+        If m_CustomControlValues Is Nothing Then Exit Sub
+        For Each ccv In m_CustomControlValues
+            action(ccv)
+        Next
+    End Sub
 
 #End Region
 
@@ -280,15 +291,23 @@ Partial Public Class Job
                                                     Select(Function(g) New With {.ServiceType = g.Key, .MaxDate = g.Max(Function(a) a.PreferredStartDate)})
 
             For Each settingForDeliveryDate In serviceTypesPerDateWorkCarriedout
-                ' Orders are matched through sort codes, not by equal service types, so one order
-                ' can match several groups. Each match overwrites the date, so the last matching
-                ' group in Activities order wins.
+                ' Orders are matched through sort codes (see SortCodeIsInWorkCarriedOutSortCodes).
+                ' Each match overwrites the date, so the last matching group in Activities order
+                ' wins.
                 DatabuildOrders.Where(Function(o) SortCodeIsInWorkCarriedOutSortCodes(o.ServiceType.PrimaryKey, settingForDeliveryDate.ServiceType.PrimaryKey)).ToList.ForEach(Sub(x)
                                                                                                                                                                                   x.DatabuildWorkCarriedOutDeliveryDate = settingForDeliveryDate.MaxDate
                                                                                                                                                                               End Sub)
             Next
         End If
     End Sub
+
+    ''' <summary>
+    ''' Service types hold no sort codes of their own, so a service type's key is its only sort
+    ''' code: an order's service type counts as carried out when it is the activity's service type.
+    ''' </summary>
+    Private Shared Function SortCodeIsInWorkCarriedOutSortCodes(orderServiceTypeID As Guid, workCarriedOutServiceTypeID As Guid) As Boolean
+        Return orderServiceTypeID = workCarriedOutServiceTypeID
+    End Function
 
     Public Sub EnsureDatabuildClaimScheduleItemsAreLateLoaded(Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing)
         ' A connection passed in is used only by the first call. Once loaded, the cached

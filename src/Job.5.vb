@@ -384,6 +384,15 @@ Partial Public Class Job
 
     End Function
 
+    ''' <summary>
+    ''' The calendar a new sub-job takes as parent: this job's workflow calendar, which holds the
+    ''' job's own non-work-day exceptions on top of its global calendar, so the sub-job sees both
+    ''' (the same parent a loaded sub-job gets from its master).
+    ''' </summary>
+    Private Function GetWorkflowCalendar_WithExceptionCalendars() As NonWorkDayCalendar
+        Return WorkflowCalendar
+    End Function
+
     Protected Overrides Function GetContractWorkflow() As Workflow
 
         ' This follows the master chain for as long as each job uses its master's contract. A job

@@ -144,7 +144,7 @@ Partial Public Class Job
         loadBuilder.AddColumn(Of Guid, TJob)(ClientDescriptor, Sub(j, i) j.m_Client = clientDict(i))
         ' A NULL region loads as Nothing. Any other value must be a key in regionDict.
         loadBuilder.AddColumn(Of Guid?, TJob)(RegionDescriptor, Sub(j, i) j.Region = If(i Is Nothing, Nothing, regionDict(CType(i, Guid))))
-        loadBuilder.AddColumn(Of Guid, TJob)(AddressDescriptor, Sub(j, i) j.Address = siteAddressDict(i))
+        loadBuilder.AddColumn(Of Guid, TJob)(AddressDescriptor, Sub(j, i) j.m_Address = siteAddressDict(i))
         ' A NULL calendar loads as Nothing. Any other value must be a key in
         ' globalCalendarDict.
         loadBuilder.AddColumn(Of Guid?, TJob)(GlobalCalendarDescriptor, Sub(j, i) j.GlobalCalendar = If(i Is Nothing, Nothing, globalCalendarDict(CType(i, Guid))))
@@ -246,7 +246,7 @@ Partial Public Class Job
     ''' <summary>
     ''' Load a job by its JobID.
     ''' </summary>
-    Public Shared Function Load(filterJobID As Guid?,
+    Public Overloads Shared Function Load(filterJobID As Guid?,
                                 loadType As Workflow.LoadTypeEnum,
                                 sqlConn As SqlConnection,
                                 Optional sqlTrans As SqlTransaction = Nothing) As Job

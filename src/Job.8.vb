@@ -14,7 +14,7 @@ Partial Public Class Job
 	''' Returns Nothing whenever cancellation is seen at a checkpoint; callers must treat Nothing as
 	''' cancelled, not as an empty result. The Finally block runs on every exit, cancelled or not.
 	''' </summary>
-	Private Shared Function Load(jobFilterTable As String,
+	Private Overloads Shared Function Load(jobFilterTable As String,
 	                             databaseFilter As JobLoadOptions,
 	                             sqlLoadJobCommand As SqlClient.SqlCommand,
 	                             loadType As Workflow.LoadTypeEnum,
@@ -449,7 +449,7 @@ Partial Public Class Job
 			Finally ' **** TRY END - manage cancel
 				' Runs on a separate task that is not awaited, so the clear can still be running
 				' after this function has returned and the guard has been released.
-				System.Threading.Tasks.Task.Factory.StartNew(AddressOf ClearReleventDictionaries)
+				System.Threading.Tasks.Task.Factory.StartNew(Sub() ClearReleventDictionaries(_LoadedServicesForEntitiesDuringLoad, _LoadedServiceQuestionsForEntitiesDuringLoad, _LoadedServiceProvidersForEntitiesDuringLoad, _LoadedClientsForEntitiesDuringLoad, _LoadedJobsForEntitiesDuringLoad, _LoadedJobActivitiesForEntitiesDuringLoad, _LoadedJobVariationsForEntitiesDuringLoad, _LoadedMessagesForEntitiesDuringLoad))
 			End Try
 
 			' Reached only when no early Return happened; a cancelled load never assigns coll.
@@ -457,4 +457,14 @@ Partial Public Class Job
 		End Using
 		Return coll
 	End Function
+
+	''' <summary>
+	''' Empties the lookups that a load built for itself, once it is done with them. The user index
+	''' belongs to User.AllUsers and is not passed in. A lookup that was not built is skipped.
+	''' </summary>
+	Private Shared Sub ClearReleventDictionaries(ParamArray dictionaries As IDictionary())
+		For Each dictionary In dictionaries
+			dictionary?.Clear()
+		Next
+	End Sub
 End Class

@@ -392,7 +392,7 @@ Partial Public Class Job
     End Property
     Private m_ContractValueIncGST As Decimal
 
-    Public Shared ReadOnly HoldEndDateDescrpitor As BusinessEntityPropertyDescriptor
+    Public Shared ReadOnly HoldEndDateDescrpitor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Job, Date?)(Function(j) j.HoldEndDate)
     <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, IsNullable:=True)>
     Public Property HoldEndDate As Date?
         Get
@@ -409,7 +409,7 @@ Partial Public Class Job
     End Property
     Private m_HoldEndDate As Date?
 
-    Public Shared ReadOnly HoldStartDateDescrpitor As BusinessEntityPropertyDescriptor
+    Public Shared ReadOnly HoldStartDateDescrpitor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Job, Date?)(Function(j) j.HoldStartDate)
     <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, IsNullable:=True)>
     Public Property HoldStartDate As Date?
         Get
@@ -424,7 +424,7 @@ Partial Public Class Job
     End Property
     Private m_HoldStartDate As Date?
 
-    Public Shared ReadOnly HoldNoteDescrpitor As BusinessEntityPropertyDescriptor
+    Public Shared ReadOnly HoldNoteDescrpitor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Job, String)(Function(j) j.HoldNote)
     <BusinessEntityPropertyDescriptor(SqlDbType.NVarChar, IsNullable:=True, MaxLength:=500)>
     Public Property HoldNote As String
         Get
@@ -494,7 +494,7 @@ Partial Public Class Job
     Private m_SubJobRelationship As SubJobRelationship
     Private m_SubJobRelationshipID As Guid?
 
-    Public Shared ReadOnly SubJobSequenceDescrpitor As BusinessEntityPropertyDescriptor
+    Public Shared ReadOnly SubJobSequenceDescrpitor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Job, Integer?)(Function(j) j.SubJobSequence)
     <BusinessEntityPropertyDescriptor(SqlDbType.Int, IsNullable:=True)>
     Public Property SubJobSequence As Integer?
         Get
@@ -543,6 +543,7 @@ Partial Public Class Job
     Private m_Locations As Location.LocationReferenceCollection
 
     Public Shared ReadOnly PersonInquirersDescriptor As BusinessEntityPropertyDescriptor
+    Private m_PersonInquirers As BusinessEntityCollection(Of PersonJobEnquiry)
 
     Public Shared ReadOnly PersonRelationshipsDescriptor As BusinessEntityPropertyDescriptor
     Private m_PersonRelationships As BusinessEntityCollection(Of PersonJobRelationship)
@@ -649,21 +650,21 @@ Partial Public Class Job
 
 #Region " Sub Jobs "
 
-    Public Shared ReadOnly AddExistingJobAsSubJobDescriptor As BusinessEntityMethodDescriptor
+    Public Shared ReadOnly AddExistingJobAsSubJobDescriptor As New BusinessEntityMethodDescriptor(NameOf(AddExistingJobAsSubJob))
 
-    Public Shared ReadOnly AddNewSubJobDescriptor As BusinessEntityMethodDescriptor
+    Public Shared ReadOnly AddNewSubJobDescriptor As New BusinessEntityMethodDescriptor(NameOf(AddNewSubJob))
 
-    Public Shared ReadOnly MoveExistingSubJobDescriptor As BusinessEntityMethodDescriptor
+    Public Shared ReadOnly MoveExistingSubJobDescriptor As New BusinessEntityMethodDescriptor(NameOf(MoveExistingSubJob))
 
-    Public Shared ReadOnly MoveSubJobUpDescriptor As BusinessEntityMethodDescriptor
+    Public Shared ReadOnly MoveSubJobUpDescriptor As New BusinessEntityMethodDescriptor(NameOf(MoveSubJobUp))
 
-    Public Shared ReadOnly MoveSubJobDownDescriptor As BusinessEntityMethodDescriptor
+    Public Shared ReadOnly MoveSubJobDownDescriptor As New BusinessEntityMethodDescriptor(NameOf(MoveSubJobDown))
 
 #End Region
 
 #Region " Behaviours "
 
-    Public Shared ReadOnly JobDatabuildCode_GenerateDescriptor As BusinessEntityMethodDescriptor
+    Public Shared ReadOnly JobDatabuildCode_GenerateDescriptor As New BusinessEntityMethodDescriptor(NameOf(JobDatabuildCode_Generate))
 
 #End Region
 
@@ -681,19 +682,19 @@ Partial Public Class Job
 
     Private Const ADDRESS_SYNCHRONISED_BY_GATEWAY_VALUE As String = "AddressGateaway"
 
-    Public Shared ReadOnly HalcyonJobIDColumn As BusinessEntityPropertyDescriptor
+    Public Shared ReadOnly HalcyonJobIDColumn As New BusinessEntityPropertyDescriptor With {.Name = "JobID", .DataType = GetType(Guid)}
     ''' <summary>
     ''' The <see cref="Date"/> when the activities for this job were last updated in Halcyon.
     ''' </summary>
-    Public Shared ReadOnly HalcyonActivityLastUpdatedOn As BusinessEntityPropertyDescriptor
+    Public Shared ReadOnly HalcyonActivityLastUpdatedOn As New BusinessEntityPropertyDescriptor With {.Name = "ActivityLastUpdatedOn", .ColumnName = "ActivityLastUpdatedOnUTC", .DataType = GetType(Date)}
 
 #Region " Location "
 
     Public Const JOB_LOCATION_DATABASE_TABLE As String = "JobLocation"
 
-    Public Shared ReadOnly JobLocationJobIDColumn As BusinessEntityPropertyDescriptor
+    Public Shared ReadOnly JobLocationJobIDColumn As New BusinessEntityPropertyDescriptor With {.Name = "JobID", .DataType = GetType(Guid)}
 
-    Public Shared ReadOnly JobLocationLocationIDColumn As BusinessEntityPropertyDescriptor
+    Public Shared ReadOnly JobLocationLocationIDColumn As New BusinessEntityPropertyDescriptor With {.Name = "LocationID", .DataType = GetType(Guid)}
 
 #End Region
 

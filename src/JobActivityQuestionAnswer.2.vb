@@ -1,7 +1,7 @@
 Imports System.Collections.Generic
 Imports FenvoRix.Foundation
 
-Public Class JobActivityQuestionAnswer
+Partial Public Class JobActivityQuestionAnswer
 	Inherits QuestionAnswer
 
 #Region "Objects"

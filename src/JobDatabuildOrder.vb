@@ -503,7 +503,7 @@ Public Class JobDatabuildOrder : Inherits OnSiteBusinessEntityBaseWithSavePatter
 		End Function
 
 		Public Function CalculateEmailRecipientRelationshipType(emailRecipient As EmailRecipientWithContainer) As EmailRecipient.EmailSource Implements IEmailRecipientContainer.CalculateEmailRecipientRelationshipType
-			Return EmailRecipient.EmailSource.Invalid
+			Return EmailRecipient.EmailSource.NoContactType
 		End Function
 
 		Public Function GenerateEmailRecipientsWithContainer() As IEnumerable(Of EmailRecipientWithContainer) Implements IEmailRecipientContainer.GenerateEmailRecipientsWithContainer
@@ -526,7 +526,7 @@ Public Class JobDatabuildOrder : Inherits OnSiteBusinessEntityBaseWithSavePatter
 	End Function
 
 	Public Function CalculateEmailRecipientRelationshipType(emailRecipient As EmailRecipientWithContainer) As EmailRecipient.EmailSource Implements IEmailRecipientContainer.CalculateEmailRecipientRelationshipType
-		Return EmailRecipient.EmailSource.Invalid
+		Return EmailRecipient.EmailSource.NoContactType
 	End Function
 
 	Public Function GenerateEmailRecipientsWithContainer() As IEnumerable(Of EmailRecipientWithContainer) Implements IEmailRecipientContainer.GenerateEmailRecipientsWithContainer

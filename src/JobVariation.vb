@@ -996,7 +996,7 @@ Public Class JobVariation
 
     ' One group covers every distinct parent job. Start and end are both today, and each
     ' variation's note is separated by a blank line.
-    Dim jobStoppageRequestGroup = JobStoppageRequestGroup.CreateNewJobStoppageRequestGroup(variations.Select(Function(x) x.ParentJob).Distinct(), stoppageReason, requestingUser)
+    Dim jobStoppageRequestGroup = OnSiteBusinessEntities.JobStoppageRequestGroup.CreateNewJobStoppageRequestGroup(variations.Select(Function(x) x.ParentJob).Distinct(), stoppageReason, requestingUser)
     jobStoppageRequestGroup.StartDate = DateTime.Today
     jobStoppageRequestGroup.EndDate = DateTime.Today
     jobStoppageRequestGroup.RequestedStoppageType = stoppageType
@@ -1107,7 +1107,7 @@ Public Class JobVariation
 
     Private ReadOnly Property VariationStoppageCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobVariationOptions, JobVariationOptionsCodeNumbersEnum.VariationStoppage)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobVariationOptions, JobVariationOptionsCodeNumbersEnum.VariationAcceptanceStoppage)
       End Get
     End Property
 
@@ -1142,7 +1142,7 @@ Public Class JobVariation
 
     Public ReadOnly Property DefaultMarkUpPercentageValue As Decimal
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobVariationOptions, JobVariationOptionsCodeNumbersEnum.DefaultMarkUpPercentageValue).Decimal1.GetValueOrDefault()
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobVariationOptions, JobVariationOptionsCodeNumbersEnum.DefaultMarkUpPercentage).Decimal1.GetValueOrDefault()
       End Get
     End Property
 

@@ -1,4 +1,4 @@
-Public Enum JobVariationOptionsCodes
+Public Enum JobVariationOptionsCodeNumbersEnum
 	DefaultMarkUpPercentage
 	VariationAcceptanceStoppage
 	VariationActivityDescriptionDisplay

@@ -149,7 +149,7 @@ Public Class JobWorkflowStatus
         End Get
     End Property
 
-    Public Shared Function GetLoadBuilder() As SqlLoadBuilderWithContext(Of JobWorkflowStatus)
+    Public Overloads Shared Function GetLoadBuilder() As SqlLoadBuilderWithContext(Of JobWorkflowStatus)
         Dim sqlLoadBuilder As SqlLoadBuilderWithContext(Of JobWorkflowStatus) =
             GetLoadBuilder(Of JobWorkflowStatus)()
         sqlLoadBuilder.DatabaseTable = JOB_WORKFLOW_STATUS_DATABASE_TABLE

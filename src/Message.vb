@@ -330,6 +330,16 @@ Public Class Message
 #Region " Business Methods "
 
 #Region " Properties "
+    ''' <summary>
+    ''' Names of message properties that properties of other entities depend on.
+    ''' </summary>
+    Public NotInheritable Class Properties
+        ''' <summary>
+        ''' A message reaches its activity through ParentContainer.
+        ''' </summary>
+        Public Const Activity As String = NameOf(Message.ParentContainer)
+    End Class
+
     Protected Overrides Function GetNewDataKey() As DataKey
         Dim dk As New DataKey(Of Guid)
 
@@ -818,7 +828,7 @@ Public Class Message
 #Region "IDocumentContainer"
 
     <BusinessEntityPropertyDescriptor()>
-    Public ReadOnly Property Documents() As DocumentCollection_Base
+    Public ReadOnly Property Documents() As DocumentCollection_Base Implements IDocumentContainer.Documents
         Get
             If m_Documents Is Nothing Then
                 EnsureDocumentsAreLateLoaded()
@@ -829,7 +839,7 @@ Public Class Message
     Public Shared ReadOnly DocumentsDescriptor As New BusinessEntityPropertyDescriptor(GetType(Message), "Documents")
     Private m_Documents As DocumentCollection
 
-    Public ReadOnly Property DocumentContainerDescription As String
+    Public ReadOnly Property DocumentContainerDescription As String Implements IDocumentContainer.DocumentContainerDescription
         Get
             If ParentContainer Is Nothing Then
                 Return "Message Document " & DocumentContainerId
@@ -841,7 +851,7 @@ Public Class Message
         End Get
     End Property
 
-    Public ReadOnly Property DocumentContainerId As String
+    Public ReadOnly Property DocumentContainerId As String Implements IDocumentContainer.DocumentContainerId
         Get
             If ParentContainer Is Nothing Then
                 Return String.Empty
@@ -857,20 +867,20 @@ Public Class Message
         End Get
     End Property
 
-    Public ReadOnly Property DocumentContainerPrimaryKeyName As String
+    Public ReadOnly Property DocumentContainerPrimaryKeyName As String Implements IDocumentContainer.DocumentContainerPrimaryKeyName
         Get
             Return MessageIDDescriptor.DatabaseColumnName
         End Get
     End Property
 
 
-    Public ReadOnly Property DocumentContainerPrefix As String
+    Public ReadOnly Property DocumentContainerPrefix As String Implements IDocumentContainer.DocumentContainerPrefix
         Get
             Return "M"
         End Get
     End Property
 
-    Public ReadOnly Property DocumentReferenceTable As String
+    Public ReadOnly Property DocumentReferenceTable As String Implements IDocumentContainer.DocumentReferenceTable
         Get
             Return "MessageDocument"
         End Get
@@ -1054,7 +1064,7 @@ Public Class Message
         End Get
     End Property
 
-    Public ReadOnly Property IdentifyingString As String
+    Public ReadOnly Property IdentifyingString As String Implements IEmailRecipientContainer.IdentifyingString
         Get
             Return Subject
         End Get
@@ -1734,6 +1744,17 @@ Public Class Message
             MessageRecipientsInternal.Add(New MessageRecipient(userToAdd, Me))
         End If
     End Sub
+
+    ''' <summary>
+    ''' The users this message goes to, read through MessageRecipients (so none unless it is an alert).
+    ''' </summary>
+    Public Function GetRecipients() As IEnumerable(Of User)
+        Return MessageRecipients.Select(Function(mr) mr.Recipient)
+    End Function
+
+    Public Function HasUserAddedAsMessageRecipient(ByVal userToFind As User) As Boolean
+        Return GetRecipients().Contains(userToFind)
+    End Function
 
     ''' <summary>
     ''' Bypasses trimming, validation and change events.

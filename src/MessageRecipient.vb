@@ -12,6 +12,7 @@ Public Class MessageRecipient
   ' Member variables
   ' *************************************************************************************************************
   Private m_Message As Message
+  Private m_User As User
   ''' <summary>
   ''' Date.MinValue means not set. Loading turns NULL into MinValue, and saving writes MinValue
   ''' back as NULL.

@@ -369,6 +369,7 @@ Public Class MessageSqlFilterGenerator
       hasAnAlertReplySqlStringBuilder.Replace("<pt>", PREVIOUS_TABLE_ALIAS)
       hasAnAlertReplySqlStringBuilder.Replace("<TableToFitler>", tableToFilter)
       hasAnAlertReplySqlStringBuilder.Replace("<ParentMessageID>", Message.ParentMessageDescriptor.DatabaseColumnName)
+      hasAnAlertReplySqlStringBuilder.Replace("<MessageID>", Message.MessageIDDescriptor.DatabaseColumnName)
       tableNameForNextCteFilter = "cte_HasAnAlertReply"
       sqlCteFilters.Add(hasAnAlertReplySqlStringBuilder.ToString())
     End If

@@ -8,6 +8,7 @@ Partial Public Class OfflineSyncEvent
   Public Shared ReadOnly SyncEventIDDescriptor As BusinessEntityPropertyDescriptor = _
     GetPropertyDescriptor(Of OfflineSyncEvent, Guid)(Function(x) x.SyncEventID)
   Private m_SyncEventID As Guid?
+  Private m_User As User
   Public Shared ReadOnly UserDescriptor As BusinessEntityPropertyDescriptor = _
     GetPropertyDescriptor(Of OfflineSyncEvent, User)(Function(x) x.User)
   Public Shared ReadOnly SyncGroupNameDescriptor As BusinessEntityPropertyDescriptor = _
@@ -816,23 +817,23 @@ Partial Public Class OfflineSyncEvent
   ''' Each step's status follows from the flags. Steps 1 and 2 follow UploadData. Steps 3 and 4
   ''' follow either file direction. Steps 5 and 9 follow UploadFiles. Step 6 follows DownloadData.
   ''' Steps 7 and 8 follow DownloadFiles. Step 10 follows any non-zero DatabaseStateAction. For
-  ''' example, UploadData only with all file filters None gives Ready for steps 1 and 2 and None
+  ''' example, UploadData only with all file filters None gives Waiting for steps 1 and 2 and Skipped
   ''' for the rest.
   ''' </summary>
   Private Sub InitialiseStepStatuses()
 
-    Me.Step01.InitaliseStatus(If(Me.m_UploadData, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
-    Me.Step02.InitaliseStatus(If(Me.m_UploadData, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
+    Me.Step01.InitaliseStatus(If(Me.m_UploadData, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
+    Me.Step02.InitaliseStatus(If(Me.m_UploadData, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
     ' Files in either direction need both folder scans, steps 3 and 4.
-    Me.Step03.InitaliseStatus(If(Me.UploadFiles Or Me.DownloadFiles, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
-    Me.Step04.InitaliseStatus(If(Me.UploadFiles Or Me.DownloadFiles, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
-    Me.Step05.InitaliseStatus(If(Me.UploadFiles, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
-    Me.Step06.InitaliseStatus(If(Me.m_DownloadData, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
-    Me.Step07.InitaliseStatus(If(Me.DownloadFiles, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
-    Me.Step08.InitaliseStatus(If(Me.DownloadFiles, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
-    Me.Step09.InitaliseStatus(If(Me.UploadFiles, OfflineSyncStatusEnum.Ready, OfflineSyncStatusEnum.None))
-    ' Zero means no database state action; any other value makes step 10 Ready.
-    Me.Step10.InitaliseStatus(If(CInt(Me.DatabaseStateAction) = 0, OfflineSyncStatusEnum.None, OfflineSyncStatusEnum.Ready))
+    Me.Step03.InitaliseStatus(If(Me.UploadFiles Or Me.DownloadFiles, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
+    Me.Step04.InitaliseStatus(If(Me.UploadFiles Or Me.DownloadFiles, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
+    Me.Step05.InitaliseStatus(If(Me.UploadFiles, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
+    Me.Step06.InitaliseStatus(If(Me.m_DownloadData, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
+    Me.Step07.InitaliseStatus(If(Me.DownloadFiles, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
+    Me.Step08.InitaliseStatus(If(Me.DownloadFiles, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
+    Me.Step09.InitaliseStatus(If(Me.UploadFiles, OfflineSyncStatusEnum.Waiting, OfflineSyncStatusEnum.Skipped))
+    ' Zero means no database state action; any other value makes step 10 Waiting.
+    Me.Step10.InitaliseStatus(If(CInt(Me.DatabaseStateAction) = 0, OfflineSyncStatusEnum.Skipped, OfflineSyncStatusEnum.Waiting))
 
   End Sub
 

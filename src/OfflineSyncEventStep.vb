@@ -308,7 +308,7 @@ Public Class OfflineSyncEventStep : Inherits OnSiteBusinessEntityBaseWithSavePat
         ''
         '' Parent Sync Event
         Dim entityFactory = lb.GetAndSetEntityFactory(Of OfflineSyncEvent, OfflineSyncStepEnum)(Function() New OfflineSyncEventStep, True)
-        entityFactory.AddDataKeyElement(Of Guid)(ParentSyncEventDescriptor, Sub(dataKey, valueFromDatabase) dataKey.Element1 = dataKey.GetNewElement(ParentSyncEventDescriptor, syncEventDict(valueFromDatabase.Value)))
+        entityFactory.AddDataKeyElement(Of Guid)(ParentSyncEventDescriptor, Sub(dataKey, valueFromDatabase) dataKey.Element1 = dataKey.GetNewElement(ParentSyncEventDescriptor, syncEventDict(valueFromDatabase)))
 
         '' SyncStep
         entityFactory.AddDataKeyElement(Of OfflineSyncStepEnum)(SyncStepDescriptor, Sub(dataKey, valueFromDatabase) dataKey.Element2 = valueFromDatabase)

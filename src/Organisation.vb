@@ -324,7 +324,7 @@ Public MustInherit Class Organisation
         loadBuilder.AddColumn(Of TOrganisation, Integer)(Organisation.OrganisationTypeDescriptor,
                     Sub(o, ValueFromDatabase) DirectCast(o, Organisation).OrganisationType = DirectCast(o, Organisation).GetOrganisationTypeDomain(sqlConn, sqlTrans)(ValueFromDatabase))
 
-        Return GetSelf(loadBuilder)
+        Return loadBuilder.GetSelf
     End Function
 
     ''' <summary>
@@ -357,7 +357,7 @@ Public MustInherit Class Organisation
                     Sub(o, ValueFromDatabase) DirectCast(o, Organisation).OrganisationType = DirectCast(o, Organisation).GetOrganisationTypeDomain(sqlConn, sqlTrans)(ValueFromDatabase))
 
 
-        Return GetSelf(loadBuilder)
+        Return loadBuilder.GetSelf
     End Function
 
     Protected Overrides Function GetSaveBuilder() As SqlBuilder
@@ -374,7 +374,7 @@ Public MustInherit Class Organisation
         ' The domain number is written alongside the code number.
         saveBuilder.AddColumn(Of Integer)(OrganisationTypeDomainNumberDescriptor, Function() OrganisationTypeDomainNumber)
 
-        Return GetSelf(saveBuilder)
+        Return saveBuilder.GetSelf
     End Function
 
 
@@ -424,7 +424,7 @@ Public MustInherit Class Organisation
 
         Private ReadOnly Property AbnOptions As Code
             Get
-                Return GetCode(BusinessEntityBase.DomainEnum.ServiceProviderOptions, 4)
+                Return GetCode(DomainEnum.ServiceProviderOptions, 4)
             End Get
         End Property
 

@@ -550,6 +550,61 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
       asCustomCommand.ExecuteCommand("ALTER TABLE [dbo].[Jobs] ALTER COLUMN [DocumentDirectoryNumber] INTEGER NOT NULL")
     End Sub
 
+    Public Sub AddConvertedJobIDColumnToClientWorkflowTable_OSCA_10418()
+      ' The Job a Client Workflow was converted into (ClientWorkflow.ConvertedJob).
+      Dim asTable = ReferenceTable("ClientWorkflow")
+      asTable.DefineUniqueIdentifierColumn("ConvertedJobID").SetNullable(True).SetForeignKey(ReferenceTableColumn("Jobs", "JobID"), Nothing, Nothing)
+      asTable.AddColumns()
+    End Sub
+
+    Public Sub UpdateControllerUserSetCanAccessInspectionsTrue_OSCA_10506()
+      ' The column added by OSCA_10377 defaults to 0; the Controller keeps access to everything.
+      Dim asUpdate = ReferenceTable("User").UpdateRecords("t")
+      asUpdate.Set("CanAccessInspections", True)
+      asUpdate.Where("LogonName", Nothing, User.CONTROLLER_LOGON_NAME)
+      asUpdate.Commit("Setting CanAccessInspections for the Controller User")
+    End Sub
+
+    ''' <summary>
+    ''' The signature was kept as SVG markup in the Xml column; it is now kept as the base64 text of
+    ''' that markup (Inspection.SignOffSignatureSvg, read back by WordDocumentTemplate). Only values
+    ''' still holding markup are re-encoded, so the step can run again.
+    ''' </summary>
+    Public Sub ConvertInspectionCompletionSignatureToSvg_OSCA_10636()
+      Dim signatures As New List(Of Tuple(Of Guid, String))
+      Using asSqlCommand As New SqlClient.SqlCommand("SELECT [InspectionID], CAST([CompletedSignOffSignature] AS NVARCHAR(MAX)) FROM [dbo].[Inspection] WHERE CAST([CompletedSignOffSignature] AS NVARCHAR(MAX)) LIKE N'<%'",
+                                                     DatabaseSqlTransaction.Connection,
+                                                     DatabaseSqlTransaction)
+        ' Every row is read before any update runs, because the reader must be closed first.
+        Using reader = asSqlCommand.ExecuteReader
+          Do While reader.Read
+            signatures.Add(Tuple.Create(reader.GetGuid(0), reader.GetString(1)))
+          Loop
+        End Using
+      End Using
+
+      For Each signature In signatures
+        Using asSqlCommand As New SqlClient.SqlCommand("UPDATE [dbo].[Inspection] SET [CompletedSignOffSignature] = @Signature WHERE [InspectionID] = @InspectionID",
+                                                       DatabaseSqlTransaction.Connection,
+                                                       DatabaseSqlTransaction)
+          asSqlCommand.Parameters.Add("@Signature", SqlDbType.NVarChar, -1).Value = Convert.ToBase64String(Encoding.UTF8.GetBytes(signature.Item2))
+          asSqlCommand.Parameters.Add("@InspectionID", SqlDbType.UniqueIdentifier).Value = signature.Item1
+          asSqlCommand.ExecuteNonQuery()
+        End Using
+      Next
+    End Sub
+
+    Public Sub ConvertInspectionCompletionSignatureColumnToVarChar_OSCA_10703()
+      ' Base64 text needs no Xml type; the column becomes VarChar(MAX) as Inspection maps it.
+      Dim asTable = ReferenceTable("Inspection")
+      asTable.DefineVarCharColumn("CompletedSignOffSignature", -1).SetNullable(True)
+      asTable.AlterColumns()
+    End Sub
+
+    Private Sub ResetControlStates()
+      ' No saved control layout depends on the columns changed by this script.
+    End Sub
+
   End Class
 
 

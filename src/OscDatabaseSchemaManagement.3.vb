@@ -140,7 +140,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
             ' The pairs run in order over all three tables. No new value equals a later old value
             ' (1232 and 1241 against 1240), so one rename never feeds into the next. Keep it that
             ' way when adding pairs.
-            For Each rename In renames
+            For Each rename As Tuple(Of Integer, Integer) In renames
                 For Each tableName In {"DocumentTemplateWordBookmark", "DocumenTTemplateExcelCell", "DocumentTemplateOutlookBookmark"}
                     sp.TableName = tableName
                     sp.AddField("ReportableProperty", rename.Item2, False)

@@ -145,11 +145,10 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
 
 				' Converts CreatedOnUTC in place for every JobActivity row, keyed by
 				' ActivityID.
-				Call New UtcDateConverter(table.GetSelf()) With {
-				  .DatabaseTableName = "JobActivity",
-				  .PrimaryKeyColumns = {"ActivityID"},
-				  .UtcDateColumns = {"CreatedOnUTC"}
-			  }.ConvertToUtcTime()
+				Dim converter = New UtcDateConverter(table.GetSelf()) With {.DatabaseTableName = "JobActivity"}
+				converter.PrimaryKeyColumns.Add("ActivityID")
+				converter.UtcDateColumns.Add("CreatedOnUTC")
+				converter.ConvertToUtcTime()
 
 				Dim updateUserGuids = New CsSqlScriptV2.SqlCustomCommand(Me)
 				Dim sql = New System.Text.StringBuilder(128)

@@ -108,7 +108,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement : Inherits Datab
     End Function
 
 
-    Public Function CanUserLogonUpgradeDatabase(ByVal logonName As String, ByVal password As String, ByVal sqlConnection As SqlConnection, isOnlineDatabase As Boolean, isPasswordEncrypted As Boolean) As DatabaseSchemaManagement.UpdateDatabaseResultEnum
+    Public Overloads Function CanUserLogonUpgradeDatabase(ByVal logonName As String, ByVal password As String, ByVal sqlConnection As SqlConnection, isOnlineDatabase As Boolean, isPasswordEncrypted As Boolean) As DatabaseSchemaManagement.UpdateDatabaseResultEnum
         If logonName Is Nothing Then
             Return UpdateDatabaseResultEnum.InvalidLogonName
         End If

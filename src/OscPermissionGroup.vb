@@ -380,7 +380,7 @@ Public MustInherit Class OscPermissionGroup
         End If
 
         Dim pkDescriptor As BusinessEntityPropertyDescriptor = GetPermissionGroupPropertyDescriptor()
-        Dim sqlBuilder As New Text.StringBuilder(128)
+        Dim sqlBuilder As New System.Text.StringBuilder(128)
         sqlBuilder.Append("DELETE FROM ").AppendLine(GetPermissionReferenceTableName)
         ' The parameter is named @ plus the column name, so it must match the name
         ' AddDescriptor gives the parameter below.
@@ -448,7 +448,7 @@ Public MustInherit Class OscPermissionGroup
         End If
 
         Dim pkDescriptor As BusinessEntityPropertyDescriptor = GetPermissionGroupPropertyDescriptor()
-        Dim sqlBuilder As New Text.StringBuilder(128)
+        Dim sqlBuilder As New System.Text.StringBuilder(128)
         sqlBuilder.Append("DELETE FROM ").AppendLine(GetPermissionGroupReferenceTableName)
         sqlBuilder.Append("WHERE ").Append(pkDescriptor.DatabaseColumnName).Append(" = @")
         sqlBuilder.Append(pkDescriptor.DatabaseColumnName).AppendLine(" AND ParentPermissionGroupID = @ParentPermissionGroupID")
@@ -774,8 +774,8 @@ Public MustInherit Class OscPermissionGroup
                 Dim cellString As String = cell.Key
                 ' Splits an A1 key: stripping the letters leaves the row, and stripping the
                 ' digits leaves the column.
-                Dim cellRowString As String = Text.RegularExpressions.Regex.Replace(cell.Key, "[A-Z]", "")
-                Dim cellColumnString As String = Text.RegularExpressions.Regex.Replace(cell.Key, "[0-9]", "")
+                Dim cellRowString As String = System.Text.RegularExpressions.Regex.Replace(cell.Key, "[A-Z]", "")
+                Dim cellColumnString As String = System.Text.RegularExpressions.Regex.Replace(cell.Key, "[0-9]", "")
                 Dim cellRowNumber As Integer
                 Dim cellColumnNumber As Integer
                 Integer.TryParse(cellRowString, cellRowNumber)

@@ -401,6 +401,62 @@ Public Class OutlookDocumentTemplate
     End Function
 
     ''' <summary>
+    ''' The Word bookmarks of the template's body, read through the item's Word editor. Like the
+    ''' subject bookmarks they are cached until ClearCachedFileBookmarks, and system bookmarks are
+    ''' left out of the result.
+    ''' </summary>
+    Public Function GetOutlookBodyBookmarks() As List(Of String)
+        If m_BodyBookmarks Is Nothing Then
+            m_BodyBookmarks = New List(Of String)
+            If IO.File.Exists(TemplateFullPath) Then
+                Using olApp = MsOffice.GetOutlookApplicationInstance.Wrap
+                    Using olTemplate = olApp.WrappedObject.CreateItemFromTemplate(TemplateFullPath).Wrap
+                        Using olEmail = OutlookObjectWrapper.GetNewOutlookDocumentTemplateGenerationHelper(olTemplate.WrappedObject)
+                            Using olInsp = olEmail.GetInspector.Wrap
+                                Using wordEditor = DirectCast(olInsp.WrappedObject.WordEditor, Word.Document).Wrap
+                                    m_BodyBookmarks.AddRange(wordEditor.WrappedObject.Bookmarks.OfType(Of Word.Bookmark)().Select(Function(b) b.Name))
+                                End Using
+                            End Using
+                        End Using
+                    End Using
+                End Using
+            Else
+                LogFile.EnterWarning("OutlookDocumentTemplate.GetOutlookBodyBookmarks", "DocumentTemplate file not found " & TemplateFullPath)
+            End If
+        End If
+
+        Return (From b In m_BodyBookmarks Where Not DocumentTemplate.s_OscBookmarkRegex.IsMatch(b)).ToList
+    End Function
+
+    ''' <summary>
+    ''' Gives the Email what the template and the options hold before its file is made: its
+    ''' description, document type and offline flag; per recipient kind the options' recipients,
+    ''' the template's standard static addresses and, when AlwaysAddBookmarkedStandardRecipients
+    ''' is set, the addresses its standard recipient bookmarks stand for; the attachments; and a
+    ''' source path for the .msg file.
+    ''' </summary>
+    Private Sub InitializeEmailDocument(outlookOptions As OutlookDocumentTemplateGenerationOptions, emailDocument As Email)
+        emailDocument.Description = Me.Description
+        emailDocument.DocumentType = Me.Type
+        emailDocument.AvailableOffline = Me.DefaultAvailableOffline
+
+        For Each recipients In {(StandardRecipientTypeEnum.To, outlookOptions.ToRecipients, emailDocument.ToRecipients),
+                                (StandardRecipientTypeEnum.CC, outlookOptions.CCRecipients, emailDocument.CCRecipients),
+                                (StandardRecipientTypeEnum.BCC, outlookOptions.BCCRecipients, emailDocument.BCCRecipients)}
+            recipients.Item3.AddRange(recipients.Item2)
+            Dim staticRecipients = GetStandardStaticRecipients(recipients.Item1)
+            If Not String.IsNullOrEmpty(staticRecipients) Then recipients.Item3.AddRange(staticRecipients.Split(";"c).Select(Function(r) r.Trim()).Where(Function(r) r.Length > 0))
+            If outlookOptions.AlwaysAddBookmarkedStandardRecipients Then
+                recipients.Item3.AddRange(GetStandardBookmarkRecipients(recipients.Item1).SelectMany(Function(b) b.GetAssociatedContactEmail(outlookOptions)).Select(Function(c) c.Item3).Where(Function(e) Not String.IsNullOrWhiteSpace(e)))
+            End If
+        Next
+
+        emailDocument.Attachments.AddRange(outlookOptions.Attachments)
+        outlookOptions.AttachmentsToClean.ForEach(Sub(a) emailDocument.AttachmentsToClean.Add(a))
+        emailDocument.GenerateFullSourcePath()
+    End Sub
+
+    ''' <summary>
     ''' Adds an image as an embedded attachment and gives it a new Content-ID that can be
     ''' referenced from the HTML body.
     ''' </summary>

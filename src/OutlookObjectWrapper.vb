@@ -742,6 +742,22 @@ Imports Microsoft.Office.Interop
         End If
     End Sub
 
+    ''' <summary>
+    ''' The item's Send, Write and PropertyChange events reach the handlers above until
+    ''' UnlinkOutlookDocumentEvents.
+    ''' </summary>
+    Private Sub LinkOutlookDocumentEvents_Internal(ByVal document As Outlook.ItemEvents_Event)
+        AddHandler document.Send, AddressOf SendEventHandler
+        AddHandler document.Write, AddressOf WriteEventHandler
+        AddHandler document.PropertyChange, AddressOf ItemChangedHandler
+    End Sub
+
+    Private Sub UnlinkOutlookDocumentEvents(ByVal document As Outlook.ItemEvents_Event)
+        RemoveHandler document.Send, AddressOf SendEventHandler
+        RemoveHandler document.Write, AddressOf WriteEventHandler
+        RemoveHandler document.PropertyChange, AddressOf ItemChangedHandler
+    End Sub
+
 #Region "IDisposable Support"
 
     Private disposedValue As Boolean ' To detect redundant calls

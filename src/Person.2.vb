@@ -142,9 +142,14 @@ Partial Public Class Person
     Public Property Manager As Person
         <DebuggerStepThrough()>
         Get
+            ' A key loaded from the database is resolved against User.AllUsers on first read.
+            If m_ManagerID.HasValue Then m_Manager = User.AllUsers.FirstOrDefault(Function(u) u.UserID = m_ManagerID.Value)
+            m_ManagerID = Nothing
             Return m_Manager
         End Get
         Set(ByVal value As Person)
+            ' A key still waiting is resolved first, so the comparison sees the loaded manager.
+            If m_ManagerID.HasValue Then m_Manager = Manager
             If Not Object.Equals(value, m_Manager) Then
                 OnPropertyChanging()
 
@@ -391,7 +396,7 @@ Partial Public Class Person
 
 #Region " IdentifyingString Implementation "
 
-    Public Overrides ReadOnly Property IdentifyingString As String
+    Public Overrides ReadOnly Property IdentifyingString As String Implements IEmailRecipientContainer.IdentifyingString
         Get
             Return CompanyName
         End Get
@@ -424,7 +429,7 @@ Partial Public Class Person
         Return EmailRecipientWithContainer.CategorySuffixType.None
     End Function
 
-    Public Overrides ReadOnly Property PrimaryIdentifier As String
+    Public ReadOnly Property PrimaryIdentifier As String
         Get
             Return FullName
         End Get

@@ -34,7 +34,7 @@ Partial Public Class Person
     importer.AddLoadAction(MiddleNamesDescriptor, Sub(person, value) person.MiddleNames = value)
     importer.AddLoadAction(LastNameDescriptor, Sub(person, value) person.LastName = value)
     importer.AddLoadAction(CommentDescriptor, Sub(person, value) person.Comment = value)
-    importer.AddLoadAction(ReferralSourceDescriptor, Sub(objectInstance, value) objectInstance.ReferralSource = Source.GetSourceByDescription(value))
+    importer.AddLoadAction(ReferralSourceDescriptor, Sub(objectInstance, value) objectInstance.ReferralSource = If(Options.FindReferralSourceWithField1(value), objectInstance.ReferralSource))
     importer.AddLoadAction(DateOfBirthDescriptor, Sub(objectInstance, value)
                                                     If value Is Nothing Then
                                                       objectInstance.dateOfBirth = Nothing
@@ -49,7 +49,7 @@ Partial Public Class Person
     importer.AddLoadAction(PersonalPhoneDescriptor, Sub(person, value) person.PersonalPhone = value)
     importer.AddLoadAction(CompanyNameDescriptor, Sub(person, value) person.CompanyName = value)
     importer.AddLoadAction(JobDescriptionDescriptor, Sub(person, value) person.JobDescription = value)
-    importer.AddLoadAction(SalespersonDescriptor, Sub(person, value) person.Salesperson = Salesperson.FindSalespersonByFullName(value))
+    importer.AddLoadAction(SalespersonDescriptor, Sub(person, value) person.Salesperson = FindSalespersonByFullName(value))
     importer.AddLoadAction(WorkDirectDescriptor, Sub(person, value) person.WorkDirect = value)
     importer.AddLoadAction(WorkEmailDescriptor, Sub(person, value) person.WorkEmail = value)
     importer.AddLoadAction(WorkFaxDescriptor, Sub(person, value) person.WorkFax = value)
@@ -81,6 +81,14 @@ Partial Public Class Person
 
     Return importer.ReadCsvFile(csvFileLocation, errorString)
 
+  End Function
+
+  ''' <summary>
+  ''' The user whose full name equals the text exactly, as the export writes it; the first match
+  ''' wins, and Nothing when none matches.
+  ''' </summary>
+  Public Shared Function FindSalespersonByFullName(fullName As String) As Person
+    Return User.AllUsers.FirstOrDefault(Function(u) String.Equals(u.CalculateFullName, fullName))
   End Function
 
 #End Region

@@ -51,9 +51,9 @@ Partial Public Class Person
         lb.AddColumn(Of TPerson, DateTime)(LastSyncFilesToServerDescriptor, Sub(p, d) p.m_LastSyncFilesToServer = d)
         lb.AddColumn(Of TPerson, DateTime)(LastSyncDataToOfflineDescriptor, Sub(p, d) p.m_LastSyncDataToOffline = d)
         lb.AddColumn(Of TPerson, DateTime)(LastSyncFilesToOfflineDescriptor, Sub(p, d) p.m_LastSyncFilesToOffline = d)
-        lb.AddColumn(Of TPerson, Guid)(ManagerDescriptor, Sub(p, g) p.m_Manager = g)
-        lb.AddColumn(Of TPerson, Guid?)(PersonalAddressDescriptor, Sub(p, g) p.m_PersonalAddress = g)
-        lb.AddColumn(Of TPerson, Integer?)(DocumentDirectoryNumberDescriptor, Sub(p, i) p.m_DocumentDirectoryNumber = i)
+        lb.AddColumn(Of TPerson, Guid?)(ManagerDescriptor, Sub(p, g) p.m_ManagerID = g)
+        lb.AddColumn(Of TPerson, Guid?)(PersonalAddressDescriptor, Sub(p, g) p.m_PersonalAddressID = g)
+        lb.AddColumn(Of TPerson, Integer?)(DocumentDirectoryNumberDescriptor, Sub(p, i) If i.HasValue Then p.m_DocumentDirectoryNumber.Value = i.Value)
         GetLoadBuilder = ObjectExtensions.GetSelf(Of NewOnSiteSqlLoadBuilder(Of TPerson))(lb)
     End Function
 

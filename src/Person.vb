@@ -619,4 +619,128 @@ Public Partial Class Person
     End Set
   End Property
 #End Region
+
+#Region " Descriptors, Fields and Constants "
+
+  Public Const PERSON_DATABASE_TABLE As String = "Person"
+  Public Const PERSON_CONTACT_CATEGORY_DATABASE_TABLE As String = "PersonContactCategory"
+  Public Const PERSON_CUSTOM_CONTROL_VALUE_DATABASE_TABLE As String = "PersonCustomControlValue"
+
+  ''' <summary>
+  ''' Name the personal and work details, as CSV column prefixes and in "Personal/Work Email".
+  ''' </summary>
+  Private Const PERSONAL_ADDRESS_PREFIX As String = "Personal"
+  Private Const WORK_ADDRESS_PREFIX As String = "Work"
+
+  ''' <summary>
+  ''' The screen opened for the person on logon, stored as an Int. NoScreen (0) is the column's
+  ''' default and opens nothing.
+  ''' </summary>
+  Public Enum AutoScreenEnum
+    NoScreen = 0
+  End Enum
+
+  ''' <summary>
+  ''' The PersonID column of the PersonContactCategory link table, which has no property.
+  ''' </summary>
+  Public Shared ReadOnly PersonContactCategory_PersonID As New BusinessEntityPropertyDescriptor With {.Name = "PersonID", .DataType = GetType(Guid)}
+  Public Shared ReadOnly ExportPeopleToCsvFileDescriptor As New BusinessEntityMethodDescriptor(NameOf(ExportPeopleToCsvFile))
+
+  Public Shared ReadOnly PersonIDDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonalAddressDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonalEmailDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonalFaxDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonalMobileDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonalPhoneDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonalPrimaryCommunicationMethodDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonalPrimaryCommunicationMethodGuiDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonalPrimaryCommunicationValueDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly HonorificDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly FirstNameDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly MiddleNamesDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly LastNameDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly FullNameDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly DateOfBirthDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly CompanyNameDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly JobDescriptionDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly ManagerNameDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly JobEnquiriesDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonSubscriptionsDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonServiceProviderRelationshipsDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonClientRelationshipsDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonJobRelationshipsDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonPersonRelationshipsDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PersonOtherRelationshipsDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly CanSyncOfflineDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly AutoScreenOpenOnLogonDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly LoggedOnDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly LastLogonDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly IsActiveDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly IsOnSiteUserDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly LogonNameDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PasswordDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly WindowsLogonNameDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly IsManagerDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly ManagerDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly IsPlaceholderDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly IsDefaultManagerDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly ZoomPercentageDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly LastSyncDataToServerDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly LastSyncFilesToServerDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly LastSyncDataToOfflineDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly LastSyncFilesToOfflineDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly DocumentDirectoryNumberDescriptor As BusinessEntityPropertyDescriptor
+
+  Private m_PersonalAddress As Address
+  Private m_PersonalAddressID As Guid?
+  Private m_PersonalEmail As String
+  Private m_PersonalFax As String
+  Private m_PersonalMobile As String
+  Private m_PersonalPhone As String
+  Private m_PersonalPrimaryCommunicationMethod As PrimaryCommunicationMethodEnum
+  Private m_Honorific As String
+  Private m_FirstName As String
+  Private m_MiddleNames As String
+  Private m_LastName As String
+  Private m_DateOfBirth As Date?
+  Private m_CompanyName As String
+  Private m_JobDescription As String
+  Private m_JobEnquiries As BusinessEntityCollection(Of PersonJobEnquiry)
+  Private m_PersonSubscriptions As BusinessEntityCollection(Of PersonSubscription)
+  Private m_PersonServiceProviderRelationships As BusinessEntityCollection(Of PersonServiceProviderRelationship)
+  Private m_PersonClientRelationships As BusinessEntityCollection(Of PersonClientRelationship)
+  Private m_PersonJobRelationships As BusinessEntityCollection(Of PersonJobRelationship)
+  Private m_PersonPersonRelationships As BusinessEntityCollection(Of PersonPersonRelationship)
+  Private m_PersonOtherRelationships As BusinessEntityCollection(Of PersonOtherRelationship)
+  Private m_CanSyncOffline As Boolean
+  Private m_AutoScreenOpenOnLogon As AutoScreenEnum
+  Private m_LoggedOn As Boolean
+  Private m_LastLogon As Date?
+  Private m_IsActive As Boolean
+  ''' <summary>
+  ''' User sets these two itself for a new user.
+  ''' </summary>
+  Protected m_IsOnSiteUser As Boolean
+  Protected m_LogonName As String
+  ''' <summary>
+  ''' Holds the SHA512 hash, never the entered text.
+  ''' </summary>
+  Private m_Password As String
+  Private m_WindowsLogonName As String
+  Private m_IsManager As Boolean
+  Private m_Manager As Person
+  ''' <summary>
+  ''' The key read from the ManagerUserID column, kept until Manager first resolves it.
+  ''' </summary>
+  Private m_ManagerID As Guid?
+  Private m_IsPlaceholder As Boolean
+  Private m_IsDefaultManager As Boolean
+  Private m_ZoomPercentage As Integer
+  Private m_LastSyncDataToServer As Date
+  Private m_LastSyncFilesToServer As Date
+  Private m_LastSyncDataToOffline As Date
+  Private m_LastSyncFilesToOffline As Date
+  Private m_DocumentDirectoryNumber As WriteOnce(Of Integer)
+
+#End Region
 End Class

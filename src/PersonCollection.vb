@@ -17,7 +17,7 @@ Partial Public Class Person
 
     ' A snapshot of all users keyed by UserID, so each salesperson is found without a query.
     ' ToDictionary throws if two users share an ID.
-    Dim usersLookupTable = Foundation.User.AllUsers.ToDictionary(Function(u) u.UserID)
+    Dim usersLookupTable = User.AllUsers.ToDictionary(Function(u) u.UserID)
 
     Dim peopleSearchedViaPIN As New ConcurrentDictionary(Of Guid, Person)
     Dim peopleSearchedViaBarcode As New ConcurrentDictionary(Of Guid, Person)
@@ -120,6 +120,22 @@ Partial Public Class Person
     End Using
 
   End Function
+
+  ''' <summary>
+  ''' Keep the address keys read with a person, so each address is late-loaded, or filled by the
+  ''' address loaders, for its own key.
+  ''' </summary>
+  Private Shared Sub loadPersonalAddressID(person As Person, personalAddressID As Guid?)
+    person.m_PersonalAddressID = personalAddressID
+  End Sub
+
+  Private Shared Sub loadWorkAddressID(person As Person, workAddressID As Guid?)
+    person.m_WorkAddressID = workAddressID
+  End Sub
+
+  Private Shared Sub loadPostalAddressID(person As Person, postalAddressID As Guid?)
+    person.m_PostalAddressID = postalAddressID
+  End Sub
 
   Private Function SaveCreatedPersonContactCategoryReference(ByVal contactCategoryToSave As ContactCategory, ByVal sqlCon As SqlConnection, Optional ByVal sqlTrans As SqlTransaction = Nothing) As Integer
     Return SaveCreatedContactContactCategoryReference(contactCategoryToSave, PERSON_CONTACT_CATEGORY_DATABASE_TABLE, PersonContactCategory_PersonID, sqlCon, sqlTrans)

@@ -5,6 +5,8 @@ Imports FenvoRix.Foundation
 Partial Public Class PersonJobEnquiry
     Inherits JobEnquiry(Of Person)
 
+    Public Const PERSON_JOB_ENQUIRY_DATABASE_TABLE As String = "PersonJobEnquiry"
+
     ''' <summary>
     ''' Also serves as the contact column descriptor and as the second part of the row key.
     ''' </summary>

@@ -463,7 +463,7 @@ Public Class PersonOldLoadOptions
             sql.Replace("<WorkflowStatusID>", WorkflowStatus.WorkflowStatusIDDescriptor.DatabaseColumnName)
             sql.Replace("<IsActiveWorkflow>", WorkflowStatus.IsActiveWorkflowDescriptor.DatabaseColumnName)
             sql.Replace("<CompletionDate>", Activity.CompletionDateDescriptor.DatabaseColumnName)
-            sql.Replace("<PersonActivityPredecessorTable>", NameOf(PersonActivityPredecessor))
+            sql.Replace("<PersonActivityPredecessorTable>", "PersonActivityPredecessor")
             sql.Replace("<PersonActivityTable>", NameOf(PersonActivity))
             sql.Replace("<PredecessorID>", Activity.Predecessor_PredecessorIDDescriptor.DatabaseColumnName)
             sql.Replace("<ActivityID>", Activity.ActivityIDDescriptor.DatabaseColumnName)

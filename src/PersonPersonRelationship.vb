@@ -94,6 +94,7 @@ Public Class PersonPersonRelationship
   ''' Defaults to true. Only Load(parentPerson, ...) sets it from the data.
   ''' </summary>
   Private m_ViewFromPerspectiveOfPerson1 As Boolean = True
+  Private m_Person2 As Person
 #End Region
 
 #Region "Internal Framework Code that the User Does Not Need or Want to See"

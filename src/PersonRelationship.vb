@@ -30,6 +30,7 @@ Public MustInherit Class PersonRelationship : Inherits OnSiteBusinessEntityBaseW
 
     ' ***** Declare private member variables through which all public property behaviour is channelled  *****
     Public Shared ReadOnly PersonDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of PersonRelationship, Person)(Function(pr) pr.Person)
+    Protected m_Person As Person
 
     Public Shared ReadOnly DescriptionDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of PersonRelationship, String)(Function(pr) pr.Description)
     <BusinessEntityPropertyDescriptor(SqlDbType.NVarChar, MaxLength:=200, EditableOffline:=True)>

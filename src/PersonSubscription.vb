@@ -4,6 +4,8 @@ Imports FenvoRix.Foundation
 Partial Public Class PersonSubscription
     Inherits Subscription(Of Person)
 
+    Public Const PERSON_SUBSCRIPTION_DATABASE_TABLE As String = "PersonSubscription"
+
     ''' <summary>
     ''' Also serves as the second part of the row key.
     ''' </summary>

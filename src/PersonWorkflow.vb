@@ -112,15 +112,15 @@ Public Class PersonWorkflow
       If permissionCode.HasValue Then
         Return permissionCode
       ElseIf permissionAssister.PermissionRequest.HasFlag(PermissionRequestEnum.Create) AndAlso
-        permissionAssister.Name = DocumentPermissionAssister.s_DocumentName Then
+        permissionAssister.Name = IDocumentContainer.DocumentPermissionAssister.s_DocumentName Then
         Return PermissionCodeEnum.PersonWorkflowCreateDocument
       Else
 
         If permissionAssister.PermissionRequest.HasFlag(PermissionRequestEnum.ReadAll) Then
 
-          If permissionAssister.Name = DocumentPermissionAssister.s_DocumentName Then
+          If permissionAssister.Name = IDocumentContainer.DocumentPermissionAssister.s_DocumentName Then
             Return PermissionCodeEnum.PersonWorkflowViewDocument
-          ElseIf permissionAssister.Name = DocumentPermissionAssister.s_DocumentHistoricFileName Then
+          ElseIf permissionAssister.Name = IDocumentContainer.DocumentPermissionAssister.s_DocumentHistoricFileName Then
             Return PermissionCodeEnum.PersonWorkflowDocumentFileAccess
           End If
 
@@ -144,9 +144,9 @@ Public Class PersonWorkflow
 
         If permissionAssister.PermissionRequest.HasFlag(PermissionRequestEnum.Function) Then
 
-          If permissionAssister.Name = DocumentPermissionAssister.s_DocumentTemplate_GenerateDocumentDescriptor.Name Then
+          If permissionAssister.Name = IDocumentContainer.DocumentPermissionAssister.s_DocumentTemplate_GenerateDocumentDescriptor.Name Then
             Return PermissionCodeEnum.PersonWorkflowCreateDocumentFromDocumentTemplate
-          ElseIf String.Equals(permissionAssister.Name, DocumentPermissionAssister.s_Unversion) Then
+          ElseIf String.Equals(permissionAssister.Name, IDocumentContainer.DocumentPermissionAssister.s_Unversion) Then
             Return PermissionCodeEnum.PersonWorkflowUnversionDocument
           End If
 

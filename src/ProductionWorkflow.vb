@@ -130,7 +130,7 @@ Public MustInherit Class ProductionWorkflow(Of TWorkflowActivity As Activity)
 
 #Region " IIdentifyingString "
 
-    Public ReadOnly Property IdentifyingString As String Implements IIdentifyingString.IdentifyingString
+    Public ReadOnly Property IdentifyingString As String Implements IEmailRecipientContainer.IdentifyingString
         Get
             Return Me.Label
         End Get
@@ -200,7 +200,7 @@ Public MustInherit Class ProductionWorkflow(Of TWorkflowActivity As Activity)
 
     Private WithEvents m_Documents As DocumentCollection
 
-    Public ReadOnly Property Documents As DocumentCollection_Base
+    Public ReadOnly Property Documents As DocumentCollection_Base Implements IDocumentContainer.Documents
         Get
 
             ' The first access loads the documents. After that, the cached collection is returned.
@@ -258,6 +258,12 @@ Public MustInherit Class ProductionWorkflow(Of TWorkflowActivity As Activity)
 
     Public MustOverride Function GetDocumentDirectory() As String Implements IDocumentContainer.GetDocumentDirectory
 
+    Public MustOverride ReadOnly Property DocumentContainerDescription As String Implements IDocumentContainer.DocumentContainerDescription
+    Public MustOverride ReadOnly Property DocumentContainerId As String Implements IDocumentContainer.DocumentContainerId
+    Public MustOverride ReadOnly Property DocumentContainerPrimaryKeyName As String Implements IDocumentContainer.DocumentContainerPrimaryKeyName
+    Public MustOverride ReadOnly Property DocumentContainerPrefix As String Implements IDocumentContainer.DocumentContainerPrefix
+    Public MustOverride ReadOnly Property DocumentReferenceTable As String Implements IDocumentContainer.DocumentReferenceTable
+
     Public MustOverride Function GetPermissionAssister() As IDocumentContainer.DocumentPermissionAssister Implements IDocumentContainer.GetPermissionAssister
 
 #End Region ' Documents Property
@@ -312,10 +318,10 @@ Public MustInherit Class ProductionWorkflow(Of TWorkflowActivity As Activity)
         subDocumentContainerView =
             DocumentContainerViewNodes.GetIdenfitierNode(
                 Me,
-                From sp In (From a In Me.Activities
+                (From sp In (From a In Me.Activities
                             Where a.ServiceProvider IsNot Nothing
                             Select a.ServiceProvider).Distinct(IDataKeySupport.GetComparerByDataKey)
-                Select DocumentContainerViewSingle.GetSingleContainerView(primaryDocumentContainer, sp),
+                Select DocumentContainerViewSingle.GetSingleContainerView(primaryDocumentContainer, sp)),
                 {GetType(TWorkflowActivity), GetType(ServiceProvider)},
                 Nothing)
 
@@ -326,11 +332,11 @@ Public MustInherit Class ProductionWorkflow(Of TWorkflowActivity As Activity)
         messageDocumentContainerView =
             DocumentContainerViewNodes.GetIdenfitierNode(
                 Me,
-                From m In (From a In Me.Activities
+                (From m In (From a In Me.Activities
                            Select a.Messages).SelectMany(Function(m As IEnumerable(Of Message))
                                                              Return m
                                                          End Function)
-                Select m.GetSingleContainerView(primaryDocumentContainer),
+                Select m.GetSingleContainerView(primaryDocumentContainer)),
                 {GetType(TWorkflowActivity), GetType(Message)},
                 Nothing)
 

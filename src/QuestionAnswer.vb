@@ -48,6 +48,15 @@ Public Class QuestionAnswer
 #End Region
 
 #Region " Properties "
+  ''' <summary>
+  ''' The flag given at construction: whether this answer is written to the database.
+  ''' </summary>
+  Protected ReadOnly Property IsPersisted As Boolean
+    Get
+      Return m_IsPersisted
+    End Get
+  End Property
+
   <BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier, DatabaseColumnName:="ActivityID")>
   Public ReadOnly Property ParentActivity As Activity
     Get
@@ -172,6 +181,13 @@ Public Class QuestionAnswer
     sb.Replace("<LastUpdatedOn>", LastUpdatedOn.ToString)
 
     Return sb.ToString
+  End Function
+
+  ''' <summary>
+  ''' Whether the answered question applies in the given region.
+  ''' </summary>
+  Public Function BelongsToRegion(region As Region) As Boolean
+    Return Me.Question.IsQuestionRelevantToRegion(region)
   End Function
 
   Public Overridable Function IsAnswered() As Boolean

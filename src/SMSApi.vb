@@ -13,6 +13,12 @@ Imports Newtonsoft
 Public Module SMSApi
 
     ''' <summary>
+    ''' The service's base address (scheme and host, no trailing slash). Runs and tests point it at a
+    ''' stand-in, here or through the MESSAGEMEDIA_BASE_ADDRESS environment variable.
+    ''' </summary>
+    Public Property BaseAddress As String = If(Environment.GetEnvironmentVariable("MESSAGEMEDIA_BASE_ADDRESS"), "https://api.messagemedia.com")
+
+    ''' <summary>
     ''' The test options are applied before any formatting, so an override number is converted the
     ''' same way as a caller's number. A null phoneNumber throws in the conversion below, before the
     ''' enabled check runs.
@@ -57,8 +63,7 @@ Public Module SMSApi
             Try
 
                 Dim requestUriString = New Text.StringBuilder()
-                requestUriString.Append("https://")
-                requestUriString.Append("api.messagemedia.com")
+                requestUriString.Append(BaseAddress)
                 requestUriString.Append("/v1/messages")
                 Dim requestUri = requestUriString.ToString()
 
@@ -161,7 +166,7 @@ Public Module SMSApi
 
             Try
 
-                Dim requestUriString = "https://api.messagemedia.com"
+                Dim requestUriString = BaseAddress
 
                 ' a pain because the message media api requires the hostname to be unencoded in the url
                 '

@@ -1355,20 +1355,20 @@ Public Class Service
         End Get
     End Property
 
-    Public ReadOnly Property Documents As DocumentCollection_Base
+    Public ReadOnly Property Documents As DocumentCollection_Base Implements IDocumentContainer.Documents
         Get
             Me.EnsureDocumentsAreLateLoaded()
             Return Me.m_Documents
         End Get
     End Property
 
-    Public ReadOnly Property DocumentContainerDescription As String
+    Public ReadOnly Property DocumentContainerDescription As String Implements IDocumentContainer.DocumentContainerDescription
         Get
             Return "Documents for Service [" & Me.Description & "]"
         End Get
     End Property
 
-    Public ReadOnly Property DocumentContainerId As String
+    Public ReadOnly Property DocumentContainerId As String Implements IDocumentContainer.DocumentContainerId
         Get
             ' The container ID is the Description, so it changes when the Description changes and
             ' is Nothing when that is unset.
@@ -1376,19 +1376,19 @@ Public Class Service
         End Get
     End Property
 
-    Public ReadOnly Property DocumentContainerPrimaryKeyName As String
+    Public ReadOnly Property DocumentContainerPrimaryKeyName As String Implements IDocumentContainer.DocumentContainerPrimaryKeyName
         Get
             Return Service.ServiceIDDescriptor.DatabaseColumnName
         End Get
     End Property
 
-    Public ReadOnly Property DocumentContainerPrefix As String
+    Public ReadOnly Property DocumentContainerPrefix As String Implements IDocumentContainer.DocumentContainerPrefix
         Get
             Return DOCUMENT_CONTAINER_PREFIX
         End Get
     End Property
 
-    Public ReadOnly Property DocumentReferenceTable As String
+    Public ReadOnly Property DocumentReferenceTable As String Implements IDocumentContainer.DocumentReferenceTable
         Get
             Return "ServiceDocument"
         End Get

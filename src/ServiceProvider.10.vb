@@ -31,6 +31,7 @@ Partial Public Class ServiceProvider
         <ComponentModel.Description("Compliant - Lead Up Only")>CompliantLeadUp
         [ComplianceLeeway]
         NonCompliant
+        InRetrospect
     End Enum
 
 

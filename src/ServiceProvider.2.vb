@@ -59,6 +59,7 @@ Partial Public Class ServiceProvider
             Return _sharedInstance
         End Get
     End Property
+    Private Shared _sharedInstance As ServiceProvider
 #End Region
 
 
@@ -167,7 +168,7 @@ Partial Public Class ServiceProvider
 #End Region
 
 #Region "IEmailReciepientContainer Implementation"
-    Public Overrides ReadOnly Property IdentifyingString As String
+    Public Overrides ReadOnly Property IdentifyingString As String Implements IEmailRecipientContainer.IdentifyingString
         Get
             Return OrganisationPreferredName
         End Get
@@ -196,7 +197,7 @@ Partial Public Class ServiceProvider
     Public Function CalculateEmailRecipientRelationshipType(emailRecipientContainer As EmailRecipientWithContainer) As EmailRecipient.EmailSource Implements IEmailRecipientContainer.CalculateEmailRecipientRelationshipType
         ' The first relationship that gives a value decides the type. NoContactType is the answer
         ' when none does.
-        Dim emailRelationshipType As EmailRecipient.EmailSource? = Me.PersonRelationships.Select(Function(r) r.CalculateEmailRecipientRelationshipType(emailRecipientContainer)).FirstOrDefault(Function(rt) rt.HasValue)
+        Dim emailRelationshipType As EmailRecipient.EmailSource? = Me.PersonRelationships.Select(Function(r) r.CalculateEmailRecipientRelationshipType(emailRecipientContainer.EmailRecipient)).FirstOrDefault(Function(rt) rt.HasValue)
 
         If Not emailRelationshipType.HasValue Then
             Return EmailRecipient.EmailSource.NoContactType
@@ -209,7 +210,7 @@ Partial Public Class ServiceProvider
 
         ' The first relationship that gives a value decides the suffixes. None is the answer when
         ' none does.
-        Dim assignedCategories As EmailRecipientWithContainer.CategorySuffixType? = PersonRelationships.Select(Function(r) r.CalculateAssignedCategorySuffixes(emailRecipientWithContainer)).FirstOrDefault(Function(ac) ac.HasValue)
+        Dim assignedCategories As EmailRecipientWithContainer.CategorySuffixType? = PersonRelationships.Select(Function(r) r.CalculateAssignedCategorySuffixes(emailRecipientWithContainer.EmailRecipient)).FirstOrDefault(Function(ac) ac.HasValue)
 
         If Not assignedCategories.HasValue Then
             Return EmailRecipientWithContainer.CategorySuffixType.None

@@ -23,17 +23,17 @@ Public Shared Function GetLoadBuilder(Of TServiceProvider As {New, ServiceProvid
     ' Starts from the Organisation builder, so inherited columns are mapped before the
     ' ServiceProvider columns are added.
     Dim sqlLoadBuilder = Organisation.GetLoadBuilder(Of TServiceProvider)(sqlConn, sqlTrans)
-    ' Each row's ServiceProviderID key creates an instance with m_serviceProviderID already set,
+    ' Each row's ServiceProviderID key creates an instance with its data key already set,
     ' before any column setters run on it.
-    sqlLoadBuilder.SetBusinessEntityConstructorFunction(ServiceProviderIDDescriptor, Function(k As Guid) New TServiceProvider With {.m_serviceProviderID = k})
+    sqlLoadBuilder.SetBusinessEntityConstructorFunction(ServiceProviderIDDescriptor, Function(k As Guid) New TServiceProvider With {.DataKey = New DataKey(Of Guid)(ServiceProviderIDDescriptor, k)})
     sqlLoadBuilder.SqlTable = SERVICE_PROVIDER_DATABASE_TABLE
     sqlLoadBuilder.AddColumn(ActiveDescriptor, Sub(x As TServiceProvider, v As Boolean) x.m_active = v)
     sqlLoadBuilder.AddColumn(EntityCodeDescriptor, Sub(x As TServiceProvider, v As String) x.m_entityCode = v)
-    sqlLoadBuilder.AddColumn(EntityTypeDescriptor, Sub(x As TServiceProvider, v As Integer?) x.m_entityTypeDomainNumber = v)
+    sqlLoadBuilder.AddColumn(EntityTypeDescriptor, Sub(x As TServiceProvider, v As Integer?) x.m_EntityType = If(v.HasValue, OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.ServiceProviderEntityTypes, v.Value), Options.NoEntityTypeCode))
     sqlLoadBuilder.AddColumn(HasLabourCapacityDescriptor, Sub(x As TServiceProvider, v As Boolean) x.m_hasLabourCapacity = v)
     sqlLoadBuilder.AddColumn(IsPlaceholderDescriptor, Sub(x As TServiceProvider, v As Boolean) x.m_isPlaceholder = v)
     sqlLoadBuilder.AddColumn(LabourCapacityDescriptor, Sub(x As TServiceProvider, v As Integer) x.m_labourCapacity = v)
-    sqlLoadBuilder.AddColumn(LicenseNumberDescriptor, Sub(x As TServiceProvider, v As String) x.m_licenseNumber = v)
+    sqlLoadBuilder.AddColumn(LicenseNumberDescriptor, Sub(x As TServiceProvider, v As String) x.m_LicenseNumber1 = v)
     sqlLoadBuilder.AddColumn(LicenseNumber2Descriptor, Sub(x As TServiceProvider, v As String) x.m_licenseNumber2 = v)
     sqlLoadBuilder.AddColumn(OverrideRequirementsDescriptor, Sub(x As TServiceProvider, v As Boolean) x.m_overrideRequirements = v)
     sqlLoadBuilder.AddColumn(OverrideRequirementsLastUpdatedByDescriptor, Sub(x As TServiceProvider, v As String) x.m_overrideRequirementsLastUpdatedBy = v)
@@ -42,7 +42,7 @@ Public Shared Function GetLoadBuilder(Of TServiceProvider As {New, ServiceProvid
     ' This and the next setter assign through properties, not backing fields.
     sqlLoadBuilder.AddColumn(SynchronisedByGatewayDescriptor, Sub(x As TServiceProvider, v As Integer) x.SynchronisedByGateway = v)
     sqlLoadBuilder.AddColumn(SyncToDatabuildDescriptor, Sub(x As TServiceProvider, v As Boolean) x.SyncToDataBuild = v)
-    sqlLoadBuilder.AddColumn(DocumentDirectoryNumberDescriptor, Sub(x As TServiceProvider, v As Integer?) x.m_documentDirectoryNumber = v)
+    sqlLoadBuilder.AddColumn(DocumentDirectoryNumberDescriptor, Sub(x As TServiceProvider, v As Integer?) If v.HasValue Then x.m_DocumentDirectoryNumber.Value = v.Value)
     sqlLoadBuilder.AddColumn(WorkReleaseNotificationPreferenceDescriptor, Sub(x As TServiceProvider, v As Integer?) x.m_workReleaseNotificationPreference = v)
 
     Return sqlLoadBuilder.GetSelf
@@ -52,7 +52,7 @@ End Function
 ''' Uses a default ServiceProviderDatabaseFilter, so what is returned depends on that filter's
 ''' defaults.
 ''' </summary>
-Public Shared Function Load(ByVal sqlConn As SqlClient.SqlConnection, ByVal Optional sqlTrans As SqlClient.SqlTransaction = Nothing, ByVal Optional cancellationToken As Threading.CancellationToken = Nothing) As BusinessEntityCollection(Of ServiceProvider)
+Public Overloads Shared Function Load(ByVal sqlConn As SqlClient.SqlConnection, ByVal Optional sqlTrans As SqlClient.SqlTransaction = Nothing, ByVal Optional cancellationToken As Threading.CancellationToken = Nothing) As BusinessEntityCollection(Of ServiceProvider)
     Return Load(New ServiceProviderDatabaseFilter(), sqlConn, sqlTrans, cancellationToken)
 End Function
 
@@ -60,7 +60,7 @@ End Function
 ''' Delegates to the generic Load with ServiceProvider as the concrete type. The result collection
 ''' is typed as ServiceProvider.
 ''' </summary>
-Public Shared Function Load(ByVal filter As ServiceProviderDatabaseFilter, ByVal sqlConn As SqlClient.SqlConnection, ByVal Optional sqlTrans As SqlClient.SqlTransaction = Nothing, ByVal Optional cancellationToken As Threading.CancellationToken = Nothing) As BusinessEntityCollection(Of ServiceProvider)
+Public Overloads Shared Function Load(ByVal filter As ServiceProviderDatabaseFilter, ByVal sqlConn As SqlClient.SqlConnection, ByVal Optional sqlTrans As SqlClient.SqlTransaction = Nothing, ByVal Optional cancellationToken As Threading.CancellationToken = Nothing) As BusinessEntityCollection(Of ServiceProvider)
     Return Load(Of ServiceProvider)(filter, sqlConn, sqlTrans, cancellationToken)
 End Function
 

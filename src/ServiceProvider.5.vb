@@ -197,7 +197,6 @@ Partial Public Class ServiceProvider
       srBuilder.SqlTableAlias = "spsr"
       ' Requirement rows are paired with their provider ID here and attached after the load.
       srBuilder.AddColumn(Of Guid)(StatutoryRequirement.ServiceProviderIDDescriptor, Sub(loader, value)
-                                                                                       loader.ServiceProviderID = value
                                                                                        StatutoryRequirements2.Add(New KeyValuePair(Of Guid, StatutoryRequirement)(value, loader))
                                                                                      End Sub)
       srBuilder.SqlTableJoinQuery = String.Format("INNER JOIN @FilteredServiceProviders fsp on fsp.ServiceProviderID = {0}.ServiceProviderID", srBuilder.SqlTableAlias)
@@ -256,7 +255,6 @@ Partial Public Class ServiceProvider
     loadDatabuilder.EndLoadEntity = False
     loadDatabuilder.SqlTableAlias = "sp"
     loadDatabuilder.AddColumn(Of Guid)(ServiceProviderIDDescriptor, Sub(servProv, value)
-                                                                      servProv.ServiceProviderID = value
                                                                       ' TryAdd keeps the first provider seen for an ID; a
                                                                       ' repeated ID does not replace it.
                                                                       ServiceProvidersById.TryAdd(value, servProv)
@@ -294,7 +292,7 @@ Partial Public Class ServiceProvider
       ' This issues one StatutoryRequirement.Load per loaded provider, so its cost grows with the
       ' number of providers.
       If filter.LoadStatutoryRequirements And loadedServiceProviders_Collection.Any Then
-        loadedServiceProviders_Collection.ToList.ForEach(Sub(sp) StatutoryRequirement.Load(Of StatutoryRequirement)(sp, sqlConn, sp.StatutoryRequirements, sqlTrans))
+        loadedServiceProviders_Collection.ToList.ForEach(Sub(sp) sp.EnsureStatutoryRequirementsIsLateLoaded(sqlConn, sqlTrans))
       End If
 
       For Each statutoryRequirementLoader In StatutoryRequirements2
@@ -354,9 +352,9 @@ Partial Public Class ServiceProvider
 
     'Remove ServiceType and Region entities.
     ServiceTypes.RemoveAll()
-    ServiceTypes.DeleteBucket.ForEach(Sub(st) rowsAffected += DeleteServiceProviderServiceType(st, sqlConn, sqlTrans))
+    ServiceTypes.DeleteBucket.ForEach(Sub(st) rowsAffected += SaveDeletedServiceTypeReference(st, sqlConn, sqlTrans))
     Regions.RemoveAll()
-    Regions.DeleteBucket.ForEach(Sub(st) rowsAffected += st.DeleteEntity(sqlConn, sqlTrans))
+    Regions.DeleteBucket.ForEach(Sub(st) rowsAffected += SaveDeletedRegionRefrence(st, sqlConn, sqlTrans))
 
     'And OK, I need to bring this guy in here too
     EnsureStatutoryRequirementsIsLateLoaded(sqlConn, sqlTrans)
@@ -409,7 +407,7 @@ Partial Public Class ServiceProvider
       End If
 
       If Regions.HasDeletedEntities Then
-        rowsAffected += Regions.DeleteBucket.Sum(Function(reg) reg.DeleteEntity(sqlConn, sqlTrans))
+        rowsAffected += Regions.DeleteBucket.Sum(Function(reg) SaveDeletedRegionRefrence(reg, sqlConn, sqlTrans))
       End If
     End If
 

@@ -515,7 +515,7 @@ Partial Public Class ServiceProvider
 
                     'At this point is the Person we are trying to add to be part of this PersonRelationships live on another Relationship of this SP, if so error
 
-                    If Me.PersonRelationships.Any(Function(sp) sp.PersonID = selectrdPerson.PersonID) Then
+                    If Me.PersonRelationships.Any(Function(sp) sp.Person.PersonID = selectrdPerson.PersonID) Then
                         Return False
                     End If
 

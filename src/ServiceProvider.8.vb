@@ -353,7 +353,7 @@ Partial Public Class ServiceProvider
         Public Overloads Shared Function GetLoadBuilder(Of TStatutoryRequirement As {StatutoryRequirement, New})() As NewSqlLoadBuilder(Of TStatutoryRequirement)
             ' Built once per builder, so options changed afterwards are not seen by it.
             ' ToDictionary throws on duplicate code numbers.
-            Dim CodeLookup As Dictionary(Of Integer, Code) = ServiceProvider.Options.OrderedStatutoryRequirements.ToDictionary(Function(d) d.CodeNumber)
+            Dim CodeLookup As Dictionary(Of Integer, Code) = Options.OrderedStatutoryRequirements.ToDictionary(Function(d) d.CodeNumber)
             With New NewOnSiteSqlLoadBuilder(Of TStatutoryRequirement) With {.BusinessEntityConstructorFunction = Function() New TStatutoryRequirement()}
                 .SqlTable = SERVICE_PROVIDER_STATUTORY_REQUIREMENT_DATABASE_TABLE
                 ' Fields are written directly, bypassing the setters, so loading skips

@@ -58,7 +58,7 @@ Partial Public Class ServiceProvider
 		''' ServiceProviders since they are not bidirectionally related to each other, so we need to return the ServiceProviderID
 		''' so that the joins can be conducted programmatically.
 		''' </summary>
-		Public Shared Function Load(Of TStatutoryRequirement As {New, StatutoryRequirement})(forServiceProviders As IEnumerable(Of ServiceProvider), sqlConn As Data.SqlClient.SqlConnection, Optional sqlTrans As Data.SqlClient.SqlTransaction = Nothing) As IEnumerable(Of (ServiceProviderID As Guid, StatutoryRequirement As StatutoryRequirement))
+		Public Overloads Shared Function Load(Of TStatutoryRequirement As {New, StatutoryRequirement})(forServiceProviders As IEnumerable(Of ServiceProvider), sqlConn As Data.SqlClient.SqlConnection, Optional sqlTrans As Data.SqlClient.SqlTransaction = Nothing) As IEnumerable(Of (ServiceProviderID As Guid, StatutoryRequirement As StatutoryRequirement))
 			Dim statutoryRequirements As New ConcurrentBag(Of (ServiceProviderID As Guid, StatutoryRequirement As StatutoryRequirement))
 			' Duplicate providers are dropped first. CInt rounds halves to even, so indices
 			' 0–500 form the first batch, 501–1499 the second and 1500–2500 the third. No

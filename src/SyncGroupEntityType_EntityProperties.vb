@@ -1148,6 +1148,14 @@ Partial Public Class SyncGroupEntityType
 
     End Class
 
+    ''' <summary>
+    ''' Load options that can narrow themselves to what a sync user's data or file sync takes.
+    ''' </summary>
+    Private Interface ISyncLoadOption
+        Sub InitializeForDataSync(dataSyncOption As DataSyncFilterEnum, syncUser As User)
+        Sub InitializeForFileSync(fileSyncOption As FileSyncFilterEnum, syncUser As User)
+    End Interface
+
 #End Region
 
 End Class

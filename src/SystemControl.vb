@@ -80,8 +80,8 @@ Public Class SystemControl
     End Property
 
     Protected Overrides Function ShouldPersistEntityToDatabase() As Boolean
-        ' Saved in every state except NoPersistenceRequired.
-        Return Me.PersistenceState <> OnSiteBusinessEntitySqlPersistenceState.NoPersistenceRequired
+        ' Saved in every state except Clean, where nothing needs writing.
+        Return Me.PersistenceState <> IPersistenceState.PersistenceStateEnum.Clean
     End Function
 
     Protected Overrides Function GetSaveBuilder() As SqlBuilder

@@ -25,11 +25,10 @@ Partial Public Class SystemFunction
             Case "BookedCompletionDate"
                 If activity.BookedCompletionDate.HasValue Then Return activity.BookedCompletionDate
             Case "BaselineStartDate"
-                ' First throws when the baseline has no activity of the same type, so the baseline
-                ' must contain every activity type.
-                Return activity.Workflow.Baseline.Activities.First(Function(a) a.ActivityTypeId = activity.ActivityTypeId).PreferredStartDate
+                ' The activity's own baseline copy; it must have one.
+                Return activity.BaselineActivity.PreferredStartDate
             Case "BaselineCompletionDate"
-                Return activity.Workflow.Baseline.Activities.First(Function(a) a.ActivityTypeId = activity.ActivityTypeId).PreferredCompletionDate
+                Return activity.BaselineActivity.PreferredCompletionDate
         End Select
 
         Return Nothing

@@ -620,7 +620,8 @@ Partial Public Class SystemFunction
                  Return primaryContact
              End Function, systemServiceProviderCat, systemFunctions)
 
-        ' Each statutory requirement in the shared domain is passed to the shared delegate
+        Dim s_StatutoryRequirementsFunctionDelegate = Sub(requirement As Code, descriptor As BusinessEntityPropertyDescriptor) systemFunctions.Add(New StatutoryRequirementFunction(requirement, descriptor, systemServiceProviderCat))
+        ' Each statutory requirement in the shared domain is passed to the delegate above
         ' once per descriptor, in this order: expiry date, comment, company, policy number. An
         ' empty domain makes no calls.
         For Each statutoryRequirement In s_StatutoryRequirementsDomain

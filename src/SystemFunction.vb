@@ -16,7 +16,15 @@ Partial Public Class SystemFunction
     Public Const SERVICE_PROVIDER_PRIMARY_CONTACT_CUSTOM_FIELD_CODE_TEMPLATE As String = "ServiceProvider_PrimaryContact_CustomField_<CustomControlID>"
     Public Const JOB_CUSTOM_FIELD_CODE_TEMPLATE As String = "Job_CustomField_<CustomControlID>"
 
-    Private Shared ReadOnly s_StatutoryRequirementsDomain As Domain = DomainCollection.Instance(DomainEnum.ServiceProviderStatutoryRequirements)
+    ''' <summary>
+    ''' Read when the catalogue is built (Load), not in the type initializer, so that touching
+    ''' SystemFunction (e.g. EmptyFunction) does not load the domains from the database.
+    ''' </summary>
+    Private Shared ReadOnly Property s_StatutoryRequirementsDomain As Domain
+        Get
+            Return DomainCollection.Instance(DomainEnum.ServiceProviderStatutoryRequirements)
+        End Get
+    End Property
     ''' <summary>
     ''' Anchored at the start only, so any code beginning with "Calculation_WorkDaysBetween" or
     ''' "Calculation_CalendarDaysBetween" matches, whatever follows.

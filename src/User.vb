@@ -14,6 +14,55 @@ Partial Public Class User
 	''' </summary>
 	Private WithEvents m_QuickFilters As BusinessEntityCollection(Of CsQuickFilter)
 
+#Region " Fields "
+
+	Public Const USER_DATABASE_TABLE As String = "[User]"
+	Private Const QUICK_FILTER_DATABASE_TABLE As String = "QuickFilter"
+
+	Public Shared ReadOnly UserIDDescriptor As BusinessEntityPropertyDescriptor
+	Public Shared ReadOnly HiaAccountDescriptor As BusinessEntityPropertyDescriptor
+	Public Shared ReadOnly CanAccessInspectionsDescriptor As BusinessEntityPropertyDescriptor
+	Public Shared ReadOnly QuickStoredSearchFiltersDescriptor As BusinessEntityPropertyDescriptor
+	Public Shared ReadOnly PermissionGroupDescriptor As BusinessEntityPropertyDescriptor
+	Public Shared ReadOnly PrimarySyncGroupDescriptor As BusinessEntityPropertyDescriptor
+	Public Shared ReadOnly SecondarySyncGroupDescriptor As BusinessEntityPropertyDescriptor
+	Public Shared ReadOnly GetManagedUsersDescriptor As New BusinessEntityMethodDescriptor(NameOf(GetManagedUsers))
+
+	Private m_HiaAccount As HiaAccount
+	Private m_HiaAccountID As Guid?
+	Private m_CanAccessInspections As Boolean
+	Private m_QuickStoredSearchFilters As BusinessEntityCollection(Of UserQuickStoredSearchFilter)
+	Private m_PermissionGroup As UserPermissionGroup
+	Private m_PrimarySyncGroup As SyncGroup
+	Private m_PrimarySyncGroupID As Guid?
+	Private m_SecondarySyncGroup As SyncGroup
+	Private m_SecondarySyncGroupID As Guid?
+	Private m_StaffGroupUsers As BusinessEntityCollection(Of StaffGroupUser)
+
+	''' <summary>
+	''' Every user, loaded from the User table by Load (see AllUsers).
+	''' </summary>
+	Private Shared s_AllUsers As BusinessEntityCollection(Of User)
+	Private Shared s_CurrentlyLoggedInUser As User
+	Private Shared s_EmptyUser As User
+	Private Shared s_WindowsLogon As String
+	Private Shared _DoUsersRequireReload As Boolean
+	Private Shared s_LastReloadTime As Date
+	''' <summary>
+	''' While a suppressor from GetUserReloadSuppressor is held, Load does not reload.
+	''' </summary>
+	Private Shared ReadOnly s_UserReloadSuppressor As New SuppressorGenerator(Nothing, Nothing)
+	''' <summary>
+	''' Maps each calculated full name to whether exactly one user has it; Nothing until needed.
+	''' </summary>
+	Private Shared s_IsUserFullNameUniqueCache As Dictionary(Of String, Boolean)
+	''' <summary>
+	''' Recursion is allowed: building the cache may load AllUsers, whose changes clear the cache.
+	''' </summary>
+	Private Shared ReadOnly s_UserFullNameCacheLock As New ReaderWriterLockSlim(LockRecursionPolicy.SupportsRecursion)
+
+#End Region
+
 
 #Region " Events "
 
@@ -442,6 +491,11 @@ NameOf(StaffGroup.SupervisorRoleEnum), startRole))
 		End Get
 	End Property
 
+	''' <summary>
+	''' The Controller's logon name, lower-case (as the schema's logon checks spell it).
+	''' </summary>
+	Public Const CONTROLLER_LOGON_NAME As String = "controller"
+
 	Public Shared ReadOnly Property Controller As User
 		Get
 			' Must search UsersWithController: Users filters on Controller, so looking
@@ -568,6 +622,39 @@ NameOf(StaffGroup.SupervisorRoleEnum), startRole))
 
 
 #Region " Private shared functions "
+
+	''' <summary>
+	''' Fills AllUsers from the User table when it is empty, and again after InvalidateUsers (at
+	''' most once a second, and not while a reload suppressor is held). A user already held is
+	''' refilled in place, so references to it (Controller, CurrentlyLoggedInUser) stay valid.
+	''' </summary>
+	Private Shared Sub Load()
+		If s_AllUsers.Any AndAlso Not (DoUsersRequireReload AndAlso HasEnoughTimeElapsedFromPreviousReload() AndAlso Not s_UserReloadSuppressor.IsSuppressed) Then Return
+		DoUsersRequireReload = False
+		s_LastReloadTime = Date.Now
+
+		Dim heldUsers = s_AllUsers.ToDictionary(Function(u) u.UserID)
+		Using sqlConn = OnSiteBusinessEntityBase.Connectivity.GetSqlConnection
+			sqlConn.Open()
+			Dim lb = Person.GetLoadBuilder(Of User)(sqlConn)
+			lb.SqlTable = USER_DATABASE_TABLE
+			lb.SetBusinessEntityConstructorFunction(UserIDDescriptor, Function(id) If(heldUsers.ContainsKey(id), heldUsers(id), New User))
+			lb.AddColumn(Of User, Guid?)(PrimarySyncGroupDescriptor, Sub(u, g)
+																		 u.m_PrimarySyncGroupID = g
+																		 u.m_PrimarySyncGroup = Nothing
+																	 End Sub)
+			lb.AddColumn(Of User, Guid?)(SecondarySyncGroupDescriptor, Sub(u, g)
+																		   u.m_SecondarySyncGroupID = g
+																		   u.m_SecondarySyncGroup = Nothing
+																	   End Sub)
+			lb.AddColumn(Of User, Guid?)(HiaAccountDescriptor, Sub(u, g)
+																   u.m_HiaAccountID = g
+																   u.m_HiaAccount = Nothing
+															   End Sub)
+			lb.AddColumn(Of User, Boolean)(CanAccessInspectionsDescriptor, Sub(u, b) u.m_CanAccessInspections = b)
+			s_AllUsers.AddRangeFromDatabase(lb.Load(sqlConn).Where(Function(u) Not heldUsers.ContainsKey(u.UserID)).ToList)
+		End Using
+	End Sub
 
 	Private Shared Function HasEnoughTimeElapsedFromPreviousReload() As Boolean
 		' True only once more than one second has passed since the last reload. With the last

@@ -11,6 +11,8 @@ Imports FenvoRix.Foundation
 Public Class UserPermissionGroup
     Inherits OscPermissionGroup
 
+    Private m_User As User
+
     Public Sub New(user As User)
         MyBase.New()
 

@@ -10,6 +10,7 @@ Partial Public Class UserQuickStoredSearchFilter
 
   'unique identifier
   Private m_UserID As Guid?
+  Private m_User As User
   Private m_StoredSearchFilterID As Guid?
 
   'tyhis weak reference pattern is used to keep from having circular object references (and therefore, memory leaks)
@@ -364,6 +365,7 @@ Partial Public Class UserQuickStoredSearchFilterLoadOptions
   Inherits OnSiteBusinessEntityLoadOptions
 
   Private m_StoredSearchFilterIdentifiers As List(Of Guid)
+  Private m_Users As List(Of User)
 
   Sub New()
     MyBase.New()

@@ -194,7 +194,7 @@ Public Class VocabularyCustomisation
     End Get
   End Property
 
-  Protected Shared Function GetLoadBuilder() As NewOnSiteSqlLoadBuilder(Of VocabularyCustomisation)
+  Protected Overloads Shared Function GetLoadBuilder() As NewOnSiteSqlLoadBuilder(Of VocabularyCustomisation)
     Dim toReturn As NewOnSiteSqlLoadBuilder(Of VocabularyCustomisation) = GetLoadBuilder(Of VocabularyCustomisation)()
     With toReturn
       .BusinessEntityConstructorFunction = Function() New VocabularyCustomisation

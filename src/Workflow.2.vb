@@ -2,7 +2,7 @@ Imports FenvoRix.Foundation
 Imports System.ComponentModel
 Imports System.Data.SqlClient
 
-Public MustInherit Class Workflow(Of TWorkflowActivity As {Class, Activity})
+Public MustInherit Class Workflow(Of TWorkflowActivity As Activity)
   Inherits Workflow
 
   Protected Sub New()
@@ -184,7 +184,7 @@ Public MustInherit Class Workflow(Of TWorkflowActivity As {Class, Activity})
   ''' <param name="stitchWorkflowOption">See <seealso cref="CopyActivityStitchingEnum" </param>
   ''' <returns>A dictionary containing a link from the <paramref name="workflowToAppend"/>'s Activities with the Copied versions.</returns>
   ''' <remarks></remarks>
-  Protected Function AppendWorkflow(Of TActivityToAppend As {Class, Activity})(ByVal workflowToAppend As Workflow(Of TActivityToAppend), _
+  Protected Function AppendWorkflow(Of TActivityToAppend As Activity)(ByVal workflowToAppend As Workflow(Of TActivityToAppend), _
                                                             Optional ByVal insertBeforeActivity As TWorkflowActivity = Nothing, _
                                                             Optional ByVal stitchWorkflowOption As CopyActivityStitchingEnum = CopyActivityStitchingEnum.None, _
                                                             Optional ByRef wereContractDetailsUnableToBeAssigned As Boolean = False, _
@@ -228,7 +228,7 @@ Public MustInherit Class Workflow(Of TWorkflowActivity As {Class, Activity})
   ''' </summary>
   ''' <returns>A Dictionary mapping the Source's Activities with the newly copied version in the current Workflow.</returns>
   ''' <remarks></remarks>
-  Public Function CopyActivitiesFrom(Of TSourceActivity As {Class, Activity})(
+  Public Function CopyActivitiesFrom(Of TSourceActivity As Activity)(
                                          ByVal sourceActivities As IEnumerable(Of TSourceActivity),
                                          ByVal activityConstructorFunction As Func(Of TSourceActivity, TWorkflowActivity),
                                          Optional ByVal insertBeforeActivity As TWorkflowActivity = Nothing,
@@ -318,7 +318,7 @@ Public MustInherit Class Workflow(Of TWorkflowActivity As {Class, Activity})
   ''' <param name="workflowToAppend"></param>
   ''' <returns>True/False: A value indicating if any Contract Info was unable to be merged to the existing workflow.</returns>
   ''' <remarks></remarks>
-  Protected Function MergeContractDetails(Of TActivityToAppend As {Class, Activity})(ByVal workflowToAppend As Workflow(Of TActivityToAppend)) As Boolean
+  Protected Function MergeContractDetails(Of TActivityToAppend As Activity)(ByVal workflowToAppend As Workflow(Of TActivityToAppend)) As Boolean
     ' A source with no active contract sections leaves ContractCalculation and all settings
     ' untouched and reports no conflict.
     If workflowToAppend.ContractActiveSections = ContractActiveSectionsEnum.None Then

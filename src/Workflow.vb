@@ -2095,7 +2095,7 @@ Public MustInherit Class Workflow
 		Protected ReadOnly Property JobHeaderCalculationsCode As Code
 			Get
 				' Fetched through GetCode on every read rather than held by this object.
-				Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, Code.SubDomainJobOptionsEnum.HeaderCalculations)
+				Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.JobHeaderCalculations)
 			End Get
 		End Property
 

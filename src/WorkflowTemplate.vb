@@ -804,11 +804,11 @@ End Function
           If loadOptions.WorkflowType.HasValue Then
               ' Any WorkflowType other than these three kinds adds no condition, so every kind
               ' of template is loaded.
-              If loadOptions.WorkflowType = WorkflowTypeEnum.JobTemplate Then
+              If loadOptions.WorkflowType = WorkflowTypeEnum.Job Then
                   strSql.AppendFormat("         AND {0} = 1 ", WorkflowTemplate.IsJobTemplateDescriptor.DatabaseColumnName).AppendLine()
-              ElseIf loadOptions.WorkflowType = WorkflowTypeEnum.JobVariationTemplate Then
+              ElseIf loadOptions.WorkflowType = WorkflowTypeEnum.JobVariation Then
                   strSql.AppendFormat("         AND {0} = 1 ", WorkflowTemplate.IsJobVariationTemplateDescriptor.DatabaseColumnName).AppendLine()
-              ElseIf loadOptions.WorkflowType = WorkflowTypeEnum.ContactTemplate Then
+              ElseIf loadOptions.WorkflowType = WorkflowTypeEnum.Contact Then
                   strSql.AppendFormat("         AND {0} = 1 ", WorkflowTemplate.IsContactTemplateDescriptor.DatabaseColumnName).AppendLine()
               End If
           End If

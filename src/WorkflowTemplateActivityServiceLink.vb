@@ -202,13 +202,13 @@ Public Class WorkflowTemplateActivityServiceLink
 			Me._DestinationActivity = destinationActivity
 		End Sub
 
-		Public ReadOnly Property SourceActivity As Activity
+		Public ReadOnly Property SourceActivity As Activity Implements IActivityLink.SourceActivity
 			Get
 				Return _SourceActivity
 			End Get
 		End Property
 
-		Public ReadOnly Property DestinationActivity As Activity
+		Public ReadOnly Property DestinationActivity As Activity Implements IActivityLink.DestinationActivity
 			Get
 				Return _DestinationActivity
 			End Get

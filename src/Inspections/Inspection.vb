@@ -118,6 +118,7 @@ Partial Public Class Inspection
     End Property
 
     Public Shared ReadOnly UserDescriptor As BusinessEntityPropertyDescriptor
+    Private m_User As User
 
     <BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier, DatabaseColumnName:="UserID", EditableOffline:=True)>
     Public ReadOnly Property User As User
@@ -127,6 +128,7 @@ Partial Public Class Inspection
     End Property
 
     Public Shared ReadOnly CompletedByUserDescriptor As BusinessEntityPropertyDescriptor
+    Private m_CompletedByUser As User
 
     <BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier, IsNullable:=True, DatabaseColumnName:="CompletedByUserID", EditableOffline:=True)>
     Public Property CompletedByUser As User
@@ -217,7 +219,7 @@ Partial Public Class Inspection
             If m_InspectionLocations IsNot Nothing Then
                 ' Only answers in applicable locations count, and NotAnswered responses are
                 ' excluded.
-                Return GetApplicableInspectionAnswers().AsEnumerable.Count(Function(x) x.Response <> InspectionAnswerResponseEnum.NotAnswered)
+                Return GetApplicableInspectionAnswers().AsEnumerable.Count(Function(x) x.Response <> InspectionQuestionResponseEnum.Unanswered)
             Else
                 Return m_RespondedAnswerCountDenormalised
             End If

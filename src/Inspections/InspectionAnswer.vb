@@ -624,7 +624,7 @@ Public Class InspectionAnswer
   Public Shared ReadOnly DocumentsDescriptor As BusinessEntityPropertyDescriptor
 
   <BusinessEntityPropertyDescriptor>
-  Public ReadOnly Property Documents As DocumentCollection_Base
+  Public ReadOnly Property Documents As DocumentCollection_Base Implements IDocumentContainer.Documents
     Get
       ' The first read of Documents late-loads them. When no connection is passed, one is taken
       ' from Connectivity.GetConnection.
@@ -635,13 +635,13 @@ Public Class InspectionAnswer
     End Get
   End Property
 
-  Public ReadOnly Property DocumentContainerDescription As String
+  Public ReadOnly Property DocumentContainerDescription As String Implements IDocumentContainer.DocumentContainerDescription
     Get
       Return $"Documents for {Me.GetType.Name} [{Me.DocumentContainerId}]"
     End Get
   End Property
 
-  Public ReadOnly Property DocumentContainerId As String
+  Public ReadOnly Property DocumentContainerId As String Implements IDocumentContainer.DocumentContainerId
     Get
       ' InspectionLocation.Inspection must be set; this and GetDocumentDirectory read through it
       ' unconditionally.
@@ -649,13 +649,20 @@ Public Class InspectionAnswer
     End Get
   End Property
 
-  Public ReadOnly Property DocumentContainerPrimaryKeyName As String
+  Public ReadOnly Property DocumentContainerPrimaryKeyName As String Implements IDocumentContainer.DocumentContainerPrimaryKeyName
     Get
       Return InspectionAnswer.InspectionAnswerIDDescriptor.DatabaseColumnName
     End Get
   End Property
 
-  Public ReadOnly Property DocumentReferenceTable As String
+  Public ReadOnly Property DocumentContainerPrefix As String Implements IDocumentContainer.DocumentContainerPrefix
+    Get
+      ' The documents live in the job's directory, so the job's prefix applies.
+      Return Me.InspectionLocation.Inspection.Job.DocumentContainerPrefix
+    End Get
+  End Property
+
+  Public ReadOnly Property DocumentReferenceTable As String Implements IDocumentContainer.DocumentReferenceTable
     Get
       Return ("InspectionAnswerDocument")
     End Get

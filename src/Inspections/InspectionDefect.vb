@@ -61,7 +61,7 @@ Namespace Inspections
         Public Shared ReadOnly InspectionDefectIDDescriptor As BusinessEntityPropertyDescriptor
         Private m_InspectionDefectID As Guid?
         <BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier)>
-        Public ReadOnly Property PrimaryKey As Guid
+        Public ReadOnly Property PrimaryKey As Guid Implements IPrimaryKey(Of Guid).PrimaryKey
             Get
                 ' The key is fixed on first read: a loaded entity reuses its data key, and a new
                 ' one gets a fresh Guid. Later reads, the data key and the saved row all share
@@ -205,7 +205,7 @@ Namespace Inspections
         Public Shared ReadOnly SequenceDescriptor As BusinessEntityPropertyDescriptor
 
         <EditorBrowsable(EditorBrowsableState.Never)>
-        Public ReadOnly Property Documents As DocumentCollection_Base
+        Public ReadOnly Property Documents As DocumentCollection_Base Implements IDocumentContainer.Documents
             Get
                 ' The first access loads documents from the database. IsDocumentsInstantiated
                 ' tells whether that has happened without triggering it.
@@ -217,26 +217,33 @@ Namespace Inspections
 
         Public Shared ReadOnly DocumentsDescriptor As BusinessEntityPropertyDescriptor
 
-        Public ReadOnly Property DocumentContainerDescription As String
+        Public ReadOnly Property DocumentContainerDescription As String Implements IDocumentContainer.DocumentContainerDescription
             Get
                 Return $"Documents for {Me.GetType().Name} [{DocumentContainerId}]"
             End Get
         End Property
 
-        Public ReadOnly Property DocumentContainerId As String
+        Public ReadOnly Property DocumentContainerId As String Implements IDocumentContainer.DocumentContainerId
             Get
                 ' Needs Inspection to be set, otherwise this throws.
                 Return Inspection.Name
             End Get
         End Property
 
-        Public ReadOnly Property DocumentContainerPrimaryKeyName As String
+        Public ReadOnly Property DocumentContainerPrimaryKeyName As String Implements IDocumentContainer.DocumentContainerPrimaryKeyName
             Get
                 Return InspectionDefectDocument_InspectionDefectIDColumn.DatabaseColumnName
             End Get
         End Property
 
-        Public ReadOnly Property DocumentReferenceTable As String
+        Public ReadOnly Property DocumentContainerPrefix As String Implements IDocumentContainer.DocumentContainerPrefix
+            Get
+                ' The documents live in the job's directory, so the job's prefix applies.
+                Return Inspection.Job.DocumentContainerPrefix
+            End Get
+        End Property
+
+        Public ReadOnly Property DocumentReferenceTable As String Implements IDocumentContainer.DocumentReferenceTable
             Get
                 Return "InspectionDefectDocument"
             End Get
@@ -370,7 +377,7 @@ Namespace Inspections
 
         Public Const INSPECTION_DEFECT_DATABASE_TABLE As String = "InspectionDefect"
 
-        Protected Overrides ReadOnly Property DatabaseTableName As String
+        Protected Overrides ReadOnly Property DatabaseTableName As String Implements IOfflineSynchronisable.OfflineSyncTableName
             Get
                 Return INSPECTION_DEFECT_DATABASE_TABLE
             End Get

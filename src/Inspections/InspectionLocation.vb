@@ -127,7 +127,7 @@ Namespace Inspections
 
         Public Function GetDefectCreationCount() As Integer
             ' Counts answers flagged to create a defect. This forces the answers to load first.
-            Return Me.InspectionAnswers.Count(Function(x) x.ShouldCreateDefect)
+            Return Me.InspectionAnswers.AsEnumerable.Count(Function(x) x.ShouldCreateDefect)
         End Function
 
         Public Overrides Sub Validate()
@@ -196,7 +196,7 @@ Namespace Inspections
             Inherits PermissionRetriever(Of InspectionLocation)
             Implements IPermissionRetriever(Of InspectionLocation)
 
-            Public Function GetPermissionID(thisUser As User, requestedWork As UserWorkRequestDeclaration, toEntity As InspectionLocation) As String Implements IPermissionRetriever(Of InspectionLocation).GetPermissionID
+            Public Overloads Function GetPermissionID(thisUser As User, requestedWork As UserWorkRequestDeclaration, toEntity As InspectionLocation) As String Implements IPermissionRetriever(Of InspectionLocation).GetPermissionID
                 Return MyBase.GetPermissionId(toEntity, requestedWork.RequestType, requestedWork.ConvertToPermissionAssister)
             End Function
 

@@ -632,7 +632,7 @@ Namespace Inspections
 			Inherits PermissionRetriever(Of InspectionQuestion)
 			Implements IPermissionRetriever(Of InspectionQuestion)
 
-			Public Function GetPermissionID(thisUser As User, requestedWork As UserWorkRequestDeclaration, toEntity As InspectionQuestion) As String Implements IPermissionRetriever(Of InspectionQuestion).GetPermissionID
+			Public Overloads Function GetPermissionID(thisUser As User, requestedWork As UserWorkRequestDeclaration, toEntity As InspectionQuestion) As String Implements IPermissionRetriever(Of InspectionQuestion).GetPermissionID
 
 				Return Me.GetPermissionId(toEntity, requestedWork.RequestType, requestedWork.ConvertToPermissionAssister)
 

@@ -1,0 +1,139 @@
+Imports System.IO
+
+''' <summary>
+''' src's classes on the rest of the framework: date-range filters, schedule data sources, gateway
+''' flags, CSV import/export, stored filters and the Excel row export.
+''' </summary>
+Public Class FoundationRestTests
+
+    Private Shared Function MarchRange() As ExecutiveReportColumnDateFilterState
+        Dim state As New ExecutiveReportColumnDateFilterState
+        With state.DateRangePickerState
+            .DateType = DateRangePickerState.DateTypeEnum.BetweenDates
+            .Date1 = #3/1/2026#
+            .Date2 = #3/31/2026#
+            .Active = True
+        End With
+        Return state
+    End Function
+
+    <Fact>
+    Public Sub DateColumnFilterSurvivesSavingAndKeepsItsRange()
+        Dim restored = ExecutiveReportColumnDateFilterState.Deserialise(ExecutiveReportColumnDateFilterState.Serialise(MarchRange()))
+
+        Assert.True(restored.MeetsFilter(#3/31/2026 5:00:00 PM#))
+        Assert.True(restored.MeetsFilter(#3/1/2026#))
+        Assert.False(restored.MeetsFilter(#4/1/2026#))
+        Assert.False(restored.MeetsFilter(#2/28/2026 11:59:00 PM#))
+        Assert.False(restored.MeetsFilter(Nothing))
+        Assert.Equal("is between " & #3/1/2026#.ToString("d") & " and " & #3/31/2026#.ToString("d"), restored.FilterDescription)
+    End Sub
+
+    <Fact>
+    Public Sub InactiveDateFilterLetsEveryDateThroughAndChangesRaiseTheDescription()
+        Dim state = MarchRange()
+        Dim raised As New List(Of String)
+        AddHandler state.PropertyChanged, Sub(s, e) raised.Add(e.PropertyName)
+
+        state.DateRangePickerState.Active = False
+        Assert.True(state.MeetsFilter(#1/1/1990#))
+        Assert.True(state.MeetsFilter(Nothing))
+        Assert.Contains("FilterDescription", raised)
+    End Sub
+
+    <Fact>
+    Public Sub DateRangeGivesItsConditionAsParameterisedSql()
+        Dim state = MarchRange().DateRangePickerState
+        Dim sql = state.GetSqlDateQuery("j.StartDate")
+        Assert.Matches("^j\.StartDate >= @DateRange\d+ AND j\.StartDate < @DateRange\d+$", sql.SqlString)
+        Assert.Equal({#3/1/2026#, #4/1/2026#}, sql.SqlParameters.Select(Function(p) CDate(p.Value)))
+        ' Two conditions never share a parameter name.
+        Assert.Empty(sql.SqlParameters.Select(Function(p) p.ParameterName).Intersect(state.GetSqlDateQuery("x").SqlParameters.Select(Function(p) p.ParameterName)))
+    End Sub
+
+    <Fact>
+    Public Sub JobScheduleListsItsActivitiesAsTasks()
+        Dim job As New Job With {.ContractNo = "C-77"}
+        Dim framing As New JobActivity With {.Service = New Service With {.Description = "Framing"}, .StartDate = #5/4/2026#, .CompletionDate = #5/8/2026#}
+        Dim roofing As New JobActivity With {.Service = New Service With {.Description = "Roofing"}, .StartDate = #5/11/2026#, .NotApplicable = True}
+        job.Activities.Add(framing)
+        job.Activities.Add(roofing)
+
+        Dim schedule As IMicrosoftProjectDataSource = New JobProjectDatasource(job)
+        Assert.Equal("C-77", schedule.Name)
+        Dim tasks = schedule.Tasks.ToList()
+        Assert.Equal({"Framing", "Roofing"}, tasks.Select(Function(t) t.Name))
+        Assert.Equal({100, 0}, tasks.Select(Function(t) t.PercentComplete))
+        Assert.Equal({True, False}, tasks.Select(Function(t) t.IsActive))
+        Assert.Equal(#5/4/2026#, tasks(0).Start)
+        Assert.Equal(#5/8/2026#, tasks(0).Finish)
+        ' Each task without a provider brings its own placeholder resource.
+        Assert.Equal(2, schedule.Resources.Count())
+        Assert.Throws(Of NotImplementedException)(Sub() tasks(0).Sequence = 5)
+    End Sub
+
+    <Fact>
+    Public Sub MonthlyNonWorkDayIsExportedAsAWeekdayOfTheMonthException()
+        Dim holiday As IMsProjectExceptionDataSource = New NonWorkDayContactEvent With {
+            .Name = "Site shutdown", .StartDate = #6/29/2026#, .RepeatCycle = NonWorkDayEvent.RepeatCycleEnum.Monthly,
+            .MonthlyOption = NonWorkDayEvent.MonthlyOptionEnum.DayOfWeek, .EndType = NonWorkDayEvent.EndTypeEnum.AfterOccurences,
+            .EndOccurences = 3, .RepeatEvery = 1, .Monday = True}
+
+        Assert.Equal("Site shutdown", holiday.Name)
+        Assert.Equal(MsProjectException.RepeatType.MonthlyDay, holiday.RepeatType)
+        Assert.Equal(MsProjectException.MonthPositionEnum.Last, holiday.MonthPosition)
+        Assert.Equal(MsProjectException.MonthItemEnum.Monday, holiday.MonthItem)
+        Assert.Equal(MsProjectException.DaysOfWeekEnum.Monday, holiday.DaysOfWeek)
+        Assert.True(holiday.RepeatsByCount)
+        Assert.Equal(3, holiday.RepeatCount)
+        Assert.Equal(holiday.StartDate, holiday.EndDate)
+    End Sub
+
+    <Fact>
+    Public Sub ClientPortalFlagIsOneGatewayAmongOthers()
+        Dim category As New DefectCategory
+        category.SynchronisedByGateway = GatewayApplicationEnum.ClientPortal
+
+        category.IsSynchronisedWithClientPortal = True
+        Assert.True(category.SynchronisedByGateway.Contains(GatewayApplicationEnum.DefectCategoryClientPortal))
+        Assert.True(category.SynchronisedByGateway.Contains(GatewayApplicationEnum.ClientPortal))
+
+        category.IsSynchronisedWithClientPortal = False
+        Assert.False(category.IsSynchronisedWithClientPortal)
+        Assert.Equal(GatewayApplicationEnum.ClientPortal, category.SynchronisedByGateway)
+    End Sub
+
+    <Fact>
+    Public Sub ClientsAreReadFromACsvFileByColumnName()
+        Dim path = IO.Path.GetTempFileName()
+        Try
+            File.WriteAllText(path, "ClientCode,Organisation Name,Ignored" & vbCrLf &
+                                    "AC1,""Acme, Pty Ltd"",x" & vbCrLf &
+                                    "BX2,,y" & vbCrLf)
+            Dim errorText As String = Nothing
+            Dim clients = Client.GenerateClientsFromCsvFile(path, errorText)
+
+            Assert.Null(errorText)
+            Assert.Equal({"AC1", "BX2"}, clients.Select(Function(c) c.EntityCode))
+            Assert.Equal("Acme, Pty Ltd", clients(0).OrganisationName)
+            Assert.Null(Client.GenerateClientsFromCsvFile(path & ".missing"))
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StoredFilterTakesOnlyAUserAsOwnerAndRestoresWhatItCaptured()
+        Dim filter As New OscStoredFilter With {.FilterName = "North jobs", .FormName = "frmActivitySearch"}
+        Assert.Throws(Of Exception)(Sub() filter.FilterOwner = New Region)
+        filter.FilterOwner = Nothing
+        Assert.Equal(String.Empty, filter.FilterOwnerDisplayValue)
+
+        filter.CaptureControl(New Region With {.Description = "North"}, "cboRegion", "Description")
+        Dim target As New Region
+        filter.RestoreControls(Function(name) If(name = "cboRegion", target, Nothing))
+        Assert.Equal("North", target.Description)
+        Assert.Same(filter, filter.FilterControls.Single().StoredFilter)
+    End Sub
+
+End Class

@@ -1,0 +1,65 @@
+' Tests for document template placeholders and the system-function catalogue.
+Public Class TemplateFunctionTests
+
+    <Fact>
+    Public Sub GetTestData_TurnsTheReportablePropertyIntoAGroupAndNamePlaceholder()
+        Dim contractNo As New DocumentTemplateReference.ReportablePropertyClass(DocumentTemplateReference.ReportablePropertyEnum.JobContractNo, "Contract No")
+        contractNo.Group = New DocumentTemplateReference.ReportablePropertyGroupClass("Job")
+        Dim bookmark As New SmsBookmark With {.ReportableProperty = contractNo}
+
+        Assert.Equal("<Job.Contract No>", bookmark.GetTestData())
+    End Sub
+
+    <Fact>
+    Public Sub GetTestData_WithNoReportableProperty_GivesEmptyGroupAndName()
+        Assert.Equal("<.>", New SmsBookmark().GetTestData())
+    End Sub
+
+    <Fact>
+    Public Sub SystemFunction_JobContractNo_IsCalculatedFromTheJob()
+        Dim job As New Job With {.ContractNo = "C-1042"}
+        Dim contractNoFunction As New SystemFunction("Job's Contract No", "Gets the Contract No of a Job.", "Job_ContractNo", Nothing)
+
+        Assert.Equal({GetType(Job)}, contractNoFunction.ParameterTypes.ToArray())
+        Assert.Equal(GetType(String), contractNoFunction.ReturnType)
+        Assert.Equal("C-1042", contractNoFunction.CalculateInvoke(job))
+    End Sub
+
+    <Fact>
+    Public Sub SystemFunction_OverloadedCacheMethod_TakesTheCodesEntity()
+        ' GetUserFullName exists for a User and for an Activity; the code's prefix picks the overload.
+        Dim activityUserName As New SystemFunction("[Activity1]'s User's Full Name", "", "Activity_User_FullName", Nothing)
+        Dim userName As New SystemFunction("User's Full Name", "", "User_FullName", Nothing)
+
+        Assert.Equal({GetType(Activity)}, activityUserName.ParameterTypes.ToArray())
+        Assert.Equal({GetType(User)}, userName.ParameterTypes.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SystemFunction_PropertyPathCode_ReadsThePropertyAndIsNullable()
+        ' Job Variation codes have no FunctionCache method; they are read as property paths.
+        Dim reference As New SystemFunction("Job Variation's Reference", "", "JobVariation_Reference", Nothing)
+        Dim variationNumber As New SystemFunction("Job Variation's Variation Number", "", "JobVariation_VariationNumber", Nothing)
+
+        Assert.Equal("V-3", reference.CalculateInvoke(New JobVariation With {.Reference = "V-3"}))
+        Assert.Equal({GetType(JobVariation)}, variationNumber.ParameterTypes.ToArray())
+        Assert.Equal(GetType(Integer?), variationNumber.ReturnType)
+    End Sub
+
+    <Fact>
+    Public Sub SystemFunction_UnknownCode_CannotBeCompiled()
+        Dim unknown As New SystemFunction("Nothing", "", "Job_NoSuchProperty", Nothing)
+
+        Assert.Throws(Of InvalidOperationException)(Sub() unknown.Compile())
+    End Sub
+
+    <Fact>
+    Public Sub SystemFunction_AddsItselfToItsCategory()
+        Dim category As New SystemFunctionCategory()
+        Dim trueFunction As New SystemFunction("True", "Returns True", "System_True", category)
+
+        Assert.Contains(Of [Function])(trueFunction, category.Functions)
+        Assert.Equal(True, trueFunction.CalculateInvoke())
+    End Sub
+
+End Class
