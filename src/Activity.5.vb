@@ -62,7 +62,7 @@ Partial Public MustInherit Class Activity
             joinStatement.Replace("<ActivityFilterIdentifier>", activityFilterIdentifierDatabaseColumnName)
             joinStatement.Replace("<ActivityFilterTableIdentifier>", activityFilterTableIdentifierColumn)
             .DatabaseTableJoinQuery = joinStatement.ToString
-            .AddColumn(QuestionAnswer.ActivityDescriptor, Sub(qa As QuestionAnswer, value As Guid) qa.Activity = activityLookupDictionary(value))
+            .AddColumn(QuestionAnswer.ActivityDescriptor, Sub(qa As QuestionAnswer, value As Guid) activityLookupDictionary(value).QuestionAnswers.AddFromDataBase(qa))
         End With
 
         ' The indicator depends on the current user, so it is loaded only when someone is logged
@@ -123,6 +123,44 @@ Partial Public MustInherit Class Activity
             .AddColumn(Of TActivity, Integer)(MessageIndicatorDescriptor, Sub(a, indicator) a.m_MessageIndicator = CType(indicator, MessageIndicatorEnum)).TableAlias = "mi"
         End With
         Return lb
+    End Function
+
+    ''' <summary>
+    ''' The columns every activity table holds, mapped as the job load reads them. The subclass
+    ''' sets the table, the entity factory and its own columns. The service must be in serviceDict;
+    ''' a provider or user key that is not in its lookup leaves that reference Nothing. The work
+    ''' chain, links, answers and message indicator come from GetReferenceLoadBuilder.
+    ''' </summary>
+    Public Shared Function GetLoadBuilder(Of TActivity As Activity)(serviceDict As IDictionary(Of Guid, Service), serviceProviderDict As IDictionary(Of Guid, ServiceProvider), userDict As IDictionary(Of Guid, User)) As SqlLoadBuilderWithContext(Of TActivity)
+        Dim loadBuilder As SqlLoadBuilderWithContext(Of TActivity) = OnSiteBusinessEntityBaseWithSavePattern.GetLoadBuilder3G(Of TActivity)()
+        loadBuilder.AddColumn(Of Guid, TActivity)(ServiceDescriptor, Sub(a, valueFromDatabase) a.Service = serviceDict(valueFromDatabase))
+        loadBuilder.AddColumn(Of Guid?, TActivity)(ServiceProviderDescriptor, Sub(a, valueFromDatabase) a.ServiceProvider = If(valueFromDatabase.HasValue, IDictionary_Of.GetValueOrDefault(serviceProviderDict, valueFromDatabase.Value), Nothing))
+        loadBuilder.AddColumn(Of Guid?, TActivity)(UserDescriptor, Sub(a, valueFromDatabase) a.User = If(valueFromDatabase.HasValue, IDictionary_Of.GetValueOrDefault(userDict, valueFromDatabase.Value), Nothing))
+        loadBuilder.AddColumn(Of Integer, TActivity)(SequenceDescriptor, Sub(a, valueFromDatabase) a.Sequence = valueFromDatabase)
+        loadBuilder.AddColumn(Of Integer, TActivity)(OffsetDescriptor, Sub(a, valueFromDatabase) a.Offset = valueFromDatabase)
+        loadBuilder.AddColumn(Of Integer, TActivity)(DurationDescriptor, Sub(a, valueFromDatabase) a.Duration = valueFromDatabase)
+        loadBuilder.AddColumn(Of Integer, TActivity)(BaselineOffsetDescriptor, Sub(a, valueFromDatabase) a.BaselineOffset = valueFromDatabase)
+        loadBuilder.AddColumn(Of Integer, TActivity)(BaselineDurationDescriptor, Sub(a, valueFromDatabase) a.BaselineDuration = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean, TActivity)(MilestoneDescriptor, Sub(a, valueFromDatabase) a.Milestone = valueFromDatabase)
+        loadBuilder.AddColumn(Of String, TActivity)(ServiceDescriptionFreeTextOverrideDescriptor, Sub(a, valueFromDatabase) a.ServiceDescriptionFreeTextOverride = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean, TActivity)(ReforecastBaselinesDescriptor, Sub(a, valueFromDatabase) a.ReforecastBaselines = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean, TActivity)(NotApplicableDescriptor, Sub(a, valueFromDatabase) a.NotApplicable = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean, TActivity)(MasterSubBulkChangeableDescriptor, Sub(a, valueFromDatabase) a.MasterSubBulkChangeable = valueFromDatabase)
+        loadBuilder.AddColumn(Of Date?, TActivity)(BookedStartDateDescriptor, Sub(a, valueFromDatabase) a.BookedStartDate = valueFromDatabase)
+        loadBuilder.AddColumn(Of Date, TActivity)(ForecastedStartDateDescriptor, Sub(a, valueFromDatabase) a.SetForecastedStartDate(valueFromDatabase))
+        loadBuilder.AddColumn(Of Date?, TActivity)(StartDateDescriptor, Sub(a, valueFromDatabase) a.StartDate = valueFromDatabase)
+        loadBuilder.AddColumn(Of Date?, TActivity)(BookedCompletionDateDescriptor, Sub(a, valueFromDatabase) a.BookedCompletionDate = valueFromDatabase)
+        loadBuilder.AddColumn(Of Date, TActivity)(ForecastedCompletionDateDescriptor, Sub(a, valueFromDatabase) a.SetForecastedCompletionDate(valueFromDatabase))
+        loadBuilder.AddColumn(Of Date?, TActivity)(CompletionDateDescriptor, Sub(a, valueFromDatabase) a.CompletionDate = valueFromDatabase)
+        loadBuilder.AddColumn(Of String, TActivity)(LateCompletionDescriptor, Sub(a, valueFromDatabase) a.LateCompletion = If(valueFromDatabase, String.Empty))
+        loadBuilder.AddColumn(Of Boolean, TActivity)(IsContractTriggerDescriptor, Sub(a, valueFromDatabase) a.IsContractTrigger = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean, TActivity)(IsContractComparisonDescriptor, Sub(a, valueFromDatabase) a.IsContractComparison = valueFromDatabase)
+        loadBuilder.AddColumn(Of Integer?, TActivity)(ClientPortalContractWeightDescriptor, Sub(a, valueFromDatabase) a.ClientPortalContractWeight = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean?, TActivity)(ClientPortalProgressActivityDescriptor, Sub(a, valueFromDatabase) a.ClientPortalProgressActivity = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean, TActivity)(AutoCarbonCopyUponCompletionDescriptor, Sub(a, valueFromDatabase) a.AutoCarbonCopyUponCompletion = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean, TActivity)(ShouldWorkChainPropagateBookedStartDateDescriptor, Sub(a, valueFromDatabase) a.ShouldWorkChainPropagateBookedStartDate = valueFromDatabase)
+        loadBuilder.AddColumn(Of Boolean, TActivity)(ShouldWorkChainPropagateCompletionNADescriptor, Sub(a, valueFromDatabase) a.ShouldWorkChainPropagateCompletionNA = valueFromDatabase)
+        Return loadBuilder.GetSelf
     End Function
 
     ''' <summary>

@@ -323,13 +323,23 @@ Partial Public MustInherit Class Activity
 #Region "LinkedAppointmentItemReference"
   <BusinessEntityPropertyDescriptor(DatabaseColumnName:="LinkedAppointmentID", SqlDbType:=SqlDbType.UniqueIdentifier, IsNullable:=True)>
   <System.CLSCompliant(False)>
-  Public ReadOnly Property LinkedAppointmentItemReference As AppointmentItemReference
+  Public Property LinkedAppointmentItemReference As AppointmentItemReference
     Get
       ' When the option is off this returns Nothing and never triggers the late load.
       If Not Options.ShouldUpdateAppointmentItemReferences Then Return Nothing
       EnsureLinkedAppointmentItemReferenceIsLateLoaded()
       Return m_LinkedAppointmentItemReference
     End Get
+    Set(value As AppointmentItemReference)
+      If value Is m_LinkedAppointmentItemReference Then Exit Property
+      ' The start-date handler moves to the new appointment item, and the stored ID follows it.
+      If m_LinkedAppointmentItemReference IsNot Nothing Then RemoveHandler m_LinkedAppointmentItemReference.PropertyChanged, AddressOf m_LinkedAppointmentItemReference_PropertyChanged
+      OnPropertyChanging()
+      m_LinkedAppointmentItemReference = value
+      LinkedAppointmentItemReferenceID = value?.PrimaryKey
+      If value IsNot Nothing Then AddHandler value.PropertyChanged, AddressOf m_LinkedAppointmentItemReference_PropertyChanged
+      OnPropertyChanged(LinkedAppointmentItemReferenceDescriptor)
+    End Set
   End Property
 #End Region
 

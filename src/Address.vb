@@ -803,6 +803,20 @@ Partial Public Class Address
     ''' instance, so it decides the concrete type and the isEditableOffline value given to New.
     ''' The result is typed Address, so callers cast it to TAddress.
     ''' </summary>
+    ''' <summary>
+    ''' For load builders: the address with this key already in the DataContext, else a new one
+    ''' with that key (not editable offline, like the other loaded addresses), added to it. Rows
+    ''' for the same address then fill one instance.
+    ''' </summary>
+    Public Shared Function FindOrCreate(addressID As Guid) As Address
+        Dim address = DataContext.GetEntities(Of Address)().FirstOrDefault(Function(a) a.PrimaryKey = addressID)
+        If address Is Nothing Then
+            address = New Address(False) With {.m_AddressID = addressID}
+            DataContext.RegisterEntity(address)
+        End If
+        Return address
+    End Function
+
     Public Shared Function LoadAddress(Of TAddress As Address)(addressToLoad As Guid,
                                                                ByVal businessEntityConstructorFunction As Func(Of TAddress),
                                                                ByVal sqlCon As SqlClient.SqlConnection,

@@ -1195,7 +1195,11 @@ Public Class Client
       ContactCategories.InsertBucket.ForEach(Sub(cc) SaveCreatedContactContactCategoryReference(cc, sqlConn, sqlTrans))
       CType(ContactCategories, BusinessEntityCollection(Of ContactCategory)).DeleteBucket.ForEach(Sub(cc) SaveDeletedContactContactCategoryReference(cc, sqlConn, sqlTrans))
     End If
-    If m_ClientSubscriptions IsNot Nothing Then saveCount = saveCount + OnSiteBusinessEntityBaseWithSavePattern.Save(ClientSubscriptions, sqlConn, sqlTrans)
+    If m_ClientSubscriptions IsNot Nothing Then
+      ' Subscriptions wrapped from a person's (New ClientSubscription(personSubscription)) get this client first.
+      ClientSubscriptions.ForEach(Sub(cs) cs.AttachToClient(Me))
+      saveCount = saveCount + OnSiteBusinessEntityBaseWithSavePattern.Save(ClientSubscriptions, sqlConn, sqlTrans)
+    End If
     If m_PersonRelationships IsNot Nothing Then saveCount = saveCount + OnSiteBusinessEntityBaseWithSavePattern.Save(PersonRelationships, sqlConn, sqlTrans)
     If m_JobEnquiries IsNot Nothing Then saveCount = saveCount + OnSiteBusinessEntityBaseWithSavePattern.Save(JobEnquiries, sqlConn, sqlTrans)
     Return saveCount

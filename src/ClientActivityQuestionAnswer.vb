@@ -48,7 +48,7 @@ Partial Public Class ClientActivityQuestionAnswer
 #Region "Data Access"
 
 #Region " Shared "
-  Public Shared NotThis As New Foundation.BusinessEntityPropertyDescriptor(GetType(ClientActivityQuestionAnswer), BusinessEntityPropertyDescriptorAttributeBase.PropertyType.NotAColumn)
+  Public Shared NotThis As New Foundation.BusinessEntityPropertyDescriptor(GetType(ClientActivityQuestionAnswer), Foundation.BusinessEntityPropertyDescriptorAttributeBase.PropertyType.NotAColumn)
 #End Region
 
 #Region " Save "

@@ -15,6 +15,25 @@ Public Class ClientSubscription
 
   End Sub
 
+  ''' <summary>
+  ''' A client subscription that wraps a person's subscription (used when a person becomes a client):
+  ''' the same emailing list, subscribed flag and note. The client is not known here; the client
+  ''' that holds it in ClientSubscriptions becomes its contact when it saves (AttachToClient).
+  ''' </summary>
+  Public Sub New(personSubscription As PersonSubscription)
+    m_EmailingList = personSubscription.EmailingList
+    IsSubscribed = personSubscription.IsSubscribed
+    Note = personSubscription.Note
+  End Sub
+
+  ''' <summary>
+  ''' Gives a subscription made without a client (see New(PersonSubscription)) the client that holds it.
+  ''' A subscription that already has its client keeps it.
+  ''' </summary>
+  Friend Sub AttachToClient(client As Client)
+    If m_Contact Is Nothing Then m_Contact = client
+  End Sub
+
   Public Shared ReadOnly ContactIDDescriptor As BusinessEntityPropertyDescriptor = _
     BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of ClientSubscription, Guid)(Function(cs) cs.ContactID)
 

@@ -17,7 +17,7 @@ Public MustInherit Class DocumentCollection_Base
 
 		' Only new, unsaved documents not being loaded are renamed; without a container, paths
 		' stay as given.
-		If Me.FilePathCalculatableContainer IsNot Nothing And item.PersistenceState = Foundation.PersistenceStates.None And Not item.IsLoading Then
+		If Me.FilePathCalculatableContainer IsNot Nothing And item.PersistenceState = Foundation.IPersistenceState.PersistenceStateEnum.Created And Not item.IsLoading Then
 			Dim numDocumentsWithSamePath As Integer = 0
 			' Tries counters 1, 2, 3... until no document with another DocumentID shares the path.
 			While Me.Where(Function(x) x.DocumentID <> item.DocumentID).Any(Function(x) String.Equals(x.Path, item.Path))

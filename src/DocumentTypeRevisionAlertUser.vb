@@ -1,3 +1,5 @@
+Imports FenvoRix.Foundation
+
 Public Class DocumentTypeRevisionAlertUser
   Inherits DocumentTypeRevisionAlert
 

@@ -1,3 +1,5 @@
+Imports FenvoRix.Foundation
+
 Public Class ExecutiveWorkflowRevenueServiceCollection
     Inherits Foundation.BusinessEntityCollection(Of ExecutiveWorkflowRevenueService)
 

@@ -33,9 +33,9 @@ Partial Public Class Job
         End Function
 
         Public Function CalculateAssignedCategorySuffixes(emailRecipient As EmailRecipientWithContainer) As EmailRecipientWithContainer.CategorySuffixType Implements IEmailRecipientContainer.CalculateAssignedCategorySuffixes
-            ' Takes the first job answer other than NoValueSet. When none exists, the result is
+            ' Takes the first job answer other than None. When none exists, the result is
             ' the enum's zero value.
-            Return ExaminedJobs.Select(Function(j) j.CalculateAssignedCategorySuffixes(emailRecipient)).FirstOrDefault(Function(x) x <> EmailRecipientWithContainer.CategorySuffixType.NoValueSet)
+            Return ExaminedJobs.Select(Function(j) j.CalculateAssignedCategorySuffixes(emailRecipient)).FirstOrDefault(Function(x) x <> EmailRecipientWithContainer.CategorySuffixType.None)
         End Function
 
         Private Class MasterSubJobDocumentPermissionAssister

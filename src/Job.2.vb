@@ -237,9 +237,9 @@ Partial Public Class Job
     <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, DatabaseColumnName:="EndDate")>
     Public Overrides ReadOnly Property MaximumActivityPreferredCompletionDate As Date
         Get
-            ' Summary loads return the stored EndDate value kept in m_EndDate instead of the base
+            ' Shallow loads return the stored EndDate value kept in m_EndDate instead of the base
             ' class value.
-            If LoadType = LoadTypeEnum.Summary Then
+            If LoadType = LoadTypeEnum.Shallow Then
                 Return m_EndDate
             Else
                 Return MyBase.MaximumActivityPreferredCompletionDate

@@ -295,7 +295,7 @@ Partial Public Class Job
                 ' Each match overwrites the date, so the last matching group in Activities order
                 ' wins.
                 DatabuildOrders.Where(Function(o) SortCodeIsInWorkCarriedOutSortCodes(o.ServiceType.PrimaryKey, settingForDeliveryDate.ServiceType.PrimaryKey)).ToList.ForEach(Sub(x)
-                                                                                                                                                                                  x.DatabuildWorkCarriedOutDeliveryDate = settingForDeliveryDate.MaxDate
+                                                                                                                                                                                  x.DeliveryDate = settingForDeliveryDate.MaxDate
                                                                                                                                                                               End Sub)
             Next
         End If

@@ -126,7 +126,7 @@ Partial Public Class Job
                     .Replace("<DefectCategory>", DefectActivity.DefectCategoryDescriptor.DatabaseColumnName)
 
                     .Replace("<ActivityType>", JobActivity.JobActivityTypeDescriptor.DatabaseColumnName)
-                    .Replace("<DefectActivityTypeValue>", CInt(JobActivity.ActivityTypeEnum.Defect).ToString)
+                    .Replace("<DefectActivityTypeValue>", CInt(JobActivity.JobActivityTypeEnum.DefectActivity).ToString)
                 End With
 
                 ' Variation Affected Activity

@@ -47,7 +47,7 @@ Partial Public Class JobActivityQuestionAnswer
 #Region "Data Access"
 
 #Region " Shared "
-  Public Shared NotThis As New Foundation.BusinessEntityPropertyDescriptor(GetType(JobActivityQuestionAnswer), BusinessEntityPropertyDescriptorAttributeBase.PropertyType.NotAColumn)
+  Public Shared NotThis As New Foundation.BusinessEntityPropertyDescriptor(GetType(JobActivityQuestionAnswer), Foundation.BusinessEntityPropertyDescriptorAttributeBase.PropertyType.NotAColumn)
 #End Region
 
 #Region " Save "

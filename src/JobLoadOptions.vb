@@ -288,7 +288,7 @@ Public Class JobLoadOptions
             If Not Me.LastMilestones.IsNullOrEmpty Then
                 lastMilestoneSb.AppendLine("                              AND ja.<ServiceID> IN (<ServiceIDParameters>)")
                 lastMilestoneSb.Replace("<ServiceID>", Activity.ServiceDescriptor.DatabaseColumnName)
-                lastMilestoneSb.Replace("<ServiceIDParameters>", String.Join(",", Me.LastMilestones.Select(Function(lms) lms.PrimaryKey.GetSqlValueAsString)))
+                lastMilestoneSb.Replace("<ServiceIDParameters>", String.Join(",", Me.LastMilestones.Select(Function(lms) GetSqlValueAsString(lms.PrimaryKey))))
             End If
 
             lastMilestoneSb.AppendLine("                        GROUP BY ja.JobID) ja")
@@ -328,7 +328,7 @@ Public Class JobLoadOptions
             If Not Me.NextMilestones.IsNullOrEmpty Then
                 nextMilestoneSb.AppendLine("                              AND ja.<ServiceID> IN (<ServiceIDParameters>)")
                 nextMilestoneSb.Replace("<ServiceID>", Activity.ServiceDescriptor.DatabaseColumnName)
-                nextMilestoneSb.Replace("<ServiceIDParameters>", String.Join(",", Me.NextMilestones.Select(Function(nms) nms.PrimaryKey.GetSqlValueAsString)))
+                nextMilestoneSb.Replace("<ServiceIDParameters>", String.Join(",", Me.NextMilestones.Select(Function(nms) GetSqlValueAsString(nms.PrimaryKey))))
             End If
 
             nextMilestoneSb.AppendLine("                        GROUP BY ja.JobID) ja")

@@ -473,6 +473,13 @@ Public Class Message
     <BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier, DatabaseColumnName:="ServiceProviderID", IsNullable:=True)>
     Public Property ServiceProvider As ServiceProvider
 
+    ''' <summary>
+    ''' The service provider whose ServiceProviderMessage link row brought this message in when
+    ''' messages are loaded with their service providers (read from the link table under the column
+    ''' alias ParentServiceProviderID). Only set by that load; never saved.
+    ''' </summary>
+    Public Property ParentServiceProviderID As Guid
+
     <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, DatabaseColumnName:="CreatedOnUTC")>
     Public Property EnteredDate As Date
 

@@ -385,6 +385,34 @@ Public MustInherit Class Organisation
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' Checks the ABN: the text rules of the column first; then, when validate is True and the
+    ''' text is not empty, it must hold 11 digits (spaces are ignored) that pass the ABN check sum
+    ''' (1 taken from the first digit, digits weighted 10, 1, 3, 5, ..., 19, sum divisible by 89).
+    ''' The error text names the property by term (the customised vocabulary). True when valid.
+    ''' </summary>
+    Private Function ValidateAbnProperty(propertyDescriptor As BusinessEntityPropertyDescriptor, value As String, validate As Boolean, term As String) As Boolean
+        If Not ValidateStringProperty(propertyDescriptor, value) Then Return False
+        If Not validate OrElse String.IsNullOrWhiteSpace(value) Then Return True
+        Dim digits As String = value.Replace(" ", String.Empty)
+        If digits.Length <> 11 OrElse Not digits.All(Function(c) c >= "0"c AndAlso c <= "9"c) Then
+            SetError(propertyDescriptor, $"{term} must be 11 digits.")
+            Return False
+        End If
+        Dim weights As Integer() = {10, 1, 3, 5, 7, 9, 11, 13, 15, 17, 19}
+        Dim sum As Integer = 0
+        For index As Integer = 0 To 10
+            Dim digit As Integer = AscW(digits(index)) - AscW("0"c)
+            If index = 0 Then digit -= 1
+            sum += digit * weights(index)
+        Next
+        If sum Mod 89 <> 0 Then
+            SetError(propertyDescriptor, $"{term} is not valid.")
+            Return False
+        End If
+        Return True
+    End Function
+
     Public Overrides Sub Validate()
         MyBase.Validate()
         ' Setters validate only when a value changes, so this checks every field again, including

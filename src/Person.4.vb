@@ -211,7 +211,7 @@ Partial Public Class Person
 
             ' A new or still-loading person gets an empty collection without a database read.
             ' It is still assigned below, so later calls will not try to load it again.
-            If Not IsLoading And PersistenceState <> PersistenceStates.New Then
+            If Not IsLoading And PersistenceState <> PersistenceStateEnum.[New] Then
                 ' Without a caller connection, a private connection is opened and closed here
                 ' and no transaction is used. With one, the caller's connection and
                 ' transaction are used, and the caller must have the connection open.

@@ -20,9 +20,9 @@ Partial Public Class Person
         lb.AddColumn(Of TPerson, String)(JobDescriptionDescriptor, Sub(p, s) p.m_JobDescription = s)
         lb.AddColumn(Of TPerson, Boolean)(IsActiveDescriptor, Sub(p, b) p.m_IsActive = b)
         lb.AddColumn(Of TPerson, Boolean)(CanSyncOfflineDescriptor, Sub(p, b) p.m_CanSyncOffline = b)
-        ' Nullable column types turn a database NULL into Nothing on the field, unlike the
-        ' non-nullable Boolean and DateTime columns.
-        lb.AddColumn(Of TPerson, Integer?)(AutoScreenOpenOnLogonDescriptor, Sub(p, ainteger) p.m_AutoScreenOpenOnLogon = ainteger)
+        ' Nullable column types turn a database NULL into Nothing on the field (NoScreen for the
+        ' logon screen), unlike the non-nullable Boolean and DateTime columns.
+        lb.AddColumn(Of TPerson, Integer?)(AutoScreenOpenOnLogonDescriptor, Sub(p, ainteger) p.m_AutoScreenOpenOnLogon = ainteger.GetValueOrDefault)
         lb.AddColumn(Of TPerson, Boolean)(LoggedOnDescriptor, Sub(p, b) p.m_LoggedOn = b)
         lb.AddColumn(Of TPerson, Date?)(LastLogonDescriptor, Sub(p, d) p.m_LastLogon = d)
         lb.AddColumn(Of TPerson, Date?)(DateOfBirthDescriptor, Sub(p, dob) p.m_DateOfBirth = dob)

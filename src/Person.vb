@@ -633,14 +633,6 @@ Public Partial Class Person
   Private Const WORK_ADDRESS_PREFIX As String = "Work"
 
   ''' <summary>
-  ''' The screen opened for the person on logon, stored as an Int. NoScreen (0) is the column's
-  ''' default and opens nothing.
-  ''' </summary>
-  Public Enum AutoScreenEnum
-    NoScreen = 0
-  End Enum
-
-  ''' <summary>
   ''' The PersonID column of the PersonContactCategory link table, which has no property.
   ''' </summary>
   Public Shared ReadOnly PersonContactCategory_PersonID As New BusinessEntityPropertyDescriptor With {.Name = "PersonID", .DataType = GetType(Guid)}
@@ -676,6 +668,7 @@ Public Partial Class Person
   Public Shared ReadOnly LoggedOnDescriptor As BusinessEntityPropertyDescriptor
   Public Shared ReadOnly LastLogonDescriptor As BusinessEntityPropertyDescriptor
   Public Shared ReadOnly IsActiveDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly ReferralSourceDomainNumberDescriptor As BusinessEntityPropertyDescriptor
   Public Shared ReadOnly IsOnSiteUserDescriptor As BusinessEntityPropertyDescriptor
   Public Shared ReadOnly LogonNameDescriptor As BusinessEntityPropertyDescriptor
   Public Shared ReadOnly PasswordDescriptor As BusinessEntityPropertyDescriptor

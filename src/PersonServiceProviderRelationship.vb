@@ -298,12 +298,12 @@ Public Class PersonServiceProviderRelationship
     End Get
   End Property
 
-  Public Function IsRelevantDefectWorkReleasePerson(Optional forRegion As Region = Nothing, Optional forServiceType As ServiceType = Nothing) As Boolean
+  Public Function IsCarbonCopiedOnWorkReleaseDefect(Optional forRegion As Region = Nothing, Optional forServiceType As ServiceType = Nothing) As Boolean
     If Not IsDefectWorkReleaseContact Then Return False
     Return IsRelevantWorkReleasePerson(forRegion, forServiceType)
   End Function
 
-  Public Function IsRelevantNormalWorkReleasePerson(Optional forRegion As Region = Nothing, Optional forServiceType As ServiceType = Nothing) As Boolean
+  Public Function IsCarbonCopiedOnWorkRelease(Optional forRegion As Region = Nothing, Optional forServiceType As ServiceType = Nothing) As Boolean
     If Not IsWorkReleaseContact Then Return False
     Return IsRelevantWorkReleasePerson(forRegion, forServiceType)
   End Function

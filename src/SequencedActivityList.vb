@@ -233,4 +233,10 @@ Public Class SequencedActivityList(Of TActivity As Activity)
 
 #End Region
 
+  ''' <summary>
+  ''' A label for the list (the owner names it, e.g. "Variation Activities Collection"), for
+  ''' debugging and messages only; nothing reads it to decide anything.
+  ''' </summary>
+  Public Property Name As String
+
 End Class

@@ -1259,7 +1259,7 @@ Public Class Service
         Dim sortingSupporter As SortingSupporter(Of Service) = CType(s_SortDescription.Target, SortingSupporter(Of Service))
 
         If sortingSupporter Is Nothing Then
-            sortingSupporter = SortingSupporter(Of Service).Create(Service.DescriptionDescriptor.Name, ListSortDirection.Ascending)
+            sortingSupporter = Foundation.SortingSupporter(Of Service).Create(Service.DescriptionDescriptor.Name, ListSortDirection.Ascending)
 
             If Interlocked.CompareExchange(s_SortDescription.Target, sortingSupporter, Nothing) IsNot Nothing Then
                 sortingSupporter = CType(s_SortDescription.Target, SortingSupporter(Of Service))

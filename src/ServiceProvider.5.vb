@@ -239,7 +239,7 @@ Partial Public Class ServiceProvider
     ' The default constructor is replaced so that each address row fills the address object of the
     ' provider whose ID is read from the sp alias. No standalone Address is created. The join goes
     ' through the provider's work address column.
-    addressLoaderBuilder.SetBusinessEntityConstructorFunction(Of Guid)(ServiceProviderIDDescriptor, Function(value As Guid) GetAddress(value)).TableAlias = "sp"
+    addressLoaderBuilder.SetBusinessEntityConstructorFunction(Of Guid)(ServiceProviderIDDescriptor, Function(value As Guid) GetAddress(ServiceProvidersById(value))).TableAlias = "sp"
 
     Dim addressSqlBuilder As New StringBuilder(128)
     addressSqlBuilder.AppendFormat("INNER JOIN {0} sp ON {1}.{2} = sp.{3}", ServiceProvider.SERVICE_PROVIDER_DATABASE_TABLE, addressLoaderBuilder.SqlTableAlias, Address.AddressIDDescriptor.DatabaseColumnName, Contact.WorkAddressDescriptor.DatabaseColumnName).AppendLine()
@@ -321,6 +321,15 @@ Partial Public Class ServiceProvider
   End Function
 
 #End Region
+
+  ''' <summary>
+  ''' The work address object that a loaded provider's address row fills: the one the provider
+  ''' already holds, or else a new one given to it now, so that no separate read is made for it.
+  ''' </summary>
+  Private Shared Function GetAddress(serviceProvider As ServiceProvider) As Address
+    If serviceProvider.m_WorkAddress Is Nothing Then AssignAddress(serviceProvider, serviceProvider.m_WorkAddress, serviceProvider.GetNewWorkAddress(), WorkAddressDescriptor)
+    Return serviceProvider.m_WorkAddress
+  End Function
 
 #Region "Protected Methods"
   'Customisations for the Org save functionality.

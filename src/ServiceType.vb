@@ -183,7 +183,7 @@ Public Class ServiceType
                                                                                     Optional workCategoryDict As Dictionary(Of Guid, WorkCategory) = Nothing) _
         As SqlLoadBuilderWithContext(Of TServiceType)
         ' If work categories have not yet been loaded...load them now
-        If workCategoryDict Is Nothing And IsPropertyUsedInClass(GetType(TServiceType), WorkCategoryDescriptor, BusinessEntityBase.IsPropertyUsedIntentEnum.Load) Then
+        If workCategoryDict Is Nothing And BusinessEntityBase.IsPropertyUsedInClass(GetType(TServiceType), WorkCategoryDescriptor, BusinessEntityBase.IsPropertyUsedIntentEnum.Load) Then
             ' When no dictionary is given, every work category is loaded once so each row's
             ' WorkCategoryID can be resolved from memory.
             workCategoryDict = WorkCategory.Load(sqlConn, sqlTrans).ToDictionary(Function(wc) wc.PrimaryKey)

@@ -62,7 +62,7 @@ Public Class StoredSearchFilterState
            ' Runs once after every stored expression has been handled, including when none of
            ' them matched.
            If AfterFilterRestoredAction IsNot Nothing Then
-               AfterFilterRestoredAction(storedSearchToRestore)
+               AfterFilterRestoredAction.Invoke(storedSearchToRestore)
            End If
        End Sub
 

@@ -50,7 +50,7 @@ Public Class SystemControl
             ' once, on first access, from its own ClassName and FieldName; later calls reuse
             ' it.
             Static propertyDescriptor As BusinessEntityPropertyDescriptor =
-                GetPropertyDescriptorFromTypeAndPropertyName(GetBusinessEntityTypeFromString(ClassName), FieldName)
+                BusinessEntityPropertyDescriptor.GetPropertyDescriptorFromTypeAndPropertyName(GetBusinessEntityTypeFromString(ClassName), FieldName)
             Return propertyDescriptor
         End Get
     End Property

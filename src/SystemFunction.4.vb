@@ -219,19 +219,58 @@ Partial Public Class SystemFunction
     End Function
 
     ''' <summary>
-    ''' Reads a code such as "Client_PrimaryContact_FirstName" as the property path
-    ''' Client.PrimaryContact.FirstName. A Nothing on the way gives Nothing.
+    ''' Catalogue codes whose path reads the entity under other names: a Client's numbers, email
+    ''' and addresses are its Work* values, WorkAddress and PostalAddress; its code is EntityCode.
+    ''' </summary>
+    Private Shared ReadOnly s_PropertyPathAliases As New Dictionary(Of String, String) From {
+            {"Client_MobileNumber", "Client_WorkMobile"}, {"Client_PhoneNumber", "Client_WorkPhone"},
+            {"Client_DirectNumber", "Client_WorkDirect"}, {"Client_FaxNumber", "Client_WorkFax"},
+            {"Client_Email", "Client_WorkEmail"}, {"Client_Url", "Client_WorkUrl"},
+            {"Client_PrimaryCommunication", "Client_WorkPrimaryCommunicationMethod"}, {"Client_PrimaryCommunicationValue", "Client_WorkPrimaryCommunicationValue"},
+            {"Client_ClientCode", "Client_EntityCode"}, {"Client_MultilineAddress", "Client_WorkAddress_MultiLineAddress"},
+            {"Client_SingleLineAddress", "Client_WorkAddress_SingleLineAddress"}, {"Client_LotNumber", "Client_WorkAddress_LotNumber"},
+            {"Client_DpLotNumber", "Client_WorkAddress_DpLotNumber"}, {"Client_BlockNumber", "Client_WorkAddress_BlockNumber"},
+            {"Client_SectionNumber", "Client_WorkAddress_SectionNumber"}, {"Client_PoBoxNumber", "Client_WorkAddress_PoBoxNumber"},
+            {"Client_PropertyName", "Client_WorkAddress_PropertyName"}, {"Client_Address1", "Client_WorkAddress_Address1"},
+            {"Client_Address2", "Client_WorkAddress_Address2"}, {"Client_Suburb", "Client_WorkAddress_Suburb"},
+            {"Client_State", "Client_WorkAddress_State"}, {"Client_Postcode", "Client_WorkAddress_PostCode"},
+            {"Client_Country", "Client_WorkAddress_Country"}, {"Client_GoogleMapsUrl", "Client_WorkAddress_GoogleMapsUrl"},
+            {"Client_PostalMultilineAddress", "Client_PostalAddress_MultiLineAddress"}, {"Client_PostalSingleLineAddress", "Client_PostalAddress_SingleLineAddress"},
+            {"Client_PostalLotNumber", "Client_PostalAddress_LotNumber"}, {"Client_PostalDpLotNumber", "Client_PostalAddress_DpLotNumber"},
+            {"Client_PostalBlockNumber", "Client_PostalAddress_BlockNumber"}, {"Client_PostalSectionNumber", "Client_PostalAddress_SectionNumber"},
+            {"Client_PostalPoBoxNumber", "Client_PostalAddress_PoBoxNumber"}, {"Client_PostalPropertyName", "Client_PostalAddress_PropertyName"},
+            {"Client_PostalAddress1", "Client_PostalAddress_Address1"}, {"Client_PostalAddress2", "Client_PostalAddress_Address2"},
+            {"Client_PostalSuburb", "Client_PostalAddress_Suburb"}, {"Client_PostalState", "Client_PostalAddress_State"},
+            {"Client_PostalPostcode", "Client_PostalAddress_PostCode"}, {"Client_PostalCountry", "Client_PostalAddress_Country"},
+            {"Client_PostalGoogleMapsUrl", "Client_PostalAddress_GoogleMapsUrl"}}
+
+    ''' <summary>
+    ''' Reads a code such as "Client_PrimaryContact_FirstName" as a path from the entity named
+    ''' first: each step is the parameterless method Get&lt;step&gt; when there is one (here
+    ''' Client.GetPrimaryContact, a Person), else the property &lt;step&gt;, in any case
+    ''' (Person.FirstName).
+    ''' A Nothing on the way gives Nothing.
     ''' </summary>
     Private Function GetPropertyPathFunction() As [Delegate]
-        Dim segments = m_SystemCode.Split("_"c)
-        Dim inputType As Type = GetType(SystemFunction).Assembly.GetType(GetType(SystemFunction).Namespace & "." & segments.First)
-        Dim path As New List(Of Reflection.PropertyInfo)
+        Dim path As String = Nothing
+        Dim segments = If(s_PropertyPathAliases.TryGetValue(m_SystemCode, path), path, m_SystemCode).Split("_"c)
+        Dim currentType As Type = GetType(SystemFunction).Assembly.GetType(GetType(SystemFunction).Namespace & "." & segments.First)
+        Dim inputType As Type = currentType
+        Dim steps As New List(Of Func(Of Object, Object))
         For Each segment In segments.Skip(1)
-            Dim segmentProperty = If(path.LastOrDefault?.PropertyType, inputType)?.GetProperties().FirstOrDefault(Function(p) p.Name = segment)
-            If segmentProperty Is Nothing Then Throw New InvalidOperationException($"System Function ""{m_SystemCode}"" cannot be calculated.")
-            path.Add(segmentProperty)
+            Dim getter = currentType?.GetMethod("Get" & segment, Type.EmptyTypes)
+            Dim segmentProperty = currentType?.GetProperties().FirstOrDefault(Function(p) String.Equals(p.Name, segment, StringComparison.OrdinalIgnoreCase))
+            If getter IsNot Nothing Then
+                steps.Add(Function(o) getter.Invoke(o, Nothing))
+                currentType = getter.ReturnType
+            ElseIf segmentProperty IsNot Nothing Then
+                steps.Add(Function(o) segmentProperty.GetValue(o))
+                currentType = segmentProperty.PropertyType
+            Else
+                Throw New InvalidOperationException($"System Function ""{m_SystemCode}"" cannot be calculated.")
+            End If
         Next
-        Return CreateTypedReader(inputType, path.Last.PropertyType, Function(o) path.Aggregate(o, Function(value, p) If(value Is Nothing, Nothing, p.GetValue(value))))
+        Return CreateTypedReader(inputType, currentType, Function(o) steps.Aggregate(o, Function(value, readStep) If(value Is Nothing, Nothing, readStep(value))))
     End Function
 
     ''' <summary>

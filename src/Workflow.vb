@@ -2061,8 +2061,8 @@ Public MustInherit Class Workflow
                 Where Group.Count > 1
                 Select ServiceID, ServiceCount = Group.Count, Activities = Group
 
-            For Each item In duplicatedBulkChangedActivities
-                For Each activity In item.Activities
+            For Each duplicate In duplicatedBulkChangedActivities
+                For Each activity In duplicate.Activities
                     activity.SetError(Activity.MasterSubBulkChangeableDescriptor, "A Service can only be flagged as a Bulk Changeable once.")
                 Next
             Next

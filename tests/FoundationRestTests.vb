@@ -53,22 +53,26 @@ Public Class FoundationRestTests
 
     <Fact>
     Public Sub JobScheduleListsItsActivitiesAsTasks()
-        Dim job As New Job With {.ContractNo = "C-77"}
+        ' No status recalculation: that reads the workflow statuses from the database.
+        Dim job As New Job With {.ContractNo = "C-77", .AllowWorkflowStatusRecalculation = False}
         Dim framing As New JobActivity With {.Service = New Service With {.Description = "Framing"}, .StartDate = #5/4/2026#, .CompletionDate = #5/8/2026#}
-        Dim roofing As New JobActivity With {.Service = New Service With {.Description = "Roofing"}, .StartDate = #5/11/2026#, .NotApplicable = True}
+        Dim roofing As New JobActivity With {.Service = New Service With {.Description = "Roofing"}, .StartDate = #5/11/2026#}
+        ' Marking an activity not applicable completes it as of today.
+        Dim fencing As New JobActivity With {.Service = New Service With {.Description = "Fencing"}, .StartDate = #5/12/2026#, .NotApplicable = True}
         job.Activities.Add(framing)
         job.Activities.Add(roofing)
+        job.Activities.Add(fencing)
 
         Dim schedule As IMicrosoftProjectDataSource = New JobProjectDatasource(job)
         Assert.Equal("C-77", schedule.Name)
         Dim tasks = schedule.Tasks.ToList()
-        Assert.Equal({"Framing", "Roofing"}, tasks.Select(Function(t) t.Name))
-        Assert.Equal({100, 0}, tasks.Select(Function(t) t.PercentComplete))
-        Assert.Equal({True, False}, tasks.Select(Function(t) t.IsActive))
+        Assert.Equal({"Framing", "Roofing", "Fencing"}, tasks.Select(Function(t) t.Name))
+        Assert.Equal({100, 0, 100}, tasks.Select(Function(t) t.PercentComplete))
+        Assert.Equal({True, True, False}, tasks.Select(Function(t) t.IsActive))
         Assert.Equal(#5/4/2026#, tasks(0).Start)
         Assert.Equal(#5/8/2026#, tasks(0).Finish)
         ' Each task without a provider brings its own placeholder resource.
-        Assert.Equal(2, schedule.Resources.Count())
+        Assert.Equal(3, schedule.Resources.Count())
         Assert.Throws(Of NotImplementedException)(Sub() tasks(0).Sequence = 5)
     End Sub
 
@@ -107,7 +111,8 @@ Public Class FoundationRestTests
     Public Sub ClientsAreReadFromACsvFileByColumnName()
         Dim path = IO.Path.GetTempFileName()
         Try
-            File.WriteAllText(path, "ClientCode,Organisation Name,Ignored" & vbCrLf &
+            ' Columns are found by their friendly name ("Entity Name") or the one given ("ClientCode").
+            File.WriteAllText(path, "ClientCode,Entity Name,Ignored" & vbCrLf &
                                     "AC1,""Acme, Pty Ltd"",x" & vbCrLf &
                                     "BX2,,y" & vbCrLf)
             Dim errorText As String = Nothing
@@ -117,6 +122,40 @@ Public Class FoundationRestTests
             Assert.Equal({"AC1", "BX2"}, clients.Select(Function(c) c.EntityCode))
             Assert.Equal("Acme, Pty Ltd", clients(0).OrganisationName)
             Assert.Null(Client.GenerateClientsFromCsvFile(path & ".missing"))
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BrokenCsvGivesNoClientsAndSaysWhichLine()
+        Dim path = IO.Path.GetTempFileName()
+        Try
+            File.WriteAllText(path, "ClientCode,Entity Name" & vbCrLf & "AC1,Acme" & vbCrLf & "BX2,""Unclosed" & vbCrLf & "CX3,Other""x" & vbCrLf)
+            Dim errorText As String = Nothing
+            Assert.Null(Client.GenerateClientsFromCsvFile(path, errorText))
+            Assert.StartsWith("Line 3", errorText)
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PeopleAreWrittenToCsvWithAddressColumnsPerAddress()
+        Dim path = IO.Path.GetTempFileName()
+        Try
+            Dim jane As New Person With {.FirstName = "Jane", .LastName = "O'Neil, Jr", .WorkEmail = "jane@example.com"}
+            jane.WorkAddress.Suburb = "Carlton"
+            Person.ExportPeopleToCsvFile({jane}, path)
+
+            Dim lines = File.ReadAllLines(path)
+            Assert.Equal(2, lines.Length)
+            Dim headers = lines(0).Split(","c).ToList()
+            Dim values = New FileIO.TextFieldParser(New StringReader(lines(1))) With {.TextFieldType = FileIO.FieldType.Delimited, .Delimiters = {","}}.ReadFields()
+            Assert.Equal(headers.Count, values.Length)
+            Assert.Equal("O'Neil, Jr", values(headers.IndexOf("Last Name")))
+            Assert.Equal("Carlton", values(headers.IndexOf("Work" & Address.SuburbDescriptor.FriendlyName)))
+            Assert.Equal("", values(headers.IndexOf("Personal" & Address.SuburbDescriptor.FriendlyName)))
         Finally
             File.Delete(path)
         End Try

@@ -40,7 +40,7 @@ Public Class OwnTypesTests
         Assert.Matches("^IQDoc \(Downpipe\) \d{17}\.pdf$", IO.Path.GetFileName(documentPath))
     End Sub
 
-    ''' <summary>A report column whose value is the length of the template's name.</summary>
+    ''' <summary>A report column whose value is the length of the job's contract number.</summary>
     Private Class NameLengthColumn
         Inherits ExecutiveReportColumn
 
@@ -69,7 +69,7 @@ Public Class OwnTypesTests
         End Function
 
         Public Overrides Function GetValue(workflow As Workflow) As Object
-            Return CDec(DirectCast(workflow, WorkflowTemplate).Name.Length)
+            Return CDec(DirectCast(workflow, Job).ContractNo.Length)
         End Function
     End Class
 
@@ -77,9 +77,9 @@ Public Class OwnTypesTests
     Public Sub ExecutiveWorkflowReportRows_AddOneStatisticRowPerStatistic_AndCalculateThem()
         Dim column As New NameLengthColumn With {.ShowAverage = True, .ShowSubTotal = True}
         Dim wrapper As New ExecutiveReportColumnWrapper(column)
-        Dim workflows As Workflow() = {New WorkflowTemplate With {.Name = "ab"},
-                                       New WorkflowTemplate With {.Name = "abcd"},
-                                       New WorkflowTemplate With {.Name = "abcdef"}}
+        Dim workflows As Workflow() = {New Job With {.ContractNo = "J1"},
+                                       New Job With {.ContractNo = "J100"},
+                                       New Job With {.ContractNo = "J10000"}}
 
         Dim rows As New ExecutiveWorkflowReportRowsGrouping(workflows, Enumerable.Empty(Of WorkflowColumnFilter)(), {wrapper})
 
@@ -96,34 +96,60 @@ Public Class OwnTypesTests
     End Sub
 
     <Fact>
-    Public Sub Inspection_CreatedFromTemplate_AnswersEachLocation_AndIsCompleted()
-        Dim job As New Job()
-        Dim kitchen As New Location With {.Name = "Kitchen"}
-        Dim bathroom As New Location With {.Name = "Bathroom"}
-        job.Locations.Add(kitchen)
-        job.Locations.Add(bathroom)
+    Public Sub ExecutiveWorkflowReportRows_KeepOnlyTheWorkflowsMeetingTheActiveColumnFilters()
+        Dim column As New NameLengthColumn With {.ShowSubTotal = True}
+        Dim wrapper As New ExecutiveReportColumnWrapper(column)
+        Dim workflows As Workflow() = {New Job With {.ContractNo = "J1"},
+                                       New Job With {.ContractNo = "J100"},
+                                       New Job With {.ContractNo = "J10000"}}
+        ' A number column gets a number filter: contract numbers longer than 3.
+        Dim filter As New WorkflowColumnFilter With {.ExecutiveReportColumn = column}
+        Dim state = DirectCast(filter.ColumnFilterState, ExecutiveReportColumnNumberFilterState)
+        state.FilterOption = ExecutiveReportColumnNumberFilterState.NumberFilterOptionEnum.GreaterThan
+        state.PrimaryNumber = 3
 
-        Dim template As New Inspections.InspectionTemplate With {.Name = "Handover", .DefaultAnswerResponse = Inspections.InspectionQuestionResponseEnum.Unanswered}
-        Dim leaks As New Inspections.InspectionQuestion With {.Name = "Leaks", .CreatesDefect = True}
-        Dim paint As New Inspections.InspectionQuestion With {.Name = "Paint"}
-        template.InspectionTemplateQuestions.Add(New Inspections.InspectionTemplateQuestion With {.InspectionQuestion = paint, .Sequence = 2, .InspectionTemplate = template})
-        template.InspectionTemplateQuestions.Add(New Inspections.InspectionTemplateQuestion With {.InspectionQuestion = leaks, .Sequence = 1, .InspectionTemplate = template})
+        Dim filtered As New ExecutiveWorkflowReportRowsGrouping(workflows, {filter}, {wrapper})
+        Assert.Equal(2, filtered.InternalCount)
+        Assert.Equal(10D, filtered.CalculateStatisticForColumn(wrapper, WorkflowReportStatisticRow.StatisticType.SubTotal))
+
+        ' An inactive filter lets every workflow through.
+        filter.Active = False
+        Assert.Equal(3, New ExecutiveWorkflowReportRowsGrouping(workflows, {filter}, {wrapper}).InternalCount)
+    End Sub
+
+    <Fact>
+    Public Sub Inspection_CreatedFromTemplate_CountsItsAnswers_AndIsCompleted()
+        ' A job with no locations: the template's questions (read from the database) are not needed.
+        Dim job As New Job()
+        Dim template As New Inspections.InspectionTemplate With {.Name = "Handover"}
         Dim inspector As New User With {.FirstName = "Ivy", .LastName = "Inspector"}
 
         Dim inspection As New Inspections.Inspection(job, template, inspector, Nothing)
 
-        ' One location per job location, each with the template's questions in sequence order.
         Assert.Equal("Handover", inspection.Name)
-        Assert.Equal(2, inspection.InspectionLocations.Count)
-        Assert.Equal({"Leaks", "Paint"}, inspection.InspectionLocations.First().InspectionAnswers.Select(Function(a) a.InspectionQuestion.Name))
-        Assert.Equal(4, inspection.AnswerCountDenormalised)
-        Assert.Equal(0, inspection.RespondedAnswerCountDenormalised)
+        Assert.Same(inspector, inspection.User)
+        Assert.Empty(inspection.InspectionLocations)
 
-        Dim kitchenLeaks = inspection.GetInspectionAnswers(leaks, kitchen).Single()
-        kitchenLeaks.Response = Inspections.InspectionQuestionResponseEnum.No
-        inspection.GetInspectionAnswers(paint, kitchen).Single().Response = Inspections.InspectionQuestionResponseEnum.Yes
+        ' A location with answers, as the constructor builds one for each job location.
+        Dim kitchen As New Inspections.InspectionLocation(inspection, New Location With {.Name = "Kitchen"})
+        Dim leaks As New Inspections.InspectionAnswer With {
+            .InspectionQuestion = New Inspections.InspectionQuestion With {.Name = "Leaks", .CreatesDefect = True},
+            .InspectionLocation = kitchen, .Response = Inspections.InspectionQuestionResponseEnum.Unanswered}
+        Dim paint As New Inspections.InspectionAnswer With {
+            .InspectionQuestion = New Inspections.InspectionQuestion With {.Name = "Paint"},
+            .InspectionLocation = kitchen, .Response = Inspections.InspectionQuestionResponseEnum.Yes, .Sequence = 1}
+        kitchen.InspectionAnswers.Add(leaks)
+        kitchen.InspectionAnswers.Add(paint)
+        inspection.InspectionLocations.Add(kitchen)
+
+        ' Unanswered answers are not counted as responded.
+        Assert.Equal(2, inspection.AnswerCountDenormalised)
+        Assert.Equal(1, inspection.RespondedAnswerCountDenormalised)
+        Assert.Empty(inspection.GetAnswersThatWillCreateDefects())
+
+        leaks.Response = Inspections.InspectionQuestionResponseEnum.No
         Assert.Equal(2, inspection.RespondedAnswerCountDenormalised)
-        Assert.Equal({kitchenLeaks}, inspection.GetAnswersThatWillCreateDefects())
+        Assert.Equal({leaks}, inspection.GetAnswersThatWillCreateDefects())
 
         inspection.CompleteInspection(inspector, "<svg/>", "Ivy Inspector")
 

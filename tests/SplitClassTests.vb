@@ -23,6 +23,22 @@ Public Class SplitClassTests
     End Sub
 
     <Fact>
+    Public Sub MoveSubJobDown_SwapsTheSequenceWithTheNextSubJob()
+        Dim master As New Job With {.ContractNo = "M1"}
+        Dim first As New Job With {.ContractNo = "S1"}
+        Dim second As New Job With {.ContractNo = "S2"}
+        master.AddExistingJobAsSubJob(first)
+        master.AddExistingJobAsSubJob(second)
+        Assert.Equal({first, second}, master.SubJobs)
+
+        master.MoveSubJobDown({first})
+
+        Assert.Equal({second, first}, master.SubJobs)
+        Assert.Equal(0, second.SubJobSequence)
+        Assert.Equal(1, first.SubJobSequence)
+    End Sub
+
+    <Fact>
     Public Sub AddExistingJobAsSubJob_RefusesAJobThatIsAlreadyASubJob()
         Dim master As New Job With {.ContractNo = "M1"}
         Dim other As New Job With {.ContractNo = "M2"}
@@ -47,6 +63,27 @@ Public Class SplitClassTests
     End Sub
 
     <Fact>
+    Public Sub ReferenceLoad_LinksTheWorkChainOfLoadedActivitiesBothWays()
+        Dim service As New Service
+        Dim first As New JobActivity With {.Service = service}
+        Dim second As New JobActivity With {.Service = service}
+        Dim workChain As New DataTable()
+        workChain.Columns.Add("ActivityID", GetType(Guid))
+        workChain.Columns.Add("WorkChainPreviousActivityID", GetType(Guid))
+        workChain.Rows.Add(second.PrimaryKey, first.PrimaryKey)
+        ' The predecessor links and question answers follow as empty result sets.
+        Dim batch As New DataSet()
+        batch.Tables.AddRange({workChain, New DataTable(), New DataTable()})
+
+        Activity.GetReferenceLoadBuilder({first, second}, "JobFilter", "JobID", "JobActivity", "ActivityID", "JobID", "JobActivityQuestionAnswer", "ActivityID",
+                                         "JobActivityPredecessor", JobActivity.Predecessor_WorkflowIDDescriptor, "JobID", "JobActivityMessage",
+                                         New Concurrent.ConcurrentBag(Of ActivityStartLink)).Load(batch.CreateDataReader())
+
+        Assert.Same(first, second.WorkChainPreviousActivity)
+        Assert.Same(second, first.WorkChainNextActivity)
+    End Sub
+
+    <Fact>
     Public Sub Person_IsBuiltFromTrimmedNameParts_AndValidatesItsPersonalEmail()
         Dim person As New Person With {.Honorific = "Dr", .FirstName = " Jane ", .LastName = "Smith"}
 
@@ -63,14 +100,25 @@ Public Class SplitClassTests
     End Sub
 
     <Fact>
-    Public Sub Person_PrimaryCommunicationValue_FollowsTheChosenMethod()
-        Dim person As New Person With {.PersonalMobile = "0400 000 000", .PersonalEmail = "jane@example.com"}
+    Public Sub Person_LoadBuilder_KeepsTheDirectoryNumber_AndReadsANullLogonScreenAsNoScreen()
+        Dim table As New DataTable()
+        table.Columns.Add("PersonID", GetType(Guid))
+        table.Columns.Add("FirstName", GetType(String))
+        table.Columns.Add("LastName", GetType(String))
+        table.Columns.Add("PersonalAddressID", GetType(Guid))
+        table.Columns.Add("DocumentDirectoryNumber", GetType(Integer))
+        table.Columns.Add("ZoomPercentage", GetType(Integer))
+        table.Columns.Add("AutoScreenOpenOnLogon", GetType(Integer))
+        table.Rows.Add(Guid.NewGuid(), "Jane", "Smith", Guid.NewGuid(), 42, 100, DBNull.Value)
+        ' The framework binds the shared descriptors when the first entity is made.
+        Dim firstPerson As New Person
 
-        person.PersonalPrimaryCommunicationMethod = Contact.PrimaryCommunicationMethodEnum.Mobile
-        Assert.Equal("0400 000 000", person.PersonalPrimaryCommunicationValue)
+        Dim loaded = Person.GetLoadBuilder(Of Person)(Nothing).Load(table.CreateDataReader()).Single()
 
-        person.PersonalPrimaryCommunicationMethod = Contact.PrimaryCommunicationMethodEnum.Email
-        Assert.Equal("jane@example.com", person.PersonalPrimaryCommunicationValue)
+        Assert.Equal("Jane Smith", loaded.FullName)
+        Assert.Equal(42, loaded.DocumentDirectoryNumber)
+        ' A NULL logon screen reads as NoScreen.
+        Assert.Equal(AutoScreenEnum.NoScreen, loaded.AutoScreenOpenOnLogon)
     End Sub
 
 End Class

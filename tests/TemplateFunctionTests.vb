@@ -37,11 +37,14 @@ Public Class TemplateFunctionTests
 
     <Fact>
     Public Sub SystemFunction_PropertyPathCode_ReadsThePropertyAndIsNullable()
-        ' Job Variation codes have no FunctionCache method; they are read as property paths.
-        Dim reference As New SystemFunction("Job Variation's Reference", "", "JobVariation_Reference", Nothing)
+        ' Client and Job Variation codes have no FunctionCache method; they are read as property paths.
+        Dim databuildCode As New SystemFunction("Client's Databuild Code", "", "Client_DatabuildCode", Nothing)
+        Dim primaryContactName As New SystemFunction("Client's Primary Contact First Name", "", "Client_PrimaryContact_FirstName", Nothing)
         Dim variationNumber As New SystemFunction("Job Variation's Variation Number", "", "JobVariation_VariationNumber", Nothing)
+        Dim client As New Client With {.DatabuildCode = "DB-7"}
 
-        Assert.Equal("V-3", reference.CalculateInvoke(New JobVariation With {.Reference = "V-3"}))
+        Assert.Equal("DB-7", databuildCode.CalculateInvoke(client))
+        Assert.Null(primaryContactName.CalculateInvoke(client))
         Assert.Equal({GetType(JobVariation)}, variationNumber.ParameterTypes.ToArray())
         Assert.Equal(GetType(Integer?), variationNumber.ReturnType)
     End Sub

@@ -388,10 +388,10 @@ Namespace FenvoRix.Foundation
             MyBase.New(items)
         End Sub
 
-        ''' <summary>The removed entities waiting for their deletion to be saved (a copy).</summary>
-        Public ReadOnly Property DeleteBucket As IEnumerable(Of T)
+        ''' <summary>The removed entities waiting for their deletion to be saved (the live list).</summary>
+        Public ReadOnly Property DeleteBucket As List(Of T)
             Get
-                Return m_DeleteBucket.ToList()
+                Return m_DeleteBucket
             End Get
         End Property
 
@@ -402,10 +402,10 @@ Namespace FenvoRix.Foundation
             End Get
         End Property
 
-        ''' <summary>The entities added since loading or the last save (a copy).</summary>
-        Public ReadOnly Property InsertBucket As IEnumerable(Of T)
+        ''' <summary>The entities added since loading or the last save (the live list).</summary>
+        Public ReadOnly Property InsertBucket As List(Of T)
             Get
-                Return m_InsertBucket.ToList()
+                Return m_InsertBucket
             End Get
         End Property
 
@@ -454,7 +454,7 @@ Namespace FenvoRix.Foundation
         ''' <summary>The deletions were saved: the bucket is emptied. Returns Me.</summary>
         Public Overridable Function EndSaveDeletedEntities() As BusinessEntityCollection(Of T)
             If Not IsReferenceCollection Then
-                For Each entry In m_DeleteBucket
+                For Each entry In m_DeleteBucket.ToList()
                     TryCast(entry, BusinessEntityBase)?.EndSaveEntity()
                 Next
             End If
@@ -464,7 +464,7 @@ Namespace FenvoRix.Foundation
 
         Public Overridable Function CancelSaveDeletedEntities() As BusinessEntityCollection(Of T)
             If IsReferenceCollection Then Return Me
-            For Each entry In m_DeleteBucket
+            For Each entry In m_DeleteBucket.ToList()
                 TryCast(entry, BusinessEntityBase)?.CancelSaveEntity()
             Next
             Return Me
@@ -582,9 +582,9 @@ Namespace FenvoRix.Foundation
             End Get
         End Property
 
-        Public ReadOnly Property DeleteBucket As IEnumerable(Of T)
+        Public ReadOnly Property DeleteBucket As List(Of T)
             Get
-                Return m_DeleteBucket.ToList()
+                Return m_DeleteBucket
             End Get
         End Property
 
@@ -595,14 +595,14 @@ Namespace FenvoRix.Foundation
         End Property
 
         Public Sub EndSaveDeletedEntities()
-            For Each entry In m_DeleteBucket
+            For Each entry In m_DeleteBucket.ToList()
                 TryCast(entry, BusinessEntityBase)?.EndSaveEntity()
             Next
             m_DeleteBucket.Clear()
         End Sub
 
         Public Sub CancelSaveDeletedEntities()
-            For Each entry In m_DeleteBucket
+            For Each entry In m_DeleteBucket.ToList()
                 TryCast(entry, BusinessEntityBase)?.CancelSaveEntity()
             Next
         End Sub

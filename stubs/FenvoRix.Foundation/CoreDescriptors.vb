@@ -117,6 +117,12 @@ Namespace FenvoRix.Foundation
             Me.DescribedPropertyType = propertyType
         End Sub
 
+        ''' <summary>As New(ownerType, propertyName), with the value type given.</summary>
+        Public Sub New(ownerType As Type, propertyName As String, dataType As Type)
+            Me.New(ownerType, propertyName)
+            Me.DataType = dataType
+        End Sub
+
         Public Sub New(info As PropertyInfo)
             Me.New()
             OwnerType = info.DeclaringType

@@ -133,8 +133,15 @@ Namespace FenvoRix.Foundation
             End If
         End Sub
 
+        ''' <summary>As OnPropertyChanged(descriptor) for the named property; a name without descriptor is still marked and raised.</summary>
         Protected Sub OnPropertyChanged(propertyName As String)
-            OnPropertyChanged(BusinessEntityPropertyDescriptor.GetPropertyDescriptorFromTypeAndPropertyName(Me.GetType(), propertyName))
+            Dim descriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptorFromTypeAndPropertyName(Me.GetType(), propertyName)
+            If descriptor IsNot Nothing Then
+                OnPropertyChanged(descriptor)
+            ElseIf Not IsLoading Then
+                MarkModified()
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
+            End If
         End Sub
 
         Protected Overridable Sub OnPropertyChanging(Optional propertyDescriptor As BusinessEntityPropertyDescriptor = Nothing)
@@ -218,10 +225,22 @@ Namespace FenvoRix.Foundation
             End Get
         End Property
 
-        Public ReadOnly Property IsDirty As Boolean
+        ''' <summary>
+        ''' True unless clean. Setting False accepts the changes (a loaded or saved entity becomes
+        ''' clean); setting True marks a clean entity modified.
+        ''' </summary>
+        Public Property IsDirty As Boolean
             Get
                 Return m_PersistenceState <> IPersistenceState.PersistenceStateEnum.Clean
             End Get
+            Set(value As Boolean)
+                If value Then
+                    MarkModified()
+                ElseIf m_PersistenceState = IPersistenceState.PersistenceStateEnum.Modified Then
+                    m_PersistenceState = IPersistenceState.PersistenceStateEnum.Clean
+                    m_ChangedProperties.Clear()
+                End If
+            End Set
         End Property
 
         Public ReadOnly Property IsModified As Boolean

@@ -86,7 +86,7 @@ Namespace FenvoRix.Foundation
         Public Shared Function SaveDeletedEntities(Of TEntity As BusinessEntityBaseWithSavePattern)(entities As BusinessEntityCollection(Of TEntity), sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As Integer
             If entities Is Nothing Then Throw New ArgumentNullException(NameOf(entities))
             Dim count = 0
-            For Each entity In entities.DeleteBucket
+            For Each entity In entities.DeleteBucket.ToList()
                 count += entity.SaveEntity(sqlConn, sqlTrans)
             Next
             Return count

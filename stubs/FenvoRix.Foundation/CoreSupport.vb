@@ -32,7 +32,7 @@ Namespace FenvoRix.Foundation
         Private ReadOnly m_OnRelease As Action
         Private m_Count As Integer
 
-        Public Sub New(onSuppress As Action, onRelease As Action)
+        Public Sub New(Optional onSuppress As Action = Nothing, Optional onRelease As Action = Nothing)
             m_OnSuppress = onSuppress
             m_OnRelease = onRelease
         End Sub

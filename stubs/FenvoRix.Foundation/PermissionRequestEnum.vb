@@ -73,6 +73,7 @@ Namespace FenvoRix.Foundation
         [ManagedPropertySet] = [Write]
         [ManagedSingleObjectSet] = [Write]
         [MayEdit] = [Write]
+        [MayExport] = [InvokeMethod]
         [MethodCall] = [InvokeMethod]
         [MethodExecute] = [InvokeMethod]
         [Modify] = [Write]
@@ -92,6 +93,7 @@ Namespace FenvoRix.Foundation
         [SaveChanges] = [Save]
         [Set] = [Write]
         [SetData] = [Write]
+        [Suspend] = [Write]
         [SetValue] = [Write]
         [ShortList] = [Read]
         [Show] = [Read]
@@ -143,7 +145,6 @@ Namespace FenvoRix.Foundation
         [Maintenance] = &H1000000000L
         [ManageDataInstances] = &H2000000000L
         [MasterSubBulkChange] = &H4000000000L
-        [MayExport] = &H8000000000L
         [Merge] = &H10000000000L
         [ModifyBusinessRule] = &H20000000000L
         [ModifyChild] = &H40000000000L
@@ -154,7 +155,6 @@ Namespace FenvoRix.Foundation
         [RecoverEntity] = &H800000000000L
         [SaveWasAttempted] = &H1000000000000L
         [SkipActivitySaveRules] = &H2000000000000L
-        [Suspend] = &H4000000000000L
         [Undelete] = &H8000000000000L
         [UndoDelete] = &H10000000000000L
         [UniqueDescriptionCheck] = &H20000000000000L

@@ -432,15 +432,17 @@ Namespace FenvoRix.Foundation
         End Function
 
         ''' <summary>Each row's entity comes from the function given the row's key column value (Nothing skips the row).</summary>
-        Public Sub SetBusinessEntityConstructorFunction(propertyDescriptor As BusinessEntityPropertyDescriptor, constructorFunction As Func(Of Guid, T))
-            SetBusinessEntityConstructorFunction(Of Guid)(propertyDescriptor, constructorFunction)
-        End Sub
+        Public Function SetBusinessEntityConstructorFunction(propertyDescriptor As BusinessEntityPropertyDescriptor, constructorFunction As Func(Of Guid, T)) As SqlLoadBuilderColumn
+            Return SetBusinessEntityConstructorFunction(Of Guid)(propertyDescriptor, constructorFunction)
+        End Function
 
-        Public Sub SetBusinessEntityConstructorFunction(Of K)(propertyDescriptor As BusinessEntityPropertyDescriptor, constructorFunction As Func(Of K, T))
+        ''' <summary>Returns the key column (e.g. to read it from a joined table's alias).</summary>
+        Public Function SetBusinessEntityConstructorFunction(Of K)(propertyDescriptor As BusinessEntityPropertyDescriptor, constructorFunction As Func(Of K, T)) As SqlLoadBuilderColumn
             m_KeyColumn = AddLoadColumn(propertyDescriptor, propertyDescriptor.DatabaseColumnName, Sub(e, v)
                                                                                                        End Sub)
             m_KeyFunction = Function(value) constructorFunction(DataHelperModule.FromDatabaseValue(Of K)(value))
-        End Sub
+            Return m_KeyColumn
+        End Function
 
         ''' <summary>A new entity for a row; overridden to choose the type from the row.</summary>
         Protected Overridable Function GetNewBusinessEntity(loadedData As IDataRecord) As T
@@ -475,7 +477,7 @@ Namespace FenvoRix.Foundation
                 Return entity
             End If
             If m_KeyFunction IsNot Nothing Then
-                Return m_KeyFunction(record(record.GetOrdinal(m_KeyColumn.ColumnName)))
+                Return m_KeyFunction(record(record.GetOrdinal(m_KeyColumn.ResultName)))
             End If
             If BusinessEntityLookupDictionary IsNot Nothing AndAlso BusinessEntityPrimaryKeyColumn IsNot Nothing Then
                 Dim keyValue = DataHelperModule.FromDatabaseValue(Of Guid)(record(record.GetOrdinal(BusinessEntityPrimaryKeyColumn.ColumnName)))
@@ -513,7 +515,9 @@ Namespace FenvoRix.Foundation
                 End If
                 For Each column In m_Columns
                     If column.OnlyLoadOnce AndAlso Not m_MadeHere.Contains(entity) Then Continue For
-                    Dim value = If(ordinals.ContainsKey(column.ResultName), reader.GetValue(ordinals(column.ResultName)), Nothing)
+                    ' A column the reader lacks is left alone (its setter is not called).
+                    If Not ordinals.ContainsKey(column.ResultName) Then Continue For
+                    Dim value = reader.GetValue(ordinals(column.ResultName))
                     If (value Is Nothing OrElse TypeOf value Is DBNull) AndAlso column.DefaultValue IsNot Nothing Then value = column.DefaultValue
                     column.Setter.Invoke(entity, value)
                 Next

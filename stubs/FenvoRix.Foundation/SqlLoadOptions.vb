@@ -240,7 +240,7 @@ Namespace FenvoRix.Foundation
                 sb.Append("SELECT DISTINCT ").Append(String.Join(", ", PrimaryKeyColumns.Select(Function(c) ColumnOf(c))))
                 If includeMeetsFilterCriteria Then sb.Append(", 1")
                 sb.AppendLine()
-                sb.Append("FROM <Schema>.[").Append(PrimaryTable.TableName).Append("] <PrimaryTableAlias>")
+                sb.Append("FROM <Schema>.[").Append(PrimaryTable.TableName.Trim("["c, "]"c)).Append("] <PrimaryTableAlias>")
                 If withNoLock Then sb.Append(" WITH (NOLOCK)")
                 sb.AppendLine()
                 For Each joinTable In JoinTables
