@@ -5,8 +5,6 @@ Module Program
         Dim xmlPath = If(args.Length > 0, args(0), IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "connection.xml"))
         With OnSiteBusinessEntityBase.Connectivity
             .InitialiseFromXml(xmlPath)
-            Console.WriteLine("Online server:        " & .OnlineConnection.Server)
-            Console.WriteLine("Database server name: " & .OnlineDatabaseServerName)
             Console.WriteLine("Files directory:      " & .GetFilesWorkingDirectory())
             Console.WriteLine("Files server name:    " & .OnlineFilesWorkingServerName)
             Console.WriteLine("Query timeout:        " & .QueryTimeout)
@@ -14,6 +12,14 @@ Module Program
             Console.WriteLine("Background image:     " & .DisplayBackgroundImage)
             If .DoErrorsExist() Then Console.Write("Errors:" & vbCrLf & .GetErrors())
         End With
+
+        ' One in-memory job: a master job takes two sub-jobs, then the second moves up.
+        Dim master As New Job With {.ContractNo = "A100"}
+        Dim first As New Job, second As New Job
+        master.AddExistingJobAsSubJob(first)
+        master.AddExistingJobAsSubJob(second)
+        master.MoveSubJobUp({second})
+        Console.WriteLine("Sub-jobs of " & master.ContractNo & ": " & String.Join(", ", master.SubJobs.Select(Function(j) j.ContractNo)))
         Return 0
     End Function
 

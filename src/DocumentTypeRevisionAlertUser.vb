@@ -1,5 +1,3 @@
-Imports FenvoRix.Foundation
-
 Public Class DocumentTypeRevisionAlertUser
   Inherits DocumentTypeRevisionAlert
 
@@ -75,7 +73,7 @@ Public Class DocumentTypeRevisionAlertUser
     Dim lb As FenvoRix.Foundation.SqlLoadBuilderWithContext(Of DocumentTypeRevisionAlertUser) = GetLoadBuilder3G(Of DocumentTypeRevisionAlertUser)()
     lb.DatabaseTable = DocumentTypeRevisionAlertUser.DOCUMENTTYPE_REVISIONALERT_USER_TABLE
 
-    If Not documentTypeDictionary.IsNullOrEmpty Then
+    If Not Foundation.IEnumerableExtensions.IsNullOrEmpty(documentTypeDictionary) Then
       lb.WhereBuilder.Where(lb.DatabaseTableAlias & "." & FenvoRix.OnSiteBusinessEntities.DocumentTypeRevisionAlertUser.DocumentTypeIDDescriptor.DatabaseColumnName & " IN ('" & String.Join("','", documentTypeDictionary.Keys) & "')")
     End If
 
@@ -83,7 +81,7 @@ Public Class DocumentTypeRevisionAlertUser
       .AddDataKeyElement(Of System.Guid)(FenvoRix.OnSiteBusinessEntities.DocumentTypeRevisionAlertUser.UserIDDescriptor, Sub(dataKey, valueFromDatabase) dataKey.Element1 = valueFromDatabase)
       .AddDataKeyElement(Of System.Guid)(FenvoRix.OnSiteBusinessEntities.DocumentTypeRevisionAlertUser.DocumentTypeIDDescriptor, Sub(dataKey, valueFromDatabase) dataKey.Element2 = valueFromDatabase)
     End With
-    lb.AddColumn(Of System.Guid, DocumentTypeRevisionAlertUser)(FenvoRix.OnSiteBusinessEntities.DocumentTypeRevisionAlertUser.UserIDDescriptor, Sub(sgu, valueFromDatabase) sgu.User = userDictionary.GetValue(valueFromDatabase))
+    lb.AddColumn(Of System.Guid, DocumentTypeRevisionAlertUser)(FenvoRix.OnSiteBusinessEntities.DocumentTypeRevisionAlertUser.UserIDDescriptor, Sub(sgu, valueFromDatabase) sgu.User = Foundation.DictionaryExtensions.GetValue(userDictionary, valueFromDatabase))
     lb.AddColumn(Of System.Guid, DocumentTypeRevisionAlertUser)(FenvoRix.OnSiteBusinessEntities.DocumentTypeRevisionAlertUser.DocumentTypeIDDescriptor, Sub(sgu, valueFromDatabase) documentTypeDictionary.TryGetValue(valueFromDatabase, sgu.DocumentType))
 
     Return lb.Load(sqlConn, sqlTrans)

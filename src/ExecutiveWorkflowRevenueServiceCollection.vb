@@ -1,5 +1,3 @@
-Imports FenvoRix.Foundation
-
 Public Class ExecutiveWorkflowRevenueServiceCollection
     Inherits Foundation.BusinessEntityCollection(Of ExecutiveWorkflowRevenueService)
 
@@ -126,7 +124,7 @@ Public Class ExecutiveWorkflowRevenueServiceCollection
         ' This changes only the Sequence values, not the list positions. Gaps and ties are
         ' closed up: sequences 5, 2, 9 become 2, 1, 3.
         Dim sequencedServices = Me.OrderBy(ExecutiveWorkflowRevenueService.GetSequenceSortingSupporter).ToList()
-        sequencedServices.ForEachWithIndex(Sub(s, i) s.Sequence = i + 1)
+        Foundation.IEnumerableExtensions.ForEachWithIndex(sequencedServices, Sub(s, i) s.Sequence = i + 1)
 
     End Sub
     Private m_ResequenceNeeded As Boolean

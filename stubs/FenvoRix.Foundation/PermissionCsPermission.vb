@@ -130,10 +130,6 @@ Namespace FenvoRix.Foundation
             Return False
         End Function
 
-        Public Overrides Function ToString() As String
-            Return PermissionId
-        End Function
-
 #Region "Registry"
 
         Private Shared Function GetRoots() As List(Of CsPermission)

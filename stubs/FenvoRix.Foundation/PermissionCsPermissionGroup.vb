@@ -90,10 +90,6 @@ Namespace FenvoRix.Foundation
             End Get
         End Property
 
-        Public Overrides Function ToString() As String
-            Return Name
-        End Function
-
         ''' <summary>Saves each entity in the list (not those taken out of it); returns the rows affected.</summary>
         Protected Shared Function SaveEntities(Of T As BusinessEntityBaseWithSavePattern)(entities As IEnumerable(Of T), sqlConn As SqlClient.SqlConnection, Optional sqlTrans As SqlClient.SqlTransaction = Nothing) As Integer
             Return entities.ToList.Sum(Function(e) e.SaveEntity(sqlConn, sqlTrans))

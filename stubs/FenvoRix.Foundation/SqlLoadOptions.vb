@@ -212,19 +212,19 @@ Namespace FenvoRix.Foundation
             End Sub
 
             ''' <summary>The date (the first non-NULL of the columns) within the state's range; no filter for an inactive state.</summary>
-            Public Sub AddDateRangeFilter(descriptors As IEnumerable(Of BusinessEntityPropertyDescriptor), dateRangeState As Object)
-                If dateRangeState Is Nothing OrElse Not CBool(dateRangeState.Active) Then Return
+            Public Sub AddDateRangeFilter(descriptors As IEnumerable(Of BusinessEntityPropertyDescriptor), dateRangeState As DateRangePickerState)
+                If dateRangeState Is Nothing OrElse Not dateRangeState.Active Then Return
                 Dim columns = descriptors.Select(Function(d) ColumnOf(d)).ToList()
                 AddStateFilter(dateRangeState.GetSqlDateQuery(If(columns.Count = 1, columns(0), "COALESCE(" & String.Join(", ", columns) & ")")))
             End Sub
 
-            Public Sub AddDateRangeFilter(descriptor As BusinessEntityPropertyDescriptor, dateRangeState As Object)
+            Public Sub AddDateRangeFilter(descriptor As BusinessEntityPropertyDescriptor, dateRangeState As DateRangePickerState)
                 AddDateRangeFilter({descriptor}, dateRangeState)
             End Sub
 
             ''' <summary>The number within the state's range; no filter for an inactive state.</summary>
-            Public Sub AddNumberRangeFilter(descriptor As BusinessEntityPropertyDescriptor, numberRangeState As Object)
-                If numberRangeState Is Nothing OrElse Not CBool(numberRangeState.Active) Then Return
+            Public Sub AddNumberRangeFilter(descriptor As BusinessEntityPropertyDescriptor, numberRangeState As NumberRangePickerState)
+                If numberRangeState Is Nothing OrElse Not numberRangeState.Active Then Return
                 AddStateFilter(numberRangeState.GetSqlNumberQuery(ColumnOf(descriptor)))
             End Sub
 

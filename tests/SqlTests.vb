@@ -1,0 +1,178 @@
+Imports System.Data.SqlClient
+
+''' <summary>
+''' The SQL that src's entities, load options, upgrade scripts and message filter make, read
+''' without a server, and rows mapped into src's entities from DataTable readers.
+''' </summary>
+Public Class SqlTests
+
+    ''' <summary>Address with its save builder reachable (GetSaveBuilder is protected).</summary>
+    Private Class TestAddress
+        Inherits Address
+        Public Sub New()
+            MyBase.New(True)
+        End Sub
+        Public Function SaveBuilder() As SqlBuilder
+            Return GetSaveBuilder()
+        End Function
+    End Class
+
+    Private Shared Function ParameterValue(command As SqlCommand, descriptor As BusinessEntityPropertyDescriptor) As Object
+        Return command.Parameters("@" & descriptor.DatabaseColumnName).Value
+    End Function
+
+    <Fact>
+    Public Sub NewAddressSavesWithInsertOfItsColumns()
+        Dim address As New TestAddress With {.Address1 = "1 Main St", .Suburb = "Carlton"}
+        Using command = address.SaveBuilder().GetCommand(Address.ADDRESS_DATABASE_TABLE)
+            Assert.StartsWith("INSERT INTO [Address] (", command.CommandText)
+            Assert.Contains("[" & Address.Address1Descriptor.DatabaseColumnName & "]", command.CommandText)
+            Assert.Equal("1 Main St", ParameterValue(command, Address.Address1Descriptor))
+            Assert.Equal(address.PrimaryKey, ParameterValue(command, Address.AddressIDDescriptor))
+            ' An unset column goes as NULL, not as an empty string.
+            Assert.Equal(DBNull.Value, ParameterValue(command, Address.PostCodeDescriptor))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangedAddressSavesWithUpdateByItsKey()
+        Dim address As New TestAddress
+        address.BeginLoadEntity()
+        address.Address1 = "1 Main St"
+        address.EndLoadEntity()
+        address.Address1 = "2 High St"
+        Using command = address.SaveBuilder().GetCommand(Address.ADDRESS_DATABASE_TABLE)
+            Dim keyColumn = Address.AddressIDDescriptor.DatabaseColumnName
+            Assert.StartsWith("UPDATE [Address]", command.CommandText)
+            Assert.EndsWith("WHERE [" & keyColumn & "] = @" & keyColumn, command.CommandText.TrimEnd())
+            Assert.DoesNotContain("SET [" & keyColumn & "]", command.CommandText)
+            Assert.Equal("2 High St", ParameterValue(command, Address.Address1Descriptor))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddressLoadSelectsItsTableWithTheWhereAsParameter()
+        Dim id = Guid.NewGuid()
+        Dim builder = Address.GetLoadBuilder()
+        builder.WhereBuilder.Where(Address.AddressIDDescriptor, Op.Equals, id)
+        Using command = builder.CreateCommand()
+            Assert.Contains("FROM [Address] t0", command.CommandText)
+            Assert.Contains("t0.[" & Address.Address1Descriptor.DatabaseColumnName & "]", command.CommandText)
+            Dim parameter = command.Parameters.Cast(Of SqlParameter).Single()
+            Assert.Contains("WHERE (t0.[" & Address.AddressIDDescriptor.DatabaseColumnName & "] = " & parameter.ParameterName & ")", command.CommandText)
+            Assert.Equal(id, parameter.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddressRowsAreMappedIntoAddresses()
+        Dim id = Guid.NewGuid()
+        Dim table As New DataTable
+        table.Columns.Add(Address.AddressIDDescriptor.DatabaseColumnName, GetType(Guid))
+        table.Columns.Add(Address.Address1Descriptor.DatabaseColumnName, GetType(String))
+        table.Columns.Add(Address.SuburbDescriptor.DatabaseColumnName, GetType(String))
+        table.Rows.Add(id, "1 Main St", DBNull.Value)
+        Dim builder = Address.GetLoadBuilder()
+        builder.BusinessEntityConstructorFunction = Function() New Address(False)
+        Dim loaded = builder.Load(table.CreateDataReader()).Single()
+        Assert.Equal(id, loaded.PrimaryKey)
+        Assert.Equal("1 Main St", loaded.Address1)
+        Assert.True(String.IsNullOrEmpty(loaded.Suburb))
+        Assert.False(loaded.IsLoading)
+    End Sub
+
+    <Fact>
+    Public Sub RowsWithTheSameKeyMapIntoOneEntity()
+        Dim id = Guid.NewGuid()
+        Dim table As New DataTable
+        table.Columns.Add(AppointmentItemReference.AppointmentItemReferenceIDDescriptor.DatabaseColumnName, GetType(Guid))
+        table.Columns.Add(AppointmentItemReference.SubjectDescriptor.DatabaseColumnName, GetType(String))
+        table.Rows.Add(id, "Site visit")
+        table.Rows.Add(id, "Site visit")
+        table.Rows.Add(Guid.NewGuid(), "Handover")
+        Dim loaded = AppointmentItemReference.GetLoadBuilder().Load(table.CreateDataReader())
+        Assert.Equal(2, loaded.Count)
+        Assert.Equal(id, loaded(0).PrimaryKey)
+        Assert.Equal("Site visit", loaded(0).Subject)
+    End Sub
+
+    <Fact>
+    Public Sub ClientRowsMapIntoClientsKeyedByTheirID()
+        Dim builder = Client.GetLoadBuilder(Nothing)
+        Using command = builder.CreateCommand()
+            Assert.Contains("FROM " & Client.CLIENT_DATABASE_TABLE & " t0", command.CommandText)
+            Assert.Contains("t0.[" & Client.ClientIDDescriptor.DatabaseColumnName & "]", command.CommandText)
+        End Using
+        Dim id = Guid.NewGuid()
+        Dim table As New DataTable
+        table.Columns.Add(Client.ClientIDDescriptor.DatabaseColumnName, GetType(Guid))
+        table.Columns.Add(Client.EntityCodeDescriptor.DatabaseColumnName, GetType(String))
+        table.Rows.Add(id, "E42")
+        Dim loaded = builder.Load(table.CreateDataReader()).Single()
+        Assert.Equal(id, loaded.ClientID)
+        Assert.Equal("E42", loaded.EntityCode)
+    End Sub
+
+    <Fact>
+    Public Sub ClientFilterTableSqlTakesTheNameAsParameter()
+        Dim options As New ClientLoadOptions With {.EitherName = "O'Brien"}
+        Dim filterSql = options.GetFilterTableSql()
+        Assert.StartsWith("CREATE TABLE " & options.FilterTableName & " ([" & Client.ClientIDDescriptor.DatabaseColumnName & "] uniqueidentifier NOT NULL", filterSql.SqlString)
+        Assert.Contains("FROM dbo.[Client] c", filterSql.SqlString)
+        Assert.DoesNotContain("O'Brien", filterSql.SqlString)
+        Assert.DoesNotContain("<", filterSql.SqlString)
+        Assert.Equal("O'Brien", filterSql.SqlParameters.Single().Value)
+    End Sub
+
+    <Fact>
+    Public Sub CustomFieldFiltersBecomeExistsAndNotExistsOnTheValueTable()
+        Dim textField As New CustomControl(CustomControl.CustomControlTypeEnum.Field)
+        Dim emptyField As New CustomControl(CustomControl.CustomControlTypeEnum.Field)
+        Dim options As New ClientLoadOptions
+        options.CustomFieldValues.Add(New CustomControlValueDatabaseFilter(textField) With {.Value = "pump"})
+        options.CustomFieldValues.Add(New CustomControlValueDatabaseFilter(emptyField) With {.Value = Nothing})
+        Dim filterSql = options.GetFilterTableSql()
+        Dim clientID = Client.ClientIDDescriptor.DatabaseColumnName
+        Assert.Contains("EXISTS (SELECT NULL FROM ClientCustomControlValue ccv", filterSql.SqlString)
+        Assert.Contains("WHERE ccv." & clientID & " = c." & clientID & " AND (", filterSql.SqlString)
+        ' The empty filter matches a NULL value, or no value row at all.
+        Assert.Contains("NOT EXISTS (SELECT NULL FROM ClientCustomControlValue ccv", filterSql.SqlString)
+        Assert.DoesNotContain("<", filterSql.SqlString)
+        Dim values = filterSql.SqlParameters.Select(Function(p) p.Value).ToList()
+        Assert.Equal(3, values.Count)
+        Assert.Contains(textField.CustomControlID, values)
+        Assert.Contains(emptyField.CustomControlID, values)
+        Assert.Contains("pump", values)
+    End Sub
+
+    <Fact>
+    Public Sub SchemaUpgradeRunsOnlyTheScriptsAboveTheDatabaseVersionInOrder()
+        Dim management = OscDatabaseSchemaManagement.Instance()
+        Assert.Equal({76, 77}, management.GetScriptsToRun(75).Select(Function(s) s.SqlScriptVersion))
+        Assert.Empty(management.GetScriptsToRun(management.LatestSchemaVersion))
+        Assert.Equal(Enumerable.Range(60, 18), management.GetScriptsToRun(0).Select(Function(s) s.SqlScriptVersion))
+    End Sub
+
+    <Fact>
+    Public Sub MessageFilterForAlertRepliesNamesItsColumns()
+        Dim generator As New MessageSqlFilterGenerator With {.HasAnAlertReply = True, .Subject = "pump"}
+        Dim result = generator.GenerateFilterTableSqlStatement()
+        Dim messageID = Message.MessageIDDescriptor.DatabaseColumnName
+        Assert.Contains("WHERE pt." & messageID & " IN (SELECT pt2." & Message.ParentMessageDescriptor.DatabaseColumnName, result.Item1)
+        Assert.DoesNotContain("<", result.Item1)
+        Assert.Equal("%pump%", result.Item2.Single().Value)
+        Assert.Contains("INSERT @MessageFilterTable", result.Item1)
+    End Sub
+
+    <Fact>
+    Public Sub MessageFilterWithoutFiltersTakesEveryMessageAndKeywordsAreEachRequired()
+        Dim all = New MessageSqlFilterGenerator().GenerateFilterTableSqlStatement()
+        Assert.EndsWith("FROM [Message]", all.Item1.TrimEnd())
+        Assert.Empty(all.Item2)
+        Dim keywords = New MessageSqlFilterGenerator With {.MessageText_Keywords = "pump valve"}.GenerateFilterTableSqlStatement()
+        Assert.Equal({"%pump%", "%valve%"}, keywords.Item2.Select(Function(p) CStr(p.Value)))
+        Assert.Contains(" AND ", keywords.Item1)
+        Assert.EndsWith("FROM cte_MessageText_Keywords", keywords.Item1.TrimEnd())
+    End Sub
+
+End Class
