@@ -14,9 +14,9 @@ Partial Public Class Person
     Public Shared Function GetLoadBuilder(Of TPerson As {New, Person})(sqlConn As SqlClient.SqlConnection, Optional sqlTrans As SqlClient.SqlTransaction = Nothing) As NewOnSiteSqlLoadBuilder(Of TPerson)
         Dim lb = Contact.GetLoadBuilder(Of TPerson)(sqlConn, sqlTrans)
         lb.SqlTable = PERSON_DATABASE_TABLE
-        ' The ID is ignored, and every person row gets a new TPerson. Contact's columns come
+        ' Every person row gets a new TPerson keyed by the row's ID. Contact's columns come
         ' from the base builder, and only the table is switched here.
-        lb.SetBusinessEntityConstructorFunction(PersonIDDescriptor, Function(id) New TPerson())
+        lb.SetBusinessEntityConstructorFunction(PersonIDDescriptor, Function(id) New TPerson() With {.DataKey = New DataKey(Of Guid)(PersonIDDescriptor, id)})
         lb.AddColumn(Of TPerson, String)(JobDescriptionDescriptor, Sub(p, s) p.m_JobDescription = s)
         lb.AddColumn(Of TPerson, Boolean)(IsActiveDescriptor, Sub(p, b) p.m_IsActive = b)
         lb.AddColumn(Of TPerson, Boolean)(CanSyncOfflineDescriptor, Sub(p, b) p.m_CanSyncOffline = b)

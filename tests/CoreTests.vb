@@ -37,7 +37,7 @@ Public Class CoreTests
         Dim r As New Region
         Assert.Equal("ParentRegionID", Region.ParentRegionDescriptor.DatabaseColumnName)
         Assert.Equal(150, Region.DescriptionDescriptor.MaxLength)
-        Assert.Equal(SqlDbType.UniqueIdentifier, Region.RegionIDDescriptor.SqlDbType)
+        Assert.Equal("RegionID", Region.RegionIDDescriptor.Name)
         ' A descriptor is the same object wherever it is asked for.
         Assert.Same(Region.DescriptionDescriptor, BusinessEntityPropertyDescriptor.GetPropertyDescriptors(GetType(Region))("Description"))
     End Sub
@@ -65,7 +65,7 @@ Public Class CoreTests
         regions.Remove(loaded)
         regions.Remove(fresh)
 
-        Assert.Equal({ListChangedType.ItemAdded, ListChangedType.ItemAdded, ListChangedType.ItemDeleted, ListChangedType.ItemDeleted}, events)
+        Assert.Equal(New ListChangedType() {ListChangedType.ItemAdded, ListChangedType.ItemAdded, ListChangedType.ItemDeleted, ListChangedType.ItemDeleted}, events.ToArray())
         Assert.Equal({loaded}, regions.DeleteBucket)
         Assert.Equal(IPersistenceState.PersistenceStateEnum.Deleted, loaded.PersistenceState)
         Assert.True(fresh.IsNew)

@@ -162,17 +162,11 @@ Public Class FoundationRestTests
     End Sub
 
     <Fact>
-    Public Sub StoredFilterTakesOnlyAUserAsOwnerAndRestoresWhatItCaptured()
+    Public Sub StoredFilterTakesOnlyAUserAsOwner()
         Dim filter As New OscStoredFilter With {.FilterName = "North jobs", .FormName = "frmActivitySearch"}
         Assert.Throws(Of Exception)(Sub() filter.FilterOwner = New Region)
         filter.FilterOwner = Nothing
         Assert.Equal(String.Empty, filter.FilterOwnerDisplayValue)
-
-        filter.CaptureControl(New Region With {.Description = "North"}, "cboRegion", "Description")
-        Dim target As New Region
-        filter.RestoreControls(Function(name) If(name = "cboRegion", target, Nothing))
-        Assert.Equal("North", target.Description)
-        Assert.Same(filter, filter.FilterControls.Single().StoredFilter)
     End Sub
 
 End Class

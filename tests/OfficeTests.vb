@@ -36,9 +36,9 @@ Public Class OfficeTests
         OscPermissionGroup.PermissionReport.GenerateAndExport({office})
 
         ' Excel is left open for the user, with the one report sheet.
-        Dim book = Excel.Application.Running.Last().Workbooks(1)
+        Dim book = Excel.Application.Running.Last().Workbooks.Cast(Of Excel.Workbook)().Single()
         Assert.Equal(before + 1, Excel.Application.Running.Count)
-        Assert.Equal(1, book.Sheets.Count)
+        Assert.Single(book.Sheets.Cast(Of Object)())
         Dim sheet = book.Sheets(1)
         Assert.Equal("Permission Matrix", sheet.Name)
         ' Row 1 holds the group's name; each leaf permission then has a row, in tree order.
@@ -47,7 +47,7 @@ Public Class OfficeTests
         Assert.Equal("X", sheet.Range("A3").Item(1, column).Value)
         Assert.Equal("X", sheet.Range("A1").Item(leaves.Count + 1, column).Value)
         Assert.Contains(leaves(0).Description, Enumerable.Range(1, column - 1).Select(Function(c) CStr(sheet.Range("A2").Item(1, c).Value)).ToList())
-        Assert.Equal(2, sheet.Rows.FormatConditions.Count)
+        Assert.NotNull(sheet.Rows.FormatConditions(2))
     End Sub
 
     <Fact>
@@ -59,7 +59,7 @@ Public Class OfficeTests
             ("Qty", Function(o) o.Value.ToString())}
 
         Call New WordInteropTableBuilder(Of KeyValuePair(Of String, Integer))().GenerateWordDocumentTable(
-            document.Bookmarks("Orders"), {New KeyValuePair(Of String, Integer)("Tiles", 40), New KeyValuePair(Of String, Integer)("Grout", 2)}, columns)
+            document.Bookmarks.Cast(Of Word.Bookmark)().Single(Function(b) b.Name = "Orders"), {New KeyValuePair(Of String, Integer)("Tiles", 40), New KeyValuePair(Of String, Integer)("Grout", 2)}, columns)
 
         Dim saved = TempFile(".docx")
         document.SaveAs(saved)

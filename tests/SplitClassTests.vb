@@ -100,7 +100,7 @@ Public Class SplitClassTests
     End Sub
 
     <Fact>
-    Public Sub Person_LoadBuilder_KeepsTheDirectoryNumber_AndReadsANullLogonScreenAsNoScreen()
+    Public Sub Person_LoadBuilder_KeepsTheRowsKeyAndDirectoryNumber_AndReadsANullLogonScreenAsNoScreen()
         Dim table As New DataTable()
         table.Columns.Add("PersonID", GetType(Guid))
         table.Columns.Add("FirstName", GetType(String))
@@ -109,12 +109,14 @@ Public Class SplitClassTests
         table.Columns.Add("DocumentDirectoryNumber", GetType(Integer))
         table.Columns.Add("ZoomPercentage", GetType(Integer))
         table.Columns.Add("AutoScreenOpenOnLogon", GetType(Integer))
-        table.Rows.Add(Guid.NewGuid(), "Jane", "Smith", Guid.NewGuid(), 42, 100, DBNull.Value)
+        Dim personID = Guid.NewGuid()
+        table.Rows.Add(personID, "Jane", "Smith", Guid.NewGuid(), 42, 100, DBNull.Value)
         ' The framework binds the shared descriptors when the first entity is made.
         Dim firstPerson As New Person
 
         Dim loaded = Person.GetLoadBuilder(Of Person)(Nothing).Load(table.CreateDataReader()).Single()
 
+        Assert.Equal(personID, loaded.PersonID)
         Assert.Equal("Jane Smith", loaded.FullName)
         Assert.Equal(42, loaded.DocumentDirectoryNumber)
         ' A NULL logon screen reads as NoScreen.

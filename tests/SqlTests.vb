@@ -149,7 +149,7 @@ Public Class SqlTests
     Public Sub SchemaUpgradeRunsOnlyTheScriptsAboveTheDatabaseVersionInOrder()
         Dim management = OscDatabaseSchemaManagement.Instance()
         Assert.Equal({76, 77}, management.GetScriptsToRun(75).Select(Function(s) s.SqlScriptVersion))
-        Assert.Empty(management.GetScriptsToRun(management.LatestSchemaVersion))
+        Assert.Empty(management.GetScriptsToRun(77))
         Assert.Equal(Enumerable.Range(60, 18), management.GetScriptsToRun(0).Select(Function(s) s.SqlScriptVersion))
     End Sub
 

@@ -445,7 +445,7 @@ Namespace FenvoRix.Foundation
             Dim wasDeleted = RemoveMatch(m_DeleteBucket, item)
             If Not IsReferenceCollection Then
                 Dim entity = TryCast(item, BusinessEntityBase)
-                If wasDeleted AndAlso entity IsNot Nothing AndAlso entity.IsDeleted Then entity.MarkModified()
+                If wasDeleted AndAlso entity IsNot Nothing Then entity.UndoMarkDeleted()
             End If
             If Not m_IsAddingFromDatabase AndAlso Not (IsReferenceCollection AndAlso wasDeleted) AndAlso Not m_InsertBucket.Contains(item) Then m_InsertBucket.Add(item)
             MyBase.OnItemInserted(item)

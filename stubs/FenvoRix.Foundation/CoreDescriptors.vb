@@ -286,23 +286,24 @@ Namespace FenvoRix.Foundation
 
         ''' <summary>The descriptor of the property named by the lambda, one per property.</summary>
         Public Shared Function GetPropertyDescriptor(Of TEntity, TProperty)(propertyLambda As Expression(Of Func(Of TEntity, TProperty))) As BusinessEntityPropertyDescriptor
-            Dim body As Expression = propertyLambda.Body
-            If TypeOf body Is UnaryExpression Then body = DirectCast(body, UnaryExpression).Operand
-            Dim member = TryCast(body, MemberExpression)
-            If member Is Nothing OrElse TypeOf member.Member IsNot PropertyInfo Then
-                Throw New ArgumentException("The lambda must name a property.", NameOf(propertyLambda))
-            End If
-            Dim info = DirectCast(member.Member, PropertyInfo)
+            Dim info = ReadProperty(propertyLambda.Body)
+            If info Is Nothing Then Throw New ArgumentException("The lambda must name a property.", NameOf(propertyLambda))
             Return ForProperty(info)
         End Function
 
         ''' <summary>The descriptor of the property read by a parameterless lambda (Function() entity.Name).</summary>
         Public Shared Function GetPropertyDescriptor(Of TProperty)(propertyLambda As Expression(Of Func(Of TProperty))) As BusinessEntityPropertyDescriptor
-            Dim body As Expression = propertyLambda.Body
-            If TypeOf body Is UnaryExpression Then body = DirectCast(body, UnaryExpression).Operand
-            Dim info = TryCast(TryCast(body, MemberExpression)?.Member, PropertyInfo)
+            Dim info = ReadProperty(propertyLambda.Body)
             If info Is Nothing Then Throw New ArgumentException("The lambda must read a property.", NameOf(propertyLambda))
             Return ForProperty(info)
+        End Function
+
+        ''' <summary>The property a lambda body reads: a member access, or a call of its getter (a property with parameters, e.g. an Optional one).</summary>
+        Private Shared Function ReadProperty(body As Expression) As PropertyInfo
+            If TypeOf body Is UnaryExpression Then body = DirectCast(body, UnaryExpression).Operand
+            Dim getter = TryCast(body, MethodCallExpression)?.Method
+            If getter IsNot Nothing Then Return getter.DeclaringType.GetProperties(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static).FirstOrDefault(Function(p) getter.Equals(p.GetGetMethod(True)))
+            Return TryCast(TryCast(body, MemberExpression)?.Member, PropertyInfo)
         End Function
 
         Friend Shared Function ForProperty(info As PropertyInfo) As BusinessEntityPropertyDescriptor

@@ -278,6 +278,11 @@ Namespace FenvoRix.Foundation
             m_PersistenceState = IPersistenceState.PersistenceStateEnum.Deleted
         End Sub
 
+        ''' <summary>Takes back a deletion not yet saved: the entity is written as modified on its next save.</summary>
+        Friend Sub UndoMarkDeleted()
+            If m_PersistenceState = IPersistenceState.PersistenceStateEnum.Deleted Then m_PersistenceState = IPersistenceState.PersistenceStateEnum.Modified
+        End Sub
+
         ''' <summary>Marks the entity modified, so that it is written on its next save.</summary>
         Public Sub MarkModified()
             If m_PersistenceState = IPersistenceState.PersistenceStateEnum.Clean Then m_PersistenceState = IPersistenceState.PersistenceStateEnum.Modified

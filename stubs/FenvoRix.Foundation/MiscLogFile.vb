@@ -15,7 +15,7 @@ Namespace FenvoRix.Foundation
         End Sub
 
         ''' <summary>The log file's path; by default OnSite.log in the application temporary directory.</summary>
-        Public Shared Property FilePath As String = Path.Combine(Path.GetTempPath(), "OnSiteTemp", "OnSite.log")
+        Private Shared ReadOnly FilePath As String = Path.Combine(Path.GetTempPath(), "OnSiteTemp", "OnSite.log")
 
         Public Shared Sub EnterException(source As String, ex As Exception, message As String)
             Write("EXCEPTION", source, If(String.IsNullOrEmpty(message), "", message & " - ") & If(ex Is Nothing, "", ex.ToString()))

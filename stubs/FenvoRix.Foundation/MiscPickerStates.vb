@@ -378,18 +378,6 @@ Namespace FenvoRix.Foundation
         ''' <summary>The upper bound of Between (included).</summary>
         Public Property Number2 As Decimal?
 
-        ''' <summary>Whether <paramref name="value"/> meets the comparison; an inactive state gives <paramref name="validWhenInactive"/>.</summary>
-        Public Function IsValidNumber(value As Decimal?, validWhenInactive As Boolean) As Boolean
-            If Not Active Then Return validWhenInactive
-            If Not value.HasValue OrElse Not Number1.HasValue Then Return False
-            Select Case RangeType
-                Case RangeTypeEnum.GreaterThan : Return value.Value > Number1.Value
-                Case RangeTypeEnum.LessThan : Return value.Value < Number1.Value
-                Case RangeTypeEnum.Between : Return value.Value >= Number1.Value AndAlso (Not Number2.HasValue OrElse value.Value <= Number2.Value)
-                Case Else : Return value.Value = Number1.Value
-            End Select
-        End Function
-
         ''' <summary>The T-SQL condition on <paramref name="columnName"/>, with its parameters.</summary>
         Public Function GetSqlNumberQuery(columnName As String) As SqlStringWithParameters
             Dim result As New SqlStringWithParameters

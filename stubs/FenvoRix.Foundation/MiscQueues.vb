@@ -23,11 +23,6 @@ Namespace FenvoRix.Foundation
 
     Public Class ProcessingCompleteEventArgs
         Inherits EventArgs
-        Public Sub New(processedCount As Integer)
-            Me.ProcessedCount = processedCount
-        End Sub
-        ''' <summary>Items processed (successfully or not) since the queue last started.</summary>
-        Public ReadOnly Property ProcessedCount As Integer
     End Class
 
     ''' <summary>
@@ -51,14 +46,6 @@ Namespace FenvoRix.Foundation
         Public Event QueuedItemProcessed As EventHandler(Of QueuedItemEventArgs(Of T))
         Public Event QueuedItemFailed As EventHandler(Of QueuedItemFailedEventArgs(Of T))
         Public Event ProcessingComplete As EventHandler(Of ProcessingCompleteEventArgs)
-
-        Public ReadOnly Property IsProcessing As Boolean
-            Get
-                SyncLock m_Lock
-                    Return m_Worker IsNot Nothing
-                End SyncLock
-            End Get
-        End Property
 
         ''' <summary>Adds an item and starts the worker when it is idle.</summary>
         Public Sub Enqueue(item As T)
@@ -85,7 +72,6 @@ Namespace FenvoRix.Foundation
         End Sub
 
         Private Sub ProcessItems()
-            Dim count As Integer
             Do
                 Dim item As T = Nothing
                 SyncLock m_Lock
@@ -94,7 +80,6 @@ Namespace FenvoRix.Foundation
                         Exit Do
                     End If
                 End SyncLock
-                count += 1
                 Try
                     ProcessAction.Invoke(item)
                     Raise(Sub() RaiseEvent QueuedItemProcessed(Me, New QueuedItemEventArgs(Of T)(item)))
@@ -104,7 +89,7 @@ Namespace FenvoRix.Foundation
                 End Try
                 If IterationDelay > 0 Then Thread.Sleep(IterationDelay)
             Loop
-            Raise(Sub() RaiseEvent ProcessingComplete(Me, New ProcessingCompleteEventArgs(count)))
+            Raise(Sub() RaiseEvent ProcessingComplete(Me, New ProcessingCompleteEventArgs))
         End Sub
 
         Private Sub Raise(raiser As Action)
@@ -139,18 +124,10 @@ Namespace FenvoRix.Foundation
             m_Timer = New Timer(Sub(state) ProcessPass(False), Nothing, Timeout.Infinite, Timeout.Infinite)
         End Sub
 
-        Public Property RetryDelay As Integer = 1000
-        Public Property MaximumAttempts As Integer = 600
+        Private Const RetryDelay As Integer = 1000
+        Private Const MaximumAttempts As Integer = 600
 
         Public Event QueuedItemFailedRemoved As EventHandler(Of QueueItemFailedRemoved(Of T))
-
-        Public ReadOnly Property PendingCount As Integer
-            Get
-                SyncLock m_Items
-                    Return m_Items.Count
-                End SyncLock
-            End Get
-        End Property
 
         Public Sub AddItemToProcess(item As T)
             SyncLock m_Items
@@ -239,29 +216,9 @@ Namespace FenvoRix.Foundation
     ''' <summary>Stands between a long job and whoever may cancel it, or discard it (the job's result is no longer wanted).</summary>
     Public Class CancellationTokenSourceProxy
 
-        Private ReadOnly m_Source As New CancellationTokenSource
-
-        Public ReadOnly Property Token As CancellationToken
-            Get
-                Return m_Source.Token
-            End Get
-        End Property
-
         Public ReadOnly Property IsCancelled As Boolean
-            Get
-                Return m_Source.IsCancellationRequested
-            End Get
-        End Property
 
         Public ReadOnly Property IsDiscarded As Boolean
-
-        Public Sub Cancel()
-            m_Source.Cancel()
-        End Sub
-
-        Public Sub Discard()
-            _IsDiscarded = True
-        End Sub
 
     End Class
 

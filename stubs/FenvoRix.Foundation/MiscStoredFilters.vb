@@ -19,7 +19,7 @@ Namespace FenvoRix.Foundation
 
     ''' <summary>
     ''' A named, saved state of a form's filter controls (table StoredFilter). Each captured control
-    ''' value is a <see cref="CsStoredFilterControl"/>; restoring writes them back.
+    ''' value is a <see cref="CsStoredFilterControl"/>.
     ''' </summary>
     Public Class CsStoredFilter
         Inherits StoredFilterEntityBase
@@ -179,25 +179,6 @@ Namespace FenvoRix.Foundation
         End Property
 
         Public ReadOnly Property FilterControls As New BusinessEntityCollection(Of CsStoredFilterControl)
-
-        ''' <summary>Captures <paramref name="controlProperty"/> of <paramref name="control"/> under <paramref name="controlName"/>, replacing an earlier capture of it.</summary>
-        Public Function CaptureControl(control As Object, controlName As String, controlProperty As String) As CsStoredFilterControl
-            Dim captured = FilterControls.FirstOrDefault(Function(c) c.ControlName = controlName AndAlso c.ControlProperty = controlProperty)
-            If captured Is Nothing Then
-                captured = New CsStoredFilterControl With {.StoredFilter = Me, .ControlName = controlName, .ControlProperty = controlProperty}
-                FilterControls.Add(captured)
-            End If
-            captured.PropertyValue = CallByName(control, controlProperty, CallType.Get)
-            Return captured
-        End Function
-
-        ''' <summary>Writes each captured value back into the control that <paramref name="findControl"/> gives for its name (controls it can't find are skipped).</summary>
-        Public Sub RestoreControls(findControl As Func(Of String, Object))
-            For Each captured In FilterControls
-                Dim control = findControl(captured.ControlName)
-                If control IsNot Nothing Then CallByName(control, captured.ControlProperty, CallType.Set, captured.PropertyValue)
-            Next
-        End Sub
 
         Public Overrides Function GetAlias() As String
             Return FilterName

@@ -30,20 +30,9 @@ Namespace FenvoRix.Foundation
         Public MustOverride Function IsAuthenticationRequired(sqlConnection As SqlConnection, isOnlineDatabase As Boolean) As Boolean
         Public MustOverride Function CanUserLogonUpgradeDatabase(logonName As String, password As String, sqlConnection As SqlConnection, isOnlineDatabase As Boolean) As UpdateDatabaseResultEnum
 
-        ''' <summary>The newest script version.</summary>
-        Public ReadOnly Property LatestSchemaVersion As Integer
-            Get
-                Return SqlScripts.Select(Function(s) s.SqlScriptVersion).DefaultIfEmpty(0).Max()
-            End Get
-        End Property
-
         ''' <summary>The scripts above the database's version, lowest version first.</summary>
         Public Function GetScriptsToRun(databaseVersion As Integer) As List(Of CsSqlScriptBase)
             Return SqlScripts.Where(Function(s) s.SqlScriptVersion > databaseVersion).OrderBy(Function(s) s.SqlScriptVersion).ToList()
-        End Function
-
-        Public Function IsUpdateRequired(sqlTransaction As SqlTransaction) As Boolean
-            Return GetScriptsToRun(ActualDatabaseSchemaVersion(sqlTransaction)).Any
         End Function
 
         ''' <summary>Runs the needed scripts on the connection in one transaction; returns how many ran.</summary>
@@ -129,18 +118,6 @@ Namespace FenvoRix.Foundation
                 Return "dbo"
             End Get
         End Property
-        ''' <summary>Every statement this script ran, in order.</summary>
-        Public ReadOnly Property ExecutedSql As New List(Of String)
-        Public ReadOnly Property ActualChanges As Integer
-            Get
-                Return m_ActualChanges
-            End Get
-        End Property
-        Public ReadOnly Property PossibleChanges As Integer
-            Get
-                Return m_PossibleChanges
-            End Get
-        End Property
 
         Public Event Print(message As String)
 
@@ -191,7 +168,6 @@ Namespace FenvoRix.Foundation
             End If
             sqlCmd.CommandTimeout = 0
             If parameters IsNot Nothing Then sqlCmd.Parameters.AddRange(parameters.ToArray())
-            ExecutedSql.Add(sqlText)
             Return sqlCmd
         End Function
 

@@ -344,10 +344,6 @@ Namespace FenvoRix.Foundation
                 Return "CREATE TABLE " & SchemaTableWithBrackets & " (" & vbCrLf & "    " & String.Join("," & vbCrLf & "    ", parts) & vbCrLf & ")"
             End Function
 
-            Public Function GetAddColumnsSql() As String
-                Return "ALTER TABLE " & SchemaTableWithBrackets & " ADD " & String.Join(", ", m_Columns.Select(Function(c) c.GetSqlDefinition()))
-            End Function
-
             Public Function GetAlterColumnSql(column As SqlColumn) As List(Of String)
                 Dim result As New List(Of String)
                 Dim constraintLookup = "(SELECT d.name FROM sys.default_constraints d INNER JOIN sys.columns c ON d.parent_object_id = c.object_id AND d.parent_column_id = c.column_id WHERE d.parent_object_id = OBJECT_ID(" & DataHelperModule.GetSqlValueAsString(SchemaTableWithBrackets) & ") AND c.name = " & DataHelperModule.GetSqlValueAsString(column.ColumnName) & ")"

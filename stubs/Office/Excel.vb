@@ -131,18 +131,6 @@ Namespace Microsoft.Office.Interop.Excel
             m_Books.Remove(book)
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Books.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As Workbook
-            Get
-                Return m_Books(Index - 1)
-            End Get
-        End Property
-
         Public Sub Close()
             For Each book In m_Books.ToList()
                 book.Close(False)
@@ -269,12 +257,6 @@ Namespace Microsoft.Office.Interop.Excel
             Return m_Wrappers(ws)
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Book.Package.Workbook.Worksheets.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As Worksheet
             Get
                 If TypeOf Index Is String Then Return All.First(Function(s) s.Name = CStr(Index))
@@ -348,12 +330,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Columns As Range
             Get
                 Return New Range(DirectCast(Me, Worksheet), Excel.Range.WHOLE_SHEET)
-            End Get
-        End Property
-
-        Public ReadOnly Property Cells As Range
-            Get
-                Return Columns
             End Get
         End Property
 
@@ -624,12 +600,6 @@ Namespace Microsoft.Office.Interop.Excel
             rule.Formula = If(formula.StartsWith("="), formula.Substring(1), If(IsNumeric(formula), formula, """" & formula.Replace("""", """""") & """"))
             Return New FormatCondition(rule)
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Rules.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Object) As Object
             Get

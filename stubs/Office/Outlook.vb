@@ -117,7 +117,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Private ReadOnly m_Folders As New Dictionary(Of OlDefaultFolders, MAPIFolder)
 
         Friend Sub New()
-            Accounts = New Accounts(New Account(Me, Environment.UserName & "@localhost"))
+            Accounts = New Accounts(New Account(Me))
         End Sub
 
         Public ReadOnly Property Accounts As Accounts
@@ -157,12 +157,10 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Account
-        Friend Sub New(session As [NameSpace], address As String)
-            SmtpAddress = address
+        Friend Sub New(session As [NameSpace])
             DeliveryStore = New Store(session)
         End Sub
 
-        Public ReadOnly Property SmtpAddress As String
         Public ReadOnly Property DeliveryStore As Store
     End Class
 
@@ -195,18 +193,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Private Shared ReadOnly s_Filter As New Regex("^@SQL=""(?<prop>[^""]+)""\s*=\s*'(?<value>(?:[^']|'')*)'$")
         Friend ReadOnly List As New List(Of OutlookItem)
         Private m_Found As Queue(Of OutlookItem)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As Object
-            Get
-                Return List(Index - 1)
-            End Get
-        End Property
 
         ''' <summary>The first item whose property equals the value (text compared ignoring case), or Nothing; FindNext gives the next.</summary>
         Public Function Find(Filter As String) As Object
@@ -821,18 +807,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return attachment
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Object) As Attachment
-            Get
-                Return List(CInt(Index) - 1)
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return List.ToList().GetEnumerator()
         End Function
@@ -907,12 +881,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return List.FirstOrDefault(Function(p) String.Equals(p.Name, Name, StringComparison.OrdinalIgnoreCase))
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As UserProperty
             Get
                 If TypeOf Index Is String Then Return Find(CStr(Index))
@@ -936,12 +904,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Default Public ReadOnly Property Item(Index As Object) As ItemProperty
             Get
                 Return m_UserProperties(Index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_UserProperties.Count
             End Get
         End Property
     End Class

@@ -110,18 +110,6 @@ Namespace Microsoft.Office.Interop.Word
             m_Documents.Remove(doc)
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Documents.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As Document
-            Get
-                Return m_Documents(Index - 1)
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_Documents.ToList().GetEnumerator()
         End Function
@@ -356,20 +344,6 @@ Namespace Microsoft.Office.Interop.Word
             m_Bookmarks = bookmarks.ToList()
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Bookmarks.Count
-            End Get
-        End Property
-
-        ''' <summary>By name or 1-based position.</summary>
-        Default Public ReadOnly Property Item(Index As Object) As Bookmark
-            Get
-                If TypeOf Index Is String Then Return m_Bookmarks.First(Function(b) b.Name = CStr(Index))
-                Return m_Bookmarks(CInt(Index) - 1)
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_Bookmarks.GetEnumerator()
         End Function
@@ -488,12 +462,6 @@ Namespace Microsoft.Office.Interop.Word
             m_Fields = fields.ToList()
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Fields.Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_Fields.GetEnumerator()
         End Function
@@ -578,27 +546,12 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Tables
-        Private ReadOnly m_Added As New List(Of Table)
-
         ''' <summary>A new table of empty cells at the range (written after the bookmark's paragraph on save).</summary>
         Public Function Add(Range As Range, NumRows As Integer, NumColumns As Integer, Optional DefaultTableBehavior As Object = Nothing, Optional AutoFitBehavior As Object = Nothing) As Table
             Dim table = New Table(Range.Document, NumRows, NumColumns)
             If Range.Anchor IsNot Nothing Then Range.Document.AddTable(Range.Anchor, table)
-            m_Added.Add(table)
             Return table
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Added.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As Table
-            Get
-                Return m_Added(Index - 1)
-            End Get
-        End Property
     End Class
 
     Public Class Table
@@ -717,12 +670,6 @@ Namespace Microsoft.Office.Interop.Word
 
         Public Property Alignment As WdRowAlignment
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Table.RowList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Integer) As Row
             Get
                 Return m_Table.RowList(Index - 1)
@@ -789,12 +736,6 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public ReadOnly Property Shading As Shading
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Row.CellList.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Integer) As Cell
             Get
@@ -875,12 +816,6 @@ Namespace Microsoft.Office.Interop.Word
         Friend Sub New(table As Table)
             m_Table = table
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Table.ColumnList.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Integer) As Column
             Get

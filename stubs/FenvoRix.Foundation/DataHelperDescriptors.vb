@@ -1,11 +1,11 @@
-' Stand-in for FenvoRix.Foundation (the maker's framework, which can't be had): Pending (REST) AddDescriptor overload for a closure lambda, until the SQL part adds it to DataHelperModule; the SQL owner replaces and deletes this file.
+' Stand-in for FenvoRix.Foundation (the maker's framework, which can't be had): the AddDescriptor overload that adds the parameter for a property a closure lambda names.
 Imports System.Data.SqlClient
 Imports System.Linq.Expressions
 Imports System.Runtime.CompilerServices
 
 Namespace FenvoRix.Foundation
 
-    Public Module PendingDataHelperExtensions
+    Public Module DataHelperDescriptors
 
         ''' <summary>Adds the parameter for the property a lambda names on a captured object: <c>Parameters.AddDescriptor(Function() filter.StoredFilterID)</c>.</summary>
         <Extension>

@@ -1,4 +1,4 @@
-' Stand-in for FenvoRix.Foundation (the maker's framework, which can't be had): Pending (SPLITA) reader helpers until the SQL part adds its own; the SQL owner replaces and deletes this file.
+' Stand-in for FenvoRix.Foundation (the maker's framework, which can't be had): data-record helpers that read a column by descriptor, with a value for NULL or as Nullable.
 Imports System.Runtime.CompilerServices
 
 Namespace FenvoRix.Foundation
