@@ -14,11 +14,9 @@ Namespace FenvoRix.Foundation
 
     Public Class QueuedItemFailedEventArgs(Of T)
         Inherits QueuedItemEventArgs(Of T)
-        Public Sub New(item As T, exception As Exception)
+        Public Sub New(item As T)
             MyBase.New(item)
-            Me.Exception = exception
         End Sub
-        Public ReadOnly Property Exception As Exception
     End Class
 
     Public Class ProcessingCompleteEventArgs
@@ -85,7 +83,7 @@ Namespace FenvoRix.Foundation
                     Raise(Sub() RaiseEvent QueuedItemProcessed(Me, New QueuedItemEventArgs(Of T)(item)))
                 Catch ex As Exception
                     LogFile.EnterException("CsSingleProcessingQueue.ProcessItems", ex, "Processing a queued item failed.")
-                    Raise(Sub() RaiseEvent QueuedItemFailed(Me, New QueuedItemFailedEventArgs(Of T)(item, ex)))
+                    Raise(Sub() RaiseEvent QueuedItemFailed(Me, New QueuedItemFailedEventArgs(Of T)(item)))
                 End Try
                 If IterationDelay > 0 Then Thread.Sleep(IterationDelay)
             Loop

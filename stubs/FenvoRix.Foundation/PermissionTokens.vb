@@ -23,13 +23,6 @@ Namespace FenvoRix.Foundation
         End Sub
 
         Public ReadOnly Property PermissionCodes As IList(Of PermissionCodeEnum)
-
-        ''' <summary>The first code (most tokens carry one).</summary>
-        Public ReadOnly Property PermissionCode As PermissionCodeEnum
-            Get
-                Return PermissionCodes.FirstOrDefault
-            End Get
-        End Property
     End Class
 
     <AttributeUsage(AttributeTargets.Class Or AttributeTargets.Interface, AllowMultiple:=True, Inherited:=True)>

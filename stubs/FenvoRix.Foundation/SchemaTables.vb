@@ -92,7 +92,6 @@ Namespace FenvoRix.Foundation
             Public Property IdentitySeed As Integer?
             Public Property IdentityIncrement As Integer
             Public Property ForeignKey As SqlForeignKey
-            Public Property IsPrimaryKey As Boolean
             ''' <summary>What AddColumns did with the column: Added, or Existed (left as it was).</summary>
             Public Property ActionedState As SqlColumnActionedStateEnum
 
@@ -130,7 +129,6 @@ Namespace FenvoRix.Foundation
             End Function
 
             Public Function SetPrimaryKey(Optional primaryKeyName As String = Nothing, Optional sortOrder As SortOrder = SortOrder.Ascending) As SqlColumn
-                IsPrimaryKey = True
                 If primaryKeyName IsNot Nothing Then Table.PrimaryKey.Name = primaryKeyName
                 Table.PrimaryKey.AddReferencedColumn(ColumnName, sortOrder)
                 Return Me
@@ -226,11 +224,6 @@ Namespace FenvoRix.Foundation
             Public Shadows ReadOnly Property ExecutingScript As CsSqlScriptBase
                 Get
                     Return Script
-                End Get
-            End Property
-            Public ReadOnly Property Columns As List(Of SqlColumn)
-                Get
-                    Return m_Columns
                 End Get
             End Property
 
@@ -539,10 +532,7 @@ Namespace FenvoRix.Foundation
                 Return Me
             End Function
 
-            Public Property IsWholeTableUpdate As Boolean
-                Get
-                    Return m_IsWholeTableUpdate
-                End Get
+            Public WriteOnly Property IsWholeTableUpdate As Boolean
                 Set(value As Boolean)
                     m_IsWholeTableUpdate = value
                 End Set

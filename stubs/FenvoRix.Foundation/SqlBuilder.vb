@@ -88,11 +88,6 @@ Namespace FenvoRix.Foundation
         Public ReadOnly Property BusinessEntity As BusinessEntityBase
         Public Property CommandTimeout As Integer = 30
 
-        Public ReadOnly Property Columns As List(Of SqlSaveBuilderColumn)
-            Get
-                Return m_Columns
-            End Get
-        End Property
 
         Protected ReadOnly Property WrittenColumns As IEnumerable(Of SqlSaveBuilderColumn)
             Get

@@ -51,10 +51,7 @@ Namespace FenvoRix.Foundation
         End Sub
 
         ''' <summary>The builder whose alias qualifies descriptor columns (set when the where builder is given to it).</summary>
-        Friend Property Owner As SqlLoadBuilderBase
-            Get
-                Return m_Owner
-            End Get
+        Friend WriteOnly Property Owner As SqlLoadBuilderBase
             Set(value As SqlLoadBuilderBase)
                 m_Owner = value
             End Set
@@ -163,11 +160,9 @@ Namespace FenvoRix.Foundation
         Public Class SqlLoadBuilderColumn
             Public Sub New(columnName As String, propertyDescriptor As BusinessEntityPropertyDescriptor, setter As Action(Of Object, Object))
                 Me.ColumnName = columnName
-                Me.PropertyDescriptor = propertyDescriptor
                 Me.Setter = setter
             End Sub
             Public ReadOnly Property ColumnName As String
-            Public ReadOnly Property PropertyDescriptor As BusinessEntityPropertyDescriptor
             Public ReadOnly Property Setter As Action(Of Object, Object)
             ''' <summary>The value is set only on an entity made by this load, not on one that existed before.</summary>
             Public Property OnlyLoadOnce As Boolean
@@ -207,10 +202,7 @@ Namespace FenvoRix.Foundation
         Public Property BeginLoadEntity As Boolean = True
         Public Property EndLoadEntity As Boolean = True
 
-        Public Property SqlTable As String
-            Get
-                Return DatabaseTable
-            End Get
+        Public WriteOnly Property SqlTable As String
             Set(value As String)
                 DatabaseTable = value
             End Set
@@ -232,10 +224,7 @@ Namespace FenvoRix.Foundation
             End Set
         End Property
         ''' <summary>When False the loaded entities are left loading (the caller ends them).</summary>
-        Public Property EndLoadData As Boolean
-            Get
-                Return EndLoadEntity
-            End Get
+        Public WriteOnly Property EndLoadData As Boolean
             Set(value As Boolean)
                 EndLoadEntity = value
             End Set

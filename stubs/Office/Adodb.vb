@@ -2,9 +2,6 @@
 Namespace ADODB
 
     Public Enum DataTypeEnum
-        adInteger = 3
-        adBoolean = 11
-        adVarChar = 200
         adVarWChar = 202
     End Enum
 

@@ -11,8 +11,6 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlFormatConditionOperator
-        xlBetween = 1
-        xlNotBetween = 2
         xlEqual = 3
         xlNotEqual = 4
         xlGreater = 5
@@ -23,20 +21,15 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlFileFormat
         xlWorkbookNormal = -4143
-        xlOpenXMLWorkbook = 51
         xlOpenXMLWorkbookMacroEnabled = 52
     End Enum
 
     Public Enum XlFixedFormatType
         xlTypePDF = 0
-        xlTypeXPS = 1
     End Enum
 
     Public Enum XlDirection
         xlDown = -4121
-        xlToLeft = -4159
-        xlToRight = -4161
-        xlUp = -4162
     End Enum
 
     ''' <summary>One Excel instance. Instances stay listed in Running until Quit, as a user-controlled Excel stays on screen.</summary>
@@ -79,19 +72,14 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class Window
         Private ReadOnly m_Application As Application
-        Private m_FreezePanes As Boolean
 
         Friend Sub New(application As Application)
             m_Application = application
         End Sub
 
         ''' <summary>Freezes the rows above and the columns left of the selected cell.</summary>
-        Public Property FreezePanes As Boolean
-            Get
-                Return m_FreezePanes
-            End Get
+        Public WriteOnly Property FreezePanes As Boolean
             Set(value As Boolean)
-                m_FreezePanes = value
                 Dim sel = m_Application.Selection
                 If sel Is Nothing Then Return
                 If value Then sel.Owner.Sheet.View.FreezePanes(sel.Row, sel.Column) Else sel.Owner.Sheet.View.UnFreezePanes()
@@ -368,19 +356,13 @@ Namespace Microsoft.Office.Interop.Excel
             m_Sheet = sheet
         End Sub
 
-        Public Property LeftHeader As String
-            Get
-                Return m_Sheet.HeaderFooter.OddHeader.LeftAlignedText
-            End Get
+        Public WriteOnly Property LeftHeader As String
             Set(value As String)
                 m_Sheet.HeaderFooter.OddHeader.LeftAlignedText = value
             End Set
         End Property
 
-        Public Property RightHeader As String
-            Get
-                Return m_Sheet.HeaderFooter.OddHeader.RightAlignedText
-            End Get
+        Public WriteOnly Property RightHeader As String
             Set(value As String)
                 m_Sheet.HeaderFooter.OddHeader.RightAlignedText = value
             End Set
@@ -476,10 +458,7 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public Property WrapText As Boolean
-            Get
-                Return Cells_.Style.WrapText
-            End Get
+        Public WriteOnly Property WrapText As Boolean
             Set(value As Boolean)
                 Dim used = UsedCells
                 If used IsNot Nothing Then used.Style.WrapText = value
@@ -628,10 +607,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         ''' <summary>A System.Drawing.Color or an OLE colour number.</summary>
-        Public Property Color As Object
-            Get
-                Return m_Rule.Style.Fill.BackgroundColor.Color
-            End Get
+        Public WriteOnly Property Color As Object
             Set(value As Object)
                 m_Rule.Style.Fill.BackgroundColor.Color = If(TypeOf value Is Color, CType(value, Color), ColorTranslator.FromOle(CInt(value)))
             End Set

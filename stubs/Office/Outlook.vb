@@ -12,31 +12,24 @@ Namespace Microsoft.Office.Interop.Outlook
     End Enum
 
     Public Enum OlDefaultFolders
-        olFolderDeletedItems = 3
-        olFolderOutbox = 4
         olFolderSentMail = 5
-        olFolderInbox = 6
         olFolderCalendar = 9
         olFolderDrafts = 16
     End Enum
 
     Public Enum OlSaveAsType
         olTXT = 0
-        olRTF = 1
         olTemplate = 2
         olMSG = 3
         olHTML = 5
-        olMSGUnicode = 9
     End Enum
 
     Public Enum OlInspectorClose
         olSave = 0
         olDiscard = 1
-        olPromptForSave = 2
     End Enum
 
     Public Enum OlMailRecipientType
-        olOriginator = 0
         olTo = 1
         olCC = 2
         olBCC = 3
@@ -53,24 +46,11 @@ Namespace Microsoft.Office.Interop.Outlook
 
     Public Enum OlUserPropertyType
         olText = 1
-        olNumber = 3
-        olDateTime = 5
-        olYesNo = 6
-        olInteger = 20
     End Enum
 
     Public Enum OlAttachmentType
         olByValue = 1
-        olByReference = 4
         olEmbeddeditem = 5
-        olOLE = 6
-    End Enum
-
-    Public Enum OlMeetingStatus
-        olNonMeeting = 0
-        olMeeting = 1
-        olMeetingReceived = 3
-        olMeetingCanceled = 5
     End Enum
 
     Public Delegate Sub ItemEvents_SendEventHandler(ByRef Cancel As Boolean)
@@ -618,13 +598,10 @@ Namespace Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
-        Public Property EndUTC As Date
+        Public ReadOnly Property EndUTC As Date
             Get
                 Return [End].ToUniversalTime()
             End Get
-            Set(value As Date)
-                [End] = value.ToLocalTime()
-            End Set
         End Property
 
         Public Property AllDayEvent As Boolean
@@ -645,15 +622,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
-        Public Property MeetingStatus As OlMeetingStatus
-            Get
-                Return CType(GetField(Of Integer)("MeetingStatus"), OlMeetingStatus)
-            End Get
-            Set(value As OlMeetingStatus)
-                SetField("MeetingStatus", CInt(value))
-            End Set
-        End Property
-
         Public Property ForceUpdateToAllAttendees As Boolean
 
         Friend Overrides Property EditorText As String
@@ -667,7 +635,6 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>The meeting request goes to Sent Items; the appointment stays in the calendar.</summary>
         Protected Overrides Sub OnSent()
-            MeetingStatus = OlMeetingStatus.olMeeting
             If Folder Is Nothing Then MoveTo(Session.GetDefaultFolder(OlDefaultFolders.olFolderCalendar))
             Dim request = New MeetingItem(Application, Me)
             request.Fields("Sent") = True

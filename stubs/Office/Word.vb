@@ -19,42 +19,29 @@ Namespace Microsoft.Office.Interop.Word
     End Enum
 
     Public Enum WdSaveFormat
-        wdFormatDocument = 0
-        wdFormatTemplate = 1
-        wdFormatXMLDocument = 12
-        wdFormatDocumentDefault = 16
         wdFormatPDF = 17
     End Enum
 
     Public Enum WdSaveOptions
-        wdPromptToSaveChanges = -2
         wdSaveChanges = -1
         wdDoNotSaveChanges = 0
     End Enum
 
     Public Enum WdExportFormat
         wdExportFormatPDF = 17
-        wdExportFormatXPS = 18
     End Enum
 
     Public Enum WdRowAlignment
-        wdAlignRowLeft = 0
         wdAlignRowCenter = 1
-        wdAlignRowRight = 2
     End Enum
 
     Public Enum WdAutoFitBehavior
         wdAutoFitFixed = 0
-        wdAutoFitContent = 1
         wdAutoFitWindow = 2
     End Enum
 
     Public Enum WdColorIndex
-        wdAuto = 0
         wdBlack = 1
-        wdBlue = 2
-        wdWhite = 8
-        wdGray25 = 16
     End Enum
 
     Public Enum WdBorderType
@@ -366,7 +353,6 @@ Namespace Microsoft.Office.Interop.Word
         Private ReadOnly m_Set As Action(Of String)
         Private ReadOnly m_Cells As Func(Of IEnumerable(Of Cell))
         Friend Anchor As W.BookmarkStart
-        Private m_Bold As Integer
 
         Friend Sub New(document As Document, getText As Func(Of String), setText As Action(Of String), Optional cells As Func(Of IEnumerable(Of Cell)) = Nothing, Optional font As Font = Nothing)
             m_Document = document
@@ -400,13 +386,8 @@ Namespace Microsoft.Office.Interop.Word
         Public ReadOnly Property InlineShapes As InlineShapes
 
         ''' <summary>Bold for every cell of the range (0 off, non-zero on).</summary>
-        Public Property Bold As Integer
-            Get
-                Dim cells = m_Cells().ToList()
-                Return If(cells.Count = 0, m_Bold, If(cells.All(Function(c) c.Bold), -1, 0))
-            End Get
+        Public WriteOnly Property Bold As Integer
             Set(value As Integer)
-                m_Bold = value
                 For Each c In m_Cells()
                     c.Bold = value <> 0
                 Next
@@ -493,10 +474,7 @@ Namespace Microsoft.Office.Interop.Word
             Return (separate, result, Nothing)
         End Function
 
-        Public Property Result As String
-            Get
-                Return String.Concat(Parts().Result.SelectMany(Function(r) r.Descendants(Of W.Text)()).Select(Function(t) t.Text))
-            End Get
+        Public WriteOnly Property Result As String
             Set(value As String)
                 Dim p = Parts()
                 p.Result.ForEach(Sub(r) r.Remove())
@@ -648,10 +626,7 @@ Namespace Microsoft.Office.Interop.Word
             m_Side = side
         End Sub
 
-        Public Property Visible As Boolean
-            Get
-                Return Not m_Borders.HiddenSides.Contains(m_Side)
-            End Get
+        Public WriteOnly Property Visible As Boolean
             Set(value As Boolean)
                 m_Borders.HiddenSides.Remove(m_Side)
                 If Not value Then m_Borders.HiddenSides.Add(m_Side)
@@ -761,18 +736,13 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Class Shading
         Private ReadOnly m_Cells As Func(Of IEnumerable(Of Cell))
-        Private m_Color As WdColorIndex
 
         Friend Sub New(cells As Func(Of IEnumerable(Of Cell)))
             m_Cells = cells
         End Sub
 
-        Public Property BackgroundPatternColorIndex As WdColorIndex
-            Get
-                Return m_Color
-            End Get
+        Public WriteOnly Property BackgroundPatternColorIndex As WdColorIndex
             Set(value As WdColorIndex)
-                m_Color = value
                 For Each c In m_Cells()
                     c.ShadingColor = value
                 Next
