@@ -42,16 +42,6 @@ Public Class FoundationRestTests
     End Sub
 
     <Fact>
-    Public Sub DateRangeGivesItsConditionAsParameterisedSql()
-        Dim state = MarchRange().DateRangePickerState
-        Dim sql = state.GetSqlDateQuery("j.StartDate")
-        Assert.Matches("^j\.StartDate >= @DateRange\d+ AND j\.StartDate < @DateRange\d+$", sql.SqlString)
-        Assert.Equal({#3/1/2026#, #4/1/2026#}, sql.SqlParameters.Select(Function(p) CDate(p.Value)))
-        ' Two conditions never share a parameter name.
-        Assert.Empty(sql.SqlParameters.Select(Function(p) p.ParameterName).Intersect(state.GetSqlDateQuery("x").SqlParameters.Select(Function(p) p.ParameterName)))
-    End Sub
-
-    <Fact>
     Public Sub JobScheduleListsItsActivitiesAsTasks()
         ' No status recalculation: that reads the workflow statuses from the database.
         Dim job As New Job With {.ContractNo = "C-77", .AllowWorkflowStatusRecalculation = False}

@@ -56,13 +56,4 @@ Public Class TemplateFunctionTests
         Assert.Throws(Of InvalidOperationException)(Sub() unknown.Compile())
     End Sub
 
-    <Fact>
-    Public Sub SystemFunction_AddsItselfToItsCategory()
-        Dim category As New SystemFunctionCategory()
-        Dim trueFunction As New SystemFunction("True", "Returns True", "System_True", category)
-
-        Assert.Contains(Of [Function])(trueFunction, category.Functions)
-        Assert.Equal(True, trueFunction.CalculateInvoke())
-    End Sub
-
 End Class

@@ -292,10 +292,6 @@ Namespace FenvoRix.Foundation
             ReSort({New IMultiSortableBindingList.SortOrderItem(propertyName, direction)})
         End Sub
 
-        Public Sub RemoveSort()
-            RemoveSortCore()
-        End Sub
-
         Protected Overrides Sub RemoveSortCore()
             m_SortOrdering.Clear()
             m_IsSorted = False
@@ -340,17 +336,6 @@ Namespace FenvoRix.Foundation
             m_SortOrdering.Clear()
             m_SortOrdering.AddRange(ordering)
             ReSort(raiseListChangedEvents)
-        End Sub
-
-        Public Sub Sort(comparer As IComparer(Of T))
-            Dim sorted = Me.OrderBy(Function(x) x, comparer).ToList()
-            Dim raise = Me.RaiseListChangedEvents
-            Me.RaiseListChangedEvents = False
-            For i = 0 To sorted.Count - 1
-                Items(i) = sorted(i)
-            Next
-            Me.RaiseListChangedEvents = raise
-            If raise Then ResetBindings()
         End Sub
 
 #End Region
@@ -504,14 +489,6 @@ Namespace FenvoRix.Foundation
             AddRangeFromDatabase({item})
         End Sub
 
-        Public Overridable Function IsSortedBySequenceAscending() As Boolean
-            Dim sequences = Me.Select(Function(x) SortingSupporter(Of T).GetPropertyValue(x, "Sequence")).ToList()
-            For i = 1 To sequences.Count - 1
-                If SortingSupporter(Of T).CompareValues(sequences(i - 1), sequences(i)) > 0 Then Return False
-            Next
-            Return True
-        End Function
-
     End Class
 
     ''' <summary>
@@ -621,10 +598,6 @@ Namespace FenvoRix.Foundation
             Next
         End Sub
 
-        Public Sub RemoveAll()
-            ClearItems()
-        End Sub
-
         Protected Overridable Sub OnListChanged(e As ListChangedEventArgs)
             RaiseEvent ListChanged(Me, e)
         End Sub
@@ -639,25 +612,10 @@ Namespace FenvoRix.Foundation
             End Get
         End Property
 
-        Public Function HasWarnings() As Boolean
-            Return EntityCollectionSupport.HasWarnings(Me)
-        End Function
-
         Public Function GetVerboseErrors(Optional indentation As Integer = 0) As Text.StringBuilder
             Return EntityCollectionSupport.GetVerboseErrors(Me, indentation)
         End Function
 
-        Public ReadOnly Property ShouldSaveEntities As Boolean
-            Get
-                Return HasDeletedEntities OrElse EntityCollectionSupport.ShouldSaveEntities(Me)
-            End Get
-        End Property
-
-        Public ReadOnly Property GuidIndex As Concurrent.ConcurrentDictionary(Of Guid, T)
-            Get
-                Return EntityCollectionSupport.GuidIndex(Me)
-            End Get
-        End Property
 
         ''' <summary>True while items read from the database are being added.</summary>
         Protected Property IsAddingFromDatabase As Boolean
@@ -708,11 +666,6 @@ Namespace FenvoRix.Foundation
             For Each entry In m_Source.ToList()
                 RemoveItem(entry)
             Next
-        End Sub
-
-        ''' <summary>Sets the list to the given items without recording deletions.</summary>
-        Protected Overridable Sub Reset()
-            OnListChanged(New ListChangedEventArgs(ListChangedType.Reset, -1))
         End Sub
 
         Public Overridable Sub AddRange(items As IEnumerable(Of T))
@@ -869,17 +822,6 @@ Namespace FenvoRix.Foundation
 
         Public Function GetResequenceSuppressor() As Suppressor
             Return m_ResequenceSuppressor.GetSuppressor()
-        End Function
-
-        Public Function IsResequenceSuppressed() As Boolean
-            Return m_ResequenceSuppressor.IsSuppressed
-        End Function
-
-        Public Overridable Function IsSortedBySequenceAscending() As Boolean
-            For i = 1 To Count - 1
-                If Me(i - 1).Sequence > Me(i).Sequence Then Return False
-            Next
-            Return True
         End Function
 
         ''' <summary>Numbers the items 1, 2, 3... in list order.</summary>

@@ -140,7 +140,6 @@ Namespace FenvoRix.Foundation
             If attr.FriendlyName IsNot Nothing Then FriendlyName = attr.FriendlyName
             MaxLength = attr.MaxLength
             IsNullable = attr.IsNullable
-            IsForeignKey = attr.IsForeignKey
             EditableOffline = attr.EditableOffline
             MinInteger = attr.MinInteger
             MaxInteger = attr.MaxInteger
@@ -149,7 +148,6 @@ Namespace FenvoRix.Foundation
             Precision = attr.Precision
             Scale = attr.Scale
             BusinessRequirement = attr.BusinessRequirement
-            IsPropertyCollectionForChildren = attr.IsPropertyCollectionForChildren
             DescribedPropertyType = attr.DescribedPropertyType
         End Sub
 
@@ -179,7 +177,6 @@ Namespace FenvoRix.Foundation
         Public Property DatabaseType As SqlDbType?
         Public Property MaxLength As Integer = -1
         Public Property IsNullable As Boolean = True
-        Public Property IsForeignKey As Boolean
         Public Property MinInteger As Integer = Integer.MinValue
         Public Property MaxInteger As Integer = Integer.MaxValue
         Public Property MinDecimal As Decimal = Decimal.MinValue
@@ -187,7 +184,6 @@ Namespace FenvoRix.Foundation
         Public Property Precision As Integer
         Public Property Scale As Integer
         Public Property BusinessRequirement As ValidationRequirementEnum
-        Public Property IsPropertyCollectionForChildren As Boolean
         Public Property DescribedPropertyType As BusinessEntityPropertyDescriptorAttributeBase.PropertyType
         ''' <summary>For a DynamicEntity descriptor: the alias of the entity it reads.</summary>
         Public Property SourceEntityAlias As String
@@ -223,36 +219,6 @@ Namespace FenvoRix.Foundation
             End Set
         End Property
 
-        ''' <summary>The column's SQL type: the one given, or else the usual one for the property's type.</summary>
-        Public ReadOnly Property SqlDbType As SqlDbType
-            Get
-                If DatabaseType.HasValue Then Return DatabaseType.Value
-                Dim t = If(DataType Is Nothing, GetType(String), If(Nullable.GetUnderlyingType(DataType), DataType))
-                If t.IsEnum Then Return SqlDbType.Int
-                Select Case Type.GetTypeCode(t)
-                    Case TypeCode.Boolean : Return SqlDbType.Bit
-                    Case TypeCode.Byte : Return SqlDbType.TinyInt
-                    Case TypeCode.Int16 : Return SqlDbType.SmallInt
-                    Case TypeCode.Int32 : Return SqlDbType.Int
-                    Case TypeCode.Int64 : Return SqlDbType.BigInt
-                    Case TypeCode.Decimal : Return SqlDbType.Decimal
-                    Case TypeCode.Double : Return SqlDbType.Float
-                    Case TypeCode.Single : Return SqlDbType.Real
-                    Case TypeCode.DateTime : Return SqlDbType.DateTime
-                    Case TypeCode.String, TypeCode.Char : Return SqlDbType.NVarChar
-                End Select
-                If t Is GetType(Byte()) Then Return SqlDbType.VarBinary
-                ' Entities and other references are stored by their Guid key.
-                Return SqlDbType.UniqueIdentifier
-            End Get
-        End Property
-
-        Public ReadOnly Property PropertyType As Type
-            Get
-                Return DataType
-            End Get
-        End Property
-
         Public ReadOnly Property ValidationRequirement As ValidationRequirementEnum
             Get
                 Return BusinessRequirement
@@ -270,10 +236,6 @@ Namespace FenvoRix.Foundation
                 Return New PropertyChangedEventArgs(Name)
             End Get
         End Property
-
-        Public Function GetValue(entity As Object) As Object
-            Return PropertyInfo?.GetValue(entity, Nothing)
-        End Function
 
         Public Overrides Function ToString() As String
             Return If(Name, DatabaseColumnName)

@@ -170,18 +170,6 @@ Namespace FenvoRix.Foundation
             If propertyDescriptor IsNot Nothing Then OnPropertyChanged(propertyDescriptor, PropertyChangeBehaviourEnum.NotifyOnly)
         End Sub
 
-        ''' <summary>
-        ''' The items of a multi-read relationship, read on first use (none for an entity not yet in
-        ''' the database), through the connectivity the late loaders last used.
-        ''' </summary>
-        Protected Function OkToReadAndLoad(Of TEntity, TIdMap, TItem)(propertyDescriptor As BEApplyMultiReadPropertyDescriptor(Of TEntity, TIdMap, TItem)) As IEnumerable(Of TItem)
-            Return propertyDescriptor.GetItems(Me, LateLoadHelper.LastConnectivity)
-        End Function
-
-        Public Function GetChangedProperties() As IEnumerable(Of BusinessEntityPropertyDescriptor)
-            Return m_ChangedProperties.ToList()
-        End Function
-
 #End Region
 
 #Region "Gateway"
@@ -243,18 +231,6 @@ Namespace FenvoRix.Foundation
             End Set
         End Property
 
-        Public ReadOnly Property IsModified As Boolean
-            Get
-                Return m_PersistenceState = IPersistenceState.PersistenceStateEnum.Modified
-            End Get
-        End Property
-
-        Public ReadOnly Property IsDeleted As Boolean
-            Get
-                Return m_PersistenceState = IPersistenceState.PersistenceStateEnum.Deleted
-            End Get
-        End Property
-
         Public ReadOnly Property IsLoading As Boolean
             Get
                 Return m_LoadDepth > 0
@@ -286,12 +262,6 @@ Namespace FenvoRix.Foundation
         ''' <summary>Marks the entity modified, so that it is written on its next save.</summary>
         Public Sub MarkModified()
             If m_PersistenceState = IPersistenceState.PersistenceStateEnum.Clean Then m_PersistenceState = IPersistenceState.PersistenceStateEnum.Modified
-        End Sub
-
-        ''' <summary>Marks the entity as not in the database, so that its next save inserts it.</summary>
-        Public Sub MarkNew()
-            m_PersistenceState = IPersistenceState.PersistenceStateEnum.New
-            m_DataKey = Nothing
         End Sub
 
         Public Sub BeginLoadEntity()
@@ -408,10 +378,6 @@ Namespace FenvoRix.Foundation
             m_DataKey = key
         End Sub
 
-        Friend Sub InitialiseDataKey(key As DataKey)
-            m_DataKey = key
-        End Sub
-
         Public Function IsDataKeyInitialised() As Boolean
             Return m_DataKey IsNot Nothing
         End Function
@@ -486,26 +452,9 @@ Namespace FenvoRix.Foundation
             Return GetWarning(BusinessEntityPropertyDescriptor.GetPropertyDescriptorFromTypeAndPropertyName(Me.GetType(), propertyName))
         End Function
 
-        Public Function HasWarning(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
-            Return propertyDescriptor IsNot Nothing AndAlso m_Warnings.ContainsKey(propertyDescriptor)
-        End Function
-
         Public Function HasWarnings() As Boolean
             Return m_Warnings.Count > 0
         End Function
-
-        ''' <summary>Drops the recorded errors, warnings and changes.</summary>
-        Protected Overridable Sub Reset()
-            m_Warnings.Clear()
-            m_Errors.Clear()
-            m_ChangedProperties.Clear()
-        End Sub
-
-        Public ReadOnly Property IsValid As Boolean
-            Get
-                Return Not HasErrors
-            End Get
-        End Property
 
         Public Function HasError(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
             Return propertyDescriptor IsNot Nothing AndAlso m_Errors.ContainsKey(propertyDescriptor)
@@ -530,14 +479,6 @@ Namespace FenvoRix.Foundation
         Public Sub ClearError(propertyDescriptor As BusinessEntityPropertyDescriptor)
             SetError(propertyDescriptor, Nothing)
         End Sub
-
-        Public Sub ClearErrors()
-            m_Errors.Clear()
-        End Sub
-
-        Public Function GetErrors() As IDictionary(Of BusinessEntityPropertyDescriptor, String)
-            Return New Dictionary(Of BusinessEntityPropertyDescriptor, String)(m_Errors)
-        End Function
 
         ''' <summary>The errors, one per line as "Property: message", indented by the given depth.</summary>
         Public Overridable Function GetVerboseError(Optional indentation As Integer = 0) As Text.StringBuilder
@@ -611,11 +552,6 @@ Namespace FenvoRix.Foundation
             Return True
         End Function
 
-        Protected Function ValidateNullIntegerProperty(propertyDescriptor As BusinessEntityPropertyDescriptor, value As Integer?) As Boolean
-            If Not value.HasValue Then Return ValidateNullableProperty(propertyDescriptor, True)
-            Return ValidateIntegerProperty(propertyDescriptor, value.Value)
-        End Function
-
         ''' <summary>Range check against MinDecimal and MaxDecimal; with checkPrecision also the column's precision and scale.</summary>
         Protected Function ValidateDecimalProperty(propertyDescriptor As BusinessEntityPropertyDescriptor, value As Decimal, Optional checkPrecision As Boolean = True) As Boolean
             ClearError(propertyDescriptor)
@@ -632,11 +568,6 @@ Namespace FenvoRix.Foundation
                 Return False
             End If
             Return True
-        End Function
-
-        Protected Function ValidateNullDecimalProperty(propertyDescriptor As BusinessEntityPropertyDescriptor, value As Decimal?) As Boolean
-            If Not value.HasValue Then Return ValidateNullableProperty(propertyDescriptor, True)
-            Return ValidateDecimalProperty(propertyDescriptor, value.Value)
         End Function
 
         ''' <summary>The date must lie in the range of SQL Server's datetime.</summary>
@@ -658,26 +589,6 @@ Namespace FenvoRix.Foundation
 
         Public Shared Function IsValidEmailAddress(address As String) As Boolean
             Return address IsNot Nothing AndAlso s_EmailPattern.IsMatch(address.Trim())
-        End Function
-
-        ''' <summary>
-        ''' Checks the text as one address, or as several separated by ; or , when the rule
-        ''' allows several. Empty text passes unless the property is required.
-        ''' </summary>
-        Protected Function ValidateEmailProperty(propertyDescriptor As BusinessEntityPropertyDescriptor, value As String) As Boolean
-            If Not ValidateStringProperty(propertyDescriptor, value) Then Return False
-            If String.IsNullOrWhiteSpace(value) Then Return True
-            Select Case GetEmailValidationRule()
-                Case EmailValidationRuleEnum.NoValidation
-                    Return True
-                Case EmailValidationRuleEnum.MultipleEmailAddresses
-                    Return ValidateMultipleEmailProperty(propertyDescriptor, value, ";"c, EmailValidationRuleEnum.MultipleEmailAddresses)
-            End Select
-            If Not IsValidEmailAddress(value) Then
-                SetError(propertyDescriptor, $"{propertyDescriptor.FriendlyName} is not a valid email address.")
-                Return False
-            End If
-            Return True
         End Function
 
         ''' <summary>
@@ -761,18 +672,9 @@ Namespace FenvoRix.Foundation
 
 #Region "Shared helpers"
 
-        Private Shared ReadOnly s_PersistedDataInvalidators As New List(Of Action)
-
         ''' <summary>Drops every cache of persisted data, so the next read goes to the database.</summary>
         Public Shared Sub InvalidatePersistedData()
             DataContext.Clear()
-            For Each invalidate In s_PersistedDataInvalidators.ToList()
-                invalidate()
-            Next
-        End Sub
-
-        Public Shared Sub RegisterPersistedDataInvalidator(invalidate As Action)
-            s_PersistedDataInvalidators.Add(invalidate)
         End Sub
 
         ''' <summary>

@@ -102,20 +102,6 @@ Namespace FenvoRix.Foundation
         End Sub
 
         <Runtime.CompilerServices.Extension()>
-        Public Sub EndSaveEntities(Of T As BusinessEntityBase)(entities As IEnumerable(Of T))
-            For Each e In entities.ToList()
-                e.EndSaveEntity()
-            Next
-        End Sub
-
-        <Runtime.CompilerServices.Extension()>
-        Public Sub CancelSaveEntities(Of T As BusinessEntityBase)(entities As IEnumerable(Of T))
-            For Each e In entities.ToList()
-                e.CancelSaveEntity()
-            Next
-        End Sub
-
-        <Runtime.CompilerServices.Extension()>
         Public Function ToCsBindingList(Of T)(items As IEnumerable(Of T)) As CsBindingList(Of T)
             Return New CsBindingList(Of T)(items)
         End Function
@@ -137,11 +123,7 @@ Namespace FenvoRix.Foundation
     ''' </summary>
     Public Module LateLoadHelper
 
-        ''' <summary>The connectivity last handed to a late loader (the application's current one).</summary>
-        Public Property LastConnectivity As ConnectivitySqlConnection
-
         Private Function Run(Of TResult)(loader As Func(Of SqlConnection, SqlTransaction, CancellationToken, TResult), connectivity As ConnectivitySqlConnection, sqlConn As SqlConnection, sqlTrans As SqlTransaction, token As CancellationToken) As TResult
-            If connectivity IsNot Nothing Then LastConnectivity = connectivity
             If sqlConn IsNot Nothing Then Return loader(sqlConn, sqlTrans, token)
             Using newConn As SqlConnection = connectivity.GetSqlConnection()
                 newConn.Open()
@@ -211,46 +193,6 @@ Namespace FenvoRix.Foundation
         End Function
     End Module
 
-    ''' <summary>
-    ''' A relationship collection read on first use through its loader, then kept. Read through
-    ''' BusinessEntityBase.OkToReadAndLoad.
-    ''' </summary>
-    Public Class BEApplyMultiReadPropertyDescriptor(Of TEntity, TIdMap, TItem)
-        Private ReadOnly m_Loader As Func(Of SqlConnection, SqlTransaction, CancellationToken, IEnumerable(Of TItem))
-        Private m_Items As List(Of TItem)
-
-        Public Sub New(loader As Func(Of SqlConnection, SqlTransaction, CancellationToken, IEnumerable(Of TItem)))
-            m_Loader = loader
-        End Sub
-
-        Public ReadOnly Property IsLoaded As Boolean
-            Get
-                Return m_Items IsNot Nothing
-            End Get
-        End Property
-
-        Public Sub SetItems(items As IEnumerable(Of TItem))
-            m_Items = If(items Is Nothing, Nothing, items.ToList())
-        End Sub
-
-        Public Function GetItems(owner As BusinessEntityBase, connectivity As ConnectivitySqlConnection, Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing) As IEnumerable(Of TItem)
-            If m_Items Is Nothing Then
-                If owner IsNot Nothing AndAlso owner.IsNew Then
-                    m_Items = New List(Of TItem)
-                ElseIf sqlConn IsNot Nothing Then
-                    m_Items = m_Loader(sqlConn, sqlTrans, CancellationToken.None).ToList()
-                Else
-                    If connectivity Is Nothing Then Throw New InvalidOperationException("No connection is known to load the relationship.")
-                    Using conn As SqlConnection = connectivity.GetSqlConnection()
-                        conn.Open()
-                        m_Items = m_Loader(conn, Nothing, CancellationToken.None).ToList()
-                    End Using
-                End If
-            End If
-            Return m_Items
-        End Function
-    End Class
-
 #End Region
 
 #Region "Dynamic entities"
@@ -308,7 +250,6 @@ Namespace FenvoRix.Foundation
             End Sub
 
             Public Property GetValueFunction As Func(Of Object, Object)
-            Public Property SetValueAction As Action(Of Object, Object)
             Public Property DisplayNameText As String
 
             Public Overrides ReadOnly Property DisplayName As String
@@ -325,7 +266,7 @@ Namespace FenvoRix.Foundation
 
             Public Overrides ReadOnly Property IsReadOnly As Boolean
                 Get
-                    Return SetValueAction Is Nothing
+                    Return True
                 End Get
             End Property
 
@@ -347,7 +288,6 @@ Namespace FenvoRix.Foundation
             End Sub
 
             Public Overrides Sub SetValue(component As Object, value As Object)
-                SetValueAction?.Invoke(component, value)
                 OnValueChanged(component, EventArgs.Empty)
             End Sub
 
@@ -456,10 +396,6 @@ Namespace FenvoRix.Foundation
 
         Public Property Entity2 As T2
 
-        Public Shared Function GetEntity2Alias() As String
-            Return Entity2Alias
-        End Function
-
         Protected Overrides Function GetAliasedEntity(entityAlias As String) As Object
             Return If(entityAlias = Entity2Alias, CObj(Entity2), MyBase.GetAliasedEntity(entityAlias))
         End Function
@@ -469,10 +405,6 @@ Namespace FenvoRix.Foundation
         Inherits DynamicEntity(Of T1, T2)
 
         Public Property Entity3 As T3
-
-        Public Shared Function GetEntity3Alias() As String
-            Return Entity3Alias
-        End Function
 
         Protected Overrides Function GetAliasedEntity(entityAlias As String) As Object
             Return If(entityAlias = Entity3Alias, CObj(Entity3), MyBase.GetAliasedEntity(entityAlias))
