@@ -344,6 +344,7 @@ Public Module ContactCategoryCollectionExtensions
     ''' </summary>
     <Runtime.CompilerServices.Extension()>
     Public Sub LoadDescriptions(categories As BusinessEntityReferenceCollection(Of ContactCategory), descriptions As String)
+        If String.IsNullOrEmpty(descriptions) Then Return
         Dim names As New HashSet(Of String)(descriptions.ToLower.Split(";"c))
         Using sqlConn = OnSiteBusinessEntityBase.Connectivity.GetSqlConnection
             sqlConn.Open()

@@ -53,7 +53,7 @@ Partial Public Class Job
                 ElseIf permissionAssister.PermissionRequest.HasFlag(PermissionRequestEnum.Copy) Then
                     Return False
                 End If
-                Return False
+                Return True
             End Function
 
         End Class

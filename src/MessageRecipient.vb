@@ -30,7 +30,7 @@ Public Class MessageRecipient
   ' Property Descriptors
   ' *************************************************************************************************************
   Public Shared ReadOnly MessageIDDescriptor As BusinessEntityPropertyDescriptor = Message.MessageIDDescriptor
-  Public Shared ReadOnly MessageRecipientDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly MessageRecipientDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of MessageRecipient, User)(Function(mr) mr.Recipient)
   Public Shared ReadOnly AcknowledgedDateDescriptor As BusinessEntityPropertyDescriptor
   Public Shared ReadOnly OpenedDateDescriptor As BusinessEntityPropertyDescriptor
 

@@ -169,6 +169,16 @@ Public Class MessageSqlFilterGenerator
         messageParentContainerCteStringBuilder.Replace("<ParentMessageContainerTable>", "PersonMessage")
       Case ParentMessageContainer.PersonActivityMessage
         messageParentContainerCteStringBuilder.Replace("<ParentMessageContainerTable>", "PersonActivityMessage")
+      Case ParentMessageContainer.ClientMessage
+        messageParentContainerCteStringBuilder.Replace("<ParentMessageContainerTable>", "ClientMessage")
+      Case ParentMessageContainer.ClientActivityMessage
+        messageParentContainerCteStringBuilder.Replace("<ParentMessageContainerTable>", "ClientActivityMessage")
+      Case ParentMessageContainer.Job
+        messageParentContainerCteStringBuilder.Replace("<ParentMessageContainerTable>", "JobMessage")
+      Case ParentMessageContainer.JobActivity
+        messageParentContainerCteStringBuilder.Replace("<ParentMessageContainerTable>", "JobActivityMessage")
+      Case ParentMessageContainer.ServiceProvider
+        messageParentContainerCteStringBuilder.Replace("<ParentMessageContainerTable>", "ServiceProviderMessage")
     End Select
 
     tableNameForNextCteFilter = "cte_MessageParentContainer"

@@ -189,6 +189,8 @@ Partial Public Class Person
 
     OnPropertyChanged(PasswordDescriptor)
 
+    Return True
+
   End Function
 
   ''' <summary>

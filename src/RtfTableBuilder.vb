@@ -60,6 +60,6 @@ Public Class RtfTableBuilder(Of TObject)
 
     'Recommended to pass url as finding rtf links takes some work and the ability to breakout and change has no current path.
     Protected Overrides Function GetUrlText(url As String, visibleText As String) As String
-        Return "{\colortbl ;\red0\green0\blue255;}{\field{\*\fldinst HYPERLINK """ & url & """}{\fldrslt " & visibleText & "}}}"
+        Return "{\colortbl ;\red0\green0\blue255;}{\field{\*\fldinst HYPERLINK """ & url & """}{\fldrslt " & visibleText & "}}"
     End Function
 End Class

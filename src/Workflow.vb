@@ -1174,6 +1174,7 @@ Public MustInherit Class Workflow
 		If activity.IsContractComparison Then
 			ContractComparisonActivity = activity
 		End If
+		OnActivityItemAddedOrRemoved(activity, ActivityCollectionContentsChangedEventArgs.ContentChangeTypeEnum.Added)
 	End Sub
 	''' <summary>
 	''' Handles an activity being removed from this workflow.
@@ -1192,6 +1193,7 @@ Public MustInherit Class Workflow
 			' Removing the comparison activity also clears ContractComparisonActivity.
 			ContractComparisonActivity = Nothing
 		End If
+		OnActivityItemAddedOrRemoved(activity, ActivityCollectionContentsChangedEventArgs.ContentChangeTypeEnum.Removed)
 	End Sub
 
 	Public Overridable Function GetExecutiveReportColumnObjects() As IEnumerable(Of Object)
