@@ -175,4 +175,71 @@ Public Class SqlTests
         Assert.EndsWith("FROM cte_MessageText_Keywords", keywords.Item1.TrimEnd())
     End Sub
 
+    <Fact>
+    Public Sub JobSumsTheDaysOfItsStoppages()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        job.Activities.Add(New JobActivity With {.Stoppage = JobActivity.StoppageTypeEnum.ClaimableStoppageIncEot, .Duration = 3})
+        job.Activities.Add(New JobActivity With {.Stoppage = JobActivity.StoppageTypeEnum.NonReportableStoppage, .Duration = 4})
+        job.Activities.Add(New JobActivity With {.Duration = 5})
+        Assert.Equal(7, job.TotalStoppageDayCount())
+        Assert.Equal(3, job.TotalStoppageDayCount(JobActivity.StoppageTypeEnum.ClaimableStoppageIncEot))
+    End Sub
+
+    <Fact>
+    Public Sub PersonJobRelationshipRowsAreKeyedByPersonAndJob()
+        Dim person As New Person With {.FirstName = "Jane"}
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim table As New DataTable
+        table.Columns.Add(PersonRelationship.PersonDescriptor.DatabaseColumnName, GetType(Guid))
+        table.Columns.Add(PersonJobRelationship.JobDescriptor.DatabaseColumnName, GetType(Guid))
+        table.Columns.Add("ContactIDAlias", GetType(Guid))
+        table.Columns.Add("JobIDAlias", GetType(Guid))
+        table.Rows.Add(person.PrimaryKey, job.JobID, person.PrimaryKey, job.JobID)
+        Dim builder = PersonJobRelationship.GetLoadBuilder(New Dictionary(Of Guid, Person) From {{person.PrimaryKey, person}}, New Dictionary(Of Guid, Job) From {{job.JobID, job}})
+        Dim loaded = builder.Load(table.CreateDataReader()).Single()
+        Assert.Same(person, loaded.Person)
+        Assert.Same(job, loaded.Job)
+        Assert.Equal(New DataKey(Of Guid, Guid)(PersonRelationship.PersonDescriptor, person.PrimaryKey, PersonJobRelationship.JobDescriptor, job.JobID), loaded.DataKey)
+    End Sub
+
+    <Fact>
+    Public Sub LoadedPersonKeepsTheCreatorOfItsRow()
+        Dim table As New DataTable
+        table.Columns.Add(Person.PersonIDDescriptor.DatabaseColumnName, GetType(Guid))
+        table.Columns.Add(OnSiteBusinessEntityBaseWithSavePattern.CreatedByDescriptor.DatabaseColumnName, GetType(String))
+        table.Columns.Add(OnSiteBusinessEntityBaseWithSavePattern.CreatedOnDescriptor.DatabaseColumnName, GetType(Date))
+        table.Rows.Add(Guid.NewGuid(), "creator-1", #1/2/2020 3:04:05 AM#)
+        Dim loaded = Person.GetLoadBuilder(Of Person)(Nothing).Load(table.CreateDataReader()).Single()
+        Assert.Equal("creator-1", loaded.CreatedBy)
+        Assert.Equal(DateTime.SpecifyKind(#1/2/2020 3:04:05 AM#, DateTimeKind.Utc).ToLocalTime(), loaded.CreatedOn)
+    End Sub
+
+    <Fact>
+    Public Sub EntitiesWithoutDataKeyInsertTheirRows()
+        ' As OfflineSyncLog writes a sync-log entry and OscStoredFilter a new filter.
+        Dim entry As New OfflineSyncLog.SyncLogEntry With {.TableName = "Job", .ID = Guid.NewGuid()}
+        Dim logBuilder As SqlBuilder = New OnSiteSaveCreatedSqlBuilder(entry)
+        logBuilder.AddColumn(OfflineSyncLog.SyncLogEntry.TableNameDescriptor, entry.TableName)
+        logBuilder.AddColumn(OfflineSyncLog.SyncLogEntry.IDDescriptor, entry.ID)
+        Using command = logBuilder.GetCommand(OfflineSyncLog.SyncLogEntry.SYNC_LOG_DATABASE_TABLE)
+            Assert.StartsWith("INSERT INTO SyncLog ([TableName], [ID])", command.CommandText)
+            Assert.Equal(entry.ID, command.Parameters("@ID").Value)
+        End Using
+        Dim filter As New OscStoredFilter With {.FilterName = "Mine"}
+        Dim filterBuilder As New OnSiteSaveCreatedSqlBuilder(filter)
+        filterBuilder.AddColumn(CsStoredFilter.StoredFilterIDDescriptor, filter.StoredFilterID)
+        Using command = filterBuilder.GetCommand(OscStoredFilter.STORED_FILTER_DATABASE_TABLE)
+            Assert.Equal(filter.StoredFilterID, command.Parameters.Cast(Of SqlParameter).Single().Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NewInspectionHasNoDefectsToRaise()
+        Dim inspector As New User With {.FirstName = "Ivy"}
+        Dim inspection As New Inspections.Inspection(New Job(), New Inspections.InspectionTemplate With {.Name = "Handover"}, inspector, Nothing)
+        inspection.Validate()
+        Assert.False(inspection.HasErrors)
+        Assert.Empty(inspection.GetCreatedDefectActivities(inspector, {}))
+    End Sub
+
 End Class

@@ -83,7 +83,7 @@ Namespace FenvoRix.Foundation
         Public Overrides Function GetHashCode() As Integer
             Dim hash = 17
             For Each e In GetElements()
-                hash = hash * 31 + If(e?.GetValue()?.GetHashCode(), 0)
+                hash = CInt((hash * 31L + If(e?.GetValue()?.GetHashCode(), 0)) And Integer.MaxValue)
             Next
             Return hash
         End Function

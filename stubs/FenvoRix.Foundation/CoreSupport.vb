@@ -184,6 +184,11 @@ Namespace FenvoRix.Foundation
             Return Fill(Of TItem, PersistedList(Of TItem))(owner, loader, field, Function() New PersistedList(Of TItem), propertyDescriptor, connectivity, sqlConn, sqlTrans, token, suppressorFactory)
         End Function
 
+        ''' <summary>A sequenced list field gets a sequenced list.</summary>
+        Public Function EnsurePersistedListIsLateLoaded(Of TItem As ISequencedItem)(owner As BusinessEntityBase, loader As Func(Of SqlConnection, SqlTransaction, CancellationToken, IEnumerable(Of TItem)), ByRef field As PersistedSequencedList(Of TItem), propertyDescriptor As BusinessEntityPropertyDescriptor, connectivity As ConnectivitySqlConnection, Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing, Optional token As CancellationToken = Nothing) As Boolean
+            Return Fill(Of TItem, PersistedSequencedList(Of TItem))(owner, loader, field, Function() New PersistedSequencedList(Of TItem), propertyDescriptor, connectivity, sqlConn, sqlTrans, token, Nothing)
+        End Function
+
         Public Function EnsurePersistedListIsLateLoaded(Of TItem, TList As PersistedList(Of TItem))(owner As BusinessEntityBase, loader As Func(Of SqlConnection, SqlTransaction, CancellationToken, IEnumerable(Of TItem)), ByRef field As TList, factory As Func(Of TList), propertyDescriptor As BusinessEntityPropertyDescriptor, connectivity As ConnectivitySqlConnection, Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing, Optional token As CancellationToken = Nothing, Optional suppressorFactory As Func(Of TList, IDisposable) = Nothing) As Boolean
             Return Fill(Of TItem, TList)(owner, loader, field, factory, propertyDescriptor, connectivity, sqlConn, sqlTrans, token, suppressorFactory)
         End Function

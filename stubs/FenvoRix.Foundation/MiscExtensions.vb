@@ -172,7 +172,7 @@ Namespace FenvoRix.Foundation
         ''' <summary>The sum of the projected values (Enumerable.Sum for a <see cref="UnaryProjection(Of T, TResult)"/>).</summary>
         <Extension()>
         Public Function Sum(Of T)(source As IEnumerable(Of T), selector As UnaryProjection(Of T, Integer)) As Integer
-            Return source.Sum(Function(i) selector(i))
+            Return Enumerable.Sum(source, Function(i) selector(i))
         End Function
 
         ''' <summary>The middle value (the mean of the two middle values for an even count); 0 for none.</summary>

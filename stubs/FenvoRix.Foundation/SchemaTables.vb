@@ -204,6 +204,7 @@ Namespace FenvoRix.Foundation
 
             Private m_Columns As New List(Of SqlColumn)
             Private m_CurrentColumn As SqlColumn
+            Private m_PendingForeignKey As SqlForeignKey
 
             Public Sub New()
                 MyBase.New(Nothing)
@@ -312,8 +313,14 @@ Namespace FenvoRix.Foundation
             Public Sub DefineForeignKeyName(foreignKeyName As String)
                 EnsureForeignKey().Name = foreignKeyName
             End Sub
+            ''' <summary>The current column's key; a key begun before its column is defined goes to the next column defined.</summary>
             Private Function EnsureForeignKey() As SqlForeignKey
-                If m_CurrentColumn.ForeignKey Is Nothing Then m_CurrentColumn.ForeignKey = New SqlForeignKey
+                If m_CurrentColumn Is Nothing Then
+                    m_PendingForeignKey = If(m_PendingForeignKey, New SqlForeignKey)
+                    Return m_PendingForeignKey
+                End If
+                If m_CurrentColumn.ForeignKey Is Nothing Then m_CurrentColumn.ForeignKey = If(m_PendingForeignKey, New SqlForeignKey)
+                m_PendingForeignKey = Nothing
                 Return m_CurrentColumn.ForeignKey
             End Function
 
@@ -429,20 +436,19 @@ Namespace FenvoRix.Foundation
                 ExecuteDdl("EXEC sp_rename " & DataHelperModule.GetSqlValueAsString(SchemaTableWithBrackets & "." & Quote(oldColumnName)) & ", " & DataHelperModule.GetSqlValueAsString(newColumnName) & ", 'COLUMN'")
             End Sub
 
-            ''' <summary>The column as the database defines it (type, length, nullability), or Nothing.</summary>
+            ''' <summary>Defines the column as the database defines it (type, length, nullability); a missing one by name only (it does not Exist).</summary>
             Public Function GetColumn(columnName As String) As SqlColumn
                 Using sqlCmd = Script.CreateCommand("SELECT DATA_TYPE, CHARACTER_MAXIMUM_LENGTH, NUMERIC_PRECISION, NUMERIC_SCALE, IS_NULLABLE FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_SCHEMA = @Schema AND TABLE_NAME = @Table AND COLUMN_NAME = @Column",
                                                    {New SqlParameter("@Schema", Schema.Trim("["c, "]"c)), New SqlParameter("@Table", TableName.Trim("["c, "]"c)), New SqlParameter("@Column", columnName)})
                     Using reader = sqlCmd.ExecuteReader()
-                        If Not reader.Read() Then Return Nothing
+                        If Not reader.Read() Then Return DefineColumn(columnName)
                         Dim typeName = reader.GetString(0).Replace("sql_variant", "Variant")
                         Dim column As New SqlColumn(columnName, CType([Enum].Parse(GetType(SqlDbType), typeName, True), SqlDbType)) With {
                             .MaxLength = If(reader.IsDBNull(1), 0, Convert.ToInt32(reader.GetValue(1))),
                             .Precision = If(reader.IsDBNull(2), 0, Convert.ToInt32(reader.GetValue(2))),
                             .Scale = If(reader.IsDBNull(3), 0, Convert.ToInt32(reader.GetValue(3))),
                             .Nullable = If(reader.GetString(4) = "YES", CsSqlScript.NullableEnum.Nullable, CsSqlScript.NullableEnum.NotNullable)}
-                        column.Table = Me
-                        Return column
+                        Return DefineColumn(column)
                     End Using
                 End Using
             End Function

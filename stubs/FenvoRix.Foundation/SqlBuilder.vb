@@ -97,12 +97,12 @@ Namespace FenvoRix.Foundation
 
         ''' <summary>
         ''' The columns marked as primary key; with none marked, the elements of the entity's data
-        ''' key (which identifies its row).
+        ''' key (which identifies its row), or none for an entity without a data key.
         ''' </summary>
         Protected ReadOnly Property PrimaryKeyColumns As IEnumerable(Of SqlSaveBuilderColumn)
             Get
                 Dim marked = WrittenColumns.Where(Function(c) c.IsPrimaryKeyColumn).ToList()
-                If marked.Any OrElse BusinessEntity Is Nothing Then Return marked
+                If marked.Any OrElse BusinessEntity?.DataKey Is Nothing Then Return marked
                 Return BusinessEntity.DataKey.GetElements().Select(Function(e) If(WrittenColumns.FirstOrDefault(Function(c) String.Equals(c.ColumnName, e.PropertyDescriptor.DatabaseColumnName, StringComparison.OrdinalIgnoreCase)),
                                                                                   New SqlSaveBuilderColumn(e.PropertyDescriptor, Function() e.GetValue()) With {.IsPrimaryKeyColumn = True}))
             End Get

@@ -466,7 +466,10 @@ Namespace FenvoRix.Foundation
                 Return entity
             End If
             If m_KeyFunction IsNot Nothing Then
-                Return m_KeyFunction(record(record.GetOrdinal(m_KeyColumn.ResultName)))
+                ' An entity never loaded or saved before (one the function made) counts as made by this load.
+                Dim keyed = m_KeyFunction(record(record.GetOrdinal(m_KeyColumn.ResultName)))
+                isNew = keyed IsNot Nothing AndAlso keyed.IsNew
+                Return keyed
             End If
             If BusinessEntityLookupDictionary IsNot Nothing AndAlso BusinessEntityPrimaryKeyColumn IsNot Nothing Then
                 Dim keyValue = DataHelperModule.FromDatabaseValue(Of Guid)(record(record.GetOrdinal(BusinessEntityPrimaryKeyColumn.ColumnName)))
@@ -579,8 +582,8 @@ Namespace FenvoRix.Foundation
                     value = DataHelperModule.FromDatabaseValue(raw, element.ValueType)
                     element.Setter.Invoke(key, value)
                 End If
-                ' The key type's own ElementN (it shadows the base's untyped one).
-                Dim keyProperty = key.GetType().GetProperty("Element" & (i + 1).ToString(), Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.DeclaredOnly)
+                ' The typed ElementN, wherever the key's classes declare it (it shadows the base's untyped one).
+                Dim keyProperty = key.GetType().GetProperties().First(Function(p) p.Name = "Element" & (i + 1).ToString() AndAlso p.CanWrite)
                 Dim elementType = GetType(DataKeyElement(Of )).MakeGenericType(keyProperty.PropertyType.GetGenericArguments()(0))
                 keyProperty.SetValue(key, Activator.CreateInstance(elementType, element.Descriptor, value))
             Next
