@@ -66,6 +66,8 @@ Public Class OfficeTests
         word.Quit()
         Using doc = WordprocessingDocument.Open(saved, False)
             Dim table = doc.MainDocumentPart.Document.Body.Descendants(Of W.Table)().Single()
+            ' The table takes the place of the bookmark's text.
+            Assert.Equal("", doc.MainDocumentPart.Document.Body.Elements(Of W.Paragraph)().Single().InnerText)
             Dim rows = table.Elements(Of W.TableRow)().Select(Function(r) r.Elements(Of W.TableCell)().Select(Function(c) c.InnerText).ToArray()).ToList()
             Assert.Equal({"Item", "Qty"}, rows(0))
             Assert.Equal({"Tiles", "40"}, rows(1))
@@ -211,6 +213,7 @@ Public Class OfficeTests
         Dim ol As New Outlook.Application
         Dim mail = DirectCast(ol.CreateItem(Outlook.OlItemType.olMailItem), Outlook.MailItem)
         mail.Subject = "Held back " & Guid.NewGuid().ToString("N")
+        mail.To = "ann@example.com"
         Dim sentItems = ol.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).Items
         Dim cancel = True
         Using helper = OutlookObjectWrapper.GetNewOutlookDocumentTemplateGenerationHelper(mail)
@@ -289,6 +292,114 @@ Public Class OfficeTests
         ' To, Cc and Bcc become the required, optional and resource attendees.
         Assert.Equal({"1 ann@example.com", "2 bob@example.com", "3 room1@example.com"}, appointment.Recipients.Cast(Of Outlook.Recipient)().Select(Function(r) r.Type & " " & r.Address))
         Assert.Equal(appointment.GlobalAppointmentID, appointment.UserProperties.Find(AppointmentItemReference.GLOBAL_USER_APPOINTMENT_USER_PROPERTY_NAME).Value)
+    End Sub
+
+    ''' <summary>Waits for the quick-send queue to send or fail each email.</summary>
+    Private Shared Sub WaitUntilProcessed(ParamArray emails As Email())
+        Dim deadline = Date.Now.AddSeconds(30)
+        Do Until emails.All(Function(e) e.EmailState >= Email.EmailStateEnum.Sent) OrElse Date.Now > deadline
+            Threading.Thread.Sleep(100)
+        Loop
+    End Sub
+
+    ''' <summary>An Outlook template whose file is generated directly: GenerateDocument first reads the document types from SQL Server.</summary>
+    Private Class TestOutlookTemplate
+        Inherits OutlookDocumentTemplate
+        Public Sub Generate(options As DocumentTemplateGenerationOptions, documentFullPath As String)
+            GenerateDocumentFile(options, documentFullPath)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub QuickSentTemplateEmailGoesOutFilledFromTheJobWithItsMeetingInTheCalendar()
+        Dim ol As New Outlook.Application
+        Dim tag = Guid.NewGuid().ToString("N")
+        Dim file = TempFile(".oft")
+        Dim templateMail = DirectCast(ol.CreateItem(Outlook.OlItemType.olMailItem), Outlook.MailItem)
+        templateMail.Subject = "Job [Contract] booked " & tag
+        templateMail.HTMLBody = "<p>Site: <a name=""Site"">address</a></p>"
+        templateMail.SaveAs(file, Outlook.OlSaveAsType.olTemplate)
+        Dim job As New Job With {.ContractNo = "C-42"}
+        job.Address.Address1 = "1 Main St"
+        Dim options As New OutlookDocumentTemplateGenerationOptions With {.Job = job, .QuickSendEmail = True}
+        Dim connectivity = OnSiteBusinessEntityBase.Connectivity
+        Dim workingDirectory = connectivity.OnlineFilesWorkingDirectory
+        connectivity.OnlineFilesWorkingDirectory = Path.GetDirectoryName(file)
+        ' As GenerateDocument does: the template's file, then the email from it and the linked meeting, queued for quick send.
+        Dim mail As New Email With {.OutlookItemType = Outlook.OlItemType.olMailItem, .GenerationOptions = options}
+        Dim meeting As New Email With {.OutlookItemType = Outlook.OlItemType.olAppointmentItem, .GenerationOptions = options, .CreatedUsingBlankTemplate = True}
+        Try
+            Dim template As New TestOutlookTemplate With {.TemplatePath = Path.GetFileName(file)}
+            template.TryGetReferenceValueFunction = Function(reference) If(reference = "Contract", job.ContractNo, job.Address.Address1)
+            mail.GenerateFullSourcePath()
+            template.Generate(options, mail.SourceFullPath)
+        Finally
+            connectivity.OnlineFilesWorkingDirectory = workingDirectory
+        End Try
+        For Each email In {mail, meeting}
+            email.ToRecipients.Add("ann." & tag & "@example.com")
+            email.CCRecipients.Add("bob@example.com")
+            email.QueueForQuickSend()
+        Next
+        WaitUntilProcessed(mail, meeting)
+
+        Assert.Equal({Email.EmailStateEnum.Sent, Email.EmailStateEnum.Sent}, {mail.EmailState, meeting.EmailState})
+        Dim sent = ol.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).Items.OfType(Of Outlook.MailItem)().Single(Function(m) m.Subject = "Job C-42 booked " & tag)
+        Assert.Equal("Site: 1 Main St", sent.Body)
+        Assert.Equal({"ann." & tag & "@example.com", "bob@example.com"}, {sent.To, sent.CC})
+        ' The meeting reaches the calendar, and its reference finds it there again.
+        Dim appointment = ol.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar).Items.OfType(Of Outlook.AppointmentItem)().Single(Function(a) a.RequiredAttendees = sent.To)
+        Assert.Equal("bob@example.com", appointment.OptionalAttendees)
+        Assert.Same(appointment, AppointmentItemReference.CreateNewAppointmentItemReference(appointment).GetLinkedAppointmentItem())
+    End Sub
+
+    <Fact>
+    Public Sub OutlookTemplateReadsItsTypeAndBookmarksThroughOutlook()
+        Dim appointment = DirectCast(New Outlook.Application().CreateItem(Outlook.OlItemType.olAppointmentItem), Outlook.AppointmentItem)
+        appointment.Subject = "Visit [Contract]"
+        appointment.RTFBody = Text.Encoding.ASCII.GetBytes("{\rtf1 At {\*\bkmkstart Site}x{\*\bkmkend Site}}")
+        Dim file = TempFile(".oft")
+        appointment.SaveAs(file, Outlook.OlSaveAsType.olTemplate)
+        Dim connectivity = OnSiteBusinessEntityBase.Connectivity
+        Dim workingDirectory = connectivity.OnlineFilesWorkingDirectory
+        connectivity.OnlineFilesWorkingDirectory = Path.GetDirectoryName(file)
+        Try
+            Dim template As New OutlookDocumentTemplate With {.TemplatePath = Path.GetFileName(file)}
+            Assert.Equal(DocumentTemplate.SupportedOutlookItemTypesEnum.AppointmentItem, template.OutlookTemplateType)
+            Assert.Equal({"Contract"}, template.GetOutlookSubjectBookmarks())
+            Assert.Equal({"Site"}, template.GetOutlookBodyBookmarks())
+        Finally
+            connectivity.OnlineFilesWorkingDirectory = workingDirectory
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LinkedMessageFileTakesTheMailsReceivedTimeThroughOutlook()
+        Dim mail = DirectCast(New Outlook.Application().CreateItem(Outlook.OlItemType.olMailItem), Outlook.MailItem)
+        mail.To = "ann@example.com"
+        mail.Send()
+        Dim file = TempFile(".msg")
+        mail.SaveAs(file)
+
+        Dim document As New Document With {.Path = Path.GetFileName(file), .SourceFullPath = file}
+        Assert.True(document.CalculateFileApplicableCreationTime())
+        Assert.Equal(mail.ReceivedTime, document.FileApplicableCreationTime.Value)
+    End Sub
+
+    <Fact>
+    Public Sub QuickSentBlankEmailGoesOutOnlyWithARecipient()
+        Dim emails = Enumerable.Range(0, 2).Select(Function(i) New Email With {.OutlookItemType = Outlook.OlItemType.olMailItem, .CreatedUsingBlankTemplate = True, .GenerationOptions = New OutlookDocumentTemplateGenerationOptions()}).ToArray()
+        emails(0).ToRecipients.Add("ann." & Guid.NewGuid().ToString("N") & "@example.com")
+        For Each email In emails
+            email.QueueForQuickSend()
+        Next
+        WaitUntilProcessed(emails)
+
+        Assert.Equal(Email.EmailStateEnum.Sent, emails(0).EmailState)
+        Dim sentItems = New Outlook.Application().Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).Items
+        Assert.Single(sentItems.OfType(Of Outlook.MailItem)(), Function(m) m.To = emails(0).ToRecipients.Single())
+        ' Outlook refuses to send a mail to no one.
+        Assert.Equal(Email.EmailStateEnum.Failed, emails(1).EmailState)
     End Sub
 
 End Class

@@ -34,7 +34,7 @@ Namespace FenvoRix.Foundation
         End Property
 
         ''' <summary>The stand-in's Outlook, which holds one shared in-memory profile, as the single running Outlook does.</summary>
-        Public Shared Function GetOutlookApplicationInstance() As Object
+        Public Shared Function GetOutlookApplicationInstance() As Microsoft.Office.Interop.Outlook.Application
             Return New Microsoft.Office.Interop.Outlook.Application
         End Function
 

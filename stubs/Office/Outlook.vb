@@ -88,7 +88,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Function
 
         ''' <summary>A new, unsaved item with the fields of the item saved in the file.</summary>
-        Public Function CreateItemFromTemplate(TemplatePath As String, Optional InFolder As Object = Nothing) As Object
+        Public Function CreateItemFromTemplate(TemplatePath As String, Optional InFolder As Object = Nothing) As OutlookItem
             Return OutlookItem.Load(Me, XElement.Load(TemplatePath))
         End Function
     End Class
@@ -340,8 +340,9 @@ Namespace Microsoft.Office.Interop.Outlook
             folder.Items.List.Add(Me)
         End Sub
 
-        ''' <summary>Sends unless a Send handler cancels; what happens to the sent item depends on its kind.</summary>
+        ''' <summary>Refuses an item without recipients, as Outlook does; else sends unless a Send handler cancels; what happens to the sent item depends on its kind.</summary>
         Public Sub Send()
+            If Recipients.Count = 0 Then Throw New Global.System.Runtime.InteropServices.COMException("There must be at least one name or contact group in the To, Cc, or Bcc box.")
             Dim cancel As Boolean
             RaiseEvent ItemSend(cancel)
             If cancel Then Return
@@ -386,7 +387,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Friend Overridable Function ToXml() As XElement
             Return New XElement("OutlookItem", New XAttribute("Class", [GetType]().Name),
-                                Fields.Select(Function(f) New XElement("Field", New XAttribute("Name", f.Key), New XAttribute("Type", f.Value.GetType().Name), FieldText(f.Value))),
+                                Fields.Where(Function(f) f.Value IsNot Nothing).Select(Function(f) New XElement("Field", New XAttribute("Name", f.Key), New XAttribute("Type", f.Value.GetType().Name), FieldText(f.Value))),
                                 Recipients.List.Select(Function(r) New XElement("Recipient", New XAttribute("Type", r.Type), New XAttribute("Response", CInt(r.MeetingResponseStatus)), r.Name)),
                                 Attachments.List.Select(Function(a) New XElement("Attachment", New XAttribute("FileName", a.FileName), New XAttribute("Type", CInt(a.Type)),
                                                                                  a.PropertyAccessor.Values.Select(Function(p) New XElement("Property", New XAttribute("Name", p.Key), p.Value)),

@@ -524,10 +524,13 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Tables
-        ''' <summary>A new table of empty cells at the range (written after the bookmark's paragraph on save).</summary>
+        ''' <summary>A new table of empty cells in place of the range's text (written after the bookmark's paragraph on save).</summary>
         Public Function Add(Range As Range, NumRows As Integer, NumColumns As Integer, Optional DefaultTableBehavior As Object = Nothing, Optional AutoFitBehavior As Object = Nothing) As Table
             Dim table = New Table(Range.Document, NumRows, NumColumns)
-            If Range.Anchor IsNot Nothing Then Range.Document.AddTable(Range.Anchor, table)
+            If Range.Anchor IsNot Nothing Then
+                Range.Text = String.Empty
+                Range.Document.AddTable(Range.Anchor, table)
+            End If
             Return table
         End Function
     End Class
