@@ -165,7 +165,7 @@ Public Class CustomControlValueDatabaseFilter
             If databaseFilter IsNot customFieldFilters.Last() Then bob.AppendLine(" OR ")
 
             Select Case databaseFilter.CustomField.ValueType
-                Case CustomControl.CustomControlValueTypeEnum.Text, CustomControl.CustomControlValueTypeEnum.Email, CustomControl.CustomControlValueTypeEnum.Url
+                Case CustomControl.CustomControlValueTypeEnum.Text, CustomControl.CustomControlValueTypeEnum.Email, CustomControl.CustomControlValueTypeEnum.Url, CustomControl.CustomControlValueTypeEnum.UncPath
                     bob.Replace("<ValueColumn>", CustomControlValue.TextDescriptor.DatabaseColumnName)
                     ' Text-like fields match on substring, while dates and numbers need an exact
                     ' match.

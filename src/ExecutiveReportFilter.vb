@@ -295,14 +295,14 @@ Public Class ExecutiveReportFilter
 			Dim foundWorkflowFilterItem As ExecutiveReportFilterItem = Nothing
 			Dim concatString As New StringBuilder(64)
 
-			' Brackets are trimmed only to look up the item. At most one "(" and one ")" are
-			' put back around the formatted text.
+			' Brackets are trimmed only to look up the item. Every "(" and ")" is put back
+			' around the formatted text, e.g. "3))" gives "C))".
 			If filterItemDict.TryGetValue(workflowFilterString.Trim("("c, ")"c), foundWorkflowFilterItem) Then
-				If workflowFilterString.Contains("(") Then concatString.Append("("c)
+				concatString.Append("("c, workflowFilterString.Length - workflowFilterString.TrimStart("("c).Length)
 
 				concatString.Append(formattingFunction.Invoke(foundWorkflowFilterItem))
 
-				If workflowFilterString.Contains(")") Then concatString.Append(")"c)
+				concatString.Append(")"c, workflowFilterString.Length - workflowFilterString.TrimEnd(")"c).Length)
 			Else
 				concatString.Append(workflowFilterString)
 			End If
@@ -820,7 +820,6 @@ Public Class ExecutiveReportFilter
 
 					Select Case stringCommand
 						Case "("
-							openGroups += 1
 							startingPosition += 1
 							newLogicalElement = ParseIntoLogicalElements(stringToParse, valueMapping, startingPosition)
 						Case ")"

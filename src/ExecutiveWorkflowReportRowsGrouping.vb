@@ -10,6 +10,7 @@ Public Class ExecutiveWorkflowReportRowsGrouping
   Public Sub New(ByVal internalItems As IEnumerable(Of Workflow), ByVal columnFilters As IEnumerable(Of WorkflowColumnFilter), ByVal columnsToDisplay As IEnumerable(Of ExecutiveReportColumnWrapper), Optional ByVal groupingColumn As ExecutiveReportColumn = Nothing)
     MyBase.New(internalItems, columnFilters, columnsToDisplay)
     m_GroupingColumn = groupingColumn
+    RebuildPublicList()
   End Sub
 #End Region
 

@@ -51,22 +51,22 @@ Module InspectionPdfReportGeneratorOpenXML
                         .Size = 4,
                         .Space = 0
                     },
-                    New RightBorder() With {
-                        .Val = New EnumValue(Of BorderValues)(BorderValues.None),
-                        .Size = 4,
-                        .Space = 0
-                    },
                     New BottomBorder() With {
                         .Val = New EnumValue(Of BorderValues)(BorderValues.None),
                         .Size = 4,
                         .Space = 0
                     },
-                    New InsideVerticalBorder() With {
+                    New RightBorder() With {
                         .Val = New EnumValue(Of BorderValues)(BorderValues.None),
                         .Size = 4,
                         .Space = 0
                     },
                     New InsideHorizontalBorder() With {
+                        .Val = New EnumValue(Of BorderValues)(BorderValues.None),
+                        .Size = 4,
+                        .Space = 0
+                    },
+                    New InsideVerticalBorder() With {
                         .Val = New EnumValue(Of BorderValues)(BorderValues.None),
                         .Size = 4,
                         .Space = 0
@@ -110,13 +110,13 @@ Module InspectionPdfReportGeneratorOpenXML
             )
 
             tableCellPropertiesLocation.Append({
-                New TopBorder() With {
+                New TableCellBorders(New TopBorder() With {
                     .Val = New EnumValue(Of BorderValues)(BorderValues.Single),
                     .Color = "4472C4",
                     .ThemeColor = ThemeColorValues.Accent1,
                     .Size = 24,
                     .Space = 0
-                }
+                })
             })
 
             table.Append(
@@ -191,13 +191,13 @@ Module InspectionPdfReportGeneratorOpenXML
         )
 
         tableCellPropertiesLocation.Append({
-            New TopBorder() With {
+            New TableCellBorders(New TopBorder() With {
                 .Val = New EnumValue(Of BorderValues)(BorderValues.Single),
                 .Color = "4472C4",
                 .ThemeColor = ThemeColorValues.Accent1,
                 .Size = 24,
                 .Space = 0
-            }
+            })
         })
 
         table.Append(
@@ -292,12 +292,8 @@ Module InspectionPdfReportGeneratorOpenXML
                                                     }
                             }
                          ),
-                         New Run(
-                            {
-                                GetFontResponceRun(
-                                    response.Value
-                                )
-                            }
+                         GetFontResponceRun(
+                             response.Value
                          )
                     )
                 )
@@ -565,55 +561,50 @@ Module InspectionPdfReportGeneratorOpenXML
                                                           Optional RightBorder As Boolean = False,
                                                           Optional BottomBorder As Boolean = False) As TableCellProperties
 
+        ' A cell has one tcBorders, its sides in schema order top, left, bottom, right; later calls add to it.
+        Dim tableCellBorders = If(tableCellProperties.GetFirstChild(Of TableCellBorders)(), tableCellProperties.AppendChild(New TableCellBorders()))
+
         If TopBorder Then
-            tableCellProperties.Append(
-                New TableCellBorders(
+            tableCellBorders.Append(
                     New TopBorder() With {
                             .Val = New EnumValue(Of BorderValues)(BorderValues.Single),
                             .Color = "auto",
                             .Size = 4,
                             .Space = 0
                         }
-                )
             )
         End If
 
         If LeftBorder Then
-            tableCellProperties.Append(
-                New TableCellBorders(
+            tableCellBorders.Append(
                     New LeftBorder() With {
                             .Val = New EnumValue(Of BorderValues)(BorderValues.Single),
                             .Color = "auto",
                             .Size = 4,
                             .Space = 0
                         }
-                )
-            )
-        End If
-
-        If RightBorder Then
-            tableCellProperties.Append(
-                New TableCellBorders(
-                    New RightBorder() With {
-                            .Val = New EnumValue(Of BorderValues)(BorderValues.Single),
-                            .Color = "auto",
-                            .Size = 4,
-                            .Space = 0
-                        }
-                )
             )
         End If
 
         If BottomBorder Then
-            tableCellProperties.Append(
-                New TableCellBorders(
+            tableCellBorders.Append(
                     New BottomBorder() With {
                             .Val = New EnumValue(Of BorderValues)(BorderValues.Single),
                             .Color = "auto",
                             .Size = 4,
                             .Space = 0
                         }
-                )
+            )
+        End If
+
+        If RightBorder Then
+            tableCellBorders.Append(
+                    New RightBorder() With {
+                            .Val = New EnumValue(Of BorderValues)(BorderValues.Single),
+                            .Color = "auto",
+                            .Size = 4,
+                            .Space = 0
+                        }
             )
         End If
 
@@ -870,10 +861,7 @@ Module InspectionPdfReportGeneratorOpenXML
         runPropPictureText.Append({
                                     New RunFonts With {.Ascii = font}
                                   })
-        ' Word font sizes are in half-points, so 12 is written as "24".
-        runPropPictureText.Append({
-            New FontSize With {.Val = New StringValue((fontSize * 2).ToString)}
-                                  })
+        ' The schema orders the children fonts, bold, colour, size.
         runPropPictureText.Append({
                                     New Bold With {.Val = OnOffValue.FromBoolean(bold)}
                                   })
@@ -883,6 +871,10 @@ Module InspectionPdfReportGeneratorOpenXML
                                         New Color With {.Val = colorValue}
                                       })
         End If
+        ' Word font sizes are in half-points, so 12 is written as "24".
+        runPropPictureText.Append({
+            New FontSize With {.Val = New StringValue((fontSize * 2).ToString)}
+                                  })
 
         Return runPropPictureText
     End Function

@@ -48,7 +48,7 @@ Public MustInherit Class OnSiteBusinessEntityLoadOptions
             ' empty-record condition is already in place, the condition replacement here finds
             ' nothing and only the column name is filled in.
             Select Case customFieldFilter.CustomField.ValueType
-                Case CustomControl.CustomControlValueTypeEnum.Text, CustomControl.CustomControlValueTypeEnum.Email, CustomControl.CustomControlValueTypeEnum.Url
+                Case CustomControl.CustomControlValueTypeEnum.Text, CustomControl.CustomControlValueTypeEnum.Email, CustomControl.CustomControlValueTypeEnum.Url, CustomControl.CustomControlValueTypeEnum.UncPath
                     mandatoryConditionString.Replace("<ValueCondition>", "ccv.<ValueColumn> LIKE '%' + <CustomFieldValue> + '%'")
                     mandatoryConditionString.Replace("<ValueColumn>", CustomControlValue.TextDescriptor.DatabaseColumnName)
                 Case CustomControl.CustomControlValueTypeEnum.Date, CustomControl.CustomControlValueTypeEnum.DateAndTime

@@ -221,6 +221,9 @@ Partial Public Class SystemFunction
     ''' <summary>
     ''' Catalogue codes whose path reads the entity under other names: a Client's numbers, email
     ''' and addresses are its Work* values, WorkAddress and PostalAddress; its code is EntityCode.
+    ''' A contact's Work company and job description are CompanyName and JobDescription, creation
+    ''' times are CreatedOn, an Activity's stoppage reason and Job are a JobActivity's, and a
+    ''' variation's Job is its ParentJob.
     ''' </summary>
     Private Shared ReadOnly s_PropertyPathAliases As New Dictionary(Of String, String) From {
             {"Client_MobileNumber", "Client_WorkMobile"}, {"Client_PhoneNumber", "Client_WorkPhone"},
@@ -242,7 +245,14 @@ Partial Public Class SystemFunction
             {"Client_PostalAddress1", "Client_PostalAddress_Address1"}, {"Client_PostalAddress2", "Client_PostalAddress_Address2"},
             {"Client_PostalSuburb", "Client_PostalAddress_Suburb"}, {"Client_PostalState", "Client_PostalAddress_State"},
             {"Client_PostalPostcode", "Client_PostalAddress_PostCode"}, {"Client_PostalCountry", "Client_PostalAddress_Country"},
-            {"Client_PostalGoogleMapsUrl", "Client_PostalAddress_GoogleMapsUrl"}}
+            {"Client_PostalGoogleMapsUrl", "Client_PostalAddress_GoogleMapsUrl"},
+            {"Client_PrimaryContact_WorkCompanyName", "Client_PrimaryContact_CompanyName"}, {"Client_SecondaryContact_WorkCompanyName", "Client_SecondaryContact_CompanyName"},
+            {"Client_PrimaryContact_WorkJobDescription", "Client_PrimaryContact_JobDescription"}, {"Client_SecondaryContact_WorkJobDescription", "Client_SecondaryContact_JobDescription"},
+            {"Client_CreationDate", "Client_CreatedOn"}, {"Activity_StoppageReason", "JobActivity_StoppageReason"}, {"Activity_Job", "JobActivity_Job"},
+            {"JobVariation_MarkUpCostExGst", "JobVariation_MarkedUpCostExGst"}, {"JobVariation_CreationTime", "JobVariation_CreatedOn"},
+            {"JobVariation_LastUpdatedTime", "JobVariation_LastUpdatedOn"}, {"JobVariation_VariationApprovalLastUpdatedOn", "JobVariation_ApprovalStateLastUpdatedOn"},
+            {"JobVariation_VariationApprovalLastUpdatedBy", "JobVariation_ApprovalStateLastUpdatedBy"}, {"JobVariation_Job", "JobVariation_ParentJob"},
+            {"JobVariation_JobWorkflowStatus", "JobVariation_ParentJob_WorkflowStatus"}}
 
     ''' <summary>
     ''' Reads a code such as "Client_PrimaryContact_FirstName" as a path from the entity named
