@@ -101,7 +101,7 @@ Public Class ReportTests
         End Function
     End Class
 
-    <Fact(Skip:="Blocked by the entity-core stand-in: LateLoadHelper.EnsurePersistedListIsLateLoaded fills Inspection.InspectionDefects (a PersistedSequencedList) with a plain PersistedList, so reading it throws InvalidCastException.")>
+    <Fact>
     Public Sub InspectionReportTableIsValidOpenXml()
         ' The location and its answer are added as the constructor adds them from a job's locations and a
         ' template's questions, which it reads from the database.
