@@ -107,10 +107,10 @@ Public Class PermissionTests
 
         Dim editRoot = CsPermission.GetPermissionFromCode(PermissionCodeEnum.CustomizedFields)
         Dim regionEdit = CsPermission.GetPermissionFromCode("CustomizedFields_" & region.CustomControlID.ToString)
-        Dim fieldView = CsPermission.GetPermissionFromCode("CustomizedFields_ReadOnly_" & field.CustomControlID.ToString)
+        Dim fieldView = CsPermission.GetPermissionFromCode(PermissionCodeEnum.CustomizedFields_ReadOnly.ToString & "_" & field.CustomControlID.ToString)
         Assert.Same(editRoot, regionEdit.ParentPermission)
         Assert.Same(regionEdit, CsPermission.GetPermissionFromCode("CustomizedFields_" & field.CustomControlID.ToString).ParentPermission)
-        Assert.Equal("CustomizedFields_ReadOnly_" & region.CustomControlID.ToString, fieldView.ParentPermission.PermissionId)
+        Assert.Equal(PermissionCodeEnum.CustomizedFields_ReadOnly.ToString & "_" & region.CustomControlID.ToString, fieldView.ParentPermission.PermissionId)
 
         ' A second load hands back the same permissions and attaches nothing twice.
         Dim reloaded = OscCustomControlPermission.Load(10, {region, field}).ToList
@@ -121,6 +121,65 @@ Public Class PermissionTests
         user.PermissionGroup.InheritPermission(fieldView)
         Assert.True(user.PermissionGroup.HasPermission(fieldView))
         Assert.False(user.PermissionGroup.HasPermission(regionEdit))
+    End Sub
+
+    <Fact>
+    Public Sub GatewayLocks_OfJobAndServiceProvider_RefuseTheirFieldsOnSet()
+        Dim job As New Job With {.SynchronisedByGateway = GatewayApplicationEnum.BusinessCraft}
+        Assert.False(BusinessEntityBase.CanSetProperty(Function() job.ContractNo))
+        Assert.True(BusinessEntityBase.CanSetProperty(Function() job.HoldNote))
+
+        Dim provider As New ServiceProvider With {.SynchronisedByGateway = GatewayApplicationEnum.BusinessCraft}
+        Assert.False(BusinessEntityBase.CanSetProperty(Function() provider.ABN))
+        Assert.False(BusinessEntityBase.CanSetProperty(Function() provider.OrganisationName))
+        Assert.True(BusinessEntityBase.CanSetProperty(Function() provider.Comment))
+    End Sub
+
+    <Fact>
+    Public Sub ListAdds_ReachTheAddRules_AndWholeEntityRequestsDoNot()
+        Dim client As New Client With {.SynchronisedByGateway = GatewayApplicationEnum.BusinessCraft}
+        Assert.False(BusinessEntityBase.CanAddItemToList(Sub() client.ContactCategories.Add(Nothing)))
+        Dim otherClient As New Client
+        Assert.True(BusinessEntityBase.CanAddItemToList(Sub() otherClient.ContactCategories.Add(Nothing)))
+
+        ' Creating or editing the entity as a whole is no list add or property set.
+        Assert.True(OnSiteBusinessEntityBase.CanCreateInstance(otherClient))
+        Assert.True(OnSiteBusinessEntityBase.CanCreateInstance(New Person))
+        Assert.True(OnSiteBusinessEntityBase.CanEditInstance(New ServiceProvider))
+    End Sub
+
+    <Fact>
+    Public Sub DocumentType_IsVisibleWithThePermissionOfItsType()
+        Dim granted As New DocumentType With {.Description = "Plans"}
+        Dim other As New DocumentType With {.Description = "Invoices"}
+        OscDocumentTypePermission.Load(20, {granted, other}).ToList()
+        Dim user = UserWith()
+        user.PermissionGroup.InheritPermission(CsPermission.GetPermissionFromCode(OscDocumentTypePermission.DOCUMENT_TYPE_ROOT_PERMISSION_CODE.ToString & "_" & granted.TypeID.ToString))
+
+        Assert.True(OnSiteBusinessEntityBase.CanViewInstance(granted, user.PermissionGroup))
+        Assert.False(OnSiteBusinessEntityBase.CanViewInstance(other, user.PermissionGroup))
+    End Sub
+
+    <Fact>
+    Public Sub CustomFieldTree_ChecksAnswer_AndASavedFieldIsVisibleWithItsViewPermission()
+        ' The Job region is read from the database on first use: stand one in.
+        GetType(CustomControl).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
+            Single(Function(f) f.Name.Contains("GetJobCustomControlRegion")).SetValue(Nothing, New CustomControl(CustomControl.CustomControlTypeEnum.Region))
+        Dim region As New CustomControl(CustomControl.CustomControlTypeEnum.Region)
+        Dim field As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ParentControl = region}
+
+        Assert.True(field.IsPropertyAccessible(CustomControl.StyleDescriptor))
+        field.ValueType = CustomControl.CustomControlValueTypeEnum.Number
+        Assert.False(field.IsPropertyAccessible(CustomControl.StyleDescriptor)) ' style is for text fields only
+        Assert.True(region.ContainsViewableChildNode())
+
+        field.BeginLoadEntity()
+        field.EndLoadEntity()
+        OscCustomControlPermission.Load(30, {region, field}).ToList()
+        Dim user = UserWith()
+        user.PermissionGroup.InheritPermission(CsPermission.GetPermissionFromCode(OscCustomControlPermission.CUSTOM_CONTROL_VIEW_ROOT_NODE.ToString & "_" & field.CustomControlID.ToString))
+        Assert.True(OnSiteBusinessEntityBase.CanViewInstance(field, user.PermissionGroup))
+        Assert.False(OnSiteBusinessEntityBase.CanViewInstance(field, UserWith().PermissionGroup))
     End Sub
 
 End Class

@@ -56,7 +56,7 @@ Namespace FenvoRix.Foundation
         End Function
     End Class
 
-    ''' <summary>A request about a class as a whole (create, view, edit, delete).</summary>
+    ''' <summary>A request about a class as a whole (create, edit, delete; a view comes as a PropertyPermissionAssister).</summary>
     Public Class ClassPermissionAssister
         Inherits PermissionAssister
         Public Sub New(name As String, permission As CsPermission, permissionRequest As PermissionRequestEnum)

@@ -53,6 +53,11 @@ Namespace FenvoRix.Foundation
         ''' granted by the group, then the business rules must agree.
         ''' </summary>
         Private Function IsRequestPermitted(permissionAssister As PermissionAssister, permissionGroup As CsPermissionGroup, tokenCodes As IEnumerable(Of PermissionCodeEnum)) As Boolean
+            Return IsRequestGranted(permissionAssister, permissionGroup, tokenCodes) AndAlso IsBusinessRuleCompliant(permissionAssister)
+        End Function
+
+        ''' <summary>Whether the group grants every relevant token's permission and the retriever's permission.</summary>
+        Private Function IsRequestGranted(permissionAssister As PermissionAssister, permissionGroup As CsPermissionGroup, tokenCodes As IEnumerable(Of PermissionCodeEnum)) As Boolean
             If permissionGroup IsNot Nothing Then
                 For Each code In tokenCodes.Distinct
                     Dim permission = CsPermission.GetPermissionFromCode(code)
@@ -62,7 +67,7 @@ Namespace FenvoRix.Foundation
                 Dim permissionId = GetPermissionRetriever(Me).GetPermissionId(Me, permissionAssister.PermissionRequest, permissionAssister)
                 If Not String.IsNullOrEmpty(permissionId) AndAlso Not permissionGroup.HasPermission(CsPermission.GetPermissionFromCode(permissionId)) Then Return False
             End If
-            Return IsBusinessRuleCompliant(permissionAssister)
+            Return True
         End Function
 
         Private Shared Function GetTokenCodes(Of TToken As PermissionTokenAttribute)(member As MemberInfo) As IEnumerable(Of PermissionCodeEnum)
@@ -87,8 +92,10 @@ Namespace FenvoRix.Foundation
             Return CanDoToMe(PermissionRequestEnum.EditEntity, permissionGroup)
         End Function
 
+        ''' <summary>A view request comes as a PropertyPermissionAssister (of no value), as src's view rules (CustomControl) read it.</summary>
         Public Function CanViewMe(permissionGroup As CsPermissionGroup) As Boolean
-            Return CanDoToMe(PermissionRequestEnum.View, permissionGroup)
+            Dim assister As New PropertyPermissionAssister(Me.GetType.Name, Nothing, PermissionRequestEnum.View)
+            Return IsRequestPermitted(assister, permissionGroup, GetTokenCodes(Of ClassPermissionTokenAttribute)(Me.GetType))
         End Function
 
         ''' <summary>Whether a property of this entity may be worked on (set, edited, read).</summary>
@@ -103,9 +110,14 @@ Namespace FenvoRix.Foundation
                 Where(Function(p) p.Name = propertyName).OrderBy(Function(p) If(p.DeclaringType Is Me.GetType, 0, 1)).FirstOrDefault
         End Function
 
-        ''' <summary>Whether the property may be read by the entity's permission group (and its rules agree).</summary>
+        ''' <summary>
+        ''' Whether the property is used by the entity (IsPropertyUsed) and may be read by its permission group. The business
+        ''' rules are not asked: they ask this themselves (CustomControl's view rules).
+        ''' </summary>
         Public Function IsPropertyAccessible(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
-            Return CanDoToProperty(propertyDescriptor.Name, PermissionRequestEnum.GetValue, GetCalculatablePermissionGroup)
+            Dim assister As New PropertyPermissionAssister(propertyDescriptor.Name, Nothing, PermissionRequestEnum.GetValue)
+            Return IsPropertyUsed(propertyDescriptor, IsPropertyUsedIntentEnum.None) AndAlso
+                IsRequestGranted(assister, GetCalculatablePermissionGroup, GetTokenCodes(Of PropertyPermissionTokenAttribute)(FindProperty(propertyDescriptor.Name)))
         End Function
 
         ''' <summary>Whether a method of this entity may be called with these arguments.</summary>

@@ -1,5 +1,7 @@
 ' Stand-in for FenvoRix.Foundation (the maker's framework, which can't be had): the permission codes that src/ uses.
-' Written by a script: one member per name found in src/ (grep PermissionCodeEnum.<Name>), distinct values.
+' Written by a script: one member per name found in src/ (grep PermissionCodeEnum.<Name>), distinct values except where
+' a retriever asks for the root of a dynamic tree under another name: DocTyp_View = DocumentManagement (document types),
+' CustomControl = CustomizedFields_ReadOnly (custom-field view tree).
 ' Fixed values follow src/: DocumentOptions = 252 (DocumentTemplate), CustomizedFields/_ReadOnly = &H102/&H103
 ' (OscCustomControlPermission edit/view roots), View_ReportCategory = &H11E (OscReportCategoryPermission); the Deny*
 ' codes take 100-126, and Person's numeric class tokens (105, 108, 109, 113, 117, 121) name the Deny codes that User's and
@@ -109,7 +111,7 @@ Namespace FenvoRix.Foundation
         [Create_Companies] = 127
         [Create_Persons] = 128
         [CreditBusinessContact] = 129
-        [CustomControl] = 130
+        [CustomControl] = [CustomizedFields_ReadOnly]
         [CustomizedFields] = 258
         [CustomizedFields_ReadOnly] = 259
         [Decline_Activities] = 131
@@ -154,7 +156,7 @@ Namespace FenvoRix.Foundation
         [DenyWorkDetailsEditNoSalespersonNotAuthorized] = 125
         [DenyWorkDetailsEditOtherSalespersonNotAuthorized] = 126
         [DoNotNotify] = 145
-        [DocTyp_View] = 146
+        [DocTyp_View] = [DocumentManagement]
         [DocumentAvailableOfflineMaintenance] = 147
         [DocumentExportFlags] = 148
         [DocumentHistoricFileNote] = 149

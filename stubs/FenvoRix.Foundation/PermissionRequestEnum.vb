@@ -1,6 +1,7 @@
 ' Stand-in for FenvoRix.Foundation (the maker's framework, which can't be had): the kinds of work a permission check
 ' is asked about. Flags (src tests them with HasFlag): ten basic kinds; every other name src uses is either another name
-' for one of them (e.g. View = Read, SetValue = Write, Access = InvokeMethod) or a flag of its own that a caller adds.
+' for the kind that src's code around it guards (e.g. View = Read, SetValue = Write, Access = InvokeMethod; HasBeenSet and
+' DeleteRequest guard gateway-locked properties, so Write; Add guards adding to a list property) or a flag of its own.
 Namespace FenvoRix.Foundation
     <Flags>
     Public Enum PermissionRequestEnum As Long
@@ -21,20 +22,21 @@ Namespace FenvoRix.Foundation
         [New] = [Create]
         [Access] = [InvokeMethod]
         [ActionRequest] = [InvokeMethod]
-        [Add] = [Create]
-        [AddChild] = [Create]
-        [AddNewChildToChildCollection] = [Create]
-        [AddToCollectionRequest] = [Create]
+        [Add] = [AddToList]
+        [AddChild] = [AddToList]
+        [AddNewChildToChildCollection] = [AddToList]
+        [AddToCollectionRequest] = [AddToList]
         [Ammend] = [Write]
         [ByUserSetCategoryMayBePartiallyReadOnly] = [Write]
         [CanAdd] = [Create]
         [CanBeCreated] = [Create]
         [CanBeExecuted] = [InvokeMethod]
-        [CanBeSaved] = [Save]
+        [CanBeSaved] = [Write]
         [CanDelete] = [Delete]
         [CanEdit] = [Write]
         [CanInsert] = [Create]
-        [CanRemove] = [Delete]
+        [CannotDelete] = [Delete]
+        [CanRemove] = [RemoveFromList]
         [CanSetCategoriesByUser] = [Write]
         [Change] = [Write]
         [ChangeProperty] = [Write]
@@ -45,13 +47,13 @@ Namespace FenvoRix.Foundation
         [CreateNewRequest] = [Create]
         [Creation] = [Create]
         [DeleteEntity] = [Delete]
-        [DeleteRequest] = [Delete]
+        [DeleteRequest] = [Write]
         [Deletion] = [Delete]
         [DeletionRequest] = [Delete]
         [Edit] = [Write]
         [EditEntityProperty] = [Write]
-        [EditExistingRequest] = [EditEntity]
-        [EntitySave] = [Save]
+        [EditExistingRequest] = [Write]
+        [EntitySave] = [Write]
         [Execute] = [InvokeMethod]
         [Execution] = [InvokeMethod]
         [Function] = [InvokeMethod]
@@ -59,15 +61,21 @@ Namespace FenvoRix.Foundation
         [GenericWrite] = [Write]
         [GetReference] = [Read]
         [GetValue] = [Read]
+        [HasBeenSet] = [Write]
+        [HasBusinessRules] = [InvokeMethod]
         [Inquiry] = [Read]
         [Insert] = [Create]
         [InteractWithProperty] = [Write]
+        [IsAvailableOffline] = [EditEntity]
         [IsContactDetail] = [Write]
         [IsCustomDetail] = [Write]
         [IsEntitySavable] = [Save]
         [IsMethodCallable] = [InvokeMethod]
+        [IsNotDefaultStatusEditable] = [Write]
+        [IsOK] = [Write]
         [IsPropertyChangeable] = [Write]
         [IsVisible] = [Read]
+        [Maintenance] = [Write]
         [ManagedChildObjectAdd] = [Create]
         [ManagedChildObjectRemove] = [Delete]
         [ManagedPropertySet] = [Write]
@@ -79,6 +87,7 @@ Namespace FenvoRix.Foundation
         [Modify] = [Write]
         [MultipleUseFunction] = [InvokeMethod]
         [OpenExistingRequest] = [EditEntity]
+        [Other] = [InvokeMethod]
         [Property] = [Write]
         [PropertyChanged] = [Write]
         [PropertyInitialise] = [Write]
@@ -88,9 +97,9 @@ Namespace FenvoRix.Foundation
         [Reading] = [Read]
         [RelateExistingChildToChildCollection] = [AddToList]
         [Remove] = [Delete]
-        [RemoveChild] = [Delete]
+        [RemoveChild] = [RemoveFromList]
         [Retrieve] = [Read]
-        [SaveChanges] = [Save]
+        [SaveChanges] = [Write]
         [Set] = [Write]
         [SetData] = [Write]
         [Suspend] = [Write]
@@ -105,6 +114,7 @@ Namespace FenvoRix.Foundation
         [ValueCanBeGot] = [Read]
         [ValueCanBeRemoved] = [Delete]
         [ValueCanBeSet] = [Write]
+        [VersionRelevantSave] = [InvokeMethod]
         [View] = [Read]
         [ViewDetails] = [Read]
         [ViewEntity] = [Read]
@@ -122,7 +132,6 @@ Namespace FenvoRix.Foundation
         [AuditFriendlyFields] = &H2000L
         [CanBePermitted] = &H4000L
         [CanCreateReminders] = &H8000L
-        [CannotDelete] = &H10000L
         [Clear] = &H20000L
         [Copy] = &H40000L
         [CostingDataInstances] = &H80000L
@@ -133,22 +142,15 @@ Namespace FenvoRix.Foundation
         [DirectlyApplicableToControlAccessOrManualBusinessRule] = &H1000000L
         [DisableEnableRelevanceChecking] = &H2000000L
         [EditPermission] = &H4000000L
-        [HasBeenSet] = &H8000000L
-        [HasBusinessRules] = &H10000000L
-        [IsAvailableOffline] = &H20000000L
         [IsFormLayoutAttribute] = &H40000000L
-        [IsNotDefaultStatusEditable] = &H80000000L
-        [IsOK] = &H100000000L
         [IsRelevant] = &H200000000L
         [Link] = &H400000000L
         [Lock] = &H800000000L
-        [Maintenance] = &H1000000000L
         [ManageDataInstances] = &H2000000000L
         [MasterSubBulkChange] = &H4000000000L
         [Merge] = &H10000000000L
         [ModifyBusinessRule] = &H20000000000L
         [ModifyChild] = &H40000000000L
-        [Other] = &H80000000000L
         [PermissionRequestParent] = &H100000000000L
         [Purge] = &H200000000000L
         [ReadOnly] = &H400000000000L
@@ -160,7 +162,6 @@ Namespace FenvoRix.Foundation
         [UniqueDescriptionCheck] = &H20000000000000L
         [User] = &H40000000000000L
         [Validation] = &H80000000000000L
-        [VersionRelevantSave] = &H100000000000000L
         [Web] = &H200000000000000L
         [Full] = &H3FFFFFFFFFFFFFFL
     End Enum
