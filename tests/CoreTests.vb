@@ -2,9 +2,29 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' The in-memory behaviour of src's entities on the entity core: property changes and state,
-''' validation, descriptors, collections, sequencing and sorting.
+''' validation, descriptors (also before any entity is built), data keys, class rules of use,
+''' method permissions, collections, sequencing and sorting.
 ''' </summary>
 Public Class CoreTests
+
+    ''' <summary>Person with its save builder reachable (GetSaveBuilder is protected).</summary>
+    Private Class TestPerson
+        Inherits Person
+        Public Function SaveBuilder() As SqlBuilder
+            Return GetSaveBuilder()
+        End Function
+    End Class
+
+    ''' <summary>Custom field value with its save builder reachable.</summary>
+    Private Class TestCustomControlValue
+        Inherits CustomControlValue
+        Public Sub New(customControl As CustomControl, container As ICustomControlValueContainer)
+            MyBase.New(customControl, container)
+        End Sub
+        Public Function SaveBuilder() As SqlBuilder
+            Return GetSaveBuilder()
+        End Function
+    End Class
 
     Private Shared Function LoadedRegion(description As String) As Region
         Dim r As New Region
@@ -93,6 +113,119 @@ Public Class CoreTests
         Assert.Null(list.MoveUp(c))
         Assert.Null(list.MoveDown(b))
         Assert.Equal({c, a, b}, list.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub NewContactsTakeTheOkProblemStateOnlyWhereTheirClassStoresIt()
+        ' With no database the domains hold the codes asked for; code 0 is the OK state.
+        Dim personOk = Person.Options().EntityOkProblemStateCode
+        Dim providerOk = ServiceProvider.Options().EntityOkProblemStateCode
+        OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.ReferralSources, Contact.REFERRAL_SOURCE_NO_SOURCE_CODE_NUMBER)
+
+        Dim jane As New TestPerson With {.FirstName = "Jane", .LastName = "Doe"}
+        Assert.Same(personOk, jane.ProblemState)
+        Using command = jane.SaveBuilder().GetCommand(Person.PERSON_DATABASE_TABLE)
+            Assert.StartsWith("INSERT INTO " & Person.PERSON_DATABASE_TABLE & " (", command.CommandText)
+            Assert.Equal(0, command.Parameters("@" & Contact.ProblemStateDescriptor.DatabaseColumnName).Value)
+        End Using
+
+        Dim provider As New ServiceProvider
+        Assert.Same(providerOk, provider.ProblemState)
+        Assert.Equal("This Service Provider is Compliant.", provider.GetComplianceString())
+
+        ' A client stores no problem state, so a copy leaves it out.
+        Dim copy As New Client
+        Client.Copy(New Client, copy)
+        Assert.Null(copy.ProblemState)
+    End Sub
+
+    <Fact>
+    Public Sub CustomFieldOfANewJobShowsItsRuleErrorAndSavesUnderTheJobsKey()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim field As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.Email}
+        Dim value As New TestCustomControlValue(field, job)
+
+        value.Value = "not an address"
+        Assert.Contains("not a valid email address", value(CustomControlValue.ValueDescriptor.Name))
+        value.Value = "jane@example.com"
+        Assert.Null(value(CustomControlValue.ValueDescriptor.Name))
+
+        Using command = value.SaveBuilder().GetCommand(job.CustomControlValueDatabaseTable)
+            Assert.Equal(job.JobID, command.Parameters("@JobID").Value)
+            Assert.Equal(field.CustomControlID, command.Parameters("@" & CustomControl.CustomControlIDDescriptor.DatabaseColumnName).Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MovesAndSnoozeAreOfferedOnlyWhereTheirRulesAllow()
+        Dim region As New CustomControl(CustomControl.CustomControlTypeEnum.Region)
+        Dim first As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ParentControl = region}
+        Dim second As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ParentControl = region}
+        Assert.False(BusinessEntityBase.CanAccessMethod(Sub() first.MoveUp()))
+        Assert.True(BusinessEntityBase.CanAccessMethod(Sub() second.MoveUp()))
+        Assert.True(BusinessEntityBase.CanAccessMethod(Sub() first.MoveDown()))
+        Assert.False(BusinessEntityBase.CanAccessMethod(Sub() second.MoveDown()))
+        ' Only a recipient may snooze; with nobody logged on there is none.
+        Dim message As New Message
+        Assert.False(BusinessEntityBase.CanAccessMethod(Sub() message.Snooze()))
+    End Sub
+
+    ''' <summary>
+    ''' Runs the callback in a fresh application domain, where nothing of the library has run yet, and
+    ''' gives back its "result". The domain is left to end with the process: unloading one can crash Mono.
+    ''' </summary>
+    Private Shared Function RunFirstInFreshDomain(callback As CrossAppDomainDelegate) As Object
+        Dim domain = AppDomain.CreateDomain("first call", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        domain.DoCallBack(callback)
+        Return domain.GetData("result")
+    End Function
+
+    Private Shared Sub SearchJobsByStatusName()
+        Dim options As New JobLoadOptions With {.WorkflowStatusName = "Hold"}
+        AppDomain.CurrentDomain.SetData("result", options.GetFilterTableSql().SqlString)
+    End Sub
+
+    <Fact>
+    Public Sub JobSearchByStatusNameAsTheFirstCallNamesTheStatusColumn()
+        Assert.Contains("ws." & WorkflowStatus.NameDescriptor.DatabaseColumnName & " LIKE", CStr(RunFirstInFreshDomain(AddressOf SearchJobsByStatusName)))
+    End Sub
+
+    Private Shared Sub GroupJobActivities()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        job.Activities.Add(New JobActivity With {.Service = New Service With {.Description = "Framing"}})
+        Dim group As New CombinedDisplayActivityGroup(job, New ActivitySearchFilterState.ActivitySearchFilterLoadOptions)
+        Dim shown = group.GetDynamicActivities().Single()
+        AppDomain.CurrentDomain.SetData("result", CType(shown, Activity).Description)
+    End Sub
+
+    Private Shared Sub GroupJobActivitiesAfterARegion()
+        Dim region As New Region
+        GroupJobActivities()
+    End Sub
+
+    <Fact>
+    Public Sub JobActivitiesAreGroupedForDisplayWhateverIsBuiltFirst()
+        Assert.Equal("Framing", RunFirstInFreshDomain(AddressOf GroupJobActivities))
+        Assert.Equal("Framing", RunFirstInFreshDomain(AddressOf GroupJobActivitiesAfterARegion))
+    End Sub
+
+    <Fact>
+    Public Sub ContractDatesAreWorkedOutWhereTheClassSavesThem()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim baseline As New BaselineWorkflow(job)
+        For Each w As Workflow In {job, baseline}
+            w.ContractCalculation = Workflow.ContractCalculationEnum.PickStartAndEnd
+            w.ContractActiveSections = Workflow.ContractActiveSectionsEnum.All
+            w.ContractStartUsesTriggerActivities = False
+            w.ContractStartDateFixed = #5/4/2026#
+            w.ContractEndDateFixed = #5/20/2026#
+        Next
+        Assert.Equal(#5/4/2026#, job.ContractStartDate.Value)
+        Assert.Equal(#5/20/2026#, job.ContractEndDate.Value)
+        Assert.Equal(17, job.ContractDuration)
+        ' A baseline is never saved, so it keeps none.
+        Assert.Null(baseline.ContractStartDate)
+        Assert.Null(baseline.ContractDuration)
     End Sub
 
     <Fact>

@@ -91,11 +91,9 @@ Public Class SplitClassTests
         Assert.Equal(person.FullName, person.GetAlias())
 
         person.PersonalEmail = "not an address"
-        person.Validate()
         Assert.True(person.HasError(Person.PersonalEmailDescriptor))
 
         person.PersonalEmail = "jane@example.com"
-        person.Validate()
         Assert.False(person.HasError(Person.PersonalEmailDescriptor))
     End Sub
 
@@ -111,8 +109,6 @@ Public Class SplitClassTests
         table.Columns.Add("AutoScreenOpenOnLogon", GetType(Integer))
         Dim personID = Guid.NewGuid()
         table.Rows.Add(personID, "Jane", "Smith", Guid.NewGuid(), 42, 100, DBNull.Value)
-        ' The framework binds the shared descriptors when the first entity is made.
-        Dim firstPerson As New Person
 
         Dim loaded = Person.GetLoadBuilder(Of Person)(Nothing).Load(table.CreateDataReader()).Single()
 

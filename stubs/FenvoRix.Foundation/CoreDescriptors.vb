@@ -79,6 +79,10 @@ Namespace FenvoRix.Foundation
         Private Shared ReadOnly s_ByType As New ConcurrentDictionary(Of Type, Dictionary(Of String, BusinessEntityPropertyDescriptor))
         Private Shared ReadOnly s_ByProperty As New ConcurrentDictionary(Of Tuple(Of Type, String), BusinessEntityPropertyDescriptor)
 
+        Shared Sub New()
+            BusinessEntityBase.DefineColumnPropertiesOfLoadedAssemblies()
+        End Sub
+
         Public Sub New()
         End Sub
 
@@ -250,6 +254,8 @@ Namespace FenvoRix.Foundation
         Public Shared Function GetPropertyDescriptor(Of TEntity, TProperty)(propertyLambda As Expression(Of Func(Of TEntity, TProperty))) As BusinessEntityPropertyDescriptor
             Dim info = ReadProperty(propertyLambda.Body)
             If info Is Nothing Then Throw New ArgumentException("The lambda must name a property.", NameOf(propertyLambda))
+            ' Made from a class's Shared initialisers: its other descriptors are set before another class reads them.
+            BusinessEntityBase.DefineColumnProperties(info.DeclaringType)
             Return ForProperty(info)
         End Function
 

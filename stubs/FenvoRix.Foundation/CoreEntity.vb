@@ -87,10 +87,11 @@ Namespace FenvoRix.Foundation
             Load = 1
             Save = 2
             UsedForSave = 2
+            ' What the user can edit is what the class saves: a save asks the same intent.
+            CanUserEdit = 2
             Display = 4
             UI = 4
             GridColumnSelector = 8
-            CanUserEdit = 16
             PermissionRequest = 32
             AppInterface = 64
             SqlFullTextSearchInclusion = 128
@@ -105,6 +106,10 @@ Namespace FenvoRix.Foundation
 #End Region
 
 #Region "Construction"
+
+        ' Before the other Shared fields: making their descriptors already defines others (DefineColumnPropertiesOfLoadedAssemblies).
+        Private Shared ReadOnly s_DefinedTypes As New ConcurrentDictionary(Of Type, Boolean)
+        Private Shared ReadOnly s_DefinedAssemblies As New ConcurrentDictionary(Of Assembly, Boolean)
 
         Protected Sub New()
             DefineColumnProperties(Me.GetType())
@@ -155,9 +160,9 @@ Namespace FenvoRix.Foundation
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(String.Empty))
         End Sub
 
-        ''' <summary>True when the property holds the value stored in the database: loaded or saved, and unchanged since.</summary>
+        ''' <summary>True when the entity's class stores the property in the database (its IsPropertyUsedInClass for Save).</summary>
         Public Function IsPropertyPersisted(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
-            Return Not IsNew AndAlso Not HasPropertyChanged(propertyDescriptor)
+            Return IsPropertyUsedInClass(Me.GetType(), propertyDescriptor, IsPropertyUsedIntentEnum.Save)
         End Function
 
         ''' <summary>True when the property was changed since the entity was loaded or last saved.</summary>
@@ -394,9 +399,15 @@ Namespace FenvoRix.Foundation
             Return DirectCast(DataKey, DataKey(Of T1, T2, T3))
         End Function
 
-        ''' <summary>Builds the key from the entity's own values.</summary>
+        ''' <summary>
+        ''' Builds the key from the entity's own values. By default an IPrimaryKey entity's key is its
+        ''' PrimaryKey under that property's descriptor (the column named on its attribute); Nothing for others.
+        ''' </summary>
         Protected Overridable Function GetNewDataKey() As DataKey
-            Return Nothing
+            Dim primaryKey = Me.GetType().GetInterfaces().FirstOrDefault(Function(i) i.IsGenericType AndAlso i.GetGenericTypeDefinition() Is GetType(IPrimaryKey(Of )))
+            If primaryKey Is Nothing Then Return Nothing
+            Dim descriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptorFromTypeAndPropertyName(Me.GetType(), NameOf(IPrimaryKey(Of Object).PrimaryKey))
+            Return DirectCast(Activator.CreateInstance(GetType(DataKey(Of )).MakeGenericType(primaryKey.GetGenericArguments()), descriptor, primaryKey.GetProperty(NameOf(IPrimaryKey(Of Object).PrimaryKey)).GetValue(Me)), DataKey)
         End Function
 
         ''' <summary>A short text that names the entity in messages and logs.</summary>
@@ -448,8 +459,9 @@ Namespace FenvoRix.Foundation
             Return message
         End Function
 
+        ''' <summary>The warning set through the descriptor of that name (also one of no registered property, or of no name).</summary>
         Public Function GetWarning(propertyName As String) As String
-            Return GetWarning(BusinessEntityPropertyDescriptor.GetPropertyDescriptorFromTypeAndPropertyName(Me.GetType(), propertyName))
+            Return m_Warnings.FirstOrDefault(Function(w) String.Equals(w.Key.Name, propertyName, StringComparison.OrdinalIgnoreCase)).Value
         End Function
 
         Public Function HasWarnings() As Boolean
@@ -504,10 +516,13 @@ Namespace FenvoRix.Foundation
             End Get
         End Property
 
-        ''' <summary>The error text of the named property (Nothing when it has none).</summary>
+        ''' <summary>
+        ''' The error set through the descriptor of that name (also one of no registered property, or of
+        ''' no name); Nothing when it has none.
+        ''' </summary>
         Default Public ReadOnly Property Item(propertyName As String) As String Implements IDataErrorInfo.Item
             Get
-                Return GetError(BusinessEntityPropertyDescriptor.GetPropertyDescriptorFromTypeAndPropertyName(Me.GetType(), propertyName))
+                Return m_Errors.FirstOrDefault(Function(e) String.Equals(e.Key.Name, propertyName, StringComparison.OrdinalIgnoreCase)).Value
             End Get
         End Property
 
@@ -612,33 +627,48 @@ Namespace FenvoRix.Foundation
 
 #Region "Descriptors defined by reflection"
 
-        Private Shared ReadOnly s_DefinedTypes As New ConcurrentDictionary(Of Type, Boolean)
-        Private Shared ReadOnly s_DefinedAssemblies As New ConcurrentDictionary(Of Assembly, Boolean)
-
         ''' <summary>
         ''' Fills every Shared *Descriptor field still Nothing, from the property of the same name and
-        ''' its attribute: once for all types of the entity type's assembly (so a descriptor read
-        ''' before any instance of its class is set too), then for the type and its bases (closed
-        ''' generic types have their own Shared fields). Each type is done once.
+        ''' its attribute (a method descriptor takes the name): for the type and its bases (closed
+        ''' generic types have their own Shared fields), then once for all types of its assembly,
+        ''' whose Shared initialisers may read the type's. Each type is done once.
         ''' </summary>
         Public Shared Sub DefineColumnProperties(entityType As Type)
             If entityType Is Nothing Then Return
-            If s_DefinedAssemblies.TryAdd(entityType.Assembly, True) Then
-                Dim types As IEnumerable(Of Type)
-                Try
-                    types = entityType.Assembly.GetTypes()
-                Catch ex As ReflectionTypeLoadException
-                    types = ex.Types.Where(Function(x) x IsNot Nothing)
-                End Try
-                For Each t In types.Where(Function(x) Not x.ContainsGenericParameters)
-                    DefineColumnPropertiesOfType(t)
-                Next
-            End If
             Dim baseType = entityType
             Do While baseType IsNot Nothing AndAlso Not baseType.ContainsGenericParameters
                 DefineColumnPropertiesOfType(baseType)
                 baseType = baseType.BaseType
             Loop
+            DefineColumnPropertiesOfAssembly(entityType.Assembly)
+        End Sub
+
+        ''' <summary>
+        ''' On the framework's first use (BusinessEntityPropertyDescriptor's Shared constructor): defines
+        ''' every loaded assembly that uses it, so a descriptor read before any entity is built is set.
+        ''' </summary>
+        Friend Shared Sub DefineColumnPropertiesOfLoadedAssemblies()
+            ' Classes whose Shared initialisers are running come first: the others' initialisers may read theirs.
+            For Each initialiser In New StackTrace(False).GetFrames().Select(Function(f) f.GetMethod()).Where(Function(m) TypeOf m Is ConstructorInfo AndAlso m.IsStatic)
+                DefineColumnPropertiesOfType(initialiser.DeclaringType)
+            Next
+            Dim framework = GetType(BusinessEntityBase).Assembly.GetName().Name
+            For Each a In AppDomain.CurrentDomain.GetAssemblies().Where(Function(x) Not x.IsDynamic AndAlso x.GetReferencedAssemblies().Any(Function(r) r.Name = framework))
+                DefineColumnPropertiesOfAssembly(a)
+            Next
+        End Sub
+
+        Private Shared Sub DefineColumnPropertiesOfAssembly(entityAssembly As Assembly)
+            If Not s_DefinedAssemblies.TryAdd(entityAssembly, True) Then Return
+            Dim types As IEnumerable(Of Type)
+            Try
+                types = entityAssembly.GetTypes()
+            Catch ex As ReflectionTypeLoadException
+                types = ex.Types.Where(Function(x) x IsNot Nothing)
+            End Try
+            For Each t In types.Where(Function(x) Not x.ContainsGenericParameters)
+                DefineColumnPropertiesOfType(t)
+            Next
         End Sub
 
         ''' <summary>For a Shared Sub New: defines the descriptors of the method's declaring type.</summary>
@@ -651,10 +681,14 @@ Namespace FenvoRix.Foundation
             If Not s_DefinedTypes.TryAdd(t, True) Then Return
             Try
                 For Each f In t.GetFields(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
-                    If f.FieldType IsNot GetType(BusinessEntityPropertyDescriptor) OrElse Not f.Name.EndsWith("Descriptor") Then Continue For
+                    If (f.FieldType IsNot GetType(BusinessEntityPropertyDescriptor) AndAlso f.FieldType IsNot GetType(BusinessEntityMethodDescriptor)) OrElse Not f.Name.EndsWith("Descriptor") Then Continue For
                     ' Reading the field first runs the class's Shared initialisers, which may assign it.
                     If f.GetValue(Nothing) IsNot Nothing Then Continue For
                     Dim name = f.Name.Substring(0, f.Name.Length - "Descriptor".Length)
+                    If f.FieldType Is GetType(BusinessEntityMethodDescriptor) Then
+                        f.SetValue(Nothing, New BusinessEntityMethodDescriptor(name))
+                        Continue For
+                    End If
                     Dim info = t.GetProperty(name, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
                     If info Is Nothing Then info = t.GetProperties(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static).FirstOrDefault(Function(p) p.Name = name)
                     f.SetValue(Nothing, If(info Is Nothing, New BusinessEntityPropertyDescriptor With {.OwnerType = t, .Name = name}, BusinessEntityPropertyDescriptor.ForProperty(info)))
@@ -696,8 +730,9 @@ Namespace FenvoRix.Foundation
             Return IsPropertyUsedInClass(propertyDescriptor, intent)
         End Function
 
+        ''' <summary>By default the answer of the entity's class (its own Shared IsPropertyUsedInClass).</summary>
         Protected Overridable Function IsPropertyUsed(propertyDescriptor As BusinessEntityPropertyDescriptor, intent As IsPropertyUsedIntentEnum) As Boolean
-            Return IsPropertyUsedInClass(propertyDescriptor, intent)
+            Return IsPropertyUsedInClass(Me.GetType(), propertyDescriptor, intent)
         End Function
 
         ''' <summary>A parameter named and typed after the descriptor's column.</summary>

@@ -105,7 +105,7 @@ Namespace FenvoRix.Foundation
 
         ''' <summary>Whether the property may be read by the entity's permission group (and its rules agree).</summary>
         Public Function IsPropertyAccessible(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
-            Return CanDoToProperty(propertyDescriptor.Name, PermissionRequestEnum.GetValue, GetCalculatablePermissionGroup)
+            Return IsPropertyUsed(propertyDescriptor, IsPropertyUsedIntentEnum.PermissionRequest) AndAlso CanDoToProperty(propertyDescriptor.Name, PermissionRequestEnum.GetValue, GetCalculatablePermissionGroup)
         End Function
 
         ''' <summary>Whether a method of this entity may be called with these arguments.</summary>
