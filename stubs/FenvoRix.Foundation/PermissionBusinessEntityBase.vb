@@ -116,7 +116,7 @@ Namespace FenvoRix.Foundation
         ''' </summary>
         Public Function IsPropertyAccessible(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
             Dim assister As New PropertyPermissionAssister(propertyDescriptor.Name, Nothing, PermissionRequestEnum.GetValue)
-            Return IsPropertyUsed(propertyDescriptor, IsPropertyUsedIntentEnum.None) AndAlso
+            Return IsPropertyUsed(propertyDescriptor, IsPropertyUsedIntentEnum.PermissionRequest) AndAlso
                 IsRequestGranted(assister, GetCalculatablePermissionGroup, GetTokenCodes(Of PropertyPermissionTokenAttribute)(FindProperty(propertyDescriptor.Name)))
         End Function
 
