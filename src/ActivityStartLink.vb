@@ -190,13 +190,13 @@ Public Class ActivityStartLink
     If permissionAssister.PermissionRequest = PermissionRequestEnum.Save Then
 
       ' This rejects a self link and a cross-workflow link unless both workflows allow it. It also
-      ' rejects a link that already exists in either direction, and one where a path already runs
+      ' rejects another link that already exists in either direction, and one where a path already runs
       ' between the two, which would close a loop.
       If (DestinationActivity Is SourceActivity) OrElse
          (DoesLinkGoAcrossWorkflows() And
          Not (DestinationActivity.Workflow.SupportsCrossWorkflowActivityLinking And
               SourceActivity.Workflow.SupportsCrossWorkflowActivityLinking)) OrElse
-         DestinationActivity.Successors.GetActivities.Contains(SourceActivity) OrElse
+         DestinationActivity.Successors.Any(Function(x) x IsNot Me AndAlso x.SourceActivity Is SourceActivity) OrElse
          DestinationActivity.Predecessors.Any(Function(x) x.DestinationActivity Is SourceActivity) OrElse
          SourceActivity.Successors.Any(Function(x) x.SourceActivity Is DestinationActivity) OrElse
          DestinationActivity.GetAllPredecessors.Contains(SourceActivity) OrElse

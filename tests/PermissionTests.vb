@@ -182,4 +182,25 @@ Public Class PermissionTests
         Assert.False(OnSiteBusinessEntityBase.CanViewInstance(field, UserWith().PermissionGroup))
     End Sub
 
+    <Fact>
+    Public Sub ActivityLinks_ALoopOrARepeatIsRefusedAtSave_BeforeAnySql()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim a As New JobActivity, b As New JobActivity
+        job.Activities.Add(a)
+        job.Activities.Add(b)
+        Dim bWaitsOnA As New ActivityStartLink(b, a)
+        bWaitsOnA.AssociateSourceToDestination()
+        bWaitsOnA.BeginSaveEntity() ' a new link that closes no loop may be saved
+        bWaitsOnA.CancelSaveEntity()
+
+        Dim aWaitsOnB As New ActivityStartLink(a, b)
+        aWaitsOnB.AssociateSourceToDestination()
+        Dim refused = Assert.Throws(Of InvalidOperationException)(Function() aWaitsOnB.SaveEntity(New SqlClient.SqlConnection))
+        Assert.Contains("business rules", refused.Message)
+        Dim repeat As New ActivityStartLink(b, a)
+        repeat.AssociateSourceToDestination()
+        Assert.Throws(Of InvalidOperationException)(Sub() repeat.BeginSaveEntity())
+        Assert.False(repeat.IsSaving)
+    End Sub
+
 End Class

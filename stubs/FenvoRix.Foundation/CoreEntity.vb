@@ -299,7 +299,15 @@ Namespace FenvoRix.Foundation
             BeginLoadEntity()
         End Sub
 
+        ''' <summary>
+        ''' Starts a save. A new or changed entity whose business rules refuse a Save request is not
+        ''' saved: this throws before any SQL, so the caller's transaction rolls back.
+        ''' </summary>
         Public Sub BeginSaveEntity()
+            If (m_PersistenceState = IPersistenceState.PersistenceStateEnum.New OrElse m_PersistenceState = IPersistenceState.PersistenceStateEnum.Modified) AndAlso
+                Not IsBusinessRuleCompliant(New ClassPermissionAssister(Me.GetType.Name, Nothing, PermissionRequestEnum.Save)) Then
+                Throw New InvalidOperationException(Me.GetType.Name & " cannot be saved: its business rules refuse the save.")
+            End If
             m_IsSaving = True
             BeginSaveEntityInternal()
         End Sub
