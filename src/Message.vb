@@ -300,7 +300,7 @@ Public Class Message
 
     Private _WorkReleaseGenerated As Boolean
 
-    Public Shared AcknowlegeDescriptor As BusinessEntityMethodDescriptor
+    Public Shared AcknowlegeDescriptor As New BusinessEntityMethodDescriptor(NameOf(Acknowledge))
     Public Shared SnoozeDescriptor As BusinessEntityMethodDescriptor
 
 #End Region

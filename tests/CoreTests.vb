@@ -157,7 +157,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Public Sub MovesAndSnoozeAreOfferedOnlyWhereTheirRulesAllow()
+    Public Sub MovesSnoozeAndAcknowledgeAreOfferedOnlyWhereTheirRulesAllow()
         Dim region As New CustomControl(CustomControl.CustomControlTypeEnum.Region)
         Dim first As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ParentControl = region}
         Dim second As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ParentControl = region}
@@ -165,9 +165,10 @@ Public Class CoreTests
         Assert.True(BusinessEntityBase.CanAccessMethod(Sub() second.MoveUp()))
         Assert.True(BusinessEntityBase.CanAccessMethod(Sub() first.MoveDown()))
         Assert.False(BusinessEntityBase.CanAccessMethod(Sub() second.MoveDown()))
-        ' Only a recipient may snooze; with nobody logged on there is none.
+        ' Only a recipient may snooze or acknowledge; with nobody logged on there is none.
         Dim message As New Message
         Assert.False(BusinessEntityBase.CanAccessMethod(Sub() message.Snooze()))
+        Assert.False(BusinessEntityBase.CanAccessMethod(Sub() message.Acknowledge()))
     End Sub
 
     ''' <summary>
