@@ -153,6 +153,8 @@ Public Class CoreTests
         Using command = value.SaveBuilder().GetCommand(job.CustomControlValueDatabaseTable)
             Assert.Equal(job.JobID, command.Parameters("@JobID").Value)
             Assert.Equal(field.CustomControlID, command.Parameters("@" & CustomControl.CustomControlIDDescriptor.DatabaseColumnName).Value)
+            ' The text column that email, text, url and path values share holds the email.
+            Assert.Equal("jane@example.com", command.Parameters("@" & CustomControlValue.TextDescriptor.DatabaseColumnName).Value)
         End Using
     End Sub
 

@@ -738,6 +738,11 @@ Namespace FenvoRix.Foundation
             Return IsPropertyUsedInClass(propertyDescriptor, intent)
         End Function
 
+        ''' <summary>Whether a save writes the property's column (the entity's IsPropertyUsed for Save).</summary>
+        Friend Function IsPropertyUsedForSave(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
+            Return IsPropertyUsed(propertyDescriptor, IsPropertyUsedIntentEnum.Save)
+        End Function
+
         ''' <summary>By default the answer of the entity's class (its own Shared IsPropertyUsedInClass).</summary>
         Protected Overridable Function IsPropertyUsed(propertyDescriptor As BusinessEntityPropertyDescriptor, intent As IsPropertyUsedIntentEnum) As Boolean
             Return IsPropertyUsedInClass(Me.GetType(), propertyDescriptor, intent)

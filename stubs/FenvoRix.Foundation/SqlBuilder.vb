@@ -109,9 +109,11 @@ Namespace FenvoRix.Foundation
         End Property
 
         Private Function AddSaveColumn(propertyDescriptor As BusinessEntityPropertyDescriptor, valueFunction As Func(Of Object)) As SqlSaveBuilderColumn
+            Dim column As New SqlSaveBuilderColumn(propertyDescriptor, valueFunction)
+            ' A property that the entity does not use for saving (IsPropertyUsed, Save) writes no column.
+            If BusinessEntity IsNot Nothing AndAlso Not BusinessEntity.IsPropertyUsedForSave(propertyDescriptor) Then Return column
             ' A column given twice keeps its latest value (the base adds the audit columns first).
             m_Columns.RemoveAll(Function(c) String.Equals(c.ColumnName, propertyDescriptor.DatabaseColumnName, StringComparison.OrdinalIgnoreCase))
-            Dim column As New SqlSaveBuilderColumn(propertyDescriptor, valueFunction)
             m_Columns.Add(column)
             Return column
         End Function
