@@ -68,9 +68,9 @@ Public MustInherit Class DocumentContainerView
                 '(We do not care if it adhered to link compliance.)
 
                 'Do not allow adding of attachemnts in another container context.
-                If permissionAssister.PermissionRequest = PermissionRequestEnum.Add Then
+                If permissionAssister.PermissionRequest = PermissionRequestEnum.Create Then
                     ' This is a reference comparison. A node view passes Nothing as the referenced
-                    ' container, so it always counts as a different context, and Add and Delete
+                    ' container, so it always counts as a different context, and attaching (Create) and Delete
                     ' are always refused there.
                     Return False
 

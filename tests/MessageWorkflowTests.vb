@@ -37,13 +37,18 @@ Public Class MessageWorkflowTests
     End Sub
 
     <Fact>
-    Public Sub MasterSubJobDocumentView_RefusesOnlyInsertDeleteAndCopy()
+    Public Sub DocumentViews_RefuseOnlyWhatTheirRulesRefuse()
         Dim master As New Job With {.ContractNo = "M1"}
         master.AddExistingJobAsSubJob(New Job)
         Dim view = New Job.MasterSubJobDocumentView(master).GetPermissionAssister()
         Assert.True(view.CanViewDocumentHistoricFiles())
         Assert.False(view.CanAttachDocuments())
         Assert.True(master.GetPermissionAssister().CanAttachDocuments())
+        ' A message's documents seen from the job: no attaching or unlinking there, viewing as the job allows.
+        Dim messageView = New Message().GetSingleContainerView(master).GetPermissionAssister()
+        Assert.False(messageView.CanAttachDocuments())
+        Assert.False(messageView.CanDeleteDocuments())
+        Assert.True(messageView.CanViewDocumentHistoricFiles())
     End Sub
 
     <Fact>
