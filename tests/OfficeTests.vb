@@ -156,7 +156,7 @@ Public Class OfficeTests
     End Sub
 
     ''' <summary>A Word template whose references come from the test's delegates instead of its stored bookmarks.</summary>
-    Private Class TestWordTemplate
+    Friend Class TestWordTemplate
         Inherits WordDocumentTemplate
         Public Sub Generate(options As DocumentTemplateGenerationOptions, documentFullPath As String)
             GenerateDocumentFile(options, documentFullPath)

@@ -90,17 +90,6 @@ Public Class ReportTests
         Assert.DoesNotContain("<", filterSql)
     End Sub
 
-    ''' <summary>A Word template whose bookmarks map to no stored reference, so only the inspection report fills them.</summary>
-    Private Class InspectionWordTemplate
-        Inherits WordDocumentTemplate
-        Public Sub Generate(options As DocumentTemplateGenerationOptions, documentFullPath As String)
-            GenerateDocumentFile(options, documentFullPath)
-        End Sub
-        Protected Overrides Function TryGetDocumentTemplateReference(reference As String, options As DocumentTemplateGenerationOptions) As DocumentTemplateReference
-            Return Nothing
-        End Function
-    End Class
-
     <Fact>
     Public Sub InspectionReportTableIsValidOpenXml()
         ' The location and its answer are added as the constructor adds them from a job's locations and a
@@ -124,7 +113,7 @@ Public Class ReportTests
         connectivity.OnlineFilesWorkingDirectory = folder
         Dim generated = IO.Path.Combine(folder, "Report.docx")
         Try
-            Dim wordTemplate As New InspectionWordTemplate With {.TemplatePath = "Inspection.dotx"}
+            Dim wordTemplate As New OfficeTests.TestWordTemplate With {.TemplatePath = "Inspection.dotx"}
             wordTemplate.Generate(New WordDocumentTemplateGenerationOptions With {.Inspection = inspection}, generated)
         Finally
             connectivity.OnlineFilesWorkingDirectory = workingDirectory
