@@ -203,4 +203,34 @@ Public Class PermissionTests
         Assert.False(repeat.IsSaving)
     End Sub
 
+    <Fact>
+    Public Sub Activity_CanAddActivityAsSuccessor_RefusesASelfLinkARepeatAndALoop()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim a As New JobActivity, b As New JobActivity, c As New JobActivity
+        job.Activities.Add(a)
+        job.Activities.Add(b)
+        job.Activities.Add(c)
+        Assert.True(a.CanAddActivityAsSuccessor(b))
+        a.AddSuccessor(b)
+        b.AddSuccessor(c)
+
+        Assert.False(a.CanAddActivityAsSuccessor(a))
+        Assert.False(a.CanAddActivityAsSuccessor(b))
+        Assert.False(c.CanAddActivityAsSuccessor(a)) ' a, b, c, a would close a loop
+    End Sub
+
+    <Fact>
+    Public Sub Calendar_SaveRules_LockTheDefaultActiveCalendar_AndAJobCalendarsName()
+        Dim defaultCalendar As New NonWorkDayGlobalCalendar With {.DefaultWorkflowTemplateCalendar = True}
+        Assert.False(BusinessEntityBase.CanEditProperty(Function() defaultCalendar.Active))
+        Assert.False(BusinessEntityBase.CanEditProperty(Function() defaultCalendar.DefaultWorkflowTemplateCalendar))
+        Dim other As New NonWorkDayGlobalCalendar
+        Assert.True(BusinessEntityBase.CanEditProperty(Function() other.Active))
+        Assert.True(BusinessEntityBase.CanEditProperty(Function() other.DefaultWorkflowTemplateCalendar))
+
+        Dim job As New Job
+        Assert.False(BusinessEntityBase.CanSetProperty(Function() job.WorkflowCalendar.Name))
+        Assert.True(BusinessEntityBase.CanSetProperty(Function() job.WorkflowCalendar.ParentCalendar))
+    End Sub
+
 End Class

@@ -80,8 +80,10 @@ Namespace FenvoRix.Foundation
             Return IsRequestPermitted(assister, permissionGroup, GetTokenCodes(Of ClassPermissionTokenAttribute)(Me.GetType))
         End Function
 
+        ''' <summary>A new instance is also one to be saved: the entity's Save rules (e.g. a link's self link, repeat or loop) must agree too.</summary>
         Public Function CanCreateMe(permissionGroup As CsPermissionGroup) As Boolean
-            Return CanDoToMe(PermissionRequestEnum.Create, permissionGroup)
+            Return CanDoToMe(PermissionRequestEnum.Create, permissionGroup) AndAlso
+                IsBusinessRuleCompliant(New ClassPermissionAssister(Me.GetType.Name, Nothing, PermissionRequestEnum.Save))
         End Function
 
         Public Function CanDeleteMe(permissionGroup As CsPermissionGroup) As Boolean
@@ -189,14 +191,17 @@ Namespace FenvoRix.Foundation
             Return target.CanDoToProperty(memberExpression.Member.Name, request, target.GetCalculatablePermissionGroup)
         End Function
 
-        ''' <summary>Whether the property read in the lambda (e.g. <c>Function() job.ContractNo</c>) may be set on its entity.</summary>
+        ''' <summary>
+        ''' Whether the property read in the lambda (e.g. <c>Function() job.ContractNo</c>) may be set on its entity. The
+        ''' request carries the Save flag as well, so the entity's save rules on that property (Calendar's) are asked too.
+        ''' </summary>
         Public Shared Function CanSetProperty(Of T)(propertyLambda As Expression(Of Func(Of T))) As Boolean
-            Return CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.SetValue)
+            Return CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.SetValue Or PermissionRequestEnum.Save)
         End Function
 
-        ''' <summary>Whether the property read in the lambda may be edited on its entity.</summary>
+        ''' <summary>Whether the property read in the lambda may be edited on its entity (with the Save flag, as CanSetProperty).</summary>
         Public Shared Function CanEditProperty(Of T)(propertyLambda As Expression(Of Func(Of T))) As Boolean
-            Return CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.Edit)
+            Return CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.Edit Or PermissionRequestEnum.Save)
         End Function
 
 #End Region
