@@ -51,6 +51,20 @@ Public Class OfficeTests
     End Sub
 
     <Fact>
+    Public Sub PermissionMatrixExportsWholeWithAnUnnamedReportCategory()
+        OscReportCategoryPermission.Load(40, {New ReportCategory}).ToList()
+        Dim leafCount = CsPermission.GetPermissions().Count(Function(p) Not p.ChildrenPermissions.Any())
+        Dim groups = {"Office", "Site", "Accounts"}.Select(Function(n) New GlobalPermissionGroup With {.Name = n}).ToList()
+
+        OscPermissionGroup.PermissionReport.GenerateAndExport(groups)
+
+        ' The unnamed category's cell merges into its heading's merged cell, and every group's column is filled to the last leaf.
+        Dim sheet = Excel.Application.Running.Last().Workbooks.Cast(Of Excel.Workbook)().Single().Sheets(1)
+        Dim column = Enumerable.Range(1, 60).First(Function(c) Equals(sheet.Range("A1").Item(1, c).Value, "Accounts"))
+        Assert.Equal("X", sheet.Range("A1").Item(leafCount + 1, column).Value)
+    End Sub
+
+    <Fact>
     Public Sub WordInteropTableBuilderPutsHeaderAndOneRowPerItemAtTheBookmark()
         Dim word As New Word.Application
         Dim document = word.Documents.Add(NewDocx("Orders"))

@@ -465,8 +465,23 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
+        ''' <summary>
+        ''' Merges the range as Excel does: a range that touches merged areas grows to the bounding box of them all, and
+        ''' those areas are unmerged into the one merged box (EPPlus alone refuses a range that partly overlaps one).
+        ''' </summary>
         Public Sub Merge(Optional Across As Object = Nothing)
-            Cells_.Merge = True
+            Dim box = m_Address, current As ExcelAddress, touched As List(Of ExcelAddress)
+            Do
+                current = box
+                touched = Owner.Sheet.MergedCells.Where(Function(a) a IsNot Nothing).Select(Function(a) New ExcelAddress(a)).
+                    Where(Function(a) a.Start.Row <= current.End.Row AndAlso current.Start.Row <= a.End.Row AndAlso a.Start.Column <= current.End.Column AndAlso current.Start.Column <= a.End.Column).ToList
+                box = New ExcelAddress(touched.Select(Function(a) a.Start.Row).Concat({current.Start.Row}).Min, touched.Select(Function(a) a.Start.Column).Concat({current.Start.Column}).Min,
+                                       touched.Select(Function(a) a.End.Row).Concat({current.End.Row}).Max, touched.Select(Function(a) a.End.Column).Concat({current.End.Column}).Max)
+            Loop Until box.Address = current.Address
+            For Each area In touched
+                Owner.Sheet.Cells(area.Address).Merge = False
+            Next
+            Owner.Sheet.Cells(box.Address).Merge = True
         End Sub
 
         ''' <summary>Groups the range's rows one outline level deeper.</summary>
