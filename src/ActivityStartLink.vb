@@ -9,9 +9,9 @@ Public Class ActivityStartLink
   Inherits OnSiteBusinessEntityBaseWithSavePattern
   Implements IActivityLink
 
-  Public Shared ReadOnly SuccessorDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly SuccessorDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of ActivityStartLink, Activity)(Function(x) x.SourceActivity)
   Private m_Successor As Activity
-  Public Shared ReadOnly PredecessorDescriptor As BusinessEntityPropertyDescriptor
+  Public Shared ReadOnly PredecessorDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of ActivityStartLink, Activity)(Function(x) x.DestinationActivity)
   Private m_Predecessor As Activity
   Public Shared ReadOnly PredecessorWorkflowDescriptor As BusinessEntityPropertyDescriptor
 
