@@ -280,6 +280,42 @@ Partial Public MustInherit Class Activity
 #Region " SAVE PATTERN "
 
     ''' <summary>
+    ''' The activity's key and the columns that GetLoadBuilder reads. Service must be set.
+    ''' </summary>
+    Protected Overrides Function GetSaveBuilder() As SqlBuilder
+        Dim builder As SqlBuilder = MyBase.GetSaveBuilder()
+        builder.AddColumn(ActivityIDDescriptor, PrimaryKey).IsPrimaryKeyColumn = True
+        builder.AddColumn(ServiceDescriptor, Service.PrimaryKey)
+        builder.AddColumn(ServiceProviderDescriptor, ServiceProvider?.ServiceProviderID)
+        builder.AddColumn(UserDescriptor, User?.UserID)
+        builder.AddColumn(SequenceDescriptor, Sequence)
+        builder.AddColumn(OffsetDescriptor, Offset)
+        builder.AddColumn(DurationDescriptor, Duration)
+        builder.AddColumn(BaselineOffsetDescriptor, BaselineOffset)
+        builder.AddColumn(BaselineDurationDescriptor, BaselineDuration)
+        builder.AddColumn(MilestoneDescriptor, Milestone)
+        builder.AddColumn(ServiceDescriptionFreeTextOverrideDescriptor, ServiceDescriptionFreeTextOverride)
+        builder.AddColumn(ReforecastBaselinesDescriptor, ReforecastBaselines)
+        builder.AddColumn(NotApplicableDescriptor, NotApplicable)
+        builder.AddColumn(MasterSubBulkChangeableDescriptor, MasterSubBulkChangeable)
+        builder.AddColumn(BookedStartDateDescriptor, BookedStartDate)
+        builder.AddColumn(ForecastedStartDateDescriptor, ForecastedStartDate)
+        builder.AddColumn(StartDateDescriptor, StartDate)
+        builder.AddColumn(BookedCompletionDateDescriptor, BookedCompletionDate)
+        builder.AddColumn(ForecastedCompletionDateDescriptor, ForecastedCompletionDate)
+        builder.AddColumn(CompletionDateDescriptor, CompletionDate)
+        builder.AddColumn(LateCompletionDescriptor, LateCompletion)
+        builder.AddColumn(IsContractTriggerDescriptor, IsContractTrigger)
+        builder.AddColumn(IsContractComparisonDescriptor, IsContractComparison)
+        builder.AddColumn(ClientPortalContractWeightDescriptor, ClientPortalContractWeight)
+        builder.AddColumn(ClientPortalProgressActivityDescriptor, ClientPortalProgressActivity)
+        builder.AddColumn(AutoCarbonCopyUponCompletionDescriptor, AutoCarbonCopyUponCompletion)
+        builder.AddColumn(ShouldWorkChainPropagateBookedStartDateDescriptor, ShouldWorkChainPropagateBookedStartDate)
+        builder.AddColumn(ShouldWorkChainPropagateCompletionNADescriptor, ShouldWorkChainPropagateCompletionNA)
+        Return builder.GetSelf
+    End Function
+
+    ''' <summary>
     ''' The order matters. Predecessor links go first, then links held by other activities, then
     ''' successors, messages, appointment, answers, service provider and the base row. The linked
     ''' appointment comes last, as the comment below explains.
@@ -522,8 +558,8 @@ Partial Public MustInherit Class Activity
             OnReforecastNeeded(EventArgs.Empty)
             OnReforecastTriggered(propertyDescriptor)
         End If
-        ' A new Sequence is pushed onto the direct predecessors and successors. ToList takes a
-        ' snapshot before SetSequence runs on each one.
+        ' The direct predecessors and successors are told of a new Sequence, so their link views
+        ' show it. ToList takes a snapshot before SetSequence runs on each one.
         If propertyDescriptor Is SequenceDescriptor And Not IsLoading Then
             Predecessors.GetActivities.ToList.ForEach(Sub(act) act.SetSequence(Sequence))
             Successors.GetActivities.ToList.ForEach(Sub(act) act.SetSequence(Sequence))
