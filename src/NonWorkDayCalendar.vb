@@ -32,7 +32,7 @@ Public MustInherit Class NonWorkDayCalendar
 
   Private WithEvents m_Events As New BusinessEntityCollection(Of NonWorkDayEvent)
 
-  Protected Shared s_GlobalCalendars As BusinessEntityCollection(Of NonWorkDayGlobalCalendar)
+  Protected Shared s_GlobalCalendars As New BusinessEntityCollection(Of NonWorkDayGlobalCalendar)
 
   Private m_NonWorkingDaysCache As New Concurrent.ConcurrentDictionary(Of Date, Boolean)
 
