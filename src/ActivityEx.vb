@@ -144,11 +144,12 @@ Partial Public MustInherit Class Activity
   End Property
 
   ''' <summary>
-  ''' Takes the sequence pushed from a linked activity. The field is written directly, so the value
-  ''' is not pushed on again to this activity's own links, and the entity is not marked dirty.
+  ''' Told of a linked activity's new sequence. This activity's own Sequence stays; the linked
+  ''' number shows only in its PredecessorView and SuccessorView, whose change is raised.
   ''' </summary>
   Public Sub SetSequence(ByVal newSequence As Integer)
-    m_Sequence = newSequence
+    OnPropertyChanged(PredecessorViewDescriptor, BusinessEntityBase.PropertyChangeBehaviourEnum.DoNotMarkDirty)
+    OnPropertyChanged(SuccessorViewDescriptor, BusinessEntityBase.PropertyChangeBehaviourEnum.DoNotMarkDirty)
   End Sub
 
   Public Function ShouldResequenceAfterInsert() As Boolean Implements ISequencedItem.ShouldResequenceAfterInsert
