@@ -1,4 +1,4 @@
-' Tests for the classes split over several files: Job's sub-job rules and a Person built and validated.
+' Tests for the classes split over several files: Job's sub-job rules, a Person built and validated, activities' saves, links and sequences, and the global calendars.
 Public Class SplitClassTests
 
     <Fact>
@@ -117,6 +117,76 @@ Public Class SplitClassTests
         Assert.Equal(42, loaded.DocumentDirectoryNumber)
         ' A NULL logon screen reads as NoScreen.
         Assert.Equal(AutoScreenEnum.NoScreen, loaded.AutoScreenOpenOnLogon)
+    End Sub
+
+    ''' <summary>A job activity and a link with their save builders reachable (GetSaveBuilder is protected).</summary>
+    Private Class TestJobActivity
+        Inherits JobActivity
+        Public Function SaveBuilder() As SqlBuilder
+            Return GetSaveBuilder()
+        End Function
+    End Class
+
+    Private Class TestActivityStartLink
+        Inherits ActivityStartLink
+        Public Sub New(successor As Activity, predecessor As Activity)
+            MyBase.New(successor, predecessor)
+        End Sub
+        Public Function SaveBuilder() As SqlBuilder
+            Return GetSaveBuilder()
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub JobActivitiesAndTheirLink_SaveUnderTheirOwnColumns_AndTheLinkLoadsBack()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim service As New Service
+        Dim survey As New TestJobActivity With {.Service = service, .Duration = 3}
+        Dim roof As New TestJobActivity With {.Service = service}
+        job.Activities.Add(survey)
+        job.Activities.Add(roof)
+        Using command = survey.SaveBuilder().GetCommand(JobActivity.JOB_ACTIVITY_DATABASE_TABLE)
+            Assert.Equal(survey.PrimaryKey, command.Parameters("@ActivityID").Value)
+            Assert.Equal(service.PrimaryKey, command.Parameters("@ServiceID").Value)
+            Assert.Equal({1, 3}, {command.Parameters("@Sequence").Value, command.Parameters("@Duration").Value})
+        End Using
+        Using command = New TestActivityStartLink(roof, survey).SaveBuilder().GetCommand(JobActivity.JOB_ACTIVITY_PREDECESSOR_DATABASE_TABLE)
+            Assert.Equal(roof.PrimaryKey, command.Parameters("@ActivityID").Value)
+            Assert.Equal(survey.PrimaryKey, command.Parameters("@PredecessorID").Value)
+        End Using
+        Dim rows As New DataTable()
+        rows.Columns.Add("ActivityID", GetType(Guid))
+        rows.Columns.Add("PredecessorID", GetType(Guid))
+        rows.Rows.Add(roof.PrimaryKey, survey.PrimaryKey)
+        Dim activities = New Dictionary(Of Guid, JobActivity) From {{survey.PrimaryKey, survey}, {roof.PrimaryKey, roof}}
+        Dim link = ActivityStartLink.GetLoadBuilder(JobActivity.JOB_ACTIVITY_PREDECESSOR_DATABASE_TABLE, JobActivity.Predecessor_WorkflowIDDescriptor, activities).Load(rows.CreateDataReader()).Single()
+        Assert.Same(roof, link.SourceActivity)
+        Assert.Same(survey, link.DestinationActivity)
+    End Sub
+
+    <Fact>
+    Public Sub MovingALinkedActivity_KeepsTheSequences1ToN_AndTheLinkedViewsShowItsNewNumber()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim acts = {New JobActivity, New JobActivity, New JobActivity, New JobActivity}
+        For i = 0 To 3
+            job.Activities.Add(acts(i))
+            If i > 0 Then Call New ActivityStartLink(acts(i), acts(i - 1)).AssociateSourceToDestination()
+        Next
+        Dim changed As New List(Of String)
+        AddHandler acts(3).PropertyChanged, Sub(sender, e) changed.Add(e.PropertyName)
+
+        job.Activities.MoveUp(acts(2))
+
+        Assert.Equal({1, 3, 2, 4}, acts.Select(Function(a) a.Sequence))
+        Assert.Equal({"2", "2"}, {acts(1).SuccessorView, acts(3).PredecessorView})
+        Assert.Contains("PredecessorView", changed)
+    End Sub
+
+    <Fact>
+    Public Sub GlobalCalendars_HeldBetweenLoads_GiveANewTemplateNoDefaultCalendarRatherThanAFailure()
+        ' No server here, so the first read's load fails; a read within a second of it answers from the calendars held.
+        Record.Exception(Function() NonWorkDayCalendar.GlobalCalendars(New SqlClient.SqlConnection))
+        Assert.Null(NonWorkDayCalendar.GlobalCalendars(New SqlClient.SqlConnection).FirstOrDefault(Function(c) c.Active And c.DefaultWorkflowTemplateCalendar))
     End Sub
 
 End Class
