@@ -101,9 +101,9 @@ and the last Activity with a Service of ""{Me.EndActivityDescription}"""
       Case CriticalPathCalculationOptions.ActivityCalculationOptionEnum.Between2Activities
         ' Takes the first activity using the start Service and the last using the end Service, in
         ' the collection's own order rather than by Sequence. Either is Nothing when no activity
-        ' matches.
-        startActivity = forWorkflow.Activities.FirstOrDefault(Function(a) a.Service.PrimaryKey = Me.StartService?.PrimaryKey)
-        endActivity = forWorkflow.Activities.LastOrDefault(Function(a) a.Service.PrimaryKey = Me.EndService?.PrimaryKey)
+        ' matches or its Service isn't chosen.
+        startActivity = forWorkflow.Activities.FirstOrDefault(Function(a) (a.Service.PrimaryKey = Me.StartService?.PrimaryKey).GetValueOrDefault)
+        endActivity = forWorkflow.Activities.LastOrDefault(Function(a) (a.Service.PrimaryKey = Me.EndService?.PrimaryKey).GetValueOrDefault)
       Case CriticalPathCalculationOptions.ActivityCalculationOptionEnum.PreferredDates
         ' The earliest preferred start date wins, and the lowest Sequence breaks ties. E.g. A (seq
         ' 3, day 1), B (seq 1, day 1) and C (seq 2, day 2) give B. An empty workflow gives

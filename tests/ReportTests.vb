@@ -74,6 +74,21 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub CriticalPathBetweenServicesIsEmptyUntilBothAreChosen()
+        Dim slab As New Service With {.Description = "Slab"}
+        Dim roof As New Service With {.Description = "Roof"}
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        job.Activities.Add(New JobActivity With {.Service = slab})
+        job.Activities.Add(New JobActivity With {.Service = roof})
+        Dim options As New CriticalPathCalculationOptionsService With {.ActivityCalculationOption = CriticalPathCalculationOptions.ActivityCalculationOptionEnum.Between2Activities}
+
+        Assert.False(CriticalPath.CalculateCriticalPath(options, job).Exists())
+        options.StartService = slab
+        options.EndService = roof
+        Assert.Equal((job.Activities(0), job.Activities(1)), options.GetStartEndActivities(job))
+    End Sub
+
+    <Fact>
     Public Sub UncPathCustomFieldIsFilteredAsText()
         Dim field As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.UncPath}
         Dim textColumn = CustomControlValue.TextDescriptor.DatabaseColumnName
