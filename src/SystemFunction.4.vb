@@ -222,8 +222,8 @@ Partial Public Class SystemFunction
     ''' Catalogue codes whose path reads the entity under other names: a Client's numbers, email
     ''' and addresses are its Work* values, WorkAddress and PostalAddress; its code is EntityCode.
     ''' A contact's Work company and job description are CompanyName and JobDescription, creation
-    ''' times are CreatedOn, an Activity's stoppage reason and Job are a JobActivity's, and a
-    ''' variation's Job is its ParentJob.
+    ''' times are CreatedOn, an Activity's stoppage reason and Job are a JobActivity's (Nothing for
+    ''' another Activity), and a variation's Job is its ParentJob.
     ''' </summary>
     Private Shared ReadOnly s_PropertyPathAliases As New Dictionary(Of String, String) From {
             {"Client_MobileNumber", "Client_WorkMobile"}, {"Client_PhoneNumber", "Client_WorkPhone"},
@@ -259,14 +259,16 @@ Partial Public Class SystemFunction
     ''' first: each step is the parameterless method Get&lt;step&gt; when there is one (here
     ''' Client.GetPrimaryContact, a Person), else the property &lt;step&gt;, in any case
     ''' (Person.FirstName).
-    ''' A Nothing on the way gives Nothing.
+    ''' A Nothing on the way gives Nothing. The input is the code's own entity; an alias that reads
+    ''' a subclass of it gives Nothing for any other kind.
     ''' </summary>
     Private Function GetPropertyPathFunction() As [Delegate]
         Dim path As String = Nothing
         Dim segments = If(s_PropertyPathAliases.TryGetValue(m_SystemCode, path), path, m_SystemCode).Split("_"c)
         Dim currentType As Type = GetType(SystemFunction).Assembly.GetType(GetType(SystemFunction).Namespace & "." & segments.First)
-        Dim inputType As Type = currentType
-        Dim steps As New List(Of Func(Of Object, Object))
+        Dim inputType As Type = GetType(SystemFunction).Assembly.GetType(GetType(SystemFunction).Namespace & "." & m_SystemCode.Split("_"c).First)
+        Dim pathType As Type = currentType
+        Dim steps As New List(Of Func(Of Object, Object)) From {Function(o) If(pathType.IsInstanceOfType(o), o, Nothing)}
         For Each segment In segments.Skip(1)
             Dim getter = currentType?.GetMethod("Get" & segment, Type.EmptyTypes)
             Dim segmentProperty = currentType?.GetProperties().FirstOrDefault(Function(p) String.Equals(p.Name, segment, StringComparison.OrdinalIgnoreCase))
