@@ -346,9 +346,9 @@ Public Class ExcelDocumentTemplate
   End Function
 
   ''' <summary>
-  ''' Rows are written starting at the bookmark's row and column. For n items, n - 1 rows are
-  ''' inserted and that count is returned. An empty sequence writes nothing and leaves the
-  ''' bookmark row untouched.
+  ''' Rows are written in order downward from the bookmark's row and column, each inserted below
+  ''' the last. For n items, n - 1 rows are inserted and that count is returned. An empty
+  ''' sequence writes nothing and leaves the bookmark row untouched.
   ''' </summary>
   <CLSCompliant(False)>
   Protected Function GenerateExcelDocumentTable(Of tObject)(worksheet As Microsoft.Office.Interop.Excel.Worksheet, bookmarkLocation As Microsoft.Office.Interop.Excel.Range, rowInformation As IEnumerable(Of tObject), columnInformation As List(Of Func(Of tObject, String))) As Integer
@@ -364,7 +364,8 @@ Public Class ExcelDocumentTemplate
       ' Last is re-evaluated on every pass, and any item equal to the last item skips the
       ' insert.
       If Not Object.Equals(row, rowInformation.Last) Then
-        InsertNewRow(xlRow)
+        rowIndex += 1
+        InsertNewRow(RetrieveRow(worksheet, rowIndex))
         rowsInsertedCount += 1
       End If
     Next

@@ -50,6 +50,65 @@ Public Class TemplateFunctionTests
     End Sub
 
     <Fact>
+    Public Sub CustomFunction_StoppageReasonOfAnyActivity_IsNothingUnlessAJobActivity()
+        ' The tree a custom function stores for "[Activity1]'s Stoppage Reason" of its own [Activity1] input.
+        Dim stoppageReason As New SystemFunction("[Activity1]'s Stoppage Reason", "", "Activity_StoppageReason", Nothing)
+        Dim input As New FunctionExpression With {.ExpressionNodeType = FunctionExpression.FunctionCall.Parameter, .Value = GetType(Activity)}
+        Dim invoke As New FunctionExpression With {.ExpressionNodeType = FunctionExpression.FunctionCall.Invoke, .Value = stoppageReason}
+        invoke.ParameterExpressions.Add(New FunctionParameterExpression With {.ParentExpression = invoke, .ParameterExpression = input})
+        Dim root As New FunctionExpression With {.ExpressionNodeType = FunctionExpression.FunctionCall.Lambda}
+        root.ChildExpressions.Add(New FunctionExpressionTree With {.ParentExpression = root, .NextExpression = invoke, .ExpressionProperty = CustomFunction.BODY_NODE_EXPRESSION})
+        root.ParameterExpressions.Add(New FunctionParameterExpression With {.ParentExpression = root, .ParameterExpression = input})
+        Dim custom As New CustomFunction With {.LambdaRootNode = root}
+
+        Assert.True(New SystemFunction("[Activity1]'s Job", "", "Activity_Job", Nothing).CanInvoke(GetType(Activity)))
+        Assert.Null(custom.CalculateInvoke(New ClientActivity))
+        Assert.Equal("Rain", custom.CalculateInvoke(New JobActivity With {.Service = New Service With {.Description = "Rain"}}))
+    End Sub
+
+    ''' <summary>An Excel template generated as GenerateDocument generates it, without the audit save.</summary>
+    Private Class GeneratingExcelTemplate
+        Inherits ExcelDocumentTemplate
+        Public Sub Generate(options As DocumentTemplateGenerationOptions, documentFullPath As String)
+            GenerateDocumentFile(options, documentFullPath)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ExcelDatabuildOrderTable_ListsTheOrdersInOrderDownFromItsBookmark()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Using package As New OfficeOpenXml.ExcelPackage(New IO.FileInfo(IO.Path.Combine(folder, "Orders.xlsx")))
+            Dim templateCells = package.Workbook.Worksheets.Add("Job").Cells
+            templateCells("A2").Value = "Orders:"
+            templateCells("A3").Value = "Total"
+            package.Save()
+        End Using
+        Dim job As New Job
+        For Each number In {"PO-301", "PO-302", "PO-303"}
+            job.DatabuildOrders.Add(New JobDatabuildOrder(job) With {.OrderNumber = number})
+        Next
+        Dim template As New GeneratingExcelTemplate With {.TemplatePath = "Orders.xlsx"}
+        Dim sheet As New DocumentTemplateExcelSheet(template) With {.ExcelSheetName = "Job"}
+        Dim orders As New DocumentTemplateReference.ReportablePropertyClass(DocumentTemplateReference.ReportablePropertyEnum.JobDatabuildOrderTable, "Orders")
+        sheet.ExcelCells.Add(New DocumentTemplateExcelCell With {.DocumentTemplateExcelSheet = sheet, .Reference = "B2", .ReportableProperty = orders})
+        template.ExcelSheets.Add(sheet)
+        Dim connectivity = OnSiteBusinessEntityBase.Connectivity
+        Dim workingDirectory = connectivity.OnlineFilesWorkingDirectory
+        connectivity.OnlineFilesWorkingDirectory = folder
+        Try
+            template.Generate(New ExcelDocumentTemplateGenerationOptions With {.Job = job}, IO.Path.Combine(folder, "Job 12.xlsx"))
+        Finally
+            connectivity.OnlineFilesWorkingDirectory = workingDirectory
+        End Try
+
+        Using generated As New OfficeOpenXml.ExcelPackage(New IO.FileInfo(IO.Path.Combine(folder, "Job 12.xlsx")))
+            Dim cells = generated.Workbook.Worksheets("Job").Cells
+            Assert.Equal({"Orders:", "PO-301", Nothing, "PO-302", Nothing, "PO-303", "Total"}, {"A2", "B2", "A3", "B3", "A4", "B4", "A5"}.Select(Function(a) cells(a).Value))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SystemFunction_UnknownCode_CannotBeCompiled()
         Dim unknown As New SystemFunction("Nothing", "", "Job_NoSuchProperty", Nothing)
 
