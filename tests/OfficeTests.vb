@@ -244,7 +244,7 @@ Public Class OfficeTests
     End Sub
 
     ''' <summary>An Excel template whose references come from the test's delegate.</summary>
-    Private Class TestExcelTemplate
+    Friend Class TestExcelTemplate
         Inherits ExcelDocumentTemplate
         Public Sub Generate(options As DocumentTemplateGenerationOptions, documentFullPath As String)
             GenerateDocumentFile(options, documentFullPath)

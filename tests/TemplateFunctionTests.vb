@@ -66,14 +66,6 @@ Public Class TemplateFunctionTests
         Assert.Equal("Rain", custom.CalculateInvoke(New JobActivity With {.Service = New Service With {.Description = "Rain"}}))
     End Sub
 
-    ''' <summary>An Excel template generated as GenerateDocument generates it, without the audit save.</summary>
-    Private Class GeneratingExcelTemplate
-        Inherits ExcelDocumentTemplate
-        Public Sub Generate(options As DocumentTemplateGenerationOptions, documentFullPath As String)
-            GenerateDocumentFile(options, documentFullPath)
-        End Sub
-    End Class
-
     <Fact>
     Public Sub ExcelDatabuildOrderTable_ListsTheOrdersInOrderDownFromItsBookmark()
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
@@ -88,7 +80,7 @@ Public Class TemplateFunctionTests
         For Each number In {"PO-301", "PO-302", "PO-303"}
             job.DatabuildOrders.Add(New JobDatabuildOrder(job) With {.OrderNumber = number})
         Next
-        Dim template As New GeneratingExcelTemplate With {.TemplatePath = "Orders.xlsx"}
+        Dim template As New OfficeTests.TestExcelTemplate With {.TemplatePath = "Orders.xlsx"}
         Dim sheet As New DocumentTemplateExcelSheet(template) With {.ExcelSheetName = "Job"}
         Dim orders As New DocumentTemplateReference.ReportablePropertyClass(DocumentTemplateReference.ReportablePropertyEnum.JobDatabuildOrderTable, "Orders")
         sheet.ExcelCells.Add(New DocumentTemplateExcelCell With {.DocumentTemplateExcelSheet = sheet, .Reference = "B2", .ReportableProperty = orders})
