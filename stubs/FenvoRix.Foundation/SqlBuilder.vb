@@ -188,7 +188,8 @@ Namespace FenvoRix.Foundation
                 sqlCmd.Transaction = sqlTrans
                 count += sqlCmd.ExecuteNonQuery()
             End Using
-            For Each f In m_Columns.SelectMany(Function(c) c.PostSaveFunctions).Concat(m_PostSaveFunctions).ToList()
+            ' A modified save runs the post-save functions of the columns whose property changed only.
+            For Each f In m_Columns.Where(Function(c) Not TypeOf Me Is SaveModifiedSqlBuilder OrElse BusinessEntity.HasPropertyChanged(c.PropertyDescriptor)).SelectMany(Function(c) c.PostSaveFunctions).Concat(m_PostSaveFunctions).ToList()
                 count += f(sqlConn, sqlTrans)
             Next
             Return count
