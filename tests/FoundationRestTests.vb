@@ -102,9 +102,10 @@ Public Class FoundationRestTests
         Dim path = IO.Path.GetTempFileName()
         Try
             ' Columns are found by their friendly name ("Entity Name") or the one given ("ClientCode").
-            File.WriteAllText(path, "ClientCode,Entity Name,Ignored" & vbCrLf &
-                                    "AC1,""Acme, Pty Ltd"",x" & vbCrLf &
-                                    "BX2,,y" & vbCrLf)
+            ' Empty cells leave the client as it is (categories and subscriptions unread).
+            File.WriteAllText(path, "ClientCode,Entity Name,Ignored,ContactCategories,ClientSubscriptions" & vbCrLf &
+                                    "AC1,""Acme, Pty Ltd"",x,," & vbCrLf &
+                                    "BX2,,y,," & vbCrLf)
             Dim errorText As String = Nothing
             Dim clients = Client.GenerateClientsFromCsvFile(path, errorText)
 
@@ -153,10 +154,52 @@ Public Class FoundationRestTests
 
     <Fact>
     Public Sub StoredFilterTakesOnlyAUserAsOwner()
-        Dim filter As New OscStoredFilter With {.FilterName = "North jobs", .FormName = "frmActivitySearch"}
+        Dim filter As New OscStoredFilter
         Assert.Throws(Of Exception)(Sub() filter.FilterOwner = New Region)
         filter.FilterOwner = Nothing
         Assert.Equal(String.Empty, filter.FilterOwnerDisplayValue)
+    End Sub
+
+    <Fact>
+    Public Sub StoredFilterChangeStampsItsTimeAndUserButLoadingDoesNot()
+        ' The logged-on user is read from the database at logon: stand one in.
+        Dim loggedOn = GetType(User).GetField("s_CurrentlyLoggedInUser", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim previous = loggedOn.GetValue(Nothing)
+        loggedOn.SetValue(Nothing, New User With {.LogonName = "ivy"})
+        Try
+            Dim filter As New OscStoredFilter
+            filter.BeginLoadEntity()
+            filter.FilterName = "North jobs"
+            filter.LastUpdatedOn = #1/2/2020#
+            filter.LastUpdatedBy = "loader"
+            filter.EndLoadEntity()
+            Assert.Equal(#1/2/2020#, filter.LastUpdatedOn)
+            Dim before = Date.Now
+            filter.FilterName = "South jobs"
+            Assert.InRange(filter.LastUpdatedOn, before, Date.Now)
+            Assert.Equal("ivy", filter.LastUpdatedBy)
+        Finally
+            loggedOn.SetValue(Nothing, previous)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DocumentsLeaveTheirSaveWithTheMessageThatHoldsThem()
+        Dim message As New Message With {.Subject = "Plans"}
+        Dim plan As New Document With {.Description = "Site plan"}
+        message.Documents.Add(plan)
+        ' src begins a document's save through its container and ends (or cancels) it with the container's.
+        message.BeginSaveEntity()
+        plan.BeginSaveEntity()
+        message.CancelSaveEntity()
+        Assert.False(plan.IsSaving)
+        Assert.True(plan.IsNew)
+        message.BeginSaveEntity()
+        plan.BeginSaveEntity()
+        message.EndSaveEntity()
+        Assert.False(plan.IsSaving)
+        plan.Description = "Site plan, rev B"
+        Assert.Equal(IPersistenceState.PersistenceStateEnum.Modified, plan.PersistenceState)
     End Sub
 
 End Class

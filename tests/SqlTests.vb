@@ -225,12 +225,30 @@ Public Class SqlTests
             Assert.StartsWith("INSERT INTO SyncLog ([TableName], [ID])", command.CommandText)
             Assert.Equal(entry.ID, command.Parameters("@ID").Value)
         End Using
-        Dim filter As New OscStoredFilter With {.FilterName = "Mine"}
+        Dim filter As New OscStoredFilter
         Dim filterBuilder As New OnSiteSaveCreatedSqlBuilder(filter)
         filterBuilder.AddColumn(CsStoredFilter.StoredFilterIDDescriptor, filter.StoredFilterID)
         Using command = filterBuilder.GetCommand(OscStoredFilter.STORED_FILTER_DATABASE_TABLE)
             Assert.Equal(filter.StoredFilterID, command.Parameters.Cast(Of SqlParameter).Single().Value)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub LiteralsWrittenIntoTheTextKeepTheirLettersAndTheirDates()
+        ' The client name search and the custom-field filters write their values into the text.
+        Assert.Contains("LIKE N'%Zoë%'", New ClientOldLoadOptions With {.EitherName = "Zoë"}.GetClientFilterTable())
+        Dim dateField As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.DateAndTime}
+        Dim filters As New List(Of CustomControlValueDatabaseFilter) From {New CustomControlValueDatabaseFilter(dateField) With {.Value = #6/1/2025 2:30:00 PM#}}
+        ' ISO 8601 with a T reads the same under DATEFORMAT dmy.
+        Assert.Contains("= '2025-06-01T14:30:00.000'", CustomControlValueDatabaseFilter.GetCustomFieldFilter(filters, "c", "ClientID", "ClientCustomControlValue"))
+    End Sub
+
+    <Fact>
+    Public Sub UpgradeDropsAColumnsDefaultBeforeTheColumn()
+        ' Script 60 drops SyncGroup's flag columns, which were made with DEFAULT 0.
+        Dim table As New CsSqlScript.SqlTable With {.TableName = "SyncGroup"}
+        Dim dropSql = table.GetDropColumnSql("OnlySyncDocumentsForActiveServiceProviders")
+        Assert.Matches("c\.name = N'OnlySyncDocumentsForActiveServiceProviders'.* DROP CONSTRAINT .*; ALTER TABLE \S*SyncGroup\S* DROP COLUMN \[OnlySyncDocumentsForActiveServiceProviders\]$", dropSql)
     End Sub
 
     <Fact>

@@ -455,23 +455,19 @@ Namespace FenvoRix.Foundation
             Return Me
         End Function
 
-        ''' <summary>The whole collection was saved: every entity ends its save and both buckets are emptied.</summary>
+        ''' <summary>The whole collection was saved: every entity that is saving (a referenced one too) ends its save and both buckets are emptied.</summary>
         Public Sub EndSaveEntities()
-            If Not IsReferenceCollection Then
-                For Each entry In Me.ToList()
-                    TryCast(entry, BusinessEntityBase)?.EndSaveEntity()
-                Next
-            End If
+            For Each entry In Me.ToList()
+                TryCast(entry, BusinessEntityBase)?.EndSaveEntity()
+            Next
             EndSaveDeletedEntities()
             m_InsertBucket.Clear()
         End Sub
 
         Public Sub CancelSaveEntities()
-            If Not IsReferenceCollection Then
-                For Each entry In Me.ToList()
-                    TryCast(entry, BusinessEntityBase)?.CancelSaveEntity()
-                Next
-            End If
+            For Each entry In Me.ToList()
+                TryCast(entry, BusinessEntityBase)?.CancelSaveEntity()
+            Next
             CancelSaveDeletedEntities()
         End Sub
 

@@ -43,8 +43,9 @@ Namespace FenvoRix.Foundation
         End Function
 
         ''' <summary>
-        ''' The value as a T-SQL literal: NULL, numbers as they are, bits as 0/1, and text, Guids and
-        ''' dates quoted with embedded quotes doubled.
+        ''' The value as a T-SQL literal: NULL, numbers as they are, bits as 0/1, dates as
+        ''' 'yyyy-MM-ddTHH:mm:ss.fff' (read alike under any DATEFORMAT), text as N'...' and Guids
+        ''' quoted, with embedded quotes doubled.
         ''' </summary>
         Public Function GetSqlValueAsString(Of T)(value As T) As String
             Return GetSqlValueAsString(CObj(value))
@@ -54,12 +55,12 @@ Namespace FenvoRix.Foundation
             value = ToDatabaseValue(value)
             If TypeOf value Is DBNull Then Return "NULL"
             If TypeOf value Is Boolean Then Return If(CBool(value), "1", "0")
-            If TypeOf value Is Date Then Return "'" & CDate(value).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "'"
+            If TypeOf value Is Date Then Return "'" & CDate(value).ToString("yyyy-MM-dd'T'HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "'"
             If TypeOf value Is Byte OrElse TypeOf value Is Short OrElse TypeOf value Is Integer OrElse TypeOf value Is Long OrElse
                TypeOf value Is Decimal OrElse TypeOf value Is Double OrElse TypeOf value Is Single Then
                 Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
             End If
-            Return "'" & Convert.ToString(value, Globalization.CultureInfo.InvariantCulture).Replace("'", "''") & "'"
+            Return If(TypeOf value Is String, "N'", "'") & Convert.ToString(value, Globalization.CultureInfo.InvariantCulture).Replace("'", "''") & "'"
         End Function
 
         ''' <summary>The comparison most WHERE clauses use.</summary>

@@ -14,9 +14,9 @@ Namespace FenvoRix.Foundation
 
     ''' <summary>
     ''' Reads a CSV file (first row the column names) into new entities: for each row the
-    ''' constructor function makes one, then each load action whose column is in the file is given
-    ''' the row's text (Nothing for an empty cell). Columns match case-insensitively, by the name
-    ''' the exporter writes or by prefix and property name.
+    ''' constructor function makes one, then each load action whose column is in the file and whose
+    ''' cell holds text is given that text (an empty cell leaves the entity as it is). Columns match
+    ''' case-insensitively, by the name the exporter writes or by prefix and property name.
     ''' </summary>
     Public Class CsvImporter(Of T)
 
@@ -46,7 +46,7 @@ Namespace FenvoRix.Foundation
                         Dim entity = ConstructorFunction.Invoke()
                         For Each b In bound
                             Dim text = If(b.Item1 < fields.Length, fields(b.Item1), Nothing)
-                            b.Item2.Invoke(entity, If(String.IsNullOrEmpty(text), Nothing, text))
+                            If Not String.IsNullOrEmpty(text) Then b.Item2.Invoke(entity, text)
                         Next
                         result.Add(entity)
                     End While

@@ -180,6 +180,12 @@ Namespace FenvoRix.Foundation
 
         Public ReadOnly Property FilterControls As New BusinessEntityCollection(Of CsStoredFilterControl)
 
+        ''' <summary>A change made outside loading stamps LastUpdatedOn with its time (which the subclass may answer by stamping LastUpdatedBy).</summary>
+        Protected Overrides Sub OnPropertyChanged(propertyDescriptor As BusinessEntityPropertyDescriptor, Optional behaviour As PropertyChangeBehaviourEnum = PropertyChangeBehaviourEnum.None)
+            MyBase.OnPropertyChanged(propertyDescriptor, behaviour)
+            If Not IsLoading AndAlso propertyDescriptor IsNot LastUpdatedOnDescriptor AndAlso propertyDescriptor IsNot LastUpdatedByDescriptor Then LastUpdatedOn = Date.Now
+        End Sub
+
         Public Overrides Function GetAlias() As String
             Return FilterName
         End Function

@@ -346,10 +346,8 @@ Namespace FenvoRix.Foundation
 
             Public Function GetAlterColumnSql(column As SqlColumn) As List(Of String)
                 Dim result As New List(Of String)
-                Dim constraintLookup = "(SELECT d.name FROM sys.default_constraints d INNER JOIN sys.columns c ON d.parent_object_id = c.object_id AND d.parent_column_id = c.column_id WHERE d.parent_object_id = OBJECT_ID(" & DataHelperModule.GetSqlValueAsString(SchemaTableWithBrackets) & ") AND c.name = " & DataHelperModule.GetSqlValueAsString(column.ColumnName) & ")"
-                If column.DropDefaultConstraintValue Then
-                    result.Add("DECLARE @df sysname = " & constraintLookup & "; IF @df IS NOT NULL EXEC('ALTER TABLE " & SchemaTableWithBrackets.Replace("'", "''") & " DROP CONSTRAINT [' + @df + ']')")
-                End If
+                Dim constraintLookup = GetDefaultConstraintLookup(column.ColumnName)
+                If column.DropDefaultConstraintValue Then result.Add(GetDropDefaultConstraintSql(column.ColumnName))
                 result.Add("ALTER TABLE " & SchemaTableWithBrackets & " ALTER COLUMN " & column.GetSqlDefinition(withDefault:=False))
                 If Not String.IsNullOrEmpty(column.DefaultConstraintValue) Then
                     result.Add("IF " & constraintLookup.Replace("SELECT d.name", "SELECT COUNT(*)") & " = 0 ALTER TABLE " & SchemaTableWithBrackets & " ADD CONSTRAINT " & Quote("DF_" & TableName.Trim("["c, "]"c) & "_" & column.ColumnName) & " DEFAULT (" & column.DefaultConstraintValue & ") FOR " & Quote(column.ColumnName))
@@ -357,8 +355,18 @@ Namespace FenvoRix.Foundation
                 Return result
             End Function
 
+            ''' <summary>The name of the column's default constraint (a scalar subquery; NULL without one).</summary>
+            Private Function GetDefaultConstraintLookup(columnName As String) As String
+                Return "(SELECT d.name FROM sys.default_constraints d INNER JOIN sys.columns c ON d.parent_object_id = c.object_id AND d.parent_column_id = c.column_id WHERE d.parent_object_id = OBJECT_ID(" & DataHelperModule.GetSqlValueAsString(SchemaTableWithBrackets) & ") AND c.name = " & DataHelperModule.GetSqlValueAsString(columnName) & ")"
+            End Function
+
+            Private Function GetDropDefaultConstraintSql(columnName As String) As String
+                Return "DECLARE @df sysname = " & GetDefaultConstraintLookup(columnName) & "; IF @df IS NOT NULL EXEC('ALTER TABLE " & SchemaTableWithBrackets.Replace("'", "''") & " DROP CONSTRAINT [' + @df + ']')"
+            End Function
+
+            ''' <summary>Drops the column's default constraint first: SQL Server refuses to drop a column bound to one (Msg 5074).</summary>
             Public Function GetDropColumnSql(columnName As String) As String
-                Return "ALTER TABLE " & SchemaTableWithBrackets & " DROP COLUMN " & Quote(columnName)
+                Return GetDropDefaultConstraintSql(columnName) & "; ALTER TABLE " & SchemaTableWithBrackets & " DROP COLUMN " & Quote(columnName)
             End Function
 
             Public Function GetAddForeignKeySql(column As SqlColumn) As String
