@@ -101,7 +101,7 @@ Public Class ReportTests
         Assert.Contains(Of Object)("\\fs01\plans", loadSql.SqlParameters.Select(Function(p) p.Value))
 
         Dim filterSql = CustomControlValueDatabaseFilter.GetCustomFieldFilter(options.CustomFieldValues, "c", "ClientID", "ClientCustomControlValue")
-        Assert.Contains("ccv." & textColumn & " LIKE '%' + '\\fs01\plans' + '%'", filterSql)
+        Assert.Contains("ccv." & textColumn & " LIKE '%' + N'\\fs01\plans' + '%'", filterSql)
         Assert.DoesNotContain("<", filterSql)
     End Sub
 
