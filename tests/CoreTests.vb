@@ -24,6 +24,25 @@ Public Class CoreTests
         Public Function SaveBuilder() As SqlBuilder
             Return GetSaveBuilder()
         End Function
+        Private Sub New()
+        End Sub
+        Public Shared Function LoadBuilder(customControls As IEnumerable(Of CustomControl), table As String) As SqlLoadBuilderWithContext(Of CustomControlValue)
+            Return GetLoadBuilder(customControls, Function() New TestCustomControlValue(), table)
+        End Function
+    End Class
+
+    ''' <summary>Feature use log with its save and load builders reachable.</summary>
+    Private Class TestFeatureUseLog
+        Inherits FeatureUseLog
+        Public Sub New()
+            MyBase.New("Export", "Jane")
+        End Sub
+        Public Function SaveBuilder() As SqlBuilder
+            Return GetSaveBuilder()
+        End Function
+        Public Shared Function LoadBuilder() As SqlLoadBuilderWithContext(Of FeatureUseLog)
+            Return GetLoadBuilder()
+        End Function
     End Class
 
     Private Shared Function LoadedRegion(description As String) As Region
@@ -156,6 +175,81 @@ Public Class CoreTests
             ' The text column that email, text, url and path values share holds the email.
             Assert.Equal("jane@example.com", command.Parameters("@" & CustomControlValue.TextDescriptor.DatabaseColumnName).Value)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub CustomFieldValuesAndSyncStepsLoadUnderTheEntitiesTheirKeyColumnsName()
+        Dim lot As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.Text}
+        Dim area As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.Number, .NumberPrecision = 1}
+        Dim due As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.Date}
+        Dim values As New DataTable
+        values.Columns.Add(CustomControlValue.CustomControlDescriptor.DatabaseColumnName, GetType(Guid))
+        values.Columns.Add(CustomControlValue.TextDescriptor.DatabaseColumnName, GetType(String))
+        values.Columns.Add(CustomControlValue.NumberDescriptor.DatabaseColumnName, GetType(Decimal))
+        values.Columns.Add(CustomControlValue.DateDescriptor.DatabaseColumnName, GetType(Date))
+        values.Rows.Add(lot.CustomControlID, "Lot 7", DBNull.Value, DBNull.Value)
+        values.Rows.Add(area.CustomControlID, DBNull.Value, 99.5D, DBNull.Value)
+        values.Rows.Add(due.CustomControlID, DBNull.Value, DBNull.Value, #6/1/2025#)
+
+        Dim loaded = TestCustomControlValue.LoadBuilder({lot, area, due}, New Job().CustomControlValueDatabaseTable).Load(values.CreateDataReader())
+        Assert.Equal({lot, area, due}, loaded.Select(Function(v) v.CustomControl))
+        Assert.Equal(New Object() {"Lot 7", 99.5D, #6/1/2025#}, loaded.Select(Function(v) v.Value))
+
+        ' A sync event's steps report their loaded statuses to the event.
+        Dim syncEvent As New OfflineSyncEvent
+        Dim reported As New List(Of OfflineSyncStatusEnum)
+        AddHandler syncEvent.SyncStepStatusChanged, Sub(s, e) reported.Add(e.Status)
+        Dim steps As New DataTable
+        steps.Columns.Add(OfflineSyncEventStep.ParentSyncEventDescriptor.DatabaseColumnName, GetType(Guid))
+        steps.Columns.Add(OfflineSyncEventStep.SyncStepDescriptor.DatabaseColumnName, GetType(Integer))
+        steps.Columns.Add(OfflineSyncEventStep.StatusDescriptor.DatabaseColumnName, GetType(Integer))
+        steps.Rows.Add(syncEvent.SyncEventID, 1, OfflineSyncStatusEnum.Running)
+        steps.Rows.Add(syncEvent.SyncEventID, 2, OfflineSyncStatusEnum.Waiting)
+        Dim events As New Dictionary(Of Guid, OfflineSyncEvent) From {{syncEvent.SyncEventID, syncEvent}}
+
+        Dim loadedSteps = OfflineSyncEventStep.GetLoadBuilder(events).Load(steps.CreateDataReader())
+        Assert.Equal(New OfflineSyncStatusEnum() {OfflineSyncStatusEnum.Running, OfflineSyncStatusEnum.Waiting}, reported.ToArray())
+        Assert.All(loadedSteps, Sub(s) Assert.Same(syncEvent, s.ParentSyncEvent))
+    End Sub
+
+    <Fact>
+    Public Sub FeatureUseIsWrittenAndReadWithTheColumnsOfItsTableOnly()
+        Using command = New TestFeatureUseLog().SaveBuilder().GetCommand(FeatureUseLog.FEATURE_USE_LOG_DATABASE_TABLE_NAME)
+            Assert.Contains("[" & FeatureUseLog.FeatureDescriptor.DatabaseColumnName & "]", command.CommandText)
+            Assert.DoesNotContain(BusinessEntityBase.SynchronisedByGatewayDescriptor.DatabaseColumnName, command.CommandText)
+        End Using
+        ' A person's table holds the gateway column, so a person still writes it.
+        Using command = New TestPerson With {.FirstName = "Jane"}.SaveBuilder().GetCommand(Person.PERSON_DATABASE_TABLE)
+            Assert.Contains("[" & BusinessEntityBase.SynchronisedByGatewayDescriptor.DatabaseColumnName & "]", command.CommandText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoadsSelectOnlyTheColumnsTheirClassUses()
+        Dim featureUse = TestFeatureUseLog.LoadBuilder().GetSqlText()
+        Assert.Contains(".[" & FeatureUseLog.UsingUserDescriptor.DatabaseColumnName & "]", featureUse)
+        For Each unused In {OnSiteBusinessEntityBaseWithSavePattern.CreatedByDescriptor, OnSiteBusinessEntityBaseWithSavePattern.LastUpdatedOnDescriptor, BusinessEntityBase.SynchronisedByGatewayDescriptor}
+            Assert.DoesNotContain(".[" & unused.DatabaseColumnName & "]", featureUse)
+        Next
+        ' The users query (behind the Salesperson lookup) leaves out the person columns a user lacks.
+        Dim users = Person.GetLoadBuilder(Of User)(Nothing).GetSqlText()
+        Assert.Contains(".[" & Person.LogonNameDescriptor.DatabaseColumnName & "]", users)
+        Assert.DoesNotContain(".[" & BusinessEntityBase.SynchronisedByGatewayDescriptor.DatabaseColumnName & "]", users)
+        Assert.DoesNotContain(".[" & OnSiteBusinessEntityBaseWithSavePattern.CreatedOnDescriptor.DatabaseColumnName & "]", users)
+        Assert.Contains(".[" & BusinessEntityBase.SynchronisedByGatewayDescriptor.DatabaseColumnName & "]", Person.GetLoadBuilder(Of Person)(Nothing).GetSqlText())
+    End Sub
+
+    <Fact>
+    Public Sub JobAndGlobalHolidaysAreWrittenUnderTheCalendarColumnTheirLoadsRead()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim getSaveBuilder = GetType(NonWorkDayEvent).GetMethod("GetSaveBuilder", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        For Each target In {(CType(job.WorkflowCalendar, NonWorkDayCalendar), "JobID"), (New NonWorkDayGlobalCalendar, "CalendarID")}
+            Dim holiday = target.Item1.GetNewEvent()
+            holiday.Calendar = target.Item1
+            Using command = DirectCast(getSaveBuilder.Invoke(holiday, Nothing), SqlBuilder).GetCommand(NonWorkDayEvent.JOB_NON_WORK_DAY_EVENT_DATABASE_TABLE)
+                Assert.Equal(target.Item1.PrimaryKey, command.Parameters("@" & target.Item2).Value)
+            End Using
+        Next
     End Sub
 
     <Fact>

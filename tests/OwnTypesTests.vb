@@ -160,6 +160,15 @@ Public Class OwnTypesTests
     End Sub
 
     <Fact>
+    Public Sub InspectionQuestion_LocationsAreFoundThroughItsLinkTable()
+        ' The late load of a question's locations (an inspection made from a template asks them per job location).
+        Dim question = LoadQuestion("Gutters", 42)
+        Dim filter = New LocationLoadOptions With {.InspectionQuestionToLoadFor = question}.GetFilterTableSql()
+        Assert.Contains(".LocationID = InspectionQuestionLocation.LocationID AND InspectionQuestionLocation.InspectionQuestionID = @", filter.SqlString)
+        Assert.Equal(question.PrimaryKey, filter.SqlParameters.Single().Value)
+    End Sub
+
+    <Fact>
     Public Sub OfflineSyncEvent_StepsToRunWait_AndTheOthersAreSkipped()
         Dim syncEvent As New OfflineSyncEvent With {.UploadData = True}
 

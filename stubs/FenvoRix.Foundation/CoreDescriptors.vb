@@ -263,6 +263,10 @@ Namespace FenvoRix.Foundation
         Public Shared Function GetPropertyDescriptor(Of TProperty)(propertyLambda As Expression(Of Func(Of TProperty))) As BusinessEntityPropertyDescriptor
             Dim info = ReadProperty(propertyLambda.Body)
             If info Is Nothing Then Throw New ArgumentException("The lambda must read a property.", NameOf(propertyLambda))
+            ' The property as the read object's runtime type declares it: an override may name another column.
+            Dim target = TryCast(If(TryCast(propertyLambda.Body, UnaryExpression)?.Operand, propertyLambda.Body), MemberExpression)?.Expression
+            Dim owner = If(target Is Nothing, Nothing, Expression.Lambda(target).Compile().DynamicInvoke())
+            If owner IsNot Nothing Then info = If(FindProperty(owner.GetType(), info.Name), info)
             Return ForProperty(info)
         End Function
 

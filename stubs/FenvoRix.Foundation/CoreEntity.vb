@@ -636,7 +636,7 @@ Namespace FenvoRix.Foundation
 #Region "Descriptors defined by reflection"
 
         ''' <summary>
-        ''' Fills every Shared *Descriptor field still Nothing, from the property of the same name and
+        ''' Fills every Shared *Descriptor (and link table *IDColumn) field still Nothing, from the property of the same name and
         ''' its attribute (a method descriptor takes the name): for the type and its bases (closed
         ''' generic types have their own Shared fields), then once for all types of its assembly,
         ''' whose Shared initialisers may read the type's. Each type is done once.
@@ -689,9 +689,16 @@ Namespace FenvoRix.Foundation
             If Not s_DefinedTypes.TryAdd(t, True) Then Return
             Try
                 For Each f In t.GetFields(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
-                    If (f.FieldType IsNot GetType(BusinessEntityPropertyDescriptor) AndAlso f.FieldType IsNot GetType(BusinessEntityMethodDescriptor)) OrElse Not f.Name.EndsWith("Descriptor") Then Continue For
+                    If (f.FieldType IsNot GetType(BusinessEntityPropertyDescriptor) AndAlso f.FieldType IsNot GetType(BusinessEntityMethodDescriptor)) OrElse Not (f.Name.EndsWith("Descriptor") OrElse f.Name.EndsWith("IDColumn")) Then Continue For
                     ' Reading the field first runs the class's Shared initialisers, which may assign it.
                     If f.GetValue(Nothing) IsNot Nothing Then Continue For
+                    If f.Name.EndsWith("IDColumn") Then
+                        ' A link table's column, as Job.JobLocationLocationIDColumn spells one out: a Guid column named by the
+                        ' ID that ends the field's name after its link table, one of the table's two parts (InspectionQuestion|Location + LocationID).
+                        Dim link = Text.RegularExpressions.Regex.Match(f.Name, "^([A-Z][A-Za-z0-9]*?)([A-Z][A-Za-z0-9]*?)_?(\1|\2)IDColumn$")
+                        If link.Success Then f.SetValue(Nothing, New BusinessEntityPropertyDescriptor With {.Name = link.Groups(3).Value & "ID", .DataType = GetType(Guid)})
+                        Continue For
+                    End If
                     Dim name = f.Name.Substring(0, f.Name.Length - "Descriptor".Length)
                     If f.FieldType Is GetType(BusinessEntityMethodDescriptor) Then
                         f.SetValue(Nothing, New BusinessEntityMethodDescriptor(name))
@@ -720,11 +727,12 @@ Namespace FenvoRix.Foundation
         End Sub
 
         ''' <summary>
-        ''' Whether a property takes part in the given use. By default every property does; each
-        ''' class answers for its own exceptions.
+        ''' Whether a property takes part in the given use. By default every property does but
+        ''' SynchronisedByGateway, which the classes whose tables hold it claim; each class answers
+        ''' for its own exceptions.
         ''' </summary>
         Public Shared Function IsPropertyUsedInClass(propertyDescriptor As BusinessEntityPropertyDescriptor, intent As IsPropertyUsedIntentEnum) As Boolean
-            Return propertyDescriptor IsNot Nothing
+            Return propertyDescriptor IsNot Nothing AndAlso propertyDescriptor IsNot SynchronisedByGatewayDescriptor
         End Function
 
         ''' <summary>Asks the class's own Shared IsPropertyUsedInClass (the most derived one declared on entityType or its bases).</summary>

@@ -272,9 +272,14 @@ Namespace FenvoRix.Foundation
 
         Protected Function AddLoadColumn(propertyDescriptor As BusinessEntityPropertyDescriptor, columnName As String, setter As Action(Of Object, Object)) As SqlLoadBuilderColumn
             Dim column As New SqlLoadBuilderColumn(columnName, propertyDescriptor, setter)
+            ' A property that the class does not use for loading (IsPropertyUsedInClass, Load) is not selected.
+            If Not IsPropertyUsedForLoad(propertyDescriptor) Then Return column
             m_Columns.Add(column)
             Return column
         End Function
+
+        ''' <summary>Whether the class of the builder's entities uses the property for loading.</summary>
+        Protected MustOverride Function IsPropertyUsedForLoad(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
 
         ''' <summary>The columns named in the SELECT (a column read by several setters is selected once).</summary>
         Protected Overridable Function GetSelectedColumns() As IEnumerable(Of String)
@@ -433,6 +438,10 @@ Namespace FenvoRix.Foundation
             Return m_KeyColumn
         End Function
 
+        Protected Overrides Function IsPropertyUsedForLoad(propertyDescriptor As BusinessEntityPropertyDescriptor) As Boolean
+            Return BusinessEntityBase.IsPropertyUsedInClass(GetType(T), propertyDescriptor, BusinessEntityBase.IsPropertyUsedIntentEnum.Load)
+        End Function
+
         ''' <summary>A new entity for a row; overridden to choose the type from the row.</summary>
         Protected Overridable Function GetNewBusinessEntity(loadedData As IDataRecord) As T
             If BusinessEntityConstructorFunction IsNot Nothing Then Return BusinessEntityConstructorFunction.Invoke()
@@ -566,7 +575,7 @@ Namespace FenvoRix.Foundation
         Friend MustOverride Function CreateEntity(record As IDataRecord) As Object
         Protected MustOverride Function NewKey() As DataKey
 
-        ''' <summary>The row's data key: each element set by its setter, then given its descriptor.</summary>
+        ''' <summary>The row's data key: each element set by its setter; one set from a bare value is then given its descriptor.</summary>
         Friend Function ReadKey(record As IDataRecord) As DataKey
             Dim key = NewKey()
             For i = 0 To m_Elements.Count - 1
@@ -584,6 +593,8 @@ Namespace FenvoRix.Foundation
                 End If
                 ' The typed ElementN, wherever the key's classes declare it (it shadows the base's untyped one).
                 Dim keyProperty = key.GetType().GetProperties().First(Function(p) p.Name = "Element" & (i + 1).ToString() AndAlso p.CanWrite)
+                ' An element that the setter made (e.g. the entity the column's ID names) is kept.
+                If TryCast(keyProperty.GetValue(key), DataKeyElement)?.PropertyDescriptor IsNot Nothing Then Continue For
                 Dim elementType = GetType(DataKeyElement(Of )).MakeGenericType(keyProperty.PropertyType.GetGenericArguments()(0))
                 keyProperty.SetValue(key, Activator.CreateInstance(elementType, element.Descriptor, value))
             Next
