@@ -318,7 +318,7 @@ Public Class Location
             If DoesValueOccurInTable("InspectionDefectLocation", InspectionDefect.InspectionDefectLocation_LocationIDColumn.DatabaseColumnName, LocationID, sqlConn, sqlTrans, "dbo") Then Return True
             If DoesValueOccurInTable("JobLocation", Job.JobLocationLocationIDColumn.DatabaseColumnName, LocationID, sqlConn, sqlTrans, "dbo") Then Return True
             If DoesValueOccurInTable("InspectionQuestionLocation", InspectionQuestion.InspectionQuestionLocationLocationIDColumn.DatabaseColumnName, LocationID, sqlConn, sqlTrans, "dbo") Then Return True
-            If DoesValueOccurInTable("WorkflowTemplateLocation", WorkflowTemplate.WorkflowTemplateLocationWorkflowTemplateIDColumn.DatabaseColumnName, LocationID, sqlConn, sqlTrans, "dbo") Then Return True
+            If DoesValueOccurInTable("WorkflowTemplateLocation", WorkflowTemplate.WorkflowTemplateLocationLocationIDColumn.DatabaseColumnName, LocationID, sqlConn, sqlTrans, "dbo") Then Return True
             Return False
         End If
     End Function
