@@ -302,9 +302,8 @@ Public MustInherit Class PersonRelationship : Inherits OnSiteBusinessEntityBaseW
     End Sub
 
     Protected Overrides Sub EndLoadEntityInternal()
-        ' This equals "Return if IsLoading Or IsReloading". The base and Person end-load calls
-        ' run only when neither flag is set.
-        If Not (Not Me.IsLoading And Not Me.IsReloading) Then Return
+        ' Outside a load or reload this returns before the base and Person end-load calls.
+        If Not Me.IsLoading And Not Me.IsReloading Then Return
 
         ' Do all the stuff of the base class
         MyBase.EndLoadEntityInternal()

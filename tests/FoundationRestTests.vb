@@ -184,7 +184,7 @@ Public Class FoundationRestTests
     End Sub
 
     <Fact>
-    Public Sub DocumentsLeaveTheirSaveWithTheMessageThatHoldsThem()
+    Public Sub DocumentsLeaveTheirSaveWithTheMessageOrContactThatHoldsThem()
         Dim message As New Message With {.Subject = "Plans"}
         Dim plan As New Document With {.Description = "Site plan"}
         message.Documents.Add(plan)
@@ -200,6 +200,14 @@ Public Class FoundationRestTests
         Assert.False(plan.IsSaving)
         plan.Description = "Site plan, rev B"
         Assert.Equal(IPersistenceState.PersistenceStateEnum.Modified, plan.PersistenceState)
+        ' A contact ends its documents' saves while it is itself still saving.
+        Dim person As New Person With {.FirstName = "Ann", .LastName = "Lee"}
+        Dim licence As New Document With {.Description = "Licence"}
+        person.Documents.Add(licence)
+        person.BeginSaveEntity()
+        licence.BeginSaveEntity()
+        person.EndSaveEntity()
+        Assert.False(licence.IsSaving Or person.IsSaving)
     End Sub
 
 End Class

@@ -196,9 +196,13 @@ Public Class SqlTests
         table.Columns.Add("JobIDAlias", GetType(Guid))
         table.Rows.Add(person.PrimaryKey, job.JobID, person.PrimaryKey, job.JobID)
         Dim builder = PersonJobRelationship.GetLoadBuilder(New Dictionary(Of Guid, Person) From {{person.PrimaryKey, person}}, New Dictionary(Of Guid, Job) From {{job.JobID, job}})
+        ' Loaded with its person and job: ending the relationship's load ends theirs.
+        person.BeginLoadEntity()
+        job.BeginLoadEntity()
         Dim loaded = builder.Load(table.CreateDataReader()).Single()
         Assert.Same(person, loaded.Person)
         Assert.Same(job, loaded.Job)
+        Assert.False(person.IsLoading Or job.IsLoading)
         Assert.Equal(New DataKey(Of Guid, Guid)(PersonRelationship.PersonDescriptor, person.PrimaryKey, PersonJobRelationship.JobDescriptor, job.JobID), loaded.DataKey)
     End Sub
 

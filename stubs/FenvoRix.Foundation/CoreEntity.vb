@@ -205,6 +205,9 @@ Namespace FenvoRix.Foundation
         Private m_LoadDepth As Integer
         Private m_IsReloading As Boolean
         Private m_IsSaving As Boolean
+        ' Set while the Internal hooks of an ending load or save run, so that a nested call on the same entity returns.
+        Private m_IsEndingLoad As Boolean
+        Private m_IsEndingSave As Boolean
 
         Public ReadOnly Property PersistenceState As IPersistenceState.PersistenceStateEnum Implements IPersistenceState.PersistenceState
             Get
@@ -274,22 +277,35 @@ Namespace FenvoRix.Foundation
             If m_LoadDepth = 1 Then BeginLoadEntityInternal()
         End Sub
 
-        ''' <summary>Ends loading: the entity is clean, with no recorded changes.</summary>
+        ''' <summary>
+        ''' Ends loading: the entity is clean, with no recorded changes. The overrides of
+        ''' EndLoadEntityInternal run while it is still loading; the base EndLoadEntityInternal ends the load.
+        ''' </summary>
         Public Sub EndLoadEntity()
-            If m_LoadDepth = 0 Then Return
-            m_LoadDepth -= 1
-            If m_LoadDepth > 0 Then Return
-            m_PersistenceState = IPersistenceState.PersistenceStateEnum.Clean
-            m_ChangedProperties.Clear()
-            m_IsReloading = False
+            If m_LoadDepth = 0 OrElse m_IsEndingLoad Then Return
+            If m_LoadDepth > 1 Then m_LoadDepth -= 1 : Return
+            m_IsEndingLoad = True
             EndLoadEntityInternal()
+            m_IsEndingLoad = False
+            FinishLoad(True)
         End Sub
 
         Public Sub CancelLoadEntity()
+            If m_LoadDepth = 0 OrElse m_IsEndingLoad Then Return
+            m_IsEndingLoad = True
+            CancelLoadEntityInternal()
+            m_IsEndingLoad = False
+            FinishLoad(False)
+        End Sub
+
+        ''' <summary>Leaves loading once: a load that ended well leaves the entity clean.</summary>
+        Private Sub FinishLoad(succeeded As Boolean)
             If m_LoadDepth = 0 Then Return
             m_LoadDepth = 0
             m_IsReloading = False
-            CancelLoadEntityInternal()
+            If Not succeeded Then Return
+            m_PersistenceState = IPersistenceState.PersistenceStateEnum.Clean
+            m_ChangedProperties.Clear()
         End Sub
 
         ''' <summary>Starts loading an entity already loaded, to refresh it from the database.</summary>
@@ -314,39 +330,52 @@ Namespace FenvoRix.Foundation
 
         ''' <summary>
         ''' Ends a successful save: a deleted entity stays deleted, any other becomes clean and
-        ''' keeps its data key.
+        ''' keeps its data key. As for loading, the overrides of EndSaveEntityInternal run while the
+        ''' entity is still saving, and the base EndSaveEntityInternal ends the save.
         ''' </summary>
         Public Sub EndSaveEntity()
-            If Not m_IsSaving Then Return
-            m_IsSaving = False
-            If m_PersistenceState <> IPersistenceState.PersistenceStateEnum.Deleted Then
-                If m_DataKey Is Nothing Then m_DataKey = GetNewDataKey()
-                m_PersistenceState = IPersistenceState.PersistenceStateEnum.Clean
-                m_ChangedProperties.Clear()
-            End If
+            If Not m_IsSaving OrElse m_IsEndingSave Then Return
+            m_IsEndingSave = True
             EndSaveEntityInternal()
+            m_IsEndingSave = False
+            FinishSave(True)
         End Sub
 
         ''' <summary>Ends a failed save: the state stays as it was before the save.</summary>
         Public Sub CancelSaveEntity()
+            If Not m_IsSaving OrElse m_IsEndingSave Then Return
+            m_IsEndingSave = True
+            CancelSaveEntityInternal()
+            m_IsEndingSave = False
+            FinishSave(False)
+        End Sub
+
+        Private Sub FinishSave(succeeded As Boolean)
             If Not m_IsSaving Then Return
             m_IsSaving = False
-            CancelSaveEntityInternal()
+            If Not succeeded OrElse m_PersistenceState = IPersistenceState.PersistenceStateEnum.Deleted Then Return
+            If m_DataKey Is Nothing Then m_DataKey = GetNewDataKey()
+            m_PersistenceState = IPersistenceState.PersistenceStateEnum.Clean
+            m_ChangedProperties.Clear()
         End Sub
 
         Protected Overridable Sub BeginLoadEntityInternal()
         End Sub
         Protected Overridable Sub EndLoadEntityInternal()
+            FinishLoad(True)
         End Sub
         Protected Overridable Sub CancelLoadEntityInternal()
+            FinishLoad(False)
         End Sub
         Protected Overridable Sub BeginReloadEntityInternal()
         End Sub
         Protected Overridable Sub BeginSaveEntityInternal()
         End Sub
         Protected Overridable Sub EndSaveEntityInternal()
+            FinishSave(True)
         End Sub
         Protected Overridable Sub CancelSaveEntityInternal()
+            FinishSave(False)
         End Sub
 
         ''' <summary>Whether a save should write this entity. By default, when it is not clean.</summary>
