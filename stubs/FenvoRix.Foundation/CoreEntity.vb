@@ -321,12 +321,17 @@ Namespace FenvoRix.Foundation
         ''' </summary>
         Public Sub BeginSaveEntity()
             If (m_PersistenceState = IPersistenceState.PersistenceStateEnum.New OrElse m_PersistenceState = IPersistenceState.PersistenceStateEnum.Modified) AndAlso
-                Not IsBusinessRuleCompliant(New ClassPermissionAssister(Me.GetType.Name, Nothing, PermissionRequestEnum.Save)) Then
+                Not AreSaveRulesMet() Then
                 Throw New InvalidOperationException(Me.GetType.Name & " cannot be saved: its business rules refuse the save.")
             End If
             m_IsSaving = True
             BeginSaveEntityInternal()
         End Sub
+
+        ''' <summary>Whether the entity's business rules accept a Save request of the whole entity.</summary>
+        Private Function AreSaveRulesMet() As Boolean
+            Return IsBusinessRuleCompliant(New ClassPermissionAssister(Me.GetType.Name, Nothing, PermissionRequestEnum.Save))
+        End Function
 
         ''' <summary>
         ''' Ends a successful save: a deleted entity stays deleted, any other becomes clean and

@@ -82,8 +82,7 @@ Namespace FenvoRix.Foundation
 
         ''' <summary>A new instance is also one to be saved: the entity's Save rules (e.g. a link's self link, repeat or loop) must agree too.</summary>
         Public Function CanCreateMe(permissionGroup As CsPermissionGroup) As Boolean
-            Return CanDoToMe(PermissionRequestEnum.Create, permissionGroup) AndAlso
-                IsBusinessRuleCompliant(New ClassPermissionAssister(Me.GetType.Name, Nothing, PermissionRequestEnum.Save))
+            Return CanDoToMe(PermissionRequestEnum.Create, permissionGroup) AndAlso AreSaveRulesMet()
         End Function
 
         Public Function CanDeleteMe(permissionGroup As CsPermissionGroup) As Boolean
