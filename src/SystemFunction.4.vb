@@ -199,7 +199,7 @@ Partial Public Class SystemFunction
             Case "System_DaysUntilDateWork"
                 Return New Func(Of Date?, NonWorkDayWorkflowCalendar, Integer?)(Function(toDate, calendar) GetDaysBetween(Date.Today, toDate, "WorkDaysBetween", calendar, False))
             Case "Activity_DatabuildOrderInformation"
-                Return New Func(Of JobActivity, String)(Function(a) a.DatabuildOrders.ToCommaSeperatedString(Function(db) db.OrderNumber))
+                Return New Func(Of Activity, String)(Function(a) TryCast(a, JobActivity)?.DatabuildOrders.ToCommaSeperatedString(Function(db) db.OrderNumber))
             Case "Activity_LatestCompletedActivityDate"
                 Return New Func(Of IEnumerable(Of Activity), Date?)(Function(activities) GetCompletedActivities(activities).LastOrDefault?.CompletionDate)
             Case "Activity_LatestCompletedActivityName"

@@ -49,21 +49,37 @@ Public Class TemplateFunctionTests
         Assert.Equal(GetType(Integer?), variationNumber.ReturnType)
     End Sub
 
-    <Fact>
-    Public Sub CustomFunction_StoppageReasonOfAnyActivity_IsNothingUnlessAJobActivity()
-        ' The tree a custom function stores for "[Activity1]'s Stoppage Reason" of its own [Activity1] input.
-        Dim stoppageReason As New SystemFunction("[Activity1]'s Stoppage Reason", "", "Activity_StoppageReason", Nothing)
+    ''' <summary>The tree a custom function stores for an [Activity1] catalogue code of its own [Activity1] input.</summary>
+    Private Shared Function CustomFunctionOfActivity(code As String) As CustomFunction
         Dim input As New FunctionExpression With {.ExpressionNodeType = FunctionExpression.FunctionCall.Parameter, .Value = GetType(Activity)}
-        Dim invoke As New FunctionExpression With {.ExpressionNodeType = FunctionExpression.FunctionCall.Invoke, .Value = stoppageReason}
+        Dim invoke As New FunctionExpression With {.ExpressionNodeType = FunctionExpression.FunctionCall.Invoke, .Value = New SystemFunction("", "", code, Nothing)}
         invoke.ParameterExpressions.Add(New FunctionParameterExpression With {.ParentExpression = invoke, .ParameterExpression = input})
         Dim root As New FunctionExpression With {.ExpressionNodeType = FunctionExpression.FunctionCall.Lambda}
         root.ChildExpressions.Add(New FunctionExpressionTree With {.ParentExpression = root, .NextExpression = invoke, .ExpressionProperty = CustomFunction.BODY_NODE_EXPRESSION})
         root.ParameterExpressions.Add(New FunctionParameterExpression With {.ParentExpression = root, .ParameterExpression = input})
-        Dim custom As New CustomFunction With {.LambdaRootNode = root}
+        Return New CustomFunction With {.LambdaRootNode = root}
+    End Function
+
+    <Fact>
+    Public Sub CustomFunction_StoppageReasonOfAnyActivity_IsNothingUnlessAJobActivity()
+        Dim custom = CustomFunctionOfActivity("Activity_StoppageReason")
 
         Assert.True(New SystemFunction("[Activity1]'s Job", "", "Activity_Job", Nothing).CanInvoke(GetType(Activity)))
         Assert.Null(custom.CalculateInvoke(New ClientActivity))
         Assert.Equal("Rain", custom.CalculateInvoke(New JobActivity With {.Service = New Service With {.Description = "Rain"}}))
+    End Sub
+
+    <Fact>
+    Public Sub CustomFunction_DatabuildOrderInformationOfAnyActivity_IsNothingUnlessAJobActivity()
+        Dim custom = CustomFunctionOfActivity("Activity_DatabuildOrderInformation")
+        Dim slab As New ServiceType
+        Dim job As New Job
+        For Each number In {"PO-9", "PO-10"}
+            job.DatabuildOrders.Add(New JobDatabuildOrder(job) With {.OrderNumber = number, .ServiceType = slab})
+        Next
+
+        Assert.Null(custom.CalculateInvoke(New ClientActivity))
+        Assert.Equal("PO-9, PO-10", custom.CalculateInvoke(New JobActivity With {.Job = job, .Service = New Service With {.Type = slab}}))
     End Sub
 
     <Fact>
