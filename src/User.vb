@@ -638,7 +638,7 @@ NameOf(StaffGroup.SupervisorRoleEnum), startRole))
 			sqlConn.Open()
 			Dim lb = Person.GetLoadBuilder(Of User)(sqlConn)
 			lb.SqlTable = USER_DATABASE_TABLE
-			lb.SetBusinessEntityConstructorFunction(UserIDDescriptor, Function(id) If(heldUsers.ContainsKey(id), heldUsers(id), New User))
+			lb.SetBusinessEntityConstructorFunction(UserIDDescriptor, Function(id) If(heldUsers.ContainsKey(id), heldUsers(id), New User With {.DataKey = New DataKey(Of Guid)(UserIDDescriptor, id)}))
 			lb.AddColumn(Of User, Guid?)(PrimarySyncGroupDescriptor, Sub(u, g)
 																		 u.m_PrimarySyncGroupID = g
 																		 u.m_PrimarySyncGroup = Nothing
