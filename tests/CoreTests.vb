@@ -135,6 +135,12 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub AJobActivitysDurationMayBeSet()
+        Dim frame As New JobActivity
+        Assert.True(BusinessEntityBase.CanSetProperty(Function() frame.Duration))
+    End Sub
+
+    <Fact>
     Public Sub NewContactsTakeTheOkProblemStateOnlyWhereTheirClassStoresIt()
         ' With no database the domains hold the codes asked for; code 0 is the OK state.
         Dim personOk = Person.Options().EntityOkProblemStateCode

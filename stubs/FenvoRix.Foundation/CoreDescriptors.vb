@@ -301,7 +301,7 @@ Namespace FenvoRix.Foundation
         End Function
 
         ''' <summary>
-        ''' Every descriptor of the type and its bases, keyed by property name: the Shared
+        ''' Every named descriptor of the type and its bases, keyed by property name: the Shared
         ''' *Descriptor fields first, then one for each property carrying the attribute.
         ''' </summary>
         Public Shared Function GetPropertyDescriptors(entityType As Type) As Dictionary(Of String, BusinessEntityPropertyDescriptor)
@@ -326,7 +326,7 @@ Namespace FenvoRix.Foundation
                 For Each f In t.GetFields(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
                     If f.FieldType Is GetType(BusinessEntityPropertyDescriptor) Then
                         Dim d = TryCast(f.GetValue(Nothing), BusinessEntityPropertyDescriptor)
-                        If d IsNot Nothing AndAlso Not result.ContainsKey(d.Name) Then result.Add(d.Name, d)
+                        If d IsNot Nothing AndAlso d.Name IsNot Nothing AndAlso Not result.ContainsKey(d.Name) Then result.Add(d.Name, d)
                     End If
                 Next
                 For Each p In t.GetProperties(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
