@@ -56,10 +56,10 @@ Public Class SqlTests
         Dim builder = Address.GetLoadBuilder()
         builder.WhereBuilder.Where(Address.AddressIDDescriptor, Op.Equals, id)
         Using command = builder.CreateCommand()
-            Assert.Contains("FROM [Address] t0", command.CommandText)
-            Assert.Contains("t0.[" & Address.Address1Descriptor.DatabaseColumnName & "]", command.CommandText)
+            Assert.Contains("FROM [Address] t", command.CommandText)
+            Assert.Contains("t.[" & Address.Address1Descriptor.DatabaseColumnName & "]", command.CommandText)
             Dim parameter = command.Parameters.Cast(Of SqlParameter).Single()
-            Assert.Contains("WHERE (t0.[" & Address.AddressIDDescriptor.DatabaseColumnName & "] = " & parameter.ParameterName & ")", command.CommandText)
+            Assert.Contains("WHERE (t.[" & Address.AddressIDDescriptor.DatabaseColumnName & "] = " & parameter.ParameterName & ")", command.CommandText)
             Assert.Equal(id, parameter.Value)
         End Using
     End Sub
@@ -100,8 +100,8 @@ Public Class SqlTests
     Public Sub ClientRowsMapIntoClientsKeyedByTheirID()
         Dim builder = Client.GetLoadBuilder(Nothing)
         Using command = builder.CreateCommand()
-            Assert.Contains("FROM " & Client.CLIENT_DATABASE_TABLE & " t0", command.CommandText)
-            Assert.Contains("t0.[" & Client.ClientIDDescriptor.DatabaseColumnName & "]", command.CommandText)
+            Assert.Contains("FROM " & Client.CLIENT_DATABASE_TABLE & " t", command.CommandText)
+            Assert.Contains("t.[" & Client.ClientIDDescriptor.DatabaseColumnName & "]", command.CommandText)
         End Using
         Dim id = Guid.NewGuid()
         Dim table As New DataTable
@@ -253,6 +253,47 @@ Public Class SqlTests
         Dim table As New CsSqlScript.SqlTable With {.TableName = "SyncGroup"}
         Dim dropSql = table.GetDropColumnSql("OnlySyncDocumentsForActiveServiceProviders")
         Assert.Matches("c\.name = N'OnlySyncDocumentsForActiveServiceProviders'.* DROP CONSTRAINT .*; ALTER TABLE \S*SyncGroup\S* DROP COLUMN \[OnlySyncDocumentsForActiveServiceProviders\]$", dropSql)
+    End Sub
+
+    ''' <summary>Runs a load of src with the stand-in giving it the tables as result sets, and keeps the SQL of its commands.</summary>
+    Private Shared Function LoadFrom(Of T)(tables As DataTable(), load As Func(Of SqlConnection, SqlTransaction, T), Optional sql As List(Of String) = Nothing) As T
+        SqlLoadBuilderBase.CommandReader = Function(command)
+                                               sql?.Add(command.CommandText)
+                                               Return New DataTableReader(tables)
+                                           End Function
+        Try
+            ' No server: an unopened connection, and a transaction so that src begins none of its own.
+            Return load(New SqlConnection, DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(SqlTransaction)), SqlTransaction))
+        Finally
+            SqlLoadBuilderBase.CommandReader = Nothing
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub FirstLoadOfGlobalCalendarsGivesThemTheirHolidays()
+        Dim calendarID = Guid.NewGuid()
+        Dim friday = #6/6/2025#
+        Dim calendars As New DataTable
+        calendars.Columns.Add("CalendarID", GetType(Guid))
+        calendars.Rows.Add(calendarID)
+        Dim holidays As New DataTable
+        holidays.Columns.Add("EventID", GetType(Guid))
+        holidays.Columns.Add("CalendarID", GetType(Guid))
+        holidays.Columns.Add("NonWorkDay", GetType(Boolean))
+        holidays.Columns.Add("StartDate", GetType(Date))
+        holidays.Rows.Add(Guid.NewGuid(), calendarID, True, friday)
+        NonWorkDayCalendar.Reload()
+        Dim loaded = LoadFrom({calendars, holidays}, Function(conn, trans) NonWorkDayCalendar.GlobalCalendars(conn, trans))
+        Assert.True(loaded.GuidIndex(calendarID).IsNonWorkDay(friday))
+    End Sub
+
+    <Fact>
+    Public Sub ContainersDocumentsAreSelectedUnderTheAliasTheirJoinNames()
+        ' The document types are read first, so that the documents' load within the second after takes them from memory.
+        LoadFrom({New DataTable}, Function(conn, trans) DocumentType.AllDocumentTypes(conn, trans))
+        Dim sql As New List(Of String)
+        LoadFrom({New DataTable}, Function(conn, trans) Document.Load(New Person, conn, trans), sql)
+        Assert.Matches("FROM \S+ t\s+INNER JOIN PersonDocument DocRef ON t\.DocumentID = ", sql.Single())
     End Sub
 
     <Fact>

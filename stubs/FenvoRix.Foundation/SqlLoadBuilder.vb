@@ -194,7 +194,7 @@ Namespace FenvoRix.Foundation
         End Sub
 
         Public Property DatabaseTable As String
-        Public Property DatabaseTableAlias As String = "t0"
+        Public Property DatabaseTableAlias As String = "t"
         ''' <summary>JOIN text put after the table in the FROM clause.</summary>
         Public Property DatabaseTableJoinQuery As String
         Public Property CommandTimeout As Integer = 30
@@ -354,12 +354,15 @@ Namespace FenvoRix.Foundation
             Next
         End Sub
 
+        ''' <summary>Stand-in only: when set, a load's command is given to it instead of the server, and the result sets of the reader it returns are mapped.</summary>
+        Public Shared Property CommandReader As Func(Of SqlCommand, IDataReader)
+
         ''' <summary>Runs the batch on the caller's connection and transaction.</summary>
         Protected Sub Execute(sqlConn As SqlConnection, sqlTrans As SqlTransaction)
             Using sqlCmd = CreateCommand()
                 sqlCmd.Connection = sqlConn
                 sqlCmd.Transaction = sqlTrans
-                Using reader = sqlCmd.ExecuteReader()
+                Using reader = If(CommandReader Is Nothing, sqlCmd.ExecuteReader(), CommandReader(sqlCmd))
                     MapAll(reader)
                 End Using
             End Using
@@ -510,7 +513,8 @@ Namespace FenvoRix.Foundation
                 Dim entity = GetEntity(reader, context, isNew)
                 If entity Is Nothing Then Continue While
                 If isNew Then m_MadeHere.Add(entity)
-                If seen.Add(entity) Then
+                Dim firstRow = seen.Add(entity)
+                If firstRow Then
                     m_LoadedItems.Add(entity)
                     If BeginLoadEntity Then entity.BeginLoadEntity()
                 End If
@@ -522,15 +526,12 @@ Namespace FenvoRix.Foundation
                     If (value Is Nothing OrElse TypeOf value Is DBNull) AndAlso column.DefaultValue IsNot Nothing Then value = column.DefaultValue
                     column.Setter.Invoke(entity, value)
                 Next
+                ' A new entity joins the collection once its row is read, so the rows of the later result sets (child builders) find it.
+                If firstRow AndAlso isNew AndAlso ReloadPersistenceCollection IsNot Nothing Then ReloadPersistenceCollection.AddFromDataBase(entity)
             End While
         End Sub
 
         Protected Friend Overrides Sub FinishLoad()
-            If ReloadPersistenceCollection IsNot Nothing Then
-                For Each entity In m_LoadedItems.Where(Function(e) m_MadeHere.Contains(e))
-                    ReloadPersistenceCollection.AddFromDataBase(entity)
-                Next
-            End If
             If EndLoadEntity AndAlso BeginLoadEntity Then
                 For Each entity In m_LoadedItems
                     entity.EndLoadEntity()
