@@ -233,4 +233,18 @@ Public Class PermissionTests
         Assert.True(BusinessEntityBase.CanSetProperty(Function() job.WorkflowCalendar.ParentCalendar))
     End Sub
 
+    <Fact>
+    Public Sub PropertyRules_ThatCompareThePlainRequest_RefuseSetAndEdit()
+        Dim inspection As New Inspection(New Job, New InspectionTemplate With {.Name = "Handover"}, Nothing, Nothing)
+        Assert.True(BusinessEntityBase.CanEditProperty(Function() inspection.Complete))
+        inspection.CompleteInspection(Nothing)
+        Assert.False(BusinessEntityBase.CanEditProperty(Function() inspection.Complete)) ' Complete may not change once complete
+
+        Dim report As New ExecutiveWorkflowReport(ExecutiveWorkflowReport.ExecutiveWorkflowReportType.Contact)
+        Assert.False(BusinessEntityBase.CanSetProperty(Function() report.IsRevenueReportEnabled)) ' for job reports only
+
+        Dim column As New ExecutiveReportColumnSystem(ExecutiveReportColumnSystem.SystemColumnDomainEnum.RevenueReport)
+        Assert.False(BusinessEntityBase.CanEditProperty(Function() column.DateRangePickerState)) ' edits are always refused
+    End Sub
+
 End Class

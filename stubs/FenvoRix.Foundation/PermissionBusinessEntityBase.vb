@@ -192,15 +192,16 @@ Namespace FenvoRix.Foundation
 
         ''' <summary>
         ''' Whether the property read in the lambda (e.g. <c>Function() job.ContractNo</c>) may be set on its entity. The
-        ''' request carries the Save flag as well, so the entity's save rules on that property (Calendar's) are asked too.
+        ''' plain request is asked (for rules that compare it exactly), then again with the Save flag, so the entity's save
+        ''' rules on that property (Calendar's) are asked too.
         ''' </summary>
         Public Shared Function CanSetProperty(Of T)(propertyLambda As Expression(Of Func(Of T))) As Boolean
-            Return CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.SetValue Or PermissionRequestEnum.Save)
+            Return CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.SetValue) AndAlso CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.SetValue Or PermissionRequestEnum.Save)
         End Function
 
-        ''' <summary>Whether the property read in the lambda may be edited on its entity (with the Save flag, as CanSetProperty).</summary>
+        ''' <summary>Whether the property read in the lambda may be edited on its entity (plain and with the Save flag, as CanSetProperty).</summary>
         Public Shared Function CanEditProperty(Of T)(propertyLambda As Expression(Of Func(Of T))) As Boolean
-            Return CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.Edit Or PermissionRequestEnum.Save)
+            Return CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.Edit) AndAlso CanDoToPropertyOf(propertyLambda, PermissionRequestEnum.Edit Or PermissionRequestEnum.Save)
         End Function
 
 #End Region
