@@ -90,7 +90,7 @@ Partial Public MustInherit Class Activity
             ' This is an exact type match, so types derived from JobActivity cannot have an
             ' inspection added here.
             If Not Me.GetType() Is GetType(JobActivity) _
-                Or Me.Service.InspectionTemplate is Nothing _
+                OrElse Me.Service Is Nothing OrElse Me.Service.InspectionTemplate is Nothing _
                 Then Return False
 
             ' The Inspection is built against a new, empty Job only to ask CanCreateInstance.
@@ -154,7 +154,7 @@ Partial Public MustInherit Class Activity
                         WorkChainNextActivity.BookedStartDate = BookedStartDate
                         ' This completes this activity, not the next one. It happens only when a
                         ' date is set, so clearing the booking never completes anything.
-                        If Options().AutoCompleteBookingActivity And Service.BookingActivity And value.HasValue Then
+                        If Options().AutoCompleteBookingActivity AndAlso Service IsNot Nothing AndAlso Service.BookingActivity AndAlso value.HasValue Then
                             CompletionDate = DateTime.Now
                         End If
                     End If
