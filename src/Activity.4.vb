@@ -462,9 +462,12 @@ Partial Public MustInherit Class Activity
   <FenvoRix.Foundation.MethodPermissionTokenAttribute(FenvoRix.Foundation.PermissionCodeEnum.NotApplicableActivity)>
   Public Shared Sub NARange(ByVal activities As List(Of Activity), ByVal propergateWorkchain As Boolean)
     If activities Is Nothing Then Throw New ArgumentNullException("activities", "The list of activities cannot be null.")
-    ' NotApplicable is set to the flag value, so passing False clears NotApplicable on every
-    ' activity in the list.
-    ChangeCompletionStateRange(Sub(a) a.NotApplicable = propergateWorkchain,
+    ' NotApplicable is set on every activity in the list. The flag decides whether it also
+    ' spreads along each activity's workchain.
+    ChangeCompletionStateRange(Sub(a)
+                                 a.NotApplicable = True
+                                 If propergateWorkchain Then a.TrySetWorkchainActivitiesAsNotApplicable()
+                               End Sub,
                               activities)
   End Sub
 
