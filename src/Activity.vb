@@ -251,6 +251,7 @@ Partial Public MustInherit Class Activity
       ' is rebuilt only when one of the region's service questions has no answer, or an answer
       ' belongs to a different service. Answers from other services are removed before new ones
       ' are added. Answers to this service's questions outside the region are kept.
+      SyncLock m_QuestionAnswers
       If Not (IsLoading Or Me.IsSaving Or IsComplete) And Me.Service IsNot Nothing Then
         'Ensure only the applicable QuestionAnswers are visible, filtered by Region.
 
@@ -283,6 +284,8 @@ Partial Public MustInherit Class Activity
         End If
 
       End If
+
+      End SyncLock
 
       ' Every read of this property may remove, add and re-sort items. Callers enumerating it
       ' should expect the contents to change between reads.
