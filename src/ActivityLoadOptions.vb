@@ -266,7 +266,7 @@ Public MustInherit Class ActivityLoadOptions
 
       ' The aggregate EXISTS clause and the specific IN list are alternatives, so they are
       ' joined with OR.
-      lqbBuilder.FilterConditions.Add(String.Join(" OR ", sbWorkflowStateConditionList))
+      lqbBuilder.FilterConditions.Add(String.Concat("(", String.Join(" OR ", sbWorkflowStateConditionList), ")"))
 
     End If
 
