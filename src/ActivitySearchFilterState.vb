@@ -682,7 +682,7 @@ Public Class ActivitySearchFilterState
         m_AllClientCustomFields = CustomControl.GetClientCustomControlRegion(sqlConn, sqlTrans).GetAllChildCustomFields().Where(Function(x) x.ValueType <> CustomControl.CustomControlValueTypeEnum.FunctionCall).ToList()
         m_AllPersonCustomFields = CustomControl.GetPersonCustomControlRegion(sqlConn, sqlTrans).GetAllChildCustomFields().Where(Function(x) x.ValueType <> CustomControl.CustomControlValueTypeEnum.FunctionCall).ToList()
 
-        m_SelectableSubJobRelationships = SubJobRelationship.LoadSelectableFilterSubJobRelationships(sqlconn).ToList()
+        m_SelectableSubJobRelationships = SubJobRelationship.LoadSelectableFilterSubJobRelationships(sqlconn, sqlTrans).ToList()
 
         m_SelectableContactCategories = ContactCategory.Load(sqlconn, sqlTrans)
 
