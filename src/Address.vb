@@ -760,7 +760,7 @@ Partial Public Class Address
         ' prints nothing. Here an empty string counts as present, while the properties treat
         ' whitespace as absent.
         sb.Append("(CASE WHEN <Alias>.<BlockNumber> IS NOT NULL OR <Alias>.<SectionNumber> IS NOT NULL THEN")
-        sb.Append("          COALESCE(<Alias>.<BlockNumber>, '[Block Number]') + ' of ' + COALESCE(<Alias>.<SectionNumber>, '[Section Number]')")
+        sb.Append("          COALESCE(<Alias>.<BlockNumber>, '[Block Number]') + ' of ' + COALESCE(<Alias>.<SectionNumber>, '[Section Number]') + ' '")
         sb.Append("      ELSE '' END) + ")
         sb.Append("COALESCE(<Alias>.<PoBox> + ' ', '') + ")
         sb.Append("COALESCE(<Alias>.<PropertyName> + ' ', '') + ")
