@@ -865,7 +865,7 @@ Public Class AppointmentItemReference
     Protected Overrides Function SaveDependencies(sqlConn As SqlClient.SqlConnection, Optional sqlTrans As SqlClient.SqlTransaction = Nothing) As Integer
         Dim rowsAffected = MyBase.SaveDependencies(sqlConn, sqlTrans)
         ' Recipients are saved only if they were loaded.
-        If Me.m_AppointmentItemReferenceRecipients IsNot Nothing Then rowsAffected = OnSiteBusinessEntityBaseWithSavePattern.SaveEntities(Me.m_AppointmentItemReferenceRecipients, sqlConn, sqlTrans)
+        If Me.m_AppointmentItemReferenceRecipients IsNot Nothing Then rowsAffected += OnSiteBusinessEntityBaseWithSavePattern.SaveEntities(Me.m_AppointmentItemReferenceRecipients, sqlConn, sqlTrans)
         Return rowsAffected
     End Function
 
