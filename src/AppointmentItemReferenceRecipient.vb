@@ -99,7 +99,7 @@ Public Class AppointmentItemReferenceRecipient
 
 		airr.ResponseStatus = recipient.MeetingResponseStatus
 
-		Using exchangeUser = Wrap(recipient.AddressEntry.GetExchangeUser, Nothing)
+		Using addressEntry = Wrap(recipient.AddressEntry, Nothing), exchangeUser = Wrap(addressEntry.WrappedObject.GetExchangeUser, Nothing)
 			' Exchange recipients are stored by primary SMTP address. For other recipients
 			' GetExchangeUser returns Nothing, so the raw recipient address is used instead.
 			airr.m_Email = If(exchangeUser.WrappedObject Is Nothing, recipient.Address, exchangeUser.WrappedObject.PrimarySmtpAddress)
