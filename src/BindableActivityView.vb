@@ -28,7 +28,7 @@ Public Class BindableActivityView(Of TActivity As Activity)
 
         ' Sort direction and sort property must match first. An empty or single-item list then
         ' counts as sorted without asking the base check.
-        Return (IsSortedCore And SortDirectionCore = ListSortDirection.Ascending And
+        Return (IsSortedCore AndAlso SortDirectionCore = ListSortDirection.Ascending AndAlso
                 SortPropertyCore.Name = Activity.SequenceDescriptor.Name) AndAlso
                (If(Count > 1, MyBase.IsSortedBySequenceAscending(), True))
     End Function
@@ -61,7 +61,8 @@ Public Class BindableActivityView(Of TActivity As Activity)
         Using SourceCollection.GetReforecastSuppressor()
             Using SourceCollection.GetResequenceSuppressor()
                 ' Handlers are detached from every item in the source collection, not only
-                ' those of the given service type.
+                ' those of the given service type. Refresh attaches them again to the items the
+                ' view still shows.
                 Call SourceCollection.ToList.ForEach(Sub(x) RemoveEventHandlers(x))
                 SourceCollection.RemoveActivitiesByType(serviceType)
                 Refresh()
