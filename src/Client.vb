@@ -900,6 +900,7 @@ Public Class Client
   Public Shared Sub BulkLoadPersonRelationships(clientsToLoad As IEnumerable(Of Client), sqlconn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing)
     ' ToDictionary throws if the input holds a ClientID twice.
     Dim clientsToBeUpdated = clientsToLoad.ToDictionary(Function(c) c.ClientID)
+    Dim clientsNotYetLoaded = clientsToLoad.Where(Function(c) c.m_PersonRelationships Is Nothing).ToList
     ' Only clients whose relationships are not yet loaded are queried, in one query. The rows
     ' are grouped back to each client by ClientID.
     For Each result In PersonClientRelationship.Load(clientsToLoad.Where(Function(c) c.m_PersonRelationships Is Nothing), sqlconn, sqlTrans).GroupBy(Function(c) c.Client.ClientID)
@@ -910,9 +911,8 @@ Public Class Client
     ' Clients with no relationship rows get an empty collection, so a later read does not query
     ' again.
     clientsToLoad.Where(Function(c) c.m_PersonRelationships Is Nothing).ToList.ForEach(Sub(c) c.m_PersonRelationships = New BusinessEntityCollection(Of PersonClientRelationship))
-    ' Every client passed in gets the ListChanged handler, including any whose relationships
-    ' were loaded before this call.
-    clientsToLoad.ForEach(Sub(x) AddHandler x.m_PersonRelationships.ListChanged, AddressOf x.m_PersonRelationships_ListChanged)
+    ' Only clients whose relationships were loaded by this call get the ListChanged handler.
+    clientsNotYetLoaded.ForEach(Sub(x) AddHandler x.m_PersonRelationships.ListChanged, AddressOf x.m_PersonRelationships_ListChanged)
   End Sub
 
   Public Sub EnsureJobEnquiriesAreLateLoaded(Optional sqlConn As SqlConnection = Nothing, Optional ByVal sqlTrans As SqlTransaction = Nothing)
@@ -1324,9 +1324,8 @@ Public Class Client
     If keyClient Is Nothing Then Throw New ArgumentNullException("keyClient", "The key client cannot be nothing.")
     If fieldsToCompare Is Nothing Then fieldsToCompare = New ClientDuplicatesFilterFields()
     Dim compareWorkName = fieldsToCompare.OrganisationName AndAlso Not String.IsNullOrWhiteSpace(keyClient.OrganisationName)
-    ' The trading-as name is not gated by fieldsToCompare. It is compared whenever the key
-    ' client has one.
-    Dim compareWorkTradingAsName = Not String.IsNullOrWhiteSpace(keyClient.OrganisationTradingAsName)
+    ' The trading-as name is compared with the organisation name, when the key client has one.
+    Dim compareWorkTradingAsName = fieldsToCompare.OrganisationName AndAlso Not String.IsNullOrWhiteSpace(keyClient.OrganisationTradingAsName)
     Dim compareWorkEmail = fieldsToCompare.WorkEmail AndAlso Not String.IsNullOrWhiteSpace(keyClient.WorkEmail)
     Dim compareWorkMobile = fieldsToCompare.WorkMobile AndAlso Not String.IsNullOrWhiteSpace(keyClient.WorkMobile)
     Dim compareWorkPhone = fieldsToCompare.WorkPhone AndAlso Not String.IsNullOrWhiteSpace(keyClient.WorkPhone)
