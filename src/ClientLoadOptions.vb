@@ -131,7 +131,7 @@ Public Class ClientOldLoadOptions
       filterCondition.Replace("<ClientSubscriptionTable>", "ClientSubscription")
       filterCondition.Replace("<EmailingListID>", Subscription(Of Client).EmailingListIDDescriptor.DatabaseColumnName)
       filterCondition.Replace("<EmailingListIDValue>", Foundation.DataHelperModule.GetSqlValueAsString(Me.EmailingList.EmailingListID))
-      filterCondition.Replace("<Client>", ClientJobEnquiry.ClientIDDescriptor.DatabaseColumnName)
+      filterCondition.Replace("<Client>", ClientSubscription.ContactIDDescriptor.DatabaseColumnName)
 
       filterConditions.Add(filterCondition.ToString)
       filterCondition.Clear()
@@ -209,7 +209,7 @@ Public Class ClientOldLoadOptions
     Dim containWorkflowStatusFilter As New System.Text.StringBuilder(128)
     containWorkflowStatusFilter.AppendLine("EXISTS (SELECT NULL ")
     containWorkflowStatusFilter.AppendLine("        FROM <ClientWorkflowTable> AS cw")
-    containWorkflowStatusFilter.AppendLine("             INNER JOIN <ClientTable> x ON c.<ClientID> = cw.<ClientID>")
+    containWorkflowStatusFilter.AppendLine("             INNER JOIN <ClientTable> x ON c.<ClientID> = cw.<Client>")
 
     containWorkflowStatusFilter.AppendLine("            INNER JOIN <ContactWorkflowStatusTable> AS ws ON ws.<WorkflowStatusID> = cw.<WorkflowStatus>")
     Dim conditions As New List(Of String)
@@ -242,6 +242,7 @@ Public Class ClientOldLoadOptions
     containWorkflowStatusFilter.AppendLine(")")
     containWorkflowStatusFilter.Replace("<ClientWorkflowTable>", "ClientWorkflow")
     containWorkflowStatusFilter.Replace("<ClientID>", Client.ClientIDDescriptor.DatabaseColumnName)
+    containWorkflowStatusFilter.Replace("<Client>", ClientWorkflow.ClientDescriptor.DatabaseColumnName)
     containWorkflowStatusFilter.Replace("<WorkflowStatus>", Workflow.WorkflowStatusDescriptor.DatabaseColumnName)
 
     Return containWorkflowStatusFilter.ToString
@@ -394,7 +395,7 @@ Public Class ClientOldLoadOptions
 
         filterCondition.Replace("<User>", Activity.UserDescriptor.DatabaseColumnName)
 
-        filterConditions.Add(filterCondition.ToString)
+        filterConditions.Add("(" & filterCondition.ToString & ")")
         filterCondition.Clear()
       End If
 
