@@ -985,7 +985,7 @@ Public Class [Code]
             Return permissionAssister.PermissionIs(PermissionCodeEnum.AboutUsWebNavigationCreate)
 
         ElseIf Me.Domain.DomainNumber = DomainEnum.Background Then
-            Return permissionAssister.PermissionIs(PermissionCodeEnum.AboutUsWebNavigationCreate)
+            Return permissionAssister.PermissionIs(PermissionCodeEnum.AboutUsBackgroundCreate)
 
         ElseIf Me.Domain.DomainNumber = DomainEnum.Significance Then
             Return permissionAssister.PermissionIs(PermissionCodeEnum.AboutUsBackgroundCreate)
@@ -1089,7 +1089,7 @@ Public Class [Code]
     End Function
 
     Private Function IsBusinessRuleCompliant_ContactProblemState(permissionAssister As PermissionAssister) As Boolean
-        If Not Me.Domain.DomainNumber = DomainEnum.ServiceProviderProblemStates Then Return False
+        If Not Me.Domain.DomainNumber = DomainEnum.ServiceProviderProblemStates Then Return True
         ' In the problem-states domain, code 0 cannot be created or modified. Other codes
         ' pass.
         If Me.CodeNumber = 0 Then
