@@ -167,7 +167,13 @@ Public Class ColumnFormatter
             If ColumnFormatterState Is Nothing OrElse Not Equals(ColumnFormatterType, value) Then
                 ' A type change replaces the whole filter, so its reverse flag and type-specific
                 ' settings start again from defaults.
+                Dim isTypeChange As Boolean = ColumnFormatterState IsNot Nothing
                 ResetColumnFormatterState(value)
+                If isTypeChange Then
+                    OnPropertyChanged(ColumnFormatterDescriptor)
+                    OnPropertyChanged(DescriptionDescriptor)
+                    OnPropertyChanged(ReverseOutcomeDescriptor)
+                End If
             End If
         End Set
     End Property
