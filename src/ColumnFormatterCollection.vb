@@ -28,7 +28,7 @@ Public Class ColumnFormatterCollection
         If Not Me.IsSortedBySequenceAscending() Then Return Nothing
         Dim itemMovingUp As ColumnFormatter = MyBase.MoveDown(itemMovingDown)
         If itemMovingUp IsNot Nothing Then
-            If itemMovingUp.Sequence = Integer.MaxValue Then
+            If itemMovingUp.Sequence = Integer.MinValue Then
                 itemMovingUp.Sequence = Me.GetNextSequenceNumber
             End If
             Dim itemMovingDownSequence As Integer = itemMovingDown.Sequence
