@@ -132,7 +132,7 @@ Partial Public MustInherit Class Contact
             ' change either a Nothing while a key is pending, or a person whose PersonID
             ' differs from the pending key. AndAlso binds tighter than OrElse in this
             ' expression.
-            If Not Object.Equals(value, m_Salesperson) OrElse (m_SalespersonID.HasValue AndAlso value Is Nothing OrElse value IsNot Nothing AndAlso Not Object.Equals(m_SalespersonID, value.PersonID)) Then
+            If Not Object.Equals(value, m_Salesperson) OrElse (m_SalespersonID.HasValue AndAlso (value Is Nothing OrElse Not Object.Equals(m_SalespersonID, value.PersonID))) Then
                 OnPropertyChanging()
                 m_Salesperson = value
                 ' While loading, the pending key is kept. Outside loading, the object just
@@ -546,6 +546,7 @@ Partial Public MustInherit Class Contact
                 value = value.Trim
             End If
             If Not String.Equals(value, m_WorkUrl) Then
+                OnPropertyChanging()
                 m_WorkUrl = value
                 ValidateStringProperty(WorkUrlDescriptor, m_WorkUrl)
                 OnPropertyChanged(WorkUrlDescriptor)
