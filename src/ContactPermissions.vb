@@ -345,6 +345,7 @@ Public Module ContactPermissions
 
         ElseIf contact.Salesperson IsNot Nothing And contact.Salesperson Is User.CurrentlyLoggedInUser Then
 
+            If ownSalespersonPermission = Nothing Then Return Nothing
             Return ownSalespersonPermission
 
         End If
