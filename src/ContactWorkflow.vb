@@ -177,6 +177,9 @@ Public MustInherit Class ContactWorkflow
 									' in the dictionary already belong to it.
 									If Not jobCustomControlValues.ContainsKey(x.CustomControlToCopyTo.CustomControl.CustomControlID) Then
 										.CustomControlValues.Add(x.CustomControlToCopyTo)
+										jobCustomControlValues.Add(x.CustomControlToCopyTo.CustomControl.CustomControlID, x.CustomControlToCopyTo)
+									Else
+										jobCustomControlValues(x.CustomControlToCopyTo.CustomControl.CustomControlID).Value = x.SourceCustomControlValue.Value
 									End If
 								End Sub)
 			' This is set after the custom values are copied. Once CreatedJobContractNo is
@@ -198,7 +201,7 @@ Public MustInherit Class ContactWorkflow
 		With Options().WorkflowNameCode
 			' An Integer1 of 0 means name generation is off. CanGenerateWorkflowName uses the same
 			' test.
-			If .Integer1 = 0 Then
+			If .Integer1.GetValueOrDefault() = 0 Then
 				Throw New Exception("Cannot generate a ContractNo in Disabled mode.")
 			End If
 			If Not .Integer2.HasValue Then Throw New Exception("ContractNo start number has not been initialised.")
@@ -465,7 +468,7 @@ Public MustInherit Class ContactWorkflow
 	Public Overrides ReadOnly Property HasErrors As Boolean
 		Get
 			If m_CustomControlValues IsNot Nothing Then
-				Return m_CustomControlValues.HasErrors
+				Return MyBase.HasErrors OrElse m_CustomControlValues.HasErrors
 			Else
 				Return MyBase.HasErrors
 			End If
@@ -479,7 +482,7 @@ Public MustInherit Class ContactWorkflow
 		ValidateStringProperty(NameDescriptor, Me.Name)
 		If m_CustomControlValues IsNot Nothing Then
 			' Passing Nothing clears an earlier error once the values become valid.
-			SetError(Contact.CustomControlValuesDescriptor, If(m_CustomControlValues.HasErrors, "These Properties contain an error: CustomControlValues", Nothing))
+			SetError(CustomControlValuesDescriptor, If(m_CustomControlValues.HasErrors, "These Properties contain an error: CustomControlValues", Nothing))
 		End If
 	End Sub
 	Protected Overrides Sub ValidateMasterSubBulkChangeableActivities()
