@@ -124,7 +124,7 @@ Public Class CriticalPath
         Dim lastDate = completedCpActivities.Max(Function(x) x.PreferredCompletionDate.Date)
         ' When several activities finish on the latest date, the one with the highest Sequence
         ' wins.
-        Return completedCpActivities.Where(Function(x) x.PreferredCompletionDate = lastDate).OrderByDescending(Function(x) x.Sequence).FirstOrDefault
+        Return completedCpActivities.Where(Function(x) x.PreferredCompletionDate.Date = lastDate).OrderByDescending(Function(x) x.Sequence).FirstOrDefault
     End Function
 
     Public Shared Function CalculateCriticalPath(calculationOptions As CriticalPathCalculationOptionsService, forWorkflow As Workflow) As CriticalPath
@@ -146,7 +146,7 @@ Public Class CriticalPath
     End Function
 
     Private Shared Sub AddActivityWorkDaysToHashSet(hashSetToAdd As HashSet(Of Date), activity As Activity, workflowCalendar As NonWorkDayCalendar, withOffset As Boolean)
-        Dim effectiveDateStart As Date = EarliestPreferredDate(activity)
+        Dim effectiveDateStart As Date = EarliestPreferredDate(activity).Date
         Dim effectiveDateEnd As Date = activity.PreferredCompletionDate.Date
 
         If withOffset Then
