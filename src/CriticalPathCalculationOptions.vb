@@ -144,12 +144,13 @@ Public Class CriticalPathCalculationOptionsActivity
   End Sub
 
   ''' <summary>
-  ''' Copy dispatches to this class's override, which copies only start and end. The mode and
-  ''' status filter keep their defaults.
+  ''' Copy dispatches to this class's override, which copies the mode, the status filter, and
+  ''' start and end.
   ''' </summary>
   Public Sub New(criticalPathOptionsToCopy As CriticalPathCalculationOptionsActivity)
     Me.New(criticalPathOptionsToCopy.SourceWorkflow)
 
+    SelectedAutoWorkflowStatuses.Clear()
     Copy(criticalPathOptionsToCopy)
   End Sub
 
@@ -395,6 +396,8 @@ Public Class CriticalPathCalculationOptionsActivity
 
   Public Overrides Sub Copy(source As CriticalPathCalculationOptions)
     Dim castSource As CriticalPathCalculationOptionsActivity = CType(source, CriticalPathCalculationOptionsActivity)
+
+    MyBase.Copy(source)
 
     StartActivityInternal = castSource.StartActivity
     EndActivityInternal = castSource.EndActivity
