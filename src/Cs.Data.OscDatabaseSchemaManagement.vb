@@ -236,9 +236,10 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
 				moveDatabuildOverviewInterval.EntryAlias = "Moving 'Databuild Overview Interval' to Databuild Domain"
 				moveDatabuildOverviewInterval.AddField("DomainNumber", 27, False)
 				moveDatabuildOverviewInterval.AddField("CodeNumber", 3, False)
-				' This code moves only when its Name also matches the given pattern. Otherwise it
-				' stays in domain 20.
-				moveDatabuildOverviewInterval.AddWhere("DomainNumber", Op.Equals, 20).And("CodeNumber", Op.Equals, 8).And("Name", Op.Like, "ClaimableStoppagesAffectContract")
+				' This code is matched by its old key, like the codes above. Domain 20 code 8 is
+				' also the key of the Job option ClaimableStoppagesAffectContract (see
+				' ClaimableStoppageUpgradeScript_OSC_689), which stays in domain 20.
+				moveDatabuildOverviewInterval.AddWhere("DomainNumber", Op.Equals, 20).And("CodeNumber", Op.Equals, 8).And("Name", Op.NotEqualTo, "ClaimableStoppagesAffectContract")
 				moveDatabuildOverviewInterval.UpdateEntry(True, True)
 			End Sub
 
