@@ -1773,7 +1773,8 @@ Partial Public Class CustomControl
                 End If
             End If
 
-            If permissionAssister.Name = NumberScaleDescriptor.Name AndAlso (Me.ValueType <> CustomControlValueTypeEnum.Number) Then
+            If permissionAssister.Name = NumberScaleDescriptor.Name AndAlso (Me.ValueType <> CustomControlValueTypeEnum.Number) AndAlso
+               Not (Me.ValueType = CustomControlValueTypeEnum.FunctionCall AndAlso Me.ReturnsAsNumber) Then
                 Return False
             End If
 
