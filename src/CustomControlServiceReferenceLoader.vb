@@ -55,7 +55,10 @@ Public Class CustomControlServiceReferenceLoader
                 ' control's stored references are picked up.
                 ReloadReferences(sqlConn, sqlTrans)
             End If
-            serviceFunctionReferenceList = m_CustomControlServiceReferenceDictionary(customControl)
+            If (Not m_CustomControlServiceReferenceDictionary.TryGetValue(customControl, serviceFunctionReferenceList)) Then
+                serviceFunctionReferenceList = New PersistedSequencedList(Of FunctionServiceReference)
+                m_CustomControlServiceReferenceDictionary.Add(customControl, serviceFunctionReferenceList)
+            End If
         End If
 
         Return serviceFunctionReferenceList
