@@ -127,7 +127,7 @@ Public Class CustomControlValue
 			If value Is Nothing Then
 				Return Nothing
 			Else
-				Return Math.Round(value.Value, NumberDescriptor.Precision)
+				Return Math.Round(value.Value, NumberDescriptor.Scale)
 			End If
 		End Get
 	End Property
