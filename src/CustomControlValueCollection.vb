@@ -35,7 +35,22 @@ Public Class CustomControlValueCollection
 
     Protected Overrides Sub OnItemRemoved(item As CustomControlValue)
         MyBase.OnItemRemoved(item)
-        Me.m_CustomControlValueDictionary.TryRemove(item.CustomControl.CustomControlID, Nothing)
+        Dim id As Guid = item.CustomControl.CustomControlID
+        Dim indexed As CustomControlValue = Nothing
+        If Me.m_CustomControlValueDictionary.TryGetValue(id, indexed) AndAlso indexed Is item Then
+            Dim remaining As CustomControlValue = Nothing
+            For Each other As CustomControlValue In Me
+                If other.CustomControl.CustomControlID = id Then
+                    remaining = other
+                    Exit For
+                End If
+            Next
+            If remaining Is Nothing Then
+                Me.m_CustomControlValueDictionary.TryRemove(id, Nothing)
+            Else
+                Me.m_CustomControlValueDictionary.TryUpdate(id, remaining, item)
+            End If
+        End If
     End Sub
 
 End Class
