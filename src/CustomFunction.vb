@@ -820,11 +820,12 @@ Public Class CustomFunction
     End Sub
 
     ''' <summary>
-    ''' A missing root sets its own message. Otherwise the property's current error is left as
-    ''' it stands.
+    ''' A missing root sets its own message. Otherwise that message is cleared, and any other
+    ''' current error on the property is left as it stands.
     ''' </summary>
     Private Sub PerformNothingValidationOnRootNode()
         Dim currentError As String = Me(LambdaRootNodeDescriptor.Name)
+        If String.Equals(currentError, "Root Node must have a value") Then currentError = Nothing
         SetError(LambdaRootNodeDescriptor, If(LambdaRootNode Is Nothing, "Root Node must have a value", currentError))
     End Sub
 
