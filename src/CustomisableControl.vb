@@ -26,7 +26,7 @@ Public MustInherit Class CustomisableControl
     <BusinessEntityPropertyDescriptor(System.Data.SqlDbType.Int, IsNullable:=True)>
     Public Property [BusinessRequirement] As [ValidationRequirementEnum]
         Get
-            Return Me.DataValidationDescriptor.ValidationRequirement
+            Return Me.DataValidationDescriptor.BusinessRequirement
         End Get
         Set(ByVal value As [ValidationRequirementEnum])
             If Not Object.Equals(value, Me.DataValidationDescriptor.BusinessRequirement) Then
@@ -146,16 +146,16 @@ Public MustInherit Class CustomisableControl
     End Function
 
     Protected Shared Shadows Function IsPropertyUsedInClass(propertyDescriptor As BusinessEntityPropertyDescriptor, intent As IsPropertyUsedIntentEnum) As Boolean
-        ' The four columns declared on this class answer False whatever the intent. Every other
+        ' The four columns declared on this class answer True whatever the intent. Every other
         ' descriptor is passed on to the base class.
         If propertyDescriptor Is CustomisableControl.BusinessRequirementDescriptor Then
-            Return False
+            Return True
         ElseIf propertyDescriptor Is CustomisableControl.IsEditableOfflineDescriptor Then
-            Return False
+            Return True
         ElseIf propertyDescriptor Is CustomisableControl.LabelDescriptor Then
-            Return False
+            Return True
         ElseIf propertyDescriptor Is CustomisableControl.TooltipDescriptor Then
-            Return False
+            Return True
         Else
             Return OnSiteBusinessEntityBaseWithSavePattern.IsPropertyUsedInClass(propertyDescriptor, intent)
         End If
