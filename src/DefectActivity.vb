@@ -697,6 +697,7 @@ End Function
     Using loadOptions.CreateAndPopulateFilterTable(sqlConn, sqlTrans)
 
       Dim loadBuilder = GetLoadBuilder(Of DefectActivity)(loadOptions.ServiceDict, loadOptions.DefectCategories, loadOptions.ServiceTypeDict, loadOptions.ServiceProviderDict, loadOptions.UserDict)
+      loadBuilder.EndLoadData = callEndLoadData
 
       If loadOptions.WasFilterTableCreated Then
 
@@ -711,9 +712,6 @@ End Function
         sql.Replace("<ActivityID>", Activity.ActivityIDDescriptor.DatabaseColumnName)
 
         'Set the join table...
-        loadBuilder.EndLoadData = callEndLoadData
-        ' callEndLoadData is applied only when a filter table was created. Otherwise the builder
-        ' keeps its default.
         loadBuilder.DatabaseTableJoinQuery = sql.ToString()
 
       End If
