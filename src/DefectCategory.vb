@@ -234,16 +234,18 @@ Public Class DefectCategory
             Using lock As SimultanousExecutionPreventer.SimultaneousExecutionSuppressor = _
                   executionPreventer.TryTakeLock(System.Threading.Thread.CurrentThread.ManagedThreadId())
                 ' When the lock is not granted, the cache is returned in whatever state it is in.
-                ' That is Nothing if it has never been created, or an incomplete list while
+                ' That is an empty list if it has never been created, or an incomplete list while
                 ' another load is filling it.
                 If lock Is Nothing Then
-                    Return s_AllDefectCategories
+                    Return If(s_AllDefectCategories, New BusinessEntityCollection(Of DefectCategory))
                 Else
+                    Dim previousCategories As DefectCategory() = Nothing
                     If Object.Equals(s_AllDefectCategories, Nothing) Then
                         s_AllDefectCategories = New BusinessEntityCollection(Of DefectCategory)
                     Else
                         ' The list is cleared rather than replaced, so existing references stay
                         ' valid.
+                        previousCategories = s_AllDefectCategories.ToArray()
                         s_AllDefectCategories.Clear()
                     End If
 
@@ -251,14 +253,26 @@ Public Class DefectCategory
                     ' Without a connection, a private one is opened and disposed here. Otherwise
                     ' the caller's connection and transaction are used, so the rows read belong to
                     ' that transaction.
-                    If sqlConn Is Nothing Then
-                        Using oneTimeSqlConn As SqlConnection = Connectivity.GetSqlConnection
-                            oneTimeSqlConn.Open()
-                            s_AllDefectCategories.AddRange(sqlLoad.Load(oneTimeSqlConn, Nothing))
-                        End Using
-                    Else
-                        s_AllDefectCategories.AddRange(sqlLoad.Load(sqlConn, sqlTrans))
-                    End If
+                    Try
+                        If sqlConn Is Nothing Then
+                            Using oneTimeSqlConn As SqlConnection = Connectivity.GetSqlConnection
+                                oneTimeSqlConn.Open()
+                                s_AllDefectCategories.AddRange(sqlLoad.Load(oneTimeSqlConn, Nothing))
+                            End Using
+                        Else
+                            s_AllDefectCategories.AddRange(sqlLoad.Load(sqlConn, sqlTrans))
+                        End If
+                    Catch
+                        If previousCategories Is Nothing Then
+                            s_AllDefectCategories = Nothing
+                        Else
+                            s_AllDefectCategories.Clear()
+                            For Each previousCategory As DefectCategory In previousCategories
+                                s_AllDefectCategories.Add(previousCategory)
+                            Next
+                        End If
+                        Throw
+                    End Try
                     sqlLoad = Nothing
                 End If
 
@@ -357,9 +371,14 @@ Public Class DefectCategory
         ' The sorter is held only weakly, so it is rebuilt after being collected.
         If returnSorter Is Nothing Then
             returnSorter = SortingSupporter(Of DefectCategory).Create(NameDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
-            If System.Threading.Interlocked.CompareExchange(s_SortByNameAscending.Target, returnSorter, Nothing) IsNot Nothing Then
-                returnSorter = s_SortByNameAscending.Target
-            End If
+            SyncLock s_SortByNameAscending
+                Dim currentSorter As SortingSupporter(Of DefectCategory) = s_SortByNameAscending.Target
+                If currentSorter Is Nothing Then
+                    s_SortByNameAscending.Target = returnSorter
+                Else
+                    returnSorter = currentSorter
+                End If
+            End SyncLock
         End If
         Return returnSorter
     End Function
