@@ -56,13 +56,13 @@ Public Class DefectReportColumn
 
   Public Sub PushChangesToObject()
     ' Writes back only values that differ, leaving equal ones on the Code untouched.
-    If m_Code.Boolean1 <> IsShown Then
+    If Not m_Code.Boolean1.HasValue OrElse m_Code.Boolean1.Value <> IsShown Then
       m_Code.Boolean1 = IsShown
     End If
-    If m_Code.Sequence <> Sequence Then
+    If Not m_Code.Sequence.HasValue OrElse m_Code.Sequence.Value <> Sequence Then
       m_Code.Sequence = Sequence
     End If
-    If m_Code.Integer1 <> Width Then
+    If Not m_Code.Integer1.HasValue OrElse m_Code.Integer1.Value <> Width Then
       m_Code.Integer1 = Width
     End If
   End Sub
