@@ -776,9 +776,9 @@ Partial Public Class Document
       ' Only a document that was never saved has its copied file removed when the save is
       ' cancelled. A failed delete is wrapped as DeletingProgramFile.
       If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created AndAlso
-         File.Exists(Me.Path) = True Then
+         File.Exists(Me.FullPath) = True Then
         Try
-          File.Delete(Me.Path)
+          File.Delete(Me.FullPath)
         Catch ex As Exception
           Throw New DocumentInteractionException(DocumentInteractionException.InteractionTypeEnum.DeletingProgramFile, Me, ex)
         End Try
