@@ -48,7 +48,7 @@ Partial Public Class Document
     FileLastWriteTimeUtcCacheDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Document, DateTime?)(Function(x) x.FileLastWriteTimeUtcCache)
     NoteDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Document, String)(Function(x) x.Note)
     PreviousVersionsDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Document, BusinessEntityCollection(Of DocumentHistoricFile))(Function(x) x.PreviousVersions())
-    FileExistsDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Document, String)(Function(x) x.FileLastAccessedBy)
+    FileExistsDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Document, Boolean)(Function(x) x.FileExists)
     SourceFullPathDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Document, String)(Function(x) x.SourceFullPath)
     IsSynchronisedWithClientPortalDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Document, Boolean)(Function(d) d.IsSynchronisedWithClientPortal)
     OpenLinkedFileDescriptor = New BusinessEntityMethodDescriptor("OpenLinkedFile")
