@@ -140,10 +140,10 @@ Public Class DocumentHistoricFile
     Public ReadOnly Property FullDirectory As String
         Get
             Dim output As New StringBuilder(OnSitePath)
-            ' Removes the file name text from the on-site path. For example,
+            ' Removes the file name text from the end of the on-site path. For example,
             ' "\Docs\A\report.pdf" becomes "\Docs\A\", and the trailing separator is then
             ' trimmed to give "\Docs\A".
-            output.Replace(FileName, String.Empty)
+            output.Length -= FileName.Length
             Return output.ToString.TrimEnd(Path.DirectorySeparatorChar)
         End Get
     End Property
@@ -198,7 +198,7 @@ Public Class DocumentHistoricFile
             End If
             ' Oversized names are cut to MaxLength (50) instead of failing validation. For
             ' example, a 60-character name keeps its first 50 characters.
-            If value.Length > CreatedByDescriptor.MaxLength Then
+            If value IsNot Nothing AndAlso value.Length > CreatedByDescriptor.MaxLength Then
                 value = value.Substring(0, CreatedByDescriptor.MaxLength)
             End If
             If Not String.Equals(value, m_CreatedBy) Then
