@@ -176,6 +176,7 @@ Public Class DocumentTemplateGenerationOptions
     m_Activity = options.m_Activity
     m_JobVariation = options.m_JobVariation
     m_ServiceProvider = options.m_ServiceProvider
+    m_Inspection = options.m_Inspection
     IsRtfBookmark = options.IsRtfBookmark
     IsTestDocument = options.IsTestDocument
     GenerateAsPDF = options.GenerateAsPDF
