@@ -517,7 +517,7 @@ Partial Public MustInherit Class DocumentTemplateReference
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ClientPostalSectionNumberAndLabel, "Postal Section Number (Including Label)"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ClientPostalBlockAndSection, "Postal Combined Block and Section"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ClientPostalPoBoxNumber, "Postal Post Office Box Number"))
-            .Add(New ReportablePropertyClass(ReportablePropertyEnum.ClientPostalPostOfficeBoxNumberAndLabel, "Post Office Box Number (Including Label)"))
+            .Add(New ReportablePropertyClass(ReportablePropertyEnum.ClientPostalPostOfficeBoxNumberAndLabel, "Postal Post Office Box Number (Including Label)"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ClientPostalPropertyName, "Postal Property Name"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ClientPostalAddress1, "Postal Address Line 1"))
             .Add(New ReportablePropertyClass(ReportablePropertyEnum.ClientPostalAddress2, "Postal Address Line 2"))
