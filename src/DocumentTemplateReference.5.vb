@@ -357,8 +357,8 @@ Partial Public MustInherit Class DocumentTemplateReference
                                                                                     End Sub)
     lb.AddColumn(Of ReportablePropertyEnum, TReference)(ReportablePropertyDescriptor,
                                             Sub(r As TReference, valueFromDatabase As ReportablePropertyEnum)
-                                              Dim rpList = rpGroupLookupDict(valueFromDatabase)
-                                              If rpList Is Nothing OrElse rpList.Count = 0 Then
+                                              Dim rpList As List(Of ReportablePropertyClass) = Nothing
+                                              If Not rpGroupLookupDict.TryGetValue(valueFromDatabase, rpList) OrElse rpList Is Nothing OrElse rpList.Count = 0 Then
                                                 r.ReportableProperty = Nothing
                                               ElseIf rpList.Count = 1 Then
                                                 r.ReportableProperty = rpList(0)
