@@ -279,6 +279,7 @@ Public Class DocumentType
       ' ToList takes a copy because ChildTypes is modified inside the loop.
       For Each child In item.ChildTypes.ToList
         child.m_ParentType = formerParent
+        If formerParent IsNot Nothing Then formerParent.ChildTypes.Add(child)
         item.ChildTypes.Remove(child)
       Next
       MyBase.RemoveItem(index)
