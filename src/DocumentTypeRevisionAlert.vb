@@ -254,7 +254,7 @@ Public Class DocumentTypeRevisionAlertStaffGroup
         lb.AddColumn(DocumentTypeIDDescriptor, Sub(sgu As DocumentTypeRevisionAlertStaffGroup, valueFromDatabase As Guid)
                                                    ' An unmatched ID leaves DocumentType as Nothing in
                                                    ' the same way.
-                                                   documentTypeDictionary.TryGetValue(valueFromDatabase, sgu.DocumentType)
+                                                   If documentTypeDictionary IsNot Nothing Then documentTypeDictionary.TryGetValue(valueFromDatabase, sgu.DocumentType)
                                                End Sub)
         Return lb.Load(sqlConn, sqlTrans)
     End Function
