@@ -70,6 +70,8 @@ Public Class DollarValue
         MyBase.New()
         m_ValueCategory = __ValueCategory
         m_EstimatedAmount = __EstimatedAmount
+        m_ActualAmount = __ActualAmount
+        m_Description = __Description
         m_ActivityID = __ActivityID
         m_WorkflowID = __JobID
         m_Sequence = __Sequence
@@ -80,6 +82,7 @@ Public Class DollarValue
                    ByVal __Sequence As Integer, ByVal __DollarValueID As Guid, ByVal __Description As String)
 
         MyBase.New()
+        m_DollarValueID = __DollarValueID
         m_ValueCategory = __ValueCategory
         m_EstimatedAmount = __EstimatedAmount
         m_ActualAmount = __ActualAmount
