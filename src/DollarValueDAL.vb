@@ -381,9 +381,6 @@ Public Class DollarValueDAL
                                 affecedRows += deleteCommand.ExecuteNonQuery()
                         End Select
 
-                        ' Reset after the statement, so a second save with no edits writes
-                        ' nothing.
-                        dv.ObjectState = DollarValue.ObjectStateEnum.UnChanged
                     Next
 
                     For Each dv As DollarValue In incomeDollarValues
@@ -418,11 +415,19 @@ Public Class DollarValueDAL
                                 affecedRows += deleteCommand.ExecuteNonQuery()
                         End Select
 
-                        dv.ObjectState = DollarValue.ObjectStateEnum.UnChanged
                     Next
                 End Using
             End Using
         End Using
+
+        ' Reset only once every statement has run, so a second save with no edits writes
+        ' nothing.
+        For Each dv As DollarValue In expenseDollarValues
+            dv.ObjectState = DollarValue.ObjectStateEnum.UnChanged
+        Next
+        For Each dv As DollarValue In incomeDollarValues
+            dv.ObjectState = DollarValue.ObjectStateEnum.UnChanged
+        Next
 
         Return affecedRows
     End Function
