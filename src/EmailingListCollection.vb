@@ -61,7 +61,7 @@ Public Class EmailingListCollection
       ''but, need to do this after the base.down stuff
       ''because need to make sure this sequence is not "new", since
       ''we need write this sequnce
-      If downSequencer.Sequence = Integer.MaxValue _
+      If downSequencer.Sequence = Integer.MinValue _
         Then downSequencer.Sequence = GetNextSequenceNumber()
 
       ''do the swap
