@@ -156,7 +156,7 @@ Public Class ExecutiveDefectReport
         End If
 
         If activityOptions.ServiceTypes.Any Then
-            returnList = From d As DefectActivity In returnList Where activityOptions.DefectTypeFilter.Contains(d.DefectType)
+            returnList = From d As DefectActivity In returnList Where activityOptions.ServiceTypes.Contains(d.DefectType)
         End If
 
         If activityOptions.ServiceProviders.Any Then
