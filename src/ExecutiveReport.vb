@@ -345,7 +345,7 @@ Public MustInherit Class ExecutiveReport
         Static trackedProperties As HashSet(Of BusinessEntityPropertyDescriptor)
         ' Built on the first call and kept for the process lifetime. Concurrent first calls may
         ' each build a set, but every set holds the same three descriptors.
-        If trackedProperties Is Nothing Then trackedProperties = New HashSet(Of BusinessEntityPropertyDescriptor)({DescriptionDescriptor, NameDescriptor, ReportTypeDisplayStringDescriptor})
+        If trackedProperties Is Nothing Then trackedProperties = New HashSet(Of BusinessEntityPropertyDescriptor)({DescriptionDescriptor, NameDescriptor, ReportCategoryDescriptor})
         Return trackedProperties.Contains(propertyDescriptor)
     End Function
 
