@@ -323,7 +323,7 @@ Public MustInherit Class ExecutiveReportColumn
 
   Private m_CellAlignment As CellAlignmentEnum
 
-  <BusinessEntityPropertyDescriptor(SqlDbType.Bit)>
+  <BusinessEntityPropertyDescriptor(SqlDbType.Int)>
   Public Property CellAlignment As CellAlignmentEnum
     Get
       Return m_CellAlignment
