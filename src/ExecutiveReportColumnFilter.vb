@@ -105,10 +105,10 @@ Public Class ExecutiveReportColumnFilter
 			Return m_FilterState
 		End Get
 		Set(value As ExecutiveReportColumnFilterState)
-			Call OnPropertyChanged(FilterStateDescriptor)
-
 			If value IsNot m_FilterState Then
+				OnPropertyChanging()
 				m_FilterState = value
+				Call OnPropertyChanged(FilterStateDescriptor)
 			End If
 		End Set
 	End Property
