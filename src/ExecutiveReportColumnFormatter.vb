@@ -276,6 +276,7 @@ Public Class ExecutiveReportColumnFormatter
       ' in the initialiser. The ID is not copied; each copy gets its own on first read.
       Dim newFormatter As New ExecutiveReportColumnFormatter With
             {
+                .Sequence = sourceFormatter.Sequence,
                 .CellColour = sourceFormatter.CellColour,
                 .FontColour = sourceFormatter.FontColour,
                 .StringValue = sourceFormatter.StringValue,
