@@ -116,7 +116,7 @@ Public Class ExecutiveReportColumnNumberFilterState
 
       End If
 
-      descriptionParts.Add(PrimaryNumber.GetValueOrDefault.ToString(ParentColumnFilter.GetNumberFormat))
+      descriptionParts.Add(If(FilterOption = NumberFilterOptionEnum.Blank, "blank", PrimaryNumber.GetValueOrDefault.ToString(ParentColumnFilter.GetNumberFormat)))
       If FilterOption = NumberFilterOptionEnum.Between Then
         descriptionParts.Add("and")
         descriptionParts.Add(SecondaryNumber.GetValueOrDefault.ToString(ParentColumnFilter.GetNumberFormat))
