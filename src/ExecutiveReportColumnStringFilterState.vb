@@ -70,7 +70,7 @@ Public Class ExecutiveReportColumnStringFilterState
       If ReverseValue Then
         ' After "does not" the verb goes back to its base form. For example, StartsWith with "abc"
         ' gives: does not start with "abc".
-        Return ("does not " + FilterOption.ToString.ToSpaceSeperatedPascalCaseString.ToLower + " """ + TextValue + """").Replace("starts with", "start with").Replace("contains", "contain").Replace("ends with", "end with")
+        Return "does not " + FilterOption.ToString.ToSpaceSeperatedPascalCaseString.ToLower.Replace("starts with", "start with").Replace("contains", "contain").Replace("ends with", "end with") + " """ + TextValue + """"
 
       Else
         Return FilterOption.ToString.ToSpaceSeperatedPascalCaseString.ToLower + " """ + TextValue + """"
