@@ -77,7 +77,7 @@ Public Class ExecutiveReportColumnSystem
     Set(value As DateRangePickerState)
       MyBase.OnPropertyChanging()
       m_DateRangePickerState = value
-      Me.OnPropertyChanged(ExecutiveReportFilterItem.DateRangePickerStateDescriptor)
+      Me.OnPropertyChanged(ExecutiveReportColumnSystem.DateRangePickerStateDescriptor)
     End Set
   End Property
 
