@@ -346,8 +346,8 @@ Public Class ExecutiveReportFilterItem
                 filterStatement.AppendLine("             AND <NaColumn> = 0")
                 filterStatement.Replace("<NaColumn>", Activity.NotApplicableDescriptor.DatabaseColumnName)
             Case ActivityStates.HasNotStarted
-                filterStatement.AppendLine("             AND <BookedStartColumn> IS NULL")
-                filterStatement.Replace("<BookedStartColumn>", Activity.BookedStartDateDescriptor.DatabaseColumnName)
+                filterStatement.AppendLine("             AND <StartDate> IS NULL")
+                filterStatement.Replace("<StartDate>", Activity.StartDateDescriptor.DatabaseColumnName)
             Case ActivityStates.HasStarted
                 ' When the date range is active, its condition replaces the IS NOT NULL check. The
                 ' range only admits rows that have a date, so the null check is not repeated. The
