@@ -14,7 +14,7 @@ Public Class ExecutiveReportRowCollection
     End Sub
 
     Protected Overrides Sub OnItemInserted(ByVal item As ExecutiveReportRow)
-        MyBase.OnItemRemoved(item)
+        MyBase.OnItemInserted(item)
         If Not item.IsLoading Then
             ' A new row goes after all others, then every row is renumbered 1..n in Sequence
             ' order.
