@@ -84,6 +84,7 @@ Public Class ExecutiveServiceProviderComplianceSummaryReport
             newRow.Item(percentComplianceColumn) = Decimal.Round(If(serviceProvider.StatutoryRequirements.Count = 0, 100D, CDec(compliantCount / serviceProvider.StatutoryRequirements.Count) * 100D), 2)
 
             reportData.DataTable.Rows.Add(newRow)
+            reportData.RowDictionary.Add(newRow, serviceProvider)
         Next
 
         With reportData
