@@ -47,9 +47,9 @@ Public MustInherit Class ExecutiveServiceProviderReport
 			Return False
 		End If
 		
-		' Modify is refused only when it targets Copy. Other modifications pass, subject to the
-		' base checks.
-		If permissionAssister.PermissionRequest.HasFlag(PermissionRequestEnum.Modify) Then
+		' Any request that targets Copy is refused, whatever its flags. Other modifications pass,
+		' subject to the base checks.
+		If permissionAssister.PermissionRequest.HasFlag(PermissionRequestEnum.Modify) OrElse permissionAssister.Name = CopyDescriptor.Name Then
           	If permissionAssister.Name = CopyDescriptor.Name Then
               	Return False
           	End If
