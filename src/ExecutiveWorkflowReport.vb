@@ -568,7 +568,7 @@ Public Class ExecutiveWorkflowReport
     End If
 
     If Me.m_RevenueReport IsNot Nothing Then
-      Me.EndLoadEntity()
+      Me.m_RevenueReport.EndLoadEntity()
     End If
   End Sub
 
