@@ -276,7 +276,7 @@ Public Class ExecutiveWorkflowReportRows
     Public Function Find(ByVal [property] As PropertyDescriptor, ByVal key As Object) As Integer Implements IBindingList.Find
         For i As Integer = 0 To Me.Count - 1
             Dim item = Me(i)
-            If [property].GetValue(item).Equals(key) Then
+            If Object.Equals([property].GetValue(item), key) Then
                 Return i
             End If
         Next
@@ -349,12 +349,18 @@ Public Class ExecutiveWorkflowReportRows
     End Function
 
     Public Overloads Sub ReSort(Optional ByVal raiseListChangedEvents As Boolean = True) Implements IMultiSortableBindingList.ReSort
+        m_RaiseResetOnSortComplete = raiseListChangedEvents
         m_InternalList.ReSort(raiseListChangedEvents)
+        m_RaiseResetOnSortComplete = True
     End Sub
 
     Public Overloads Sub ReSort(sortOrdering As IEnumerable(Of IMultiSortableBindingList.SortOrderItem), Optional ByVal raiseListChangedEvents As Boolean = True) Implements IMultiSortableBindingList.ReSort
+        m_RaiseResetOnSortComplete = raiseListChangedEvents
         m_InternalList.ReSort(sortOrdering, raiseListChangedEvents)
+        m_RaiseResetOnSortComplete = True
     End Sub
+    ' False only during a ReSort asked to raise no list-changed events.
+    Private m_RaiseResetOnSortComplete As Boolean = True
 
     Protected Overridable Sub OnSortComplete()
         If SortCompleteEvent IsNot Nothing Then
@@ -396,10 +402,10 @@ Public Class ExecutiveWorkflowReportRows
 
         Dim values As List(Of Decimal)
 
-        ' The values come from the data rows only, never from statistic rows. Nothing values and
-        ' values whose type IsNumber rejects are dropped. A Double infinity is counted as 1,
-        ' because CDec would throw OverflowException on it.
-        values = GetValuesForColumn(column).Where(Function(v) v IsNot Nothing AndAlso v.GetType.IsNumber).Select(Function(x) If(TypeOf x Is Double AndAlso Double.IsInfinity(CDbl(x)), 1, CDec(x))).ToList
+        ' The values come from the data rows only, never from statistic rows. Nothing values, Double
+        ' NaN values and values whose type IsNumber rejects are dropped. A Double infinity is counted
+        ' as 1, because CDec would throw OverflowException on it.
+        values = GetValuesForColumn(column).Where(Function(v) v IsNot Nothing AndAlso v.GetType.IsNumber AndAlso Not (TypeOf v Is Double AndAlso Double.IsNaN(CDbl(v)))).Select(Function(x) If(TypeOf x Is Double AndAlso Double.IsInfinity(CDbl(x)), 1, CDec(x))).ToList
 
         retVal = CalculateStatistic(values, statisticType)
         resultStore.Add(statisticType, retVal)
@@ -424,10 +430,12 @@ Public Class ExecutiveWorkflowReportRows
 
     ''' <summary>
     ''' Runs after every sort of the data rows and rebuilds the public list so the statistic rows
-    ''' follow the new order. Only then is SortComplete raised, so handlers see the rebuilt list.
+    ''' follow the new order. Bound clients are told by a Reset, unless the ReSort asked for no
+    ''' list-changed events. Only then is SortComplete raised, so handlers see the rebuilt list.
     ''' </summary>
     Public Sub m_PrivateList_SortComplete(sender As Object, e As EventArgs) Handles m_InternalList.SortComplete
         RebuildPublicList()
+        If m_RaiseResetOnSortComplete Then OnListChanged(New ListChangedEventArgs(ListChangedType.Reset, -1))
         OnSortComplete()
     End Sub
 
