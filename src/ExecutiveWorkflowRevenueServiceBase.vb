@@ -150,12 +150,17 @@ Public Class ExecutiveWorkflowRevenueServiceBase
             'Create this so we can only do it once.
             s = SortingSupporter(Of ExecutiveWorkflowRevenueService).Create(SequenceDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
 
-            ' A non-Nothing result means a supporter was already stored. That one is read back and
-            ' returned instead.
-            If Interlocked.CompareExchange(_SequenceSortingSupporterWeakReference.Target, s, Nothing) IsNot Nothing Then
-                'Use this instead
-                s = DirectCast(_SequenceSortingSupporterWeakReference.Target, SortingSupporter(Of ExecutiveWorkflowRevenueService))
-            End If
+            ' If a supporter was already stored, that one is held and returned instead.
+            Dim wr As WeakReference = _SequenceSortingSupporterWeakReference
+            SyncLock wr
+                Dim existing As SortingSupporter(Of ExecutiveWorkflowRevenueService) = DirectCast(wr.Target, SortingSupporter(Of ExecutiveWorkflowRevenueService))
+                If existing IsNot Nothing Then
+                    'Use this instead
+                    s = existing
+                Else
+                    wr.Target = s
+                End If
+            End SyncLock
         End If
         Return s
     End Function
