@@ -150,8 +150,8 @@ Public Class ExecutiveWorkflowRevenueServiceCollection
     End Function
 
     Private Function GetNextSequenceNumber() As Integer
-        ' Enumerable.Max throws on an empty list, so this needs at least one item.
-        Return Me.Max(Function(s) s.Sequence) + 1
+        ' Items still at Integer.MaxValue are left out of the maximum; with none left this returns 1.
+        Return Me.Select(Function(s) s.Sequence).Where(Function(q) q < Integer.MaxValue).DefaultIfEmpty(0).Max() + 1
 
     End Function
 
