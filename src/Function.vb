@@ -382,11 +382,15 @@ Public MustInherit Class [Function]
         If result Is Nothing Then
             result = SortingSupporter(Of [Function]).Create([Function].NameDescriptor.Name, ComponentModel.ListSortDirection.Ascending)
 
-            Dim original = Interlocked.CompareExchange(mAscendingNameSort.Target, result, Nothing)
+            SyncLock mAscendingNameSort
+                Dim original = DirectCast(mAscendingNameSort.Target, SortingSupporter(Of [Function]))
 
-            If original IsNot Nothing Then
-                result = DirectCast(mAscendingNameSort.Target, SortingSupporter(Of [Function]))
-            End If
+                If original IsNot Nothing Then
+                    result = original
+                Else
+                    mAscendingNameSort.Target = result
+                End If
+            End SyncLock
         End If
         Return result
     End Function
