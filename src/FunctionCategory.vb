@@ -17,7 +17,7 @@ Public MustInherit Class FunctionCategory
   Private m_Name As String
 
   Public Shared ReadOnly CategoryIDDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Function(x As FunctionCategory) x.CategoryID)
-  Public Shared ReadOnly NameDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Function(x As [Function]) x.Name)
+  Public Shared ReadOnly NameDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Function(x As FunctionCategory) x.Name)
 
   <BusinessEntityPropertyDescriptor(SqlDbType.VarChar, maxLength:=100)>
   Public Property Name As String
