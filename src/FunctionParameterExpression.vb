@@ -128,11 +128,11 @@ Public Class FunctionParameterExpression
   ''' marked removed so that saving the collection deletes it. The parent expression is left alone.
   ''' </summary>
   Protected Overrides Function SaveDeleted(sqlConn As SqlClient.SqlConnection, Optional sqlTrans As SqlClient.SqlTransaction = Nothing) As Integer
-    MyBase.SaveDeleted(sqlConn, sqlTrans)
+    Dim deletedCount As Integer = MyBase.SaveDeleted(sqlConn, sqlTrans)
     With New BusinessEntityCollection(Of FunctionExpression)
       .Add(ParameterExpression)
       .RemoveAll()
-      Return OnSiteBusinessEntityBaseWithSavePattern.SaveDeleted(Of FunctionExpression)(.GetSelf(), sqlConn, sqlTrans)
+      Return deletedCount + OnSiteBusinessEntityBaseWithSavePattern.SaveDeleted(Of FunctionExpression)(.GetSelf(), sqlConn, sqlTrans)
     End With
 
   End Function
