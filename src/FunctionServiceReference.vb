@@ -357,7 +357,7 @@ Public Class FunctionServiceReference
       ' A Sequence edit must stay within the current range of the column's references. Example:
       ' with sequences 1 to 4, setting 0 or 5 is refused. Min and Max throw
       ' InvalidOperationException if the column has no references.
-      If Object.Equals(propertyAssister.Name, FunctionServiceReference.SequenceDescriptor) And propertyAssister.IsValueSet Then
+      If String.Equals(propertyAssister.Name, FunctionServiceReference.SequenceDescriptor.Name) And propertyAssister.IsValueSet Then
         Dim newSequence As Integer = propertyAssister.Value
         If newSequence < Me.m_ReferencedReportColumn.ServiceReferenceCollection.Min(Function(x) x.Sequence) Or newSequence > Me.m_ReferencedReportColumn.ServiceReferenceCollection.Max(Function(x) x.Sequence) Then
           Return False
