@@ -27,18 +27,20 @@ Public Class GatewayQueue
   End Sub
   Public Shared Sub SyncQueueToOnlineServer(offlineConnection As SqlClient.SqlConnection, onlineTransaction As SqlClient.SqlTransaction)
     If OnSiteBusinessEntityBase.Options().SynchronisedWithBusinessCraftGateway Then
+      Dim copiedQueueIds As New System.Collections.Generic.List(Of Object)
       ' VERIFY THAT THERE IS ACTUALLY ROWS IN THE QUEUE
       Using cmd As New SqlClient.SqlCommand(READ_GATEWAY_QUEUE_QUERY, offlineConnection)
 
         Using reader As SqlClient.SqlDataReader = cmd.ExecuteReader()
 
-          ' When the queue is empty nothing is written online, but the delete below still runs.
+          ' When the queue is empty nothing is written online, and the delete below removes nothing.
           If reader.HasRows Then
 
             'READ FROM THE GATEWAYQUEUE TABLE IN THE OFFLINE DB AND WRITE THE VALUES TO THE ONLINE DB
             Dim primaryKeyOrdinal = reader.GetOrdinal("ReferenceID")
             Dim tableNameOrdinal = reader.GetOrdinal("TableName")
             Dim queryActionOrdinal = reader.GetOrdinal("QueryAction")
+            Dim queueIdOrdinal = reader.GetOrdinal("GatewayQueueID")
 
             ' One command is reused for every row; only the parameter values change.
             Using onlineCmd As New SqlClient.SqlCommand(INSERT_GATEWAY_QUEUE_QUERY, onlineTransaction.Connection, onlineTransaction)
@@ -53,6 +55,7 @@ Public Class GatewayQueue
                 onlineCmd.Parameters("@QueryAction").Value = reader.GetInt32(queryActionOrdinal)
 
                 onlineCmd.ExecuteNonQuery()
+                copiedQueueIds.Add(reader.GetValue(queueIdOrdinal))
               End While
             End Using
 
@@ -62,10 +65,13 @@ Public Class GatewayQueue
       End Using
 
       'CLEAR THE QUEUE
-      Using cmd As New SqlClient.SqlCommand("DELETE FROM GatewayQueue", offlineConnection)
-        ' Runs after the reader is disposed, so every queued row has been read first.
-        cmd.ExecuteNonQuery()
-      End Using
+      For Each queueId In copiedQueueIds
+        Using cmd As New SqlClient.SqlCommand("DELETE FROM GatewayQueue WHERE GatewayQueueID = @GatewayQueueID", offlineConnection)
+          ' Runs after the reader is disposed, and removes only the rows copied online.
+          cmd.Parameters.AddWithValue("@GatewayQueueID", queueId)
+          cmd.ExecuteNonQuery()
+        End Using
+      Next
     End If
   End Sub
 
