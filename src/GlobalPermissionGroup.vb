@@ -27,8 +27,12 @@ Public Class GlobalPermissionGroup
 
             Using oPreventerLock = simplePreventer.TryTakeLock(System.Threading.Thread.CurrentThread.ManagedThreadId)
                 ' Another thread is already loading, so the current cache is returned without
-                ' waiting; it is Nothing if no load has assigned it yet.
+                ' waiting; if no load has assigned it yet, this call waits briefly and tries again.
                 If oPreventerLock Is Nothing Then
+                    If s_GlobalPermissionGroups Is Nothing Then
+                        System.Threading.Thread.Sleep(10)
+                        Return Load(False, sqlConn)
+                    End If
                     Return s_GlobalPermissionGroups
                 End If
 
