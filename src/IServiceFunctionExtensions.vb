@@ -11,10 +11,17 @@ Public Module IServiceFunctionExtensions
         If thisIServiceFunction Is Nothing _
             OrElse thisIServiceFunction.Function Is Nothing Then Return False
 
-        ' Count = 1 is checked first, so First always has an element. A lone String parameter also
-        ' passes, because String implements IEnumerable.
+        ' Count = 1 is checked first, so First always has an element. Only an enumerable whose
+        ' elements are Activities or Services passes.
         Return thisIServiceFunction.Function.ParameterTypes.Count = 1 AndAlso
-                thisIServiceFunction.Function.ParameterTypes.First.GetInterface("IEnumerable") IsNot Nothing
+                IsServiceEnumerable(thisIServiceFunction.Function.ParameterTypes.First)
+    End Function
+
+    Private Function IsServiceEnumerable(parameterType As Type) As Boolean
+        If parameterType Is Nothing Then Return False
+        Return parameterType.GetInterfaces.Concat({parameterType}).Any(
+            Function(t) t.IsGenericType AndAlso t.GetGenericTypeDefinition Is GetType(IEnumerable(Of )) AndAlso
+                (GetType(Activity).IsAssignableFrom(t.GetGenericArguments(0)) OrElse GetType(Service).IsAssignableFrom(t.GetGenericArguments(0))))
     End Function
 
     ''' <summary>
