@@ -325,7 +325,6 @@ Partial Public Class Inspection
         If m_InspectionLocations IsNot Nothing Then
             ' When the stored value already equals the live count, the change is raised silently.
             OnPropertyChanged(RespondedAnswerCountDenormalisedDescriptor, If(m_RespondedAnswerCountDenormalised = RespondedAnswerCountDenormalised, BusinessEntityBase.PropertyChangeBehaviourEnum.Silent, BusinessEntityBase.PropertyChangeBehaviourEnum.DefaultBehaviour))
-            OnPropertyChanged(RespondedAnswerCountDenormalisedDescriptor, If(m_AnswerCountDenormalised = AnswerCountDenormalised, BusinessEntityBase.PropertyChangeBehaviourEnum.Silent, BusinessEntityBase.PropertyChangeBehaviourEnum.DefaultBehaviour))
             OnPropertyChanged(AnswerCountDenormalisedDescriptor, If(m_AnswerCountDenormalised = AnswerCountDenormalised, BusinessEntityBase.PropertyChangeBehaviourEnum.Silent, BusinessEntityBase.PropertyChangeBehaviourEnum.DefaultBehaviour))
             OnPropertyChanged(InspectionAnswerResponsePercentageDescriptor)
         End If
@@ -620,7 +619,7 @@ Partial Public Class Inspection
         InspectionLocations.Clear()
         RecordsAffected += Save(Of InspectionLocation)(InspectionLocations, sqlConn, sqlTrans)
 
-        Return MyBase.SaveDeleted(sqlConn, sqlTrans)
+        Return RecordsAffected + MyBase.SaveDeleted(sqlConn, sqlTrans)
     End Function
 
     ''' <summary>
