@@ -190,7 +190,7 @@ Namespace Inspections
                 If Not Object.Equals(value, m_Sequence) Then
                     OnPropertyChanging()
                     m_Sequence = value
-                    OnPropertyChanged(Activity.SequenceDescriptor)
+                    OnPropertyChanged(SequenceDescriptor)
                 End If
             End Set
         End Property
