@@ -333,7 +333,7 @@ Namespace Inspections
             Me.EnsureInspectionAnswersAreLateLoaded(sqlConn, sqlTrans, True)
             Me.InspectionAnswers.Clear()
             updatedRows += Save(Me.InspectionAnswers, sqlConn, sqlTrans)
-            Return MyBase.SaveDeleted(sqlConn, sqlTrans)
+            Return updatedRows + MyBase.SaveDeleted(sqlConn, sqlTrans)
         End Function
 
 #End Region
