@@ -648,7 +648,7 @@ Namespace Inspections
 			End Function
 
 			Protected Overrides Function GetDeletePermissionId(businessEntity As InspectionQuestion, permissionAssister As PermissionAssister) As String
-				Dim permissionID As String = MyBase.GetEditPermissionId(businessEntity, permissionAssister)
+				Dim permissionID As String = MyBase.GetDeletePermissionId(businessEntity, permissionAssister)
 
 				'Override default permission if nothing set
 				If permissionID Is Nothing Then permissionID = PermissionCodeEnum.Configuration_InspectionQuestions.ToString
