@@ -224,7 +224,7 @@ Namespace Inspections
       EnsureInspectionTemplateQuestionsAreLateLoaded(sqlConn, sqlTrans)
       InspectionTemplateQuestions.RemoveAll()
       RowsAffected += Save(Of InspectionTemplateQuestion)(m_InspectionTemplateQuestions, sqlConn, sqlTrans)
-      Return MyBase.SaveDeleted(sqlConn, sqlTrans)
+      Return RowsAffected + MyBase.SaveDeleted(sqlConn, sqlTrans)
     End Function
 
 #End Region
