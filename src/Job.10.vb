@@ -229,6 +229,9 @@ Partial Public Class Job
     Private Shared Function LoadPredecessors(activityDictionary As Dictionary(Of Guid, JobActivity), jobFilterTable As String, cancellationTokenSource As CancellationTokenSource, sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As Integer
         Using timer As New DebugLoadTimer("Predecessors and Successors")
             Dim loadBuilder As NewOnSiteSqlLoadBuilder(Of ActivityStartLink) = ActivityStartLink.GetLoadBuilder(Of JobActivity)("JobActivityPredecessor", JobActivity.Predecessor_WorkflowIDDescriptor, activityDictionary)
+            If cancellationTokenSource IsNot Nothing Then
+                loadBuilder.CancellationToken = cancellationTokenSource.Token
+            End If
 
             Dim joinQuery As New StringBuilder(128)
             joinQuery.AppendLine("JOIN <JobFilterTable> AS fj ON <PredecessorTableAlias>.<PredecessorWorkflow> = fj.<JobID>")
