@@ -427,7 +427,7 @@ Partial Public Class Job
     Public Shared Function CanResequenceActivities() As Boolean
         ' The Controller or a holder of ConfigureOptionsAndWorkflows may resequence, and only
         ' while online.
-        If (User.CurrentlyLoggedInUser Is User.Controller Or User.CurrentlyLoggedInUser.PermissionGroup.HasPermission(PermissionCodeEnum.ConfigureOptionsAndWorkflows) = True) = False Then
+        If (User.CurrentlyLoggedInUser Is User.Controller OrElse (User.CurrentlyLoggedInUser IsNot Nothing AndAlso User.CurrentlyLoggedInUser.PermissionGroup.HasPermission(PermissionCodeEnum.ConfigureOptionsAndWorkflows) = True)) = False Then
             Return False
         End If
         Return OnSiteBusinessEntityBase.Connectivity.IsOnline
