@@ -22,7 +22,7 @@ Partial Public Class Job
         ' returned set.
         Static _pendingPropertyNames As HashSet(Of String)
         If _pendingPropertyNames Is Nothing Then
-            _pendingPropertyNames = New HashSet(Of String)
+            Dim propertyNames = New HashSet(Of String)
             For Each descr In {ContractNoDescriptor,
                            StartDateDescriptor,
                            RegionDescriptor,
@@ -30,8 +30,9 @@ Partial Public Class Job
                            ContractValueIncGSTDescriptor}
                 ' Names are stored so that membership can be tested against
                 ' permissionAssister.Name.
-                _pendingPropertyNames.Add(descr.Name)
+                propertyNames.Add(descr.Name)
             Next
+            _pendingPropertyNames = propertyNames
         End If
         Return _pendingPropertyNames
     End Function
