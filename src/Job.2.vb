@@ -445,7 +445,7 @@ Partial Public Class Job
         ' each appears once.
         subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, DefectActivities.Where(Function(da) da.ServiceProvider IsNot Nothing).Select(Function(da) da.ServiceProvider).Distinct(IDataKeySupport.GetComparerByDataKey).Select(Function(s) s.GetSingleContainerView(sourceDocContainer)), New Type() {GetType(DefectActivity), GetType(ServiceProvider)}, Nothing))
         subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, Messages.Select(Function(m) m.GetSingleContainerView(sourceDocContainer)), New Type() {GetType(Job), GetType(Message)}, Nothing))
-        subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, DefectActivities.SelectMany(Function(da) da.Messages).Select(Function(m) m.GetSingleContainerView(Me)), New Type() {GetType(DefectActivity), GetType(Message)}, Nothing))
+        subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, DefectActivities.SelectMany(Function(da) da.Messages).Select(Function(m) m.GetSingleContainerView(sourceDocContainer)), New Type() {GetType(DefectActivity), GetType(Message)}, Nothing))
 
         If IsMasterJob() Then
             subDocumentContainerViews.Add(DocumentContainerViewNodes.GetIdenfitierNode(Me, SubJobs.Select(Function(sj) sj.GetSingleContainerView(sourceDocContainer)), New Type() {MyBase.GetType()}, SubJobRelationshipDescription))
