@@ -146,6 +146,9 @@ Partial Public Class Job
 
         Next
 
+        ' Take a new sub-job number if the number is already used under this master
+        If InnerSubJobs.Any(Function(j) j.m_SubJobNumber.Equals(subJobToMove.m_SubJobNumber)) Then subJobToMove.m_SubJobNumber = Nothing
+
         ' Add the sub-job
         AddSubJob(subJobToMove)
 
@@ -350,7 +353,7 @@ Partial Public Class Job
         If Not IsSubJob() Then Return Enumerable.Empty(Of Integer)()
         ' The result is the path of sub-job numbers from the root. For 123-3-1 it yields 3, then
         ' 1.
-        Return MasterJob.GetSubJobNumberAddress().Union({SubJobNumber})
+        Return MasterJob.GetSubJobNumberAddress().Concat({SubJobNumber})
     End Function
 
     Private Shared Function IsInSubJobHierarchy(ByVal masterJob As Job, ByVal subJobToFind As Job) As Boolean
@@ -455,7 +458,7 @@ Partial Public Class Job
         Dim contractNoProposed = JobDatabuildCode_AutomaticGeneration()
 
         ' If the number exists - keep trying new numbers until it doesnt exist
-        While DatabuildCodeExists(contractNoProposed, sqlConn, sqlTrans)
+        While Not Options.IsAutomaticDatabuildOrderFormatTooLong AndAlso DatabuildCodeExists(contractNoProposed, sqlConn, sqlTrans)
 
             ' Increment the number, update the proposed number
             Options.GenerateJobDatabuildCode_IncrementNumber()
