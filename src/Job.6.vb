@@ -19,18 +19,18 @@ Partial Public Class Job
                     Me.EnsureDocumentsAreLateLoaded(conn, trans)
                     Dim dbuTitles = DocumentDatabuildUdfTitle.Load(conn, trans)
                     Return JobDocumentDatabuildUdf.Load(Me, dbuTitles, conn, trans)
-                End Function, m_DocumentDatabuildUdfLinks, DocumentDatabuildUdfLinksDescriptor, Job.Connectivity.GetConnection, Nothing, Nothing, Nothing, Nothing)
+                End Function, m_DocumentDatabuildUdfLinks, DocumentDatabuildUdfLinksDescriptor, Job.Connectivity.GetConnection, sqlConn, sqlTrans, Nothing, Nothing)
     End Sub
 
     Public Sub EnsureLocationsAreLateLoaded(Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing)
-        LateLoadHelper.EnsureCollectionIsLateLoaded(Of Location, Location.LocationReferenceCollection)(Me, Function(conn, trans, token) Location.Load(New LocationLoadOptions With {.JobToLoadFor = Me}, conn, trans), m_Locations, LocationsDescriptor, Job.Connectivity.GetConnection(), Nothing, Nothing, Nothing, Nothing)
+        LateLoadHelper.EnsureCollectionIsLateLoaded(Of Location, Location.LocationReferenceCollection)(Me, Function(conn, trans, token) Location.Load(New LocationLoadOptions With {.JobToLoadFor = Me}, conn, trans), m_Locations, LocationsDescriptor, Job.Connectivity.GetConnection(), sqlConn, sqlTrans, Nothing, Nothing)
     End Sub
 
     Public Sub EnsureSubJobRelationshipIsLateloaded(Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing)
         ' Without a stored relationship ID nothing is loaded, and m_SubJobRelationship stays
         ' as it was.
         If m_SubJobRelationshipID.HasValue Then
-            LateLoadHelper.EnsureObjectIsLateLoaded(Me, Function(sqlCon, sqlTran, token) FenvoRix.OnSiteBusinessEntities.SubJobRelationship.Load(m_SubJobRelationshipID.Value, sqlCon, sqlTran), m_SubJobRelationship, SubJobRelationshipDescriptor, Job.Connectivity.GetConnection, Nothing, Nothing, Nothing, Nothing)
+            LateLoadHelper.EnsureObjectIsLateLoaded(Me, Function(sqlCon, sqlTran, token) FenvoRix.OnSiteBusinessEntities.SubJobRelationship.Load(m_SubJobRelationshipID.Value, sqlCon, sqlTran), m_SubJobRelationship, SubJobRelationshipDescriptor, Job.Connectivity.GetConnection, sqlConn, sqlTrans, Nothing, Nothing)
         End If
     End Sub
 
@@ -63,8 +63,9 @@ Partial Public Class Job
             sqlBuilder.AddColumn(ClientDescriptor, Me.Client.ClientID)
         End If
         sqlBuilder.AddColumn(ContractNoDescriptor, Me.ContractNo)
-        ' Guid.Empty means "no relationship" and is written as NULL.
-        sqlBuilder.AddColumn(SubJobRelationshipDescriptor, If(m_SubJobRelationship Is Nothing, Guid.Empty, m_SubJobRelationship.PrimaryKey)).SaveGuidEmptyAsNull = True
+        ' Guid.Empty means "no relationship" and is written as NULL. A relationship not yet
+        ' late-loaded is saved by its stored ID.
+        sqlBuilder.AddColumn(SubJobRelationshipDescriptor, If(m_SubJobRelationship Is Nothing, m_SubJobRelationshipID.GetValueOrDefault(), m_SubJobRelationship.PrimaryKey)).SaveGuidEmptyAsNull = True
         ' A job with no master job saves NULL rather than Guid.Empty.
         sqlBuilder.AddColumn(MasterJobDescriptor, If(Me.MasterJob Is Nothing, Guid.Empty, Me.MasterJob.JobID)).SaveGuidEmptyAsNull = True
         sqlBuilder.AddColumn(SubJobNumberDescriptor, m_SubJobNumber)

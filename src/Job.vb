@@ -482,6 +482,7 @@ Partial Public Class Job
             Dim primaryKeysAreNotEqual = Not Object.Equals(value?.PrimaryKey, m_SubJobRelationshipID.GetValueOrDefault())
             If (primaryKeysAreNotEqual And m_SubJobRelationship Is Nothing) Or referencesAreNotEquivalent Then
                 m_SubJobRelationship = value
+                m_SubJobRelationshipID = value?.PrimaryKey
                 ValidateSubJobRelationship()
                 OnPropertyChanged(SubJobRelationshipDescriptor)
             ElseIf (primaryKeysAreNotEqual = False And m_SubJobRelationship Is Nothing) Then
