@@ -40,7 +40,7 @@ Public Class JobActivityBaselineActivity
 
         OnPropertyChanging()
         m_Stoppage = value
-        OnPropertyChanged(JobActivity.StoppageDescriptor, BusinessEntityBase.PropertyChangeBehaviourEnum.Normal)
+        OnPropertyChanged(StoppageDescriptor, BusinessEntityBase.PropertyChangeBehaviourEnum.Normal)
       End If
     End Set
   End Property
