@@ -295,19 +295,19 @@ Public Class JobDatabuildClaimStage
 
   Function GetOkToClaimToolTip() As String
 
-    ' Cached per instance and filled on the first call where AuthorisationServiceID has a value;
-    ' each load opens its own connection.
+    ' Cached per instance and reloaded whenever AuthorisationServiceID has a value that the cached
+    ' service does not match; each load opens its own connection.
     Static s_OkToClaimService As Service = Nothing
 
-    If s_OkToClaimService Is Nothing And Me.AuthorisationServiceID.HasValue Then
+    If Me.AuthorisationServiceID.HasValue AndAlso (s_OkToClaimService Is Nothing OrElse Not Equals(s_OkToClaimService.PrimaryKey, Me.AuthorisationServiceID.Value)) Then
       s_OkToClaimService = LoadService(Me.AuthorisationServiceID.Value)
     End If
 
     If Me.AuthorisationServiceID.HasValue Then
       If Me.OkToClaim Then
-        Return $"True because the first Activity with the ""{s_OkToClaimService.Description}"" Service is complete.{vbNewLine}{vbNewLine}Non NA Activities only."
+        Return $"True because the first Activity with the ""{s_OkToClaimService?.Description}"" Service is complete.{vbNewLine}{vbNewLine}Non NA Activities only."
       Else
-        Return $"False because no Activities with the ""{s_OkToClaimService.Description}"" Service are complete.{vbNewLine}{vbNewLine}Non NA Activities only."
+        Return $"False because no Activities with the ""{s_OkToClaimService?.Description}"" Service are complete.{vbNewLine}{vbNewLine}Non NA Activities only."
       End If
     Else
       Return "False because no Authorisation Service is linked with this Claim Stage."
@@ -320,9 +320,9 @@ Public Class JobDatabuildClaimStage
     ' each claim stage, on the first call, through its own connection.
     Static s_ClaimService As Service = LoadService(Me.ClaimStageServiceID)
     If Me.ClaimDate.HasValue Then
-      Return $"The ""Preferred Completion Date"" of the first Activity with the ""{s_ClaimService.Description}"" Service.{vbNewLine}{vbNewLine}Non NA Activities only."
+      Return $"The ""Preferred Completion Date"" of the first Activity with the ""{s_ClaimService?.Description}"" Service.{vbNewLine}{vbNewLine}Non NA Activities only."
     Else
-      Return $"There are no Activities with the ""{s_ClaimService.Description}"" Service so using the value from Databuild instead.{vbNewLine}{vbNewLine}Non NA Activities only."
+      Return $"There are no Activities with the ""{s_ClaimService?.Description}"" Service so using the value from Databuild instead.{vbNewLine}{vbNewLine}Non NA Activities only."
     End If
   End Function
 
