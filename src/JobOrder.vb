@@ -391,6 +391,7 @@ Public Class JobOrder : Inherits OnSiteBusinessEntityBaseWithSavePattern
             ' A Created order gets an empty collection without a database call.
             If Me.PersistenceState <> Foundation.IPersistenceState.PersistenceStateEnum.Created Then
                 'no need to lateload for a new item as there are no records for a new item
+                tempDocumentCollection.LoadingFromDatabase = True
                 If sqlConn Is Nothing Then
                     Using newSqlConn As SqlConnection = Connectivity.GetSqlConnection
                         newSqlConn.Open()
@@ -399,6 +400,7 @@ Public Class JobOrder : Inherits OnSiteBusinessEntityBaseWithSavePattern
                 Else
                     tempDocumentCollection.AddRangeFromDatabase(Document.Load(Me, sqlConn, sqlTrans))
                 End If
+                tempDocumentCollection.LoadingFromDatabase = False
             End If
             ' If another thread stored its collection first, this one is dropped and the first
             ' is kept. Both threads may still have queried the database.
