@@ -268,7 +268,7 @@ Public Class JobStoppageRequestGroup
         ' Runs after the row is written, on the same connection and transaction, to record the
         ' created group for offline sync.
         sb.AddPostSaveFunction(Function(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
-                                   OfflineSyncLog.InsertCreatedJobStoppageRequestGroupReference(Me, sqlConn, sqlTrans)
+                                   Return OfflineSyncLog.InsertCreatedJobStoppageRequestGroupReference(Me, sqlConn, sqlTrans)
                                End Function)
 
 
