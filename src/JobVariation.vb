@@ -312,6 +312,7 @@ Public Class JobVariation
     Set(value As Decimal)
 
       If m_MarkUpPercentage <> value Then
+        OnPropertyChanging()
         ' MarkUpPercentage is a fraction, not a whole percentage: 0.15 means 15%. It is rounded
         ' to Scale 5, so 0.123456 becomes 0.12346.
         m_MarkUpPercentage = Decimal.Round(value, MarkUpPercentageDescriptor.Scale)
