@@ -221,10 +221,10 @@ Public Class JobVariationLoadOptions
       End If
 
       'If a specific Code exists in VariationApprovals, create filter for those approvals
-      If VariationApprovals.Except(New Code() {JobVariation.AllInactiveApprovals, JobVariation.AllActiveApprovals}).Any Then
-        ' Any entry other than the two excluded markers becomes an IN filter on the approval
+      If VariationApprovals.Except(New Code() {JobVariation.AllInactiveApprovals, JobVariation.AllActiveApprovals, JobVariation.AllAcceptedApprovals}).Any Then
+        ' Any entry other than the three excluded markers becomes an IN filter on the approval
         ' state code number, together with any EXISTS filters added above.
-        GetPopulatedQueryBuilder.AddIDInCollectionFilter(JobVariation.ApprovalStateDescriptor, VariationApprovals.Except(New Code() {JobVariation.AllInactiveApprovals, JobVariation.AllActiveApprovals}).Select(Function(c) c.CodeNumber), "<PrimaryTableAlias>")
+        GetPopulatedQueryBuilder.AddIDInCollectionFilter(JobVariation.ApprovalStateDescriptor, VariationApprovals.Except(New Code() {JobVariation.AllInactiveApprovals, JobVariation.AllActiveApprovals, JobVariation.AllAcceptedApprovals}).Select(Function(c) c.CodeNumber), "<PrimaryTableAlias>")
       End If
     End If 'End of if clause for _VariationApprovals
 
