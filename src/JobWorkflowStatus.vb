@@ -73,7 +73,7 @@ Public Class JobWorkflowStatus
 
             Using sqlConn As SqlConnection = Connectivity.GetSqlConnection
                 sqlConn.Open()
-                allWorkflowStatuses = Load(sqlConn).OrderBy(Function(jws) jws.Sequence).ToList
+                allWorkflowStatuses = GetLoadBuilder.Load(sqlConn).OrderBy(Function(jws) jws.Sequence).ToList
             End Using
 
             defectWorkflowStatus = allWorkflowStatuses.FirstOrDefault(Function(ws) ws.DefectStatus)
