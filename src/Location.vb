@@ -391,7 +391,7 @@ Public Class Location
             Dim locationBeforeUs = MyBase.MoveDown(AlterationLocationMovingDown)
             If locationBeforeUs IsNot Nothing Then
                 If locationBeforeUs.Sequence = Int32.MaxValue Then
-                    locationBeforeUs.Sequence = Me.GetNextSequenceNumber
+                    Me.Resequence()
                 End If
                 Dim tmp As Int32 = AlterationLocationMovingDown.Sequence
                 AlterationLocationMovingDown.Sequence = locationBeforeUs.Sequence
