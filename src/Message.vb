@@ -1426,9 +1426,10 @@ Public Class Message
         Dim firstContainer = messageContainers.FirstOrDefault
         ' Build filtered table
         Dim tempQuery As New StringBuilder(256)
-        ' CREATE TABLE fails if a temporary table of this name already exists in the session.
-        ' The primary key means a message linked to two of the given containers makes the
-        ' insert fail.
+        ' A temporary table of this name left in the session by an earlier load is dropped
+        ' first. The primary key means a message linked to two of the given containers makes
+        ' the insert fail.
+        tempQuery.AppendLine("IF OBJECT_ID('tempdb..<FilteredMessageTable>') IS NOT NULL DROP TABLE <FilteredMessageTable>")
         tempQuery.AppendLine("CREATE TABLE <FilteredMessageTable> (<MessageID> UNIQUEIDENTIFIER PRIMARY KEY)")
         tempQuery.Replace("<FilteredMessageTable>", FILTERED_MESSAGE_DATABASE_TABLE)
         tempQuery.Replace("<MessageID>", MessageIDDescriptor.DatabaseColumnName)
@@ -1486,7 +1487,7 @@ Public Class Message
 
         ' Only replies already present in Replies are marked for deletion here.
         Replies.RemoveAll()
-        SaveDeleted(Replies, sqlConn, sqlTrans)
+        savedCount += SaveDeleted(Replies, sqlConn, sqlTrans)
 
         Dim sb As New System.Text.StringBuilder(128)
         sb.Append("DELETE FROM [").Append(ParentContainer.MessageReferenceTable).AppendLine("] ")
@@ -1834,8 +1835,8 @@ Public Class Message
 
             If permissionAssister.Name = PersistentAlertDescriptor.Name AndAlso
                     (Not MessageType = MessageTypeEnum.Alert And
-                    (Not TypeOf ParentContainer Is Job Or
-                     Not TypeOf ParentContainer Is Person Or
+                    (Not TypeOf ParentContainer Is Job And
+                     Not TypeOf ParentContainer Is Person And
                      Not TypeOf ParentContainer Is Client)) Then
                 Return False
             End If
