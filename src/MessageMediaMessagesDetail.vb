@@ -39,8 +39,9 @@ Public Class MessageMediaMessagesDetail
     Public Property Timestamp As String
 
     Public Function MetadataString(Optional seperationCharacter As String = "'") As String
-      ' Throws if Metadata is Nothing. With {"a":"1","b":"2"} and the default separator, this
+      ' Returns an empty string if Metadata is Nothing. With {"a":"1","b":"2"} and the default separator, this
       ' gives "a: 1'b: 2".
+      If Me.Metadata Is Nothing Then Return String.Empty
       Return String.Join(seperationCharacter, Me.Metadata.Select(Function(m) m.Key & ": " & m.Value))
     End Function
 
