@@ -681,6 +681,8 @@ Public MustInherit Class NonWorkDayEvent
           Return ((((eventDate.Year - Me.StartDate.Year) * 12) + eventDate.Month) - Me.StartDate.Month) Mod Me.RepeatEvery = 0
         Case RepeatCycleEnum.Yearly
           Return (eventDate.Year - Me.StartDate.Year) Mod Me.RepeatEvery = 0
+        Case RepeatCycleEnum.None
+          Return True
       End Select
       Return False
     End If
