@@ -272,6 +272,7 @@ Partial Public Class OfflineSyncEvent
            Me.Step06.SaveEntity(sqlConn, sqlTrans) +
            Me.Step07.SaveEntity(sqlConn, sqlTrans) +
            Me.Step08.SaveEntity(sqlConn, sqlTrans) +
+           Me.Step09.SaveEntity(sqlConn, sqlTrans) +
            Me.Step10.SaveEntity(sqlConn, sqlTrans)
 
   End Function
@@ -853,6 +854,7 @@ Partial Public Class OfflineSyncEvent
       Me.Step06.CancelSaveEntity()
       Me.Step07.CancelSaveEntity()
       Me.Step08.CancelSaveEntity()
+      Me.Step09.CancelSaveEntity()
       Me.Step10.CancelSaveEntity()
 
       MyBase.CancelSaveEntityInternal()
@@ -880,6 +882,7 @@ Partial Public Class OfflineSyncEvent
       Me.Step06.EndSaveEntity()
       Me.Step07.EndSaveEntity()
       Me.Step08.EndSaveEntity()
+      Me.Step09.EndSaveEntity()
       Me.Step10.EndSaveEntity()
 
       Me.m_EndingSaveData = False
