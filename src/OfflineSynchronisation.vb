@@ -21,9 +21,9 @@ Public Class OfflineSynchronisation : Inherits OnSiteBusinessEntityBase
 
         Public ReadOnly Property AcceptableNonSyncInterval As Integer
             Get
-                ' An empty Integer1 gives 172800.
+                ' An empty Integer1 gives 2 days in the unit of AcceptableNonSyncIntervalType.
                 Return Me.GetCode(DomainEnum.OfflineSynchronisation, 1).Integer1 _
-                    .GetValueOrDefault(2 * 24 * 60 * 60) ' 2 days
+                    .GetValueOrDefault(If(Me.AcceptableNonSyncIntervalType = INTERVAL_TYPE_MINUTES, 2 * 24 * 60, 2 * 24)) ' 2 days
             End Get
         End Property
 
@@ -40,9 +40,9 @@ Public Class OfflineSynchronisation : Inherits OnSiteBusinessEntityBase
 
         Public ReadOnly Property SyncReminderSnoozeInterval As Integer
             Get
-                ' An empty Integer2 gives 3600.
+                ' An empty Integer2 gives 1 hour in the unit of SyncReminderSnoozeIntervalType.
                 Return Me.GetCode(DomainEnum.OfflineSynchronisation, 1).Integer2 _
-                    .GetValueOrDefault(1 * 60 * 60) ' 1 hour
+                    .GetValueOrDefault(If(Me.SyncReminderSnoozeIntervalType = INTERVAL_TYPE_MINUTES, 1 * 60, 1)) ' 1 hour
             End Get
         End Property
 
