@@ -240,17 +240,19 @@ Partial Public MustInherit Class OnSiteBusinessEntityBase
 
             ' CompareExchange installs a dictionary only while the field is still Nothing, so
             ' threads racing here share one dictionary.
-            If s_CodeCache Is Nothing Then
-                Interlocked.CompareExchange(s_CodeCache, New ConcurrentDictionary(Of CodeCacheKey, Code), Nothing)
+            Dim codeCache As ConcurrentDictionary(Of CodeCacheKey, Code) = s_CodeCache
+            If codeCache Is Nothing Then
+                Dim newCodeCache As New ConcurrentDictionary(Of CodeCacheKey, Code)
+                codeCache = If(Interlocked.CompareExchange(s_CodeCache, newCodeCache, Nothing), newCodeCache)
             End If
 
-            If s_CodeCache.TryGetValue(cacheKey, cachedCode) Then
+            If codeCache.TryGetValue(cacheKey, cachedCode) Then
                 Return cachedCode
             Else
                 ' On a miss the code is read from the domain. When two threads miss together,
                 ' TryAdd keeps the first entry.
                 cachedCode = GetDomain(domainNumber)(codeNumber)
-                s_CodeCache.TryAdd(cacheKey, cachedCode)
+                codeCache.TryAdd(cacheKey, cachedCode)
                 Return cachedCode
             End If
         End Function
@@ -270,11 +272,13 @@ Partial Public MustInherit Class OnSiteBusinessEntityBase
                 Return GetDummyDomain(domainNumber)
             End If
 
-            If s_DomainCache Is Nothing Then
-                Interlocked.CompareExchange(s_DomainCache, DomainCollection.Instance(), Nothing)
+            Dim domainCache As DomainCollection = s_DomainCache
+            If domainCache Is Nothing Then
+                Dim newDomainCache As DomainCollection = DomainCollection.Instance()
+                domainCache = If(Interlocked.CompareExchange(s_DomainCache, newDomainCache, Nothing), newDomainCache)
             End If
 
-            Return s_DomainCache(domainNumber)
+            Return domainCache(domainNumber)
         End Function
 
         ''' <summary>
