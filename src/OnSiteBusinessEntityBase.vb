@@ -69,10 +69,9 @@ Partial Public MustInherit Class OnSiteBusinessEntityBase
 
         Public ReadOnly Property OnlineDatabaseServerName As String
             Get
-                ' Same pattern on the server text, so "SQL01\ONSITE" gives "SQL01". A server
-                ' given without an instance name has no trailing backslash, so the result is
-                ' an empty string.
-                Return Regex.Match(Connectivity.OnlineConnection.Server, "^(\\\\)?[^\\]+\\").Value.Trim("\"c)
+                ' Takes the text up to any instance suffix, so "SQL01\ONSITE" gives "SQL01". A
+                ' server given without an instance name is returned as it is.
+                Return Regex.Match(Connectivity.OnlineConnection.Server, "^(\\\\)?[^\\]+").Value.Trim("\"c)
             End Get
         End Property
 
