@@ -22,7 +22,7 @@ Public MustInherit Class OnSiteBusinessEntityLoadOptions
             Dim DateSearchState As Foundation.DateRangePickerState = TryCast(customFieldFilter.Value, Foundation.DateRangePickerState)
             Dim IsDateSearchStateEqualToInterval As Boolean = DateSearchState IsNot Nothing AndAlso DateSearchState.Active AndAlso DateSearchState.DateType = Foundation.DateRangePickerState.DateTypeEnum.Interval
 
-            Dim filteringForEmptyCustomControlValueRecord As Boolean = (customFieldFilter.Value Is Nothing OrElse Equals(customFieldFilter.Value, String.Empty)) OrElse IsDateSearchStateEqualToInterval
+            Dim filteringForEmptyCustomControlValueRecord As Boolean = (customFieldFilter.Value Is Nothing OrElse Equals(customFieldFilter.Value, String.Empty)) AndAlso Not IsDateSearchStateEqualToInterval
 
             Dim customControlIDParameter As String = queryBuilder.AddSqlParameter(customFieldFilter.CustomField.CustomControlID).ParameterName
 
@@ -34,7 +34,7 @@ Public MustInherit Class OnSiteBusinessEntityLoadOptions
             mandatoryConditionString.Append("ccv.<CustomControlID> = <CustomControlIDParameter> AND <ValueCondition>").AppendLine()
             mandatoryConditionString.Replace("<CustomControlIDParameter>", customControlIDParameter)
 
-            ' An empty value, or an active interval date state, matches rows whose value is
+            ' An empty value matches rows whose value is
             ' NULL. The NOT EXISTS branch added below also matches containers that have no
             ' value row at all for this control.
             If filteringForEmptyCustomControlValueRecord Then
