@@ -42,7 +42,7 @@ Public Module OpenXmlExtensions
     Dim elementToDelete As OpenXmlElement
 
     ' Walks the siblings in the current paragraph. When they run out, it queues that paragraph
-    ' and continues from the first run of the next one.
+    ' and continues from the first child after the properties of the next one.
     While currentParagraph IsNot Nothing Or currentElement IsNot Nothing
 
       If TypeOf currentElement Is BookmarkEnd AndAlso DirectCast(currentElement, BookmarkEnd).Id = fromBookmark.Id Then Exit While
@@ -54,7 +54,7 @@ Public Module OpenXmlExtensions
       ElseIf currentParagraph IsNot Nothing Then
         nextParagraph = TryCast(currentParagraph.NextSibling(), Paragraph)
         If nextParagraph IsNot Nothing Then
-          currentElement = nextParagraph.Descendants(Of Run)().FirstOrDefault()
+          currentElement = nextParagraph.ChildElements.FirstOrDefault(Function(child) Not TypeOf child Is ParagraphProperties)
         Else
           currentElement = currentParagraph.NextSibling()
         End If
