@@ -290,6 +290,9 @@ Public MustInherit Class Organisation
             If destinationOrganisation.IsPropertyAccessible(Organisation.OrganisationNameDescriptor) Then
                 destinationOrganisation.OrganisationName = sourceOrganisation.OrganisationName
             End If
+            If destinationOrganisation.IsPropertyAccessible(Organisation.OrganisationTradingAsNameDescriptor) Then
+                destinationOrganisation.OrganisationTradingAsName = sourceOrganisation.OrganisationTradingAsName
+            End If
             If destinationOrganisation.IsPropertyAccessible(Organisation.OrganisationTypeDescriptor) Then
                 ' This throws when the source type is Nothing, because the setter rejects Nothing.
                 destinationOrganisation.OrganisationType = sourceOrganisation.OrganisationType
