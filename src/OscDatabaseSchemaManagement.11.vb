@@ -377,9 +377,10 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
             addDefaultSql.AppendLine("ADD CONSTRAINT DF_PersonJobRelationship_Description ")
             addDefaultSql.AppendLine("DEFAULT ([dbo].[GetCodeField1]([dbo].[PERSON_RELATIONSHIP_DESCRIPTIONS_DOMAIN](),[dbo].[GetDefaultPersonJobRelationshipCode]())) FOR Description")
 
-            Dim command As New SqlCustomCommand(Me)
-            command.ExecuteCommand(dropDefaultSql.ToString)
-            command.ExecuteCommand(addDefaultSql.ToString)
+            Using command As New SqlCustomCommand(Me)
+                command.ExecuteCommand(dropDefaultSql.ToString)
+                command.ExecuteCommand(addDefaultSql.ToString)
+            End Using
         End Sub
 
         ''' <summary>
@@ -491,11 +492,8 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
                     ' now make it not nullable
                     .DefineIntColumn("FilterOwnerType").SetNullable(False)
 
-                    ' now alter the columns - we do not need to commit this change
-                    ' as the update of the new column will be commited by the UpdateRecords 
-                    ' table method - we will set this one as the alias equal the name
-                    ' of the sql table
-                    .UpdateRecords("t")
+                    ' now alter the columns so the new column becomes not nullable
+                    .AlterColumns()
 
                 End If
 
