@@ -164,7 +164,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
       If Exists("SELECT 'x' FROM dbo.ServiceType WHERE SystemCode = 'Stoppage'") Then
         ' The existing Stoppage row is renamed in place rather than replaced, so its
         ' ServiceTypeID and any references to it are kept.
-        table.UpdateRecords("t").Set("Description", "Stoppage (Not Set)").Set("SystemCode", "Stoppage (Not Set)").Where("Description = 'Stoppage'").Commit("Updating Stoppage Service Type: Stoppage (Not Set)")
+        table.UpdateRecords("t").Set("Description", "Stoppage (Not Set)").Set("SystemCode", "Stoppage (Not Set)").Where("SystemCode = 'Stoppage'").Commit("Updating Stoppage Service Type: Stoppage (Not Set)")
       Else
         ' A new row is inserted only when neither the old nor the renamed system code exists.
         If Not Exists("SELECT 'x' FROM dbo.ServiceType WHERE SystemCode = 'Stoppage (Not Set)'") Then
