@@ -172,9 +172,9 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
         tbl = Nothing
 
         asStringBuilder.AppendLine("CREATE SEQUENCE ClientDocumentDirectoryNumber AS INTEGER")
-        ' The sequence continues from the identity value read above, so document numbers carry on
+        ' The sequence starts one past the identity value read above, so document numbers carry on
         ' from the old table.
-        asStringBuilder.AppendLine("START WITH " + newSequenceSeed.ToString)
+        asStringBuilder.AppendLine("START WITH " + (newSequenceSeed + 1).ToString)
         asStringBuilder.AppendLine("MINVALUE 0")
         ' NO CACHE writes each issued value to disk, so a server restart does not skip a block of
         ' numbers.
@@ -204,7 +204,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
         tbl = Nothing
 
         asStringBuilder.AppendLine("CREATE SEQUENCE InspectionQuestionDocumentDirectoryNumber AS INTEGER")
-        asStringBuilder.AppendLine("START WITH " + newSequenceSeed.ToString)
+        asStringBuilder.AppendLine("START WITH " + (newSequenceSeed + 1).ToString)
         asStringBuilder.AppendLine("MINVALUE 0")
         asStringBuilder.AppendLine("NO CACHE")
         Using asSqlCommand2 As New SqlClient.SqlCommand(asStringBuilder.ToString(),
@@ -232,7 +232,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
         tbl = Nothing
 
         asStringBuilder.AppendLine("CREATE SEQUENCE JobDocumentDirectoryNumber AS INTEGER")
-        asStringBuilder.AppendLine("START WITH " + newSequenceSeed.ToString)
+        asStringBuilder.AppendLine("START WITH " + (newSequenceSeed + 1).ToString)
         asStringBuilder.AppendLine("MINVALUE 0")
         asStringBuilder.AppendLine("NO CACHE")
         Using asSqlCommand2 As New SqlClient.SqlCommand(asStringBuilder.ToString(),
@@ -260,7 +260,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
         tbl = Nothing
 
         asStringBuilder.AppendLine("CREATE SEQUENCE PersonDocumentDirectoryNumber AS INTEGER")
-        asStringBuilder.AppendLine("START WITH " + newSequenceSeed.ToString)
+        asStringBuilder.AppendLine("START WITH " + (newSequenceSeed + 1).ToString)
         asStringBuilder.AppendLine("MINVALUE 0")
         asStringBuilder.AppendLine("NO CACHE")
         Using asSqlCommand2 As New SqlClient.SqlCommand(asStringBuilder.ToString(),
@@ -287,7 +287,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
         tbl = Nothing
 
         asStringBuilder.AppendLine("CREATE SEQUENCE ServiceDocumentDirectoryNumber AS INTEGER")
-        asStringBuilder.AppendLine("START WITH " + newSequenceSeed.ToString)
+        asStringBuilder.AppendLine("START WITH " + (newSequenceSeed + 1).ToString)
         asStringBuilder.AppendLine("MINVALUE 0")
         asStringBuilder.AppendLine("NO CACHE")
         Using asSqlCommand2 As New SqlClient.SqlCommand(asStringBuilder.ToString(),
@@ -314,7 +314,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
         tbl = Nothing
 
         asStringBuilder.AppendLine("CREATE SEQUENCE ServiceProviderDocumentDirectoryNumber AS INTEGER")
-        asStringBuilder.AppendLine("START WITH " + newSequenceSeed.ToString)
+        asStringBuilder.AppendLine("START WITH " + (newSequenceSeed + 1).ToString)
         asStringBuilder.AppendLine("MINVALUE 0")
         asStringBuilder.AppendLine("NO CACHE")
         Using asSqlCommand2 As New SqlClient.SqlCommand(asStringBuilder.ToString(),
