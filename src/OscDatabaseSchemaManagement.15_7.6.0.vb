@@ -42,8 +42,8 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
 
     Private Sub AddWorkReleaseNotificationPreferenceColumnToServiceProvider_OSCA_3005()
       With ReferenceTable("Code").UpdateRecords("t")
-        ' The value is a SQL literal, so it carries its own quotes.
-        .Set("Description", "'Field1 = Text of a Work Release SMS. Integer1 = The global Work Release Notification Preference'")
+        ' The value is passed as plain text, like the other updates.
+        .Set("Description", "Field1 = Text of a Work Release SMS. Integer1 = The global Work Release Notification Preference")
         .Where("DomainNumber = 31 AND CodeNumber = 3")
         .Commit("Modifying the Description for the Work Release SMS code")
       End With
