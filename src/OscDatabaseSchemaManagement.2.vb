@@ -256,7 +256,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
 
                     updateSyncGroup.TableName = "SyncGroup"
                     updateSyncGroup.AddField("SyncGroupID", syncGroupId, False)
-                    updateSyncGroup.AddField("Name", ToSpaceSeperatedPascalCaseString(syncEventAction.ToString()), True)
+                    updateSyncGroup.AddField("Name", ToSpaceSeperatedPascalCaseString(syncEventAction.ToString()).LeftWithElispis(100), True)
                     updateSyncGroup.AddField("OnlySyncDocumentsForActiveServiceProviders", optionCanOnlySyncActiveJobs, False)
                     updateSyncGroup.AddField("OnlySyncDocumentsForRelevantServiceProvidersWhenSyncingMyFiles", optionCanOnlySyncUsersRelevantDocuments, False)
 
