@@ -52,7 +52,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
                 stringBuilder.AppendLine("INSERT INTO DocumentTemplateAssociatedTemplate(OwningTemplateID, ReferencedTemplateID)")
                 stringBuilder.AppendLine("SELECT '" & newTemplateId.ToString & "', dt.ReferencedTemplateID")
                 stringBuilder.AppendLine("FROM DocumentTemplateAssociatedTemplate dt")
-                stringBuilder.AppendLine(" WHERE dt.ReferencedTemplateID = '" & contractTemplateId.ToString & "'")
+                stringBuilder.AppendLine(" WHERE dt.OwningTemplateID = '" & contractTemplateId.ToString & "'")
                 sqlCommand.ExecuteCommand(stringBuilder.ToString)
                 Dim sqlStatement = New Text.StringBuilder(256)
                 sqlStatement.AppendLine("INSERT INTO DocumentTemplateOutlookBookmark (ReferenceID, DocumentTemplateID, Reference, ReportableProperty, ServiceID, OutlookBookmarkType, CustomControlID)")
@@ -103,7 +103,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
                 stringBuilder.AppendLine("INSERT INTO DocumentTemplateAssociatedTemplate(OwningTemplateID, ReferencedTemplateID)")
                 stringBuilder.AppendLine("SELECT '" & newTemplateId2.ToString & "', dt.ReferencedTemplateID")
                 stringBuilder.AppendLine("FROM DocumentTemplateAssociatedTemplate dt")
-                stringBuilder.AppendLine(" WHERE dt.ReferencedTemplateID = '" & vowTemplateId.ToString & "'")
+                stringBuilder.AppendLine(" WHERE dt.OwningTemplateID = '" & vowTemplateId.ToString & "'")
                 sqlCommand.ExecuteCommand(stringBuilder.ToString)
 
                 'copy word bookmarks
