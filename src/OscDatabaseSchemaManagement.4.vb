@@ -71,8 +71,8 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
             commandBuilder.Append("SET ")
             For Each dateColumn In item.Item2
               ' IIf returns Object, so a row with no date writes DBNull and stays null.
-              command.Parameters.Add(New SqlClient.SqlParameter("@" & dateColumn.ColumnName, IIf(dateColumn.DatabaseValue.HasValue, dateColumn.DatabaseValue, DBNull.Value)))
-              commandBuilder.Append(dateColumn.ColumnName).Append(" = @").Append(dateColumn.ColumnName)
+              command.Parameters.Add(New SqlClient.SqlParameter("@d" & item.Item2.IndexOf(dateColumn), IIf(dateColumn.DatabaseValue.HasValue, dateColumn.DatabaseValue, DBNull.Value)))
+              commandBuilder.Append(dateColumn.ColumnName).Append(" = @d").Append(item.Item2.IndexOf(dateColumn))
               ' Last is compared by reference, so the separator goes only between columns.
               If dateColumn IsNot item.Item2.Last Then
                 commandBuilder.Append(", ")
@@ -82,8 +82,8 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
             For Each keyColumn In item.Item1
               ' Key values are written back exactly as read, so the WHERE clause matches the
               ' original row. Only date columns change.
-              command.Parameters.Add(New SqlClient.SqlParameter("@" & keyColumn.ColumnName, keyColumn.DatabaseValue))
-              commandBuilder.Append(keyColumn.ColumnName).Append(" = @").Append(keyColumn.ColumnName)
+              command.Parameters.Add(New SqlClient.SqlParameter("@k" & item.Item1.IndexOf(keyColumn), keyColumn.DatabaseValue))
+              commandBuilder.Append(keyColumn.ColumnName).Append(" = @k").Append(item.Item1.IndexOf(keyColumn))
               If keyColumn IsNot item.Item1.Last Then
                 commandBuilder.Append(" AND ")
               End If
