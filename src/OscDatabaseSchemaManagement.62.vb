@@ -173,7 +173,11 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
             Dim orderedOnUTCColumn As New SqlTable With {.TableName = "JobDatabuildOrder"}
             With orderedOnUTCColumn
                 .DefineColumn("OrderedOnUTC", SqlDbType.DateTime, NullableEnum.Yes)
-                .AddColumns()
+                If .AddColumns.Any Then
+                    Dim copyOrderedDate As New SQLCustomOperation()
+                    ' OrderedDate held local time; it is shifted by the server's UTC offset, as for Message.CreatedOnUTC.
+                    copyOrderedDate.ExecuteCommand("UPDATE JobDatabuildOrder SET OrderedOnUTC = DATEADD(second, DATEDIFF(second, GETDATE(), GETUTCDATE()), OrderedDate)")
+                End If
             End With
 
             ' Now drop the old date column as it is no longer needed
