@@ -110,8 +110,8 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
                             ' The key values are the ones just read, so each UPDATE matches
                             ' only its own row. PrimaryKeyColumns must not be empty, or the
                             ' WHERE clause has no condition.
-                            cmd.Parameters.Add(New SqlClient.SqlParameter("@" & key.ColumnName, key.DatabaseValue))
-                            utcCommand.Append(key.ColumnName).Append(" = @").Append(key.ColumnName)
+                            cmd.Parameters.Add(New SqlClient.SqlParameter("@pk_" & key.ColumnName, key.DatabaseValue))
+                            utcCommand.Append(key.ColumnName).Append(" = @pk_").Append(key.ColumnName)
                             If key IsNot record.Item1.Last Then utcCommand.Append(" AND ")
                         Next
 
