@@ -405,7 +405,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
 
 		''' <summary>
 		''' Example: 'CustomFields_Notes' becomes 'CustomFields_Edit_Notes'. Rows already
-		''' starting with CustomFields_Edit or CustomFields_View are excluded, so a rerun does
+		''' starting with CustomFields_Edit_ or CustomFields_View_ are excluded, so a rerun does
 		''' not produce 'CustomFields_Edit_Edit_'.
 		''' </summary>
 		Private Sub RenameCustomControlPermissions_OSCA_2829()
@@ -418,7 +418,7 @@ Partial Public NotInheritable Class OscDatabaseSchemaManagement
 					' REPLACE changes every occurrence of 'CustomFields_' in the value, not
 					' just the prefix.
 					.AppendLine("SET PermissionID = REPLACE(PermissionID, 'CustomFields_', 'CustomFields_Edit_')")
-					.AppendLine("WHERE PermissionID LIKE 'CustomFields_%' AND NOT PermissionID LIKE 'CustomFields_Edit%' AND NOT PermissionID LIKE 'CustomFields_View%'")
+					.AppendLine("WHERE PermissionID LIKE 'CustomFields[_]%' AND NOT PermissionID LIKE 'CustomFields[_]Edit[_]%' AND NOT PermissionID LIKE 'CustomFields[_]View[_]%'")
 					cmd.ExecuteCommand(.ToString)
 				End With
 			Next
