@@ -183,10 +183,11 @@ Public MustInherit Class OscPermissionGroup
             .GetHashCodeFunction = Function(obj) (obj.Permission.PermissionId, obj.PermissionGroup.PermissionGroupID).GetHashCode
         }
 
-        ' Any reference held in memory without a matching database row is dropped here,
-        ' whatever its persistence state.
+        ' Any saved reference held in memory without a matching database row is dropped here;
+        ' pending additions are kept.
         For Each deactivatedPermission In loadCollection.
             SelectMany(Function(pg) pg.Permissions).
+            Where(Function(pr) pr.PersistenceState <> IPersistenceState.PersistenceStateEnum.Pending).
             Except(createdPermissions, comparer).
             ToList
             deactivatedPermission.PermissionGroup.Permissions.Remove(deactivatedPermission)
@@ -402,28 +403,27 @@ Public MustInherit Class OscPermissionGroup
 #Region "Save Permission Group Parent References"
 
     ''' <summary>
-    ''' Deletes run before inserts. Both helpers take the connection from sqlTrans and do not
-    ''' use sqlConn, so saving parent references needs a non-null transaction.
+    ''' Deletes run before inserts. Both helpers run on sqlConn, within sqlTrans when one is given.
     ''' </summary>
     Private Function SavePermissionGroupParentReferences(sqlConn As SqlClient.SqlConnection, Optional sqlTrans As SqlClient.SqlTransaction = Nothing) As Integer
         Dim operationsNotCancelled As Integer = 0
 
         If ParentPermissionGroups.HasDeletedEntities Then
             For Each deletedReference In ParentPermissionGroups.DeletedObjects
-                operationsNotCancelled += SaveDeletedPermissionGroupParentReference(sqlTrans, deletedReference)
+                operationsNotCancelled += SaveDeletedPermissionGroupParentReference(sqlConn, sqlTrans, deletedReference)
             Next
         End If
 
         If ParentPermissionGroups.HasPendingInsertedEntities Then
             For Each createdReference In ParentPermissionGroups.InsertBucket
-                operationsNotCancelled += SaveCreatedPermissionGroupParentReference(sqlTrans, createdReference)
+                operationsNotCancelled += SaveCreatedPermissionGroupParentReference(sqlConn, sqlTrans, createdReference)
             Next
         End If
 
         Return operationsNotCancelled
     End Function
 
-    Private Function SaveCreatedPermissionGroupParentReference(transaction As SqlClient.SqlTransaction, createdReference As CsPermissionGroup) As Integer
+    Private Function SaveCreatedPermissionGroupParentReference(sqlConn As SqlClient.SqlConnection, transaction As SqlClient.SqlTransaction, createdReference As CsPermissionGroup) As Integer
         ' The column name must match the parent column of the reference table, as also mapped
         ' in PermissionGroupReference.
         Dim parentIdDescriptor As New BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier) With {.DatabaseColumnName = "ParentPermissionGroupId"}
@@ -435,10 +435,10 @@ Public MustInherit Class OscPermissionGroup
         sqlBuilder.AddColumn(GetPermissionGroupPropertyDescriptor, Me.PermissionGroupID)
         sqlBuilder.AddColumn(parentIdDescriptor, createdReference.PermissionGroupID)
 
-        Return sqlBuilder.UpdateDatabase(GetPermissionGroupReferenceTableName, transaction.Connection, transaction)
+        Return sqlBuilder.UpdateDatabase(GetPermissionGroupReferenceTableName, sqlConn, transaction)
     End Function
 
-    Private Function SaveDeletedPermissionGroupParentReference(transaction As SqlClient.SqlTransaction, deletedReference As CsPermissionGroup) As Integer
+    Private Function SaveDeletedPermissionGroupParentReference(sqlConn As SqlClient.SqlConnection, transaction As SqlClient.SqlTransaction, deletedReference As CsPermissionGroup) As Integer
         Dim operationsNotCancelled As Integer
 
         ' Returns 0 without touching the database for a group not in DeletedObjects.
@@ -453,7 +453,7 @@ Public MustInherit Class OscPermissionGroup
         sqlBuilder.Append("WHERE ").Append(pkDescriptor.DatabaseColumnName).Append(" = @")
         sqlBuilder.Append(pkDescriptor.DatabaseColumnName).AppendLine(" AND ParentPermissionGroupID = @ParentPermissionGroupID")
 
-        Using sqlCmd As New SqlClient.SqlCommand(sqlBuilder.ToString, transaction.Connection, transaction)
+        Using sqlCmd As New SqlClient.SqlCommand(sqlBuilder.ToString, sqlConn, transaction)
             sqlCmd.Parameters.AddDescriptor(pkDescriptor).Value = PermissionGroupID
             sqlCmd.Parameters.Add("ParentPermissionGroupID", SqlDbType.UniqueIdentifier).Value = deletedReference.PermissionGroupID
             operationsNotCancelled = sqlCmd.ExecuteNonQuery()
@@ -799,10 +799,10 @@ Public MustInherit Class OscPermissionGroup
 
                 ' The block ends just before the next row that has content at or left of this
                 ' column, where the next sibling or a higher heading starts.
-                For r = cellRowNumber + 1 To numberOfLeafPermissions + rowsBeforePermissions - 1
+                For r = cellRowNumber + 1 To numberOfLeafPermissions + rowsBeforePermissions
                     If DictionaryContainsContentEarlierInRow(excelCellDictionary, cellColumnNumber, r) Then Exit For
 
-                    If DictionaryContainsContentEarlierInRow(excelCellDictionary, cellColumnNumber, r + 1) Then
+                    If r = numberOfLeafPermissions + rowsBeforePermissions OrElse DictionaryContainsContentEarlierInRow(excelCellDictionary, cellColumnNumber, r + 1) Then
                         Dim mergeRange As String = cellString & ":" & cellColumnString & r.ToString
                         CType(xlSheet.WrappedObject, Microsoft.Office.Interop.Excel._Worksheet).Range(mergeRange).Merge()
 
