@@ -481,7 +481,7 @@ Public Class OscStoredFilter
     Return (storedFilter IsNot Nothing) AndAlso storedFilter.CanDeleteMe(User.CurrentlyLoggedInUser.PermissionGroup)
   End Function
   Public Shared Function CanEditInstance(storedFilter As OscStoredFilter) As Boolean
-    Return (storedFilter IsNot Nothing) AndAlso storedFilter.CanDeleteMe(User.CurrentlyLoggedInUser.PermissionGroup)
+    Return (storedFilter IsNot Nothing) AndAlso storedFilter.CanEditMe(User.CurrentlyLoggedInUser.PermissionGroup)
   End Function
   Public Shared Function CanViewInstance(storedFilter As OscStoredFilter) As Boolean
     Return (storedFilter IsNot Nothing) AndAlso storedFilter.CanViewMe(User.CurrentlyLoggedInUser.PermissionGroup)
