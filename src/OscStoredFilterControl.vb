@@ -120,7 +120,7 @@ Public Class OscStoredFilterControl
 
         Dim recsAffected As Integer = 0
 
-        If storedFilterControl.FilterCollection.Any Then
+        If storedFilterControl.FilterCollection.Any OrElse storedFilterControl.FilterCollection.DeletedObjects.Any Then
             recsAffected += OscStoredFilterCollectionItem.Save(storedFilterControl.FilterCollection, sqlConn, sqlTrans)
         End If
 
