@@ -500,11 +500,11 @@ Public Class OutlookDocumentTemplate
 
         If templateReference Is Nothing Then
             Return MyBase.TryGetReferenceValueSecondary(reference, options)
-        ElseIf options.Job Is Nothing Then
+        ElseIf options.Job Is Nothing AndAlso options.Activity Is Nothing Then
             Return MyBase.TryGetReferenceValueSecondary(reference, options)
         ElseIf options.Job IsNot Nothing And templateReference.ReportableProperty IsNot Nothing AndAlso templateReference.ReportableProperty.ReportablePropertyId = DocumentTemplateReference.ReportablePropertyEnum.JobDatabuildOrderTable Then
             Return ConvertReportablePropertyEnumToHtmlTableBookmark(templateReference.ReportableProperty.ReportablePropertyId)
-        ElseIf options.Activity IsNot Nothing And templateReference.ReportableProperty IsNot Nothing AndAlso templateReference.ReportableProperty.ReportablePropertyId = DocumentTemplateReference.ReportablePropertyEnum.JobDatabuildOrderTable Then
+        ElseIf options.Activity IsNot Nothing And TypeOf options.Activity Is JobActivity And templateReference.ReportableProperty IsNot Nothing AndAlso templateReference.ReportableProperty.ReportablePropertyId = DocumentTemplateReference.ReportablePropertyEnum.ActivityDatabuildOrderTable Then
             Return ConvertReportablePropertyEnumToHtmlTableBookmark(templateReference.ReportableProperty.ReportablePropertyId)
         Else
             Return MyBase.TryGetReferenceValueSecondary(reference, options)
