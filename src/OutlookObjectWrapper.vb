@@ -253,7 +253,11 @@ Imports Microsoft.Office.Interop
         End Function
 
         Public Overrides Function GetIdentifier() As String
-            Return m_MailItem.WrappedObject.PropertyAccessor.GetProperty(OSC_EMAIL_IDENTIFIER)?.ToString()
+            Try
+                Return m_MailItem.WrappedObject.PropertyAccessor.GetProperty(OSC_EMAIL_IDENTIFIER)?.ToString()
+            Catch ex As System.Runtime.InteropServices.COMException
+                Return Nothing
+            End Try
         End Function
     End Class
 
@@ -417,6 +421,9 @@ Imports Microsoft.Office.Interop
             If m_AssociatedAppointmentItem IsNot Nothing Then
                 m_AssociatedAppointmentItem.Dispose()
             End If
+
+            m_MeetingItem.Dispose()
+            m_MeetingItem = Nothing
         End Sub
 
         Protected Overrides Sub SendUsingAccount(account As Outlook.Account)
