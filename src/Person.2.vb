@@ -216,6 +216,7 @@ Partial Public Class Person
         End Get
         Set(ByVal value As Integer)
             If Not Object.Equals(value, m_ZoomPercentage) Then
+                OnPropertyChanging()
 
                 m_ZoomPercentage = value
                 OnPropertyChanged(ZoomPercentageDescriptor, PropertyChangeBehaviourEnum.cDefault)
