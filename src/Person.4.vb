@@ -119,7 +119,11 @@ Partial Public Class Person
                 Messages.FilterCollection.Add(Function(m As Message) m.ParentMessage Is Nothing)
             End If
 
+            Return True
+
         End If
+
+        Return False
 
     End Function
 
