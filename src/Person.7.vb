@@ -54,7 +54,7 @@ Partial Public Class Person
 
     ''' <summary>
     ''' Checks only properties that are persisted and only when User.AllUsers is available. A match
-    ''' is any other user object whose logon name equals the value, ignoring case under the
+    ''' is any other user object whose logon name of the same kind (its Windows logon name for WindowsLogonName) equals the value, ignoring case under the
     ''' invariant culture. Users sharing this PersonID are excluded, so a person's own user record
     ''' never counts as a duplicate. For example, with the default message and FriendlyName "Logon
     ''' Name", the error reads "Logon Name is not unique."
@@ -66,7 +66,7 @@ Partial Public Class Person
             If users IsNot Nothing Then
                 If Not String.IsNullOrEmpty(stringToValidate) Then
                     Dim e = users.FirstOrDefault(Function(u As User) u IsNot Me _
-                                                                        AndAlso String.Equals(u.LogonName, stringToValidate, StringComparison.InvariantCultureIgnoreCase) _
+                                                                        AndAlso String.Equals(If(propertyDescriptor Is Me.WindowsLogonNameDescriptor, u.WindowsLogonName, u.LogonName), stringToValidate, StringComparison.InvariantCultureIgnoreCase) _
                                                                         AndAlso u.PersonID <> Me.PersonID)
                     If e IsNot Nothing Then
                         Me.SetError(propertyDescriptor, propertyDescriptor.FriendlyName & customErrorMessage & If(showExistingItem = True, e.FullName, String.Empty) & ".")
