@@ -262,7 +262,7 @@ Partial Public Class Person
     columns.Set(Of String)(NameOf(LastName), Function(x) x.LastName)
     columns.Set(Of String)(NameOf(Comment), Function(x) x.Comment)
     ' Field1 is the key the import uses to find the referral source code again.
-    columns.Set(Of String)(NameOf(ReferralSource), Function(x) x.ReferralSource.Field1)
+    columns.Set(Of String)(NameOf(ReferralSource), Function(x) If(x.ReferralSource Is Nothing = True, Nothing, x.ReferralSource.Field1))
     columns.Set(Of String)(NameOf(DateOfBirth), Function(x) If(x.DateOfBirth.HasValue = False, Nothing, x.DateOfBirth.Value.ToShortDateString))
     columns.Set(Of String)(NameOf(Honorific), Function(x) x.Honorific)
     columns.Set(Of String)(NameOf(PersonalEmail), Function(x) x.PersonalEmail)
