@@ -199,7 +199,7 @@ Public Class PersonActivity
       Dim activityStartLinkBag As New ConcurrentBag(Of ActivityStartLink)
       ' Reads references for the filtered IDs when a filter table exists, and otherwise for the
       ' whole activity table.
-      Dim messageLoadBuilder = Activity.GetReferenceLoadBuilder(result, If(loadOptions.WasFilterTableCreated, loadOptions.FilterTableName, PERSON_ACTIVITY_DATABASE_TABLE), Activity.ActivityIDDescriptor.DatabaseColumnName, PERSON_ACTIVITY_DATABASE_TABLE, Activity.ActivityIDDescriptor.DatabaseColumnName, Activity.ActivityIDDescriptor.DatabaseColumnName, PERSON_ACTIVITY_QUESTION_ANSWER_DATABASE_TABLE, QuestionAnswer.ActivityDescriptor.DatabaseColumnName, PERSON_ACTIVITY_PREDECESSOR_DATABASE_TABLE, Activity.Predecessor_PredecessorIDDescriptor, Activity.Predecessor_PredecessorIDDescriptor.DatabaseColumnName, "ClientActivityMessage", activityStartLinkBag)
+      Dim messageLoadBuilder = Activity.GetReferenceLoadBuilder(result, If(loadOptions.WasFilterTableCreated, loadOptions.FilterTableName, PERSON_ACTIVITY_DATABASE_TABLE), Activity.ActivityIDDescriptor.DatabaseColumnName, PERSON_ACTIVITY_DATABASE_TABLE, Activity.ActivityIDDescriptor.DatabaseColumnName, Activity.ActivityIDDescriptor.DatabaseColumnName, PERSON_ACTIVITY_QUESTION_ANSWER_DATABASE_TABLE, QuestionAnswer.ActivityDescriptor.DatabaseColumnName, PERSON_ACTIVITY_PREDECESSOR_DATABASE_TABLE, Activity.Predecessor_PredecessorIDDescriptor, Activity.Predecessor_PredecessorIDDescriptor.DatabaseColumnName, "PersonActivityMessage", activityStartLinkBag)
       messageLoadBuilder.Load(sqlConn, sqlTrans)
 
       Dim ActivitiesWithLinks As ActivityStartLink = Nothing
