@@ -581,14 +581,15 @@ Public Class PersonClientRelationship
     ' Built on the first call and then reused for all later calls.
     Static businessCraftUnSettableProperties As HashSet(Of String)
     If businessCraftUnSettableProperties Is Nothing Then
-      businessCraftUnSettableProperties = New HashSet(Of String)
+      Dim newSet = New HashSet(Of String)
       Dim AddFunction = Sub(propertyDescriptor As BusinessEntityPropertyDescriptor)
-                          businessCraftUnSettableProperties.Add(propertyDescriptor.Name)
+                          newSet.Add(propertyDescriptor.Name)
                         End Sub
       'we dont want to allow Gateway PUT to  ever update the following fields  
       AddFunction(PersonRelationship.DescriptionDescriptor)
       AddFunction(PersonRelationship.Description2Descriptor)
       AddFunction(PersonRelationship.SameReturnRelationshipDescriptor)
+      businessCraftUnSettableProperties = newSet
     End If
     Return businessCraftUnSettableProperties
   End Function
