@@ -149,7 +149,7 @@ Partial Public Class Person
 
     Dim rowsAffected = MyBase.SaveAntecedences(sqlConn, sqlTrans)
 
-    If Me.m_WorkAddress IsNot Nothing Or Me.PersistenceState = IPersistenceState.PersistenceStateEnum.NeedsInsert Then
+    If Me.m_PersonalAddress IsNot Nothing Or Me.PersistenceState = IPersistenceState.PersistenceStateEnum.NeedsInsert Then
       rowsAffected += Me.PersonalAddress.SaveEntity(sqlConn, sqlTrans)
     End If
 
