@@ -661,7 +661,7 @@ Public Class PersonOldLoadOptions
             sql.AppendLine("(")
             sql.AppendLine("    SELECT <pt>.*")
             sql.AppendLine("    FROM <TableToFitler> AS <pt>")
-            sql.AppendLine("         INNER JOIN <PersonWorkflowTable> <pw> ON <pt>.<PersonID> = <pw>.<PersonID>")
+            sql.AppendLine("         INNER JOIN <PersonWorkflowTable> <pw> ON <pt>.<PersonID> = <pw>.<Person>")
             sql.AppendLine("        INNER JOIN <ContactWorkflowStatusTable> <ws> ON <ws>.<WorkflowStatusID> = <pw>.<WorkflowStatus>")
 
             Dim conditions As New List(Of String)
@@ -691,6 +691,7 @@ Public Class PersonOldLoadOptions
             sql.Replace("<pw>", "pw")
             sql.Replace("<PersonWorkflowTable>", NameOf(PersonWorkflow))
             sql.Replace("<PersonID>", Person.PersonIDDescriptor.DatabaseColumnName)
+            sql.Replace("<Person>", PersonWorkflow.PersonDescriptor.DatabaseColumnName)
             sql.Replace("<WorkflowStatus>", Workflow.WorkflowStatusDescriptor.DatabaseColumnName)
 
             sql.Replace("<ContainsWorkflowStatusOfFilterCte>", "cte_ContainsWorkflowStatusOf")
