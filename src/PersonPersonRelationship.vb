@@ -109,9 +109,9 @@ Public Class PersonPersonRelationship
 
   Protected Overrides Function GetRelatedObjectAsContainer() As IEmailRecipientContainer
     If Not ViewFromPerspectiveOfPerson1 Then
-      Return Person2
-    Else
       Return Person
+    Else
+      Return Person2
     End If
   End Function
 
