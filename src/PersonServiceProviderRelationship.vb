@@ -387,6 +387,7 @@ Public Class PersonServiceProviderRelationship
       End If
       If m_WorkReleaseServiceTypes IsNot Nothing Then
         m_WorkReleaseServiceTypes.EndSaveEntities()
+        m_WorkReleaseServiceTypes.EndSaveDeletedEntities()
       End If
     End If
   End Sub
@@ -879,9 +880,9 @@ Public Class PersonServiceProviderRelationship
           Dim region As Region
           region = DirectCast(propertyAssister.Value, Region)
           If region IsNot Nothing Then
-            ' A region value that is not a system region is refused unless some provider region
-            ' is, or inherits from, that value.
-            If Not region.IsSystemRegion AndAlso Not Me.ServiceProvider.Regions.Any(Function(r) r.IsOrInheritsFrom(region)) Then Return False
+            ' A region value that is not a system region is refused unless that value is, or
+            ' inherits from, some provider region.
+            If Not region.IsSystemRegion AndAlso Not Me.ServiceProvider.Regions.Any(Function(r) region.IsOrInheritsFrom(r)) Then Return False
           End If
         End If
       End If
@@ -894,7 +895,7 @@ Public Class PersonServiceProviderRelationship
           serviceType = TryCast(propertyAssister.Value, ServiceType)
           ' A value that is Nothing or is not a ServiceType is refused.
           If serviceType Is Nothing Then Return False
-          If serviceType.IsSystemType OrElse Me.ServiceProvider.ServiceTypes.Contains(serviceType, IDataKeySupport.GetComparerByDataKey()) Then Return False
+          If Not (serviceType.IsSystemType OrElse Me.ServiceProvider.ServiceTypes.Contains(serviceType, IDataKeySupport.GetComparerByDataKey())) Then Return False
         End If
       End If
 
