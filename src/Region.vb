@@ -667,7 +667,7 @@ Public Class Region
         End Using
 
         ' make sure that we delete the sub regions.
-        SubRegions.ForEach(Sub(r) r.SaveDeleted(sqlConn, sqlTrans))
+        SubRegions.ForEach(Sub(r) deleteCount += r.SaveDeleted(sqlConn, sqlTrans))
 
         ' save this object
         deleteCount += MyBase.SaveDeleted(sqlConn, sqlTrans)
