@@ -236,8 +236,10 @@ Public Class ReportCategory
 
           ' Parents are linked only after every row is read, because a child row can arrive before
           ' its parent's row and the index would not yet hold the parent.
+          ' A reload finds the same instances, so a child already linked to its parent is not added again.
           For Each parentLink In parentReportCategoriesToCheck
-            If s_AllReportCategories.GuidIndex.TryGetValue(parentLink.Value2, parentLink.Value1.m_ParentReportCategory) Then
+            If s_AllReportCategories.GuidIndex.TryGetValue(parentLink.Value2, parentLink.Value1.m_ParentReportCategory) AndAlso
+               Not parentLink.Value1.m_ParentReportCategory.ChildReportCategories.Contains(parentLink.Value1) Then
               parentLink.Value1.m_ParentReportCategory.ChildReportCategories.Add(parentLink.Value1)
             End If
           Next
