@@ -270,6 +270,7 @@ Public Module SMSApi
         ' newline (I'm surprised these are not in the messagemedia api supplied strings
         ' oh well they can be now)
         outputString = outputString.Replace(System.Environment.NewLine, "\r\n")
+        outputString = outputString.Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
 
         Return outputString
     End Function
@@ -315,7 +316,7 @@ Public Module SMSApi
         If hasContent Then
             ' See https://support.messagemedia.com/hc/en-us/sections/203351468-Integration for discussion
             Dim md5Hasher As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
-            Dim bodyContentStringBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(bodyContentString)
+            Dim bodyContentStringBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(bodyContentString)
             ' Upper-case hex without dashes, 32 characters.
             contentMD5 = BitConverter.ToString(md5Hasher.ComputeHash(bodyContentStringBytes)).Replace("-", "")
             httpRequestMessage.Headers.Add("x-Content-MD5", contentMD5)

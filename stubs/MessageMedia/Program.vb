@@ -71,7 +71,7 @@ Module Program
         If body IsNot Nothing Then
             If Not names.Contains("x-Content-MD5") Then Return "The signature must cover x-Content-MD5 for a request with a body"
             Using md5 = System.Security.Cryptography.MD5.Create()
-                If BitConverter.ToString(md5.ComputeHash(Encoding.ASCII.GetBytes(body))).Replace("-", "") <> request.Headers("x-Content-MD5") Then Return "x-Content-MD5 does not match the body"
+                If BitConverter.ToString(md5.ComputeHash(Encoding.UTF8.GetBytes(body))).Replace("-", "") <> request.Headers("x-Content-MD5") Then Return "x-Content-MD5 does not match the body"
             End Using
         End If
         Return Nothing
