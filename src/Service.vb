@@ -354,9 +354,11 @@ Public Class Service
 
                 Me.m_IsContactService = value
 
+                Me.ValidateContactWorkflowStatus()
+
                 Me.OnPropertyChanged(IsContactServiceDescriptor)
                 ' The contact status getter depends on this flag, so its change events are raised
-                ' here too. The contact status error itself is recalculated by the
+                ' here too. The contact status error is recalculated above, as well as by the
                 ' ContactWorkflowStatus setter and by Validate.
                 Me.OnPropertyChanged(Service.ContactWorkflowStatusDescriptor)
                 Me.OnPropertyChanged(Service.ContactWorkflowStatusNameDescriptor)
@@ -493,6 +495,8 @@ Public Class Service
         End Get
         Set(value As Decimal?)
             If Not Object.Equals(Me.m_EstimatedTime, value) Then
+                Me.OnPropertyChanging()
+
                 Me.m_EstimatedTime = value
 
                 Me.ValidateDecimalProperty(Service.EstimatedTimeDescriptor, Me.EstimatedTime)
