@@ -299,10 +299,9 @@ Partial Public Class ServiceProvider
             Return people
         End If
 
-        ' When no defect CCers match, this falls back to every work-release CCer with no region or
-        ' service type filter. The result can therefore include people outside forRegion and
-        ' forServiceType.
-        Return GetWorkReleasePeople()
+        ' When no defect CCers match, this falls back to the work-release CCers for the same
+        ' forRegion and forServiceType.
+        Return GetWorkReleasePeople(forRegion, forServiceType)
     End Function
 
     Public Function GetWhsContacts() As List(Of Person)
