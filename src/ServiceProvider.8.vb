@@ -134,7 +134,7 @@ Partial Public Class ServiceProvider
                 Return m_ExpiryDate
             End Get
             Set
-                If Value = m_ExpiryDate Then
+                If Nullable.Equals(Value, m_ExpiryDate) Then
                     Exit Property
                 End If
 
@@ -145,7 +145,7 @@ Partial Public Class ServiceProvider
                 ' Audit stamps are updated only for user edits, so values read from the
                 ' database keep their stored author and time.
                 If Not IsLoading Then
-                    m_ExpiryDateLastUpdatedBy = User.CurrentlyLoggedInUser.FullName
+                    m_ExpiryDateLastUpdatedBy = If(User.CurrentlyLoggedInUser Is Nothing, "System", User.CurrentlyLoggedInUser.FullName)
                     m_ExpiryDateLastUpdatedTime = Now
                 End If
 
