@@ -111,7 +111,7 @@ Partial Public Class ServiceProvider
         Get
             ' NoEntityTypeCode is matched by reference and maps to Nothing. Every other code
             ' yields its domain's number.
-            If Me.EntityType Is Options.NoEntityTypeCode Then
+            If Me.EntityType Is Nothing OrElse Me.EntityType Is Options.NoEntityTypeCode Then
                 Return Nothing
             Else
                 Return Me.EntityType.Domain.DomainNumber
@@ -460,7 +460,7 @@ Partial Public Class ServiceProvider
     ''' </summary>
     Public ReadOnly Property EntityTypeDescription As String
         Get
-            Return Me.EntityType.Field1
+            Return If(Me.EntityType Is Nothing, Nothing, Me.EntityType.Field1)
         End Get
     End Property
 
