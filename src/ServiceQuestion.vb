@@ -203,7 +203,7 @@ Public Class ServiceQuestion
             Return m_ParentQuestion
         End Get
         Set(value As ServiceQuestion)
-            If IDataKeySupport.Equivalent(m_ParentQuestion, value) Then
+            If IDataKeySupport.Equivalent(ParentQuestion, value) Then
                 Return
             End If
             m_ParentQuestion = value
@@ -272,8 +272,11 @@ Public Class ServiceQuestion
             clonedServiceQuestion.m_LinkedDocumentTemplate = serviceQuestion.m_LinkedDocumentTemplate
         End If
 
-        ' ParentQuestion does not read Service when set, so it can be assigned before m_Service.
+        ' ParentQuestion reads Service when set only if a parent ID is pending, which a new clone
+        ' never has, so it can be assigned before m_Service.
         clonedServiceQuestion.ParentQuestion = parentQuestion
+
+        clonedServiceQuestion.Sequence = serviceQuestion.Sequence
 
         clonedServiceQuestion.Question = serviceQuestion.Question
         ' The same Region instances are added to the clone. Reading QuestionRegions on both the
