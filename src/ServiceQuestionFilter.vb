@@ -144,10 +144,12 @@ Public Class ServiceQuestionFilter
     Using sqlConn = OnSiteBusinessEntityBase.Connectivity.GetSqlConnection
       sqlConn.Open()
       ' Every service is loaded and searched for the saved question ID. If none holds it,
-      ' serviceQuestion stays Nothing and the filter is built around Nothing.
+      ' serviceQuestion stays Nothing and no filter is built; Nothing is returned.
       Dim matchingService = Global.FenvoRix.OnSiteBusinessEntities.Service.Load(sqlConn, Nothing).Where(Function(x) x.Questions.Any(Function(y) y.PrimaryKey = serialiser.QuestionID)).FirstOrDefault
       serviceQuestion = If(matchingService Is Nothing, Nothing, matchingService.Questions.Where(Function(x) x.PrimaryKey = serialiser.QuestionID).FirstOrDefault)
     End Using
+
+    If serviceQuestion Is Nothing Then Return Nothing
 
     Dim serviceQuestionFilter As New ServiceQuestionFilter(serviceQuestion)
     serviceQuestionFilter.Completed = serialiser.Completed
