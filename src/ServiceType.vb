@@ -348,10 +348,13 @@ Public Class ServiceType
 
         Dim sortBy = CType(weakRefSortBy.Target, SortingSupporter(Of ServiceType))
         If sortBy Is Nothing Then
-            sortBy = SortingSupporter(Of ServiceType).Create(DescriptionDescriptor.Name, ListSortDirection.Ascending)
-            If Interlocked.CompareExchange(weakRefSortBy.Target, sortBy, Nothing) IsNot Nothing Then
+            SyncLock weakRefSortBy
                 sortBy = CType(weakRefSortBy.Target, SortingSupporter(Of ServiceType))
-            End If
+                If sortBy Is Nothing Then
+                    sortBy = SortingSupporter(Of ServiceType).Create(DescriptionDescriptor.Name, ListSortDirection.Ascending)
+                    weakRefSortBy.Target = sortBy
+                End If
+            End SyncLock
         End If
         Return sortBy
     End Function
