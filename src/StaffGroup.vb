@@ -336,8 +336,9 @@ Public Class StaffGroup
                 StringBuilder.Replace("<StaffGroupUserStaffGroupIDColumn>", StaffGroupUser.StaffGroupIDDescriptor.DatabaseColumnName)
                 StringBuilder.Replace("<StaffGroupUserUserIDColumn>", StaffGroupUser.UserIDDescriptor.DatabaseColumnName)
                 ' The IDs are joined into a quoted IN list. For example, two IDs a and b give IN
-                ' ('a','b'). Guid text holds only hex digits and hyphens.
-                StringBuilder.Replace("<UserIDs>", String.Join("','", UserIDs))
+                ' ('a','b'). Guid text holds only hex digits and hyphens. An empty sequence gives
+                ' IN (NULL), which matches no row.
+                StringBuilder.Replace("'<UserIDs>'", If(UserIDs.Any(), "'" & String.Join("','", UserIDs) & "'", "NULL"))
 
                 LoadQueryBuilder.AddFilter(StringBuilder.ToString)
             End If
