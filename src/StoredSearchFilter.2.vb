@@ -119,9 +119,9 @@ Public Class StoredSearchFilterCollection
 
         If nextEntity IsNot Nothing Then
 
-            ' Integer.MaxValue on the neighbour is replaced by one past the current maximum
+            ' Integer.MaxValue on the neighbour triggers a renumbering of the sequences
             ' before the swap.
-            If nextEntity.Sequence = Integer.MaxValue Then nextEntity.Sequence = GetNextSequenceNumber()
+            If nextEntity.Sequence = Integer.MaxValue Then Resequence()
 
             Dim nextEntitySequence = entityMovingDown.Sequence
             entityMovingDown.Sequence = nextEntity.Sequence
