@@ -58,7 +58,7 @@ Public Class StoredSearchFilterStateExpressionCollection
 																	  ' itself.
 																	  Dim selectedAddresses As IList(Of TPrimarykey) = getValueFunction.Invoke()
 																	  selectedAddresses.Clear()
-																	  i.ToList().ForEach(Sub(x)
+																	  i.Where(Function(x) x IsNot Nothing).ToList().ForEach(Sub(x)
 																							 selectedAddresses.Add(x)
 																						 End Sub)
 																  End Sub)
@@ -66,7 +66,7 @@ Public Class StoredSearchFilterStateExpressionCollection
 		SetConversionMethods(Of TPrimarykey, Guid)(Function(x) x.PrimaryKey, Function(x)
 																				  ' When no item in the restore collection has the
 																				  ' stored key, the lookup returns Nothing. That
-																				  ' Nothing is then added to the selection. The
+																				  ' Nothing is then skipped by the restore action. The
 																				  ' restore collection is re-invoked for every stored
 																				  ' item.
 																				  Return getRestoreCollection.Invoke().FirstOrDefault(Function(y) y.PrimaryKey = x)
