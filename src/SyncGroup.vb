@@ -133,7 +133,11 @@ Public Class SyncGroup
             ' The new list is stored only if the cache still holds the snapshot taken above.
             ' If another thread stored a list in the meantime, that list stays and is what
             ' gets returned.
-            Threading.Interlocked.CompareExchange(s_LoadedSyncGroups, newLoadedSyncGroups, oldLoadedSyncGroups)
+            Dim storedSyncGroups As BusinessEntityCollection(Of SyncGroup) = Threading.Interlocked.CompareExchange(s_LoadedSyncGroups, newLoadedSyncGroups, oldLoadedSyncGroups)
+            If storedSyncGroups IsNot oldLoadedSyncGroups AndAlso storedSyncGroups IsNot Nothing Then
+                Return storedSyncGroups
+            End If
+            Return newLoadedSyncGroups
         End If
         Return s_LoadedSyncGroups
     End Function
