@@ -406,8 +406,8 @@ Partial Public Class SyncGroupEntityType
 
     Protected Overrides Sub CancelLoadEntityInternal()
         MyBase.CancelLoadEntityInternal()
-        If m_MyDataStaffGroupLinks IsNot Nothing Then m_MyDataStaffGroupLinks.EndSaveEntities()
-        If m_MyFileStaffGroupLinks IsNot Nothing Then m_MyFileStaffGroupLinks.EndSaveEntities()
+        If m_MyDataStaffGroupLinks IsNot Nothing Then m_MyDataStaffGroupLinks.EndLoadEntities()
+        If m_MyFileStaffGroupLinks IsNot Nothing Then m_MyFileStaffGroupLinks.EndLoadEntities()
     End Sub
 
     Protected Overrides Sub CancelSaveEntityInternal()
