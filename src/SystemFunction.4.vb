@@ -13,7 +13,7 @@ Partial Public Class SystemFunction
         If Not MyBase.IsBusinessRuleCompliant(permissionAssister) Then Return False
 
         ' Only read requests pass, even when the base check allows more.
-        Return permissionAssister.PermissionRequest.HasFlag(PermissionRequestEnum.Read)
+        Return permissionAssister.PermissionRequest = PermissionRequestEnum.Read
     End Function
 
     Private Function CalendarDaysSinceCompletion(a As Activity) As Long?
