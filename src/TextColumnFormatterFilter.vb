@@ -142,7 +142,7 @@ Public Class TextColumnFormatterFilter
         Public Function GetColourForValue(value As Double) As Color
             ' SetHeatMapExtremeValues must already have run over a set that includes this value,
             ' or the checks below throw.
-            If value >= Me.PivotPoint Then
+            If value >= Me.PivotPoint.GetValueOrDefault Then
                 If Not Me.HighestValueAbovePivotPoint.HasValue Then Throw New Exception("HeatMapColourSpectrum HighestValueAbovePivotPoint has not been initialised.")
                 If value > Me.HighestValueAbovePivotPoint.Value Then Throw New Exception("Value is outside the range of the HeatMapColourSpectrum.")
                 Return GetColour(value, Me.PivotPoint.GetValueOrDefault, Me.HighestValueAbovePivotPoint.Value, MiddleHeatMapColour, Me.LargestValueColour)
@@ -165,9 +165,9 @@ Public Class TextColumnFormatterFilter
             ' Gives 0 at smallerNumber and 1 at largerNumber; e.g. pivot 0, highest 10 and value 5
             ' give 0.5, halfway between the two colours.
             Dim proportion As Double = (Math.Abs(value - smallerNumber) / Math.Abs(largerNumber - smallerNumber))
-            Dim DR As Integer = CInt((highColour.R - lowColour.R) * proportion)
-            Dim DG As Integer = CInt((highColour.G - lowColour.G) * proportion)
-            Dim DB As Integer = CInt((highColour.B - lowColour.B) * proportion)
+            Dim DR As Integer = CInt((CInt(highColour.R) - CInt(lowColour.R)) * proportion)
+            Dim DG As Integer = CInt((CInt(highColour.G) - CInt(lowColour.G)) * proportion)
+            Dim DB As Integer = CInt((CInt(highColour.B) - CInt(lowColour.B)) * proportion)
             Return Color.FromArgb(255, lowColour.R + DR, lowColour.G + DG, lowColour.B + DB)
         End Function
     End Class
