@@ -905,7 +905,7 @@ NameOf(StaffGroup.SupervisorRoleEnum), startRole))
 		sql.Replace("<ClientMessageTable>", "ClientMessage")
 		sql.Replace("<ClientWorkflowTable>", "ClientWorkflow")
 		sql.Replace("<ClientActivity>", Activity.ActivityIDDescriptor.DatabaseColumnName)
-		sql.Replace("<ClientWorkflow>", ContactWorkflow.WorkflowIDDescriptor.DatabaseColumnName)
+		sql.Replace("<ClientWorkflow>", ClientActivity.ClientWorkflowDescriptor.DatabaseColumnName)
 		sql.Replace("<pm>", "pm")
 		sql.Replace("<ws>", "ws")
 		sql.Replace("<WorkflowStatusSystemCode>", WorkflowStatus.SystemCodeDescriptor.DatabaseColumnName)
@@ -917,6 +917,7 @@ NameOf(StaffGroup.SupervisorRoleEnum), startRole))
 		' With no transaction passed, the method begins and commits its own. A caller's
 		' transaction is joined and left for the caller to commit. sqlConn must already be
 		' open.
+		Try
 		Using sqlComm As New SqlCommand(sql.ToString, sqlConn, If(sqlTrans, ownTransaction))
 			' Doubles whatever timeout the command starts with; the default of 30 seconds
 			' becomes 60.
@@ -927,8 +928,13 @@ NameOf(StaffGroup.SupervisorRoleEnum), startRole))
 		End Using
 		If ownTransaction IsNot Nothing Then
 			ownTransaction.Commit()
-			ownTransaction.Dispose()
 		End If
+		Finally
+			' Disposing an uncommitted transaction rolls it back.
+			If ownTransaction IsNot Nothing Then
+				ownTransaction.Dispose()
+			End If
+		End Try
 	End Sub
 
 #End Region ' Shared functions
