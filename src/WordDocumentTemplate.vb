@@ -200,6 +200,8 @@ Public Class WordDocumentTemplate
                 ' Every bookmark start must sit inside a paragraph, because First() throws
                 ' when there is no Paragraph ancestor.
                 Dim bookmarkParagraph As Paragraph = bookmark.Ancestors(Of Paragraph).First()
+                Dim bookmarkRoot As OpenXmlPartRootElement = bookmark.Ancestors(Of OpenXmlPartRootElement)().First()
+                Dim bookmarkPart As OpenXmlPart = If(mainDocumentPart.HeaderParts.Cast(Of OpenXmlPart).Concat(mainDocumentPart.FooterParts).FirstOrDefault(Function(p) p.RootElement Is bookmarkRoot), mainDocumentPart)
 
                 ' This is read before DeleteContent, so that the formatting of the run right
                 ' after the bookmark start is still available to style the inserted text or
@@ -246,7 +248,9 @@ Public Class WordDocumentTemplate
                                 ' 400 x 100 pixel PNG.
                                 Using xmlStream = New MemoryStream(System.Convert.FromBase64String(value))
                                     Using streamPNG = New MemoryStream
-                                        SvgDocument.Open(Of SvgDocument)(xmlStream).Draw(400, 100).Save(streamPNG, ImageFormat.Png)
+                                        Using signatureBitmap = SvgDocument.Open(Of SvgDocument)(xmlStream).Draw(400, 100)
+                                            signatureBitmap.Save(streamPNG, ImageFormat.Png)
+                                        End Using
                                         streamPNG.Position = 0
 
                                         ' Sizes are in EMU at 12700 per point: 2540000 x
@@ -254,9 +258,9 @@ Public Class WordDocumentTemplate
                                         ' of the 400 x 100 rendering.
                                         Dim cx As Int64Value = 2540000
                                         Dim cy As Int64Value = 635000
-                                        Dim imagePart As ImagePart = mainDocumentPart.AddImagePart(ImagePartType.Png)
+                                        Dim imagePart As ImagePart = bookmarkPart.AddNewPart(Of ImagePart)("image/png", Nothing)
                                         imagePart.FeedData(streamPNG)
-                                        bookmarkParagraph.InsertAfter(New Run(New OpenXmlElement() {InspectionPdfReportGeneratorOpenXML.CreateDrawingElement(mainDocumentPart, mainDocumentPart.GetIdOfPart(imagePart), "Signature", cx, cy, Nothing)}), bookmark)
+                                        bookmarkParagraph.InsertAfter(New Run(New OpenXmlElement() {InspectionPdfReportGeneratorOpenXML.CreateDrawingElement(mainDocumentPart, bookmarkPart.GetIdOfPart(imagePart), "Signature", cx, cy, Nothing)}), bookmark)
                                         ' This skips the plain-text run, so the base64 value
                                         ' is never written into the document. The Using blocks
                                         ' are still disposed.
@@ -274,7 +278,7 @@ Public Class WordDocumentTemplate
                             If Not String.IsNullOrEmpty(hyperLink) Then
                                 ' New Uri throws for a malformed or relative address. The
                                 ' relationship is marked external.
-                                Dim relationship As HyperlinkRelationship = mainDocumentPart.AddHyperlinkRelationship(New Uri(hyperLink), True)
+                                Dim relationship As HyperlinkRelationship = bookmarkPart.AddHyperlinkRelationship(New Uri(hyperLink), True)
                                 Dim OpenXMLHyperlink As Hyperlink = New Hyperlink(newRun)
                                 OpenXMLHyperlink.Id = relationship.Id
                                 bookmarkParagraph.InsertAfter(OpenXMLHyperlink, bookmark)
