@@ -40,6 +40,7 @@ Public Class WorkReleaseOptions
       Me.ShowDefectAction = workReleaseOptions.ShowDefectAction
       Me.ShowDefectDetail = workReleaseOptions.ShowDefectDetail
       Me.ShowDefectLocation = workReleaseOptions.ShowDefectLocation
+      Me.BulkDefectWorkRelease = workReleaseOptions.BulkDefectWorkRelease
     End If
   End Sub
 
