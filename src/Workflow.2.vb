@@ -266,6 +266,8 @@ Public MustInherit Class Workflow(Of TWorkflowActivity As Activity)
       ' sourceActivities is enumerated several times here, and First/Last follow its order.
       ' Callers therefore pass a list already sorted by Sequence.
       If sourceActivities.Any Then
+        Dim beginningStitched As Boolean = False
+        Dim endingStitched As Boolean = False
 
         'We must link the Beginning of the Source Activtity Collection with the Beginning of the current Workflow
 
@@ -277,6 +279,7 @@ Public MustInherit Class Workflow(Of TWorkflowActivity As Activity)
             'This would create a circular reference, so we should validate this dependency.
             If OnSiteBusinessEntityBase.CanCreateInstance(New ActivityStartLink(firstInsertedActivity, followingActivity)) Then
               followingActivity.AddSuccessor(firstInsertedActivity)
+              beginningStitched = True
             Else
               didStichWorkflowOptionFail = True
             End If
@@ -290,6 +293,7 @@ Public MustInherit Class Workflow(Of TWorkflowActivity As Activity)
           If rPackage.TryGetValue(sourceActivities.Last.PrimaryKey, lastInsertedActivity) Then
             If OnSiteBusinessEntityBase.CanCreateInstance(New ActivityStartLink(insertBeforeActivity, lastInsertedActivity)) Then
               insertBeforeActivity.AddPredecessor(lastInsertedActivity)
+              endingStitched = True
             Else
               didStichWorkflowOptionFail = True
             End If
@@ -298,7 +302,7 @@ Public MustInherit Class Workflow(Of TWorkflowActivity As Activity)
 
         ' Exact match, not HasFlag. Once the block sits between two old neighbours, their direct
         ' link is removed.
-        If stitchWorkflowOption = CopyActivityStitchingEnum.BeginningAndEnding And insertBeforeActivity IsNot Nothing And followingActivity IsNot Nothing Then
+        If stitchWorkflowOption = CopyActivityStitchingEnum.BeginningAndEnding And insertBeforeActivity IsNot Nothing And followingActivity IsNot Nothing And beginningStitched And endingStitched Then
           followingActivity.RemoveSuccessor(insertBeforeActivity)
         End If
       End If
