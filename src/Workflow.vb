@@ -272,7 +272,7 @@ Public MustInherit Class Workflow
                 OnPropertyChanged(ActiveWorkflowDescriptor)
                 ' Who changed the status and when is recorded only on a real change. With no
                 ' logged-in user, a placeholder name is written.
-                m_WorkflowStatusLastUpdatedBy = Left(If(User.CurrentlyLoggedInUser?.FullName, "No User Specified"), WorkflowStatusLastUpdatedByDescriptor.MaxInteger)
+                m_WorkflowStatusLastUpdatedBy = Left(If(User.CurrentlyLoggedInUser?.FullName, "No User Specified"), WorkflowStatusLastUpdatedByDescriptor.MaxLength)
                 OnPropertyChanged(WorkflowStatusLastUpdatedByDescriptor)
                 ' Local time here; it is converted to UTC on save and back to local time on load.
                 m_WorkflowStatusLastUpdatedOn = DateTime.Now
