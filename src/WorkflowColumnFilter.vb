@@ -327,7 +327,7 @@ Public Class WorkflowColumnFilter
     If isColumnDeleted Then
       'If the column was deleted, we need to remove the column filter from the ORIGINAL column
       '(each new filter would always use a new delete bucket)
-      InitialExecutiveReportColumn.ColumnFilters.Remove(m_ColumnFilter)
+      If InitialExecutiveReportColumn IsNot Nothing Then InitialExecutiveReportColumn.ColumnFilters.Remove(m_ColumnFilter)
     Else
       'Add the Column Filter to the column if necessary
       If PersistenceState = IPersistenceState.PersistenceStateEnum.New Then
@@ -413,50 +413,48 @@ Public Class WorkflowColumnFilter
   Private Sub SetColumnFilterStateToType(executiveReportColumn As ExecutiveReportColumn, type As ExecutiveReportColumnFilter.ColumnFilterTypeEnum)
 
     'If columnFilterType or the state is new, then create a new ColumnFilterState
+    'Set a new state based on the new type
+    Select Case type
+      ' Each type change starts from a new empty state of the matching kind. Criteria from the
+      ' previous state are not carried over.
+      Case ExecutiveReportColumnFilter.ColumnFilterTypeEnum.Boolean
+        m_ColumnFilterState = New ExecutiveReportColumnBooleanFilterState()
+      Case ExecutiveReportColumnFilter.ColumnFilterTypeEnum.Date
+        m_ColumnFilterState = New ExecutiveReportColumnDateFilterState()
+      Case ExecutiveReportColumnFilter.ColumnFilterTypeEnum.Number
+        m_ColumnFilterState = New ExecutiveReportColumnNumberFilterState()
+      Case ExecutiveReportColumnFilter.ColumnFilterTypeEnum.Text
+        m_ColumnFilterState = New ExecutiveReportColumnStringFilterState()
+      Case Else
+        'NoFilter Case
+        'Cache the Active State before making the COlumnFilterState
+        'Nothing for the NoFilter
+        m_CachedActiveState = Active
+        ' Active is copied out first so that the getter keeps returning the same value,
+        ' because it falls back to m_CachedActiveState once the state is Nothing. When no
+        ' state exists, the getter already returns m_CachedActiveState.
+        m_ColumnFilterState = Nothing
+    End Select
+
+    'Set the ParentColumnFilter on the new State Object
+    If m_ColumnFilterState IsNot Nothing Then m_ColumnFilterState.ParentColumnFilter = Me
+
+    'After Updating the ColumnFilterState (for all cases)
+    '1. Create a Column Filter if it does not exist and set the ExecutiveReportColumn
     If executiveReportColumn IsNot Nothing Then
-      'Set a new state based on the new type
-      Select Case type
-        ' Each type change starts from a new empty state of the matching kind. Criteria from the
-        ' previous state are not carried over.
-        Case ExecutiveReportColumnFilter.ColumnFilterTypeEnum.Boolean
-          m_ColumnFilterState = New ExecutiveReportColumnBooleanFilterState()
-        Case ExecutiveReportColumnFilter.ColumnFilterTypeEnum.Date
-          m_ColumnFilterState = New ExecutiveReportColumnDateFilterState()
-        Case ExecutiveReportColumnFilter.ColumnFilterTypeEnum.Number
-          m_ColumnFilterState = New ExecutiveReportColumnNumberFilterState()
-        Case ExecutiveReportColumnFilter.ColumnFilterTypeEnum.Text
-          m_ColumnFilterState = New ExecutiveReportColumnStringFilterState()
-        Case Else
-          'NoFilter Case
-          'Cache the Active State before making the COlumnFilterState
-          'Nothing for the NoFilter
-          m_CachedActiveState = ColumnFilterState.Active
-          ' Active is copied out first so that the getter keeps returning the same value,
-          ' because it falls back to m_CachedActiveState once the state is Nothing. The state
-          ' being dropped must exist at this point.
-          m_ColumnFilterState = Nothing
-      End Select
-
-      'Set the ParentColumnFilter on the new State Object
-      If m_ColumnFilterState IsNot Nothing Then m_ColumnFilterState.ParentColumnFilter = Me
-
-      'After Updating the ColumnFilterState (for all cases)
-      '1. Create a Column Filter if it does not exist and set the ExecutiveReportColumn
-      If executiveReportColumn IsNot Nothing Then
-        ' Created on first need so a brand-new filter has an object for
-        ' PushChangesToPersistenceObject to add to the column. Its ReportColumn follows the
-        ' column the state was built for.
-        If m_ColumnFilter Is Nothing Then m_ColumnFilter = New ExecutiveReportColumnFilter()
-        m_ColumnFilter.ReportColumn = executiveReportColumn
-        'This must be done to update the temporary value in the Column Filter
-        'when the Column Changes before the type changes
-        Me.ColumnFilterType = Me.ColumnFilterType
-        'This must be done to update the temporary value in the Column Filter
-        'when the Type Changes before the Column Changes
-        Me.ColumnFilterState = Me.ColumnFilterState
-      End If
-
+      ' Created on first need so a brand-new filter has an object for
+      ' PushChangesToPersistenceObject to add to the column. Its ReportColumn follows the
+      ' column the state was built for.
+      If m_ColumnFilter Is Nothing Then m_ColumnFilter = New ExecutiveReportColumnFilter()
+      m_ColumnFilter.ReportColumn = executiveReportColumn
+      'This must be done to update the temporary value in the Column Filter
+      'when the Column Changes before the type changes
+      Me.ColumnFilterType = Me.ColumnFilterType
+      'This must be done to update the temporary value in the Column Filter
+      'when the Type Changes before the Column Changes
+      Me.ColumnFilterState = Me.ColumnFilterState
     End If
+
     'Finally - while not always necessary, property changed notification for binding to the ColumnFilterDescription must be done
     OnPropertyChanged(ColumnFilterStateDescriptionDescriptor, PropertyChangeBehaviourEnum.Default)
     ' Raised even when nothing was rebuilt, because swapping or dropping the state changes which
