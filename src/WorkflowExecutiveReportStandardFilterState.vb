@@ -229,7 +229,7 @@ Public Class WorkflowExecutiveReportStandardFilterState
 				' Selecting both the active and the inactive group lets every approval state
 				' through.
 				If (activeApprovals And inactiveApprovals) = False Then
-					If (Me.VariationApprovalStates.Contains(variation.ApprovalState) = False) And activeApprovals And (variation.ApprovalState.Boolean1.GetValueOrDefault = False) And inactiveApprovals And variation.ApprovalState.Boolean1.GetValueOrDefault Then
+					If (Me.VariationApprovalStates.Contains(variation.ApprovalState) = False) And Not (activeApprovals And variation.ApprovalState.Boolean1.GetValueOrDefault) And Not (inactiveApprovals And (variation.ApprovalState.Boolean1.GetValueOrDefault = False)) Then
 						'Is Meant to contain Active Approvals but Variation Approval State is not active
 						'Is Meant to contain Inactive Approvals but Variation Approval State is active
 						Return False
