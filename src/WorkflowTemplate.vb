@@ -688,6 +688,12 @@ End Function
       Dim dbItem = WorkflowTemplate.Load(New WorkflowTemplateLoadOptions() With {.WorkflowTemplateID = Me.WorkflowTemplateID}, sqlConn).
                                     FirstOrDefault
 
+      ' A template no longer in the database cancels the reload, so the entity keeps its state.
+      If dbItem Is Nothing Then
+          Me.CancelLoadEntity()
+          Exit Sub
+      End If
+
       ' dbItem comes from a shallow load, so only template-level fields are copied here.
       Me.Name = dbItem.Name
       Me.Active = dbItem.Active
@@ -779,6 +785,7 @@ End Function
       Using sqlCmd As New SqlClient.SqlCommand
 
           sqlCmd.Connection = sqlConn
+          sqlCmd.Transaction = sqlTrans
 
           Dim strSql As New StringBuilder(1024)
           ' Every later SELECT joins this table variable. Templates, activities, predecessors
@@ -880,11 +887,11 @@ End Function
           ' These lookups run on the same connection before the reader opens. A SqlConnection
           ' without MARS cannot run another command while a reader is open on it.
           If loadOptions.LoadType = LoadTypeEnum.Deep Then
-              dependentServices = Service.Load(sqlConn, Nothing).ToDictionary(
+              dependentServices = Service.Load(sqlConn, sqlTrans).ToDictionary(
                   Function(s) s.PrimaryKey
                   )
               dependentServiceProviders = ServiceProvider.Load(New ServiceProvider.ServiceProviderDatabaseFilter() With {.WorkflowTemplateID = loadOptions.WorkflowTemplateID},
-                                                              sqlConn, Nothing).ToDictionary(
+                                                              sqlConn, sqlTrans).ToDictionary(
                   Function(sp) sp.ServiceProviderID
                   )
           End If
