@@ -122,9 +122,9 @@ Public Class WorkflowTemplateActivity
       End If
       ' Are any of the contained collections affected by the re-assignment of the service
       For Each _WorkflowTemplateActivityServiceLink In Me.ServiceLinks
-        ' Passing the Service property ByRef makes VB copy TryGetValue's out value back into it
-        ' after the call.
-        serviceDictionary.TryGetValue(_WorkflowTemplateActivityServiceLink.Service.PrimaryKey, _WorkflowTemplateActivityServiceLink.Service)
+        ' The link's Service is replaced only when the dictionary holds its key.
+        Dim _LinkService As Service = Nothing
+        If serviceDictionary.TryGetValue(_WorkflowTemplateActivityServiceLink.Service.PrimaryKey, _LinkService) Then _WorkflowTemplateActivityServiceLink.Service = _LinkService
       Next
       Return True
     End If
@@ -197,8 +197,7 @@ Public Class WorkflowTemplateActivity
     Return _DeleteCount + OnSiteBusinessEntityBaseWithSavePattern.Save(ServiceLinks, sqlConn, sqlTrans) + MyBase.SaveDeleted(sqlConn, sqlTrans)
   End Function
   Protected Overrides Function SaveDependencies(ByVal sqlConn As System.Data.SqlClient.SqlConnection, Optional ByVal sqlTrans As System.Data.SqlClient.SqlTransaction = Nothing) As Integer
-    MyBase.SaveDependencies(sqlConn, sqlTrans)
-    Dim _DependsCount As Integer = 0
+    Dim _DependsCount As Integer = MyBase.SaveDependencies(sqlConn, sqlTrans)
     ' Service links are saved after the base dependencies.
     _DependsCount += OnSiteBusinessEntityBaseWithSavePattern.Save(Me.ServiceLinks, sqlConn, sqlTrans)
     Return _DependsCount
