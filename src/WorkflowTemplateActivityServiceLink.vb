@@ -365,9 +365,9 @@ Public Class WorkflowTemplateActivityServiceLink
 		Dim error_ As String = Nothing
 		' Activity must be set before a non-null Service is assigned. Both this check and the
 		' Service setter read the activity's template.
-		Dim isLinkedToContactTemplateWithNonContactService = Me.Service IsNot Nothing AndAlso Me.Activity.WorkflowTemplate.IsContactTemplate And Not Me.Service.IsContactService
-		Dim isLinkedToJobTemplateWithNonJobService = Me.Service IsNot Nothing AndAlso Me.Activity.WorkflowTemplate.IsJobTemplate And Not Me.Service.IsJobService
-		Dim isLinkedToJobVariationTemplateWithNonJobVariationService = Me.Service IsNot Nothing AndAlso Me.Activity.WorkflowTemplate.IsJobVariationTemplate And Not Me.Service.IsJobVariationService
+		Dim isLinkedToContactTemplateWithNonContactService = Me.Service IsNot Nothing AndAlso Me.Activity.WorkflowTemplate.IsContactTemplate AndAlso Not Me.Service.IsContactService
+		Dim isLinkedToJobTemplateWithNonJobService = Me.Service IsNot Nothing AndAlso Me.Activity.WorkflowTemplate.IsJobTemplate AndAlso Not Me.Service.IsJobService
+		Dim isLinkedToJobVariationTemplateWithNonJobVariationService = Me.Service IsNot Nothing AndAlso Me.Activity.WorkflowTemplate.IsJobVariationTemplate AndAlso Not Me.Service.IsJobVariationService
 		' The shared empty service counts as no service at all.
 		If Me.Service Is Nothing Or Me.Service Is Service.EmptyService Then
 			error_ = "Service Link must have a Service."
