@@ -46,6 +46,7 @@ Public NotInheritable Class WriteOnce(Of T)
   Public Overrides Function ToString() As String
     ' An unset value gives Nothing rather than throwing.
     If Not m_IsSet Then Return Nothing
+    If m_Value Is Nothing Then Return Nothing
     Return Value.ToString
   End Function
 
