@@ -119,7 +119,7 @@ Public MustInherit Class WorkflowLoadOptions
 
       ' The groups are OR'd together. For example, {AllActive, X} matches any active status or
       ' status X.
-      queryBuilder.FilterConditions.Add(String.Join(" OR ", conditions))
+      queryBuilder.FilterConditions.Add(String.Concat("(", String.Join(" OR ", conditions), ")"))
     End If
 
     If ExecutiveReportFilter IsNot Nothing AndAlso ExecutiveReportFilter.FilterItems.Any Then
