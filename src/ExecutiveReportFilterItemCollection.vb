@@ -36,7 +36,7 @@ Public Class ExecutiveReportFilterItemCollection
 		Dim execItemMoved As ExecutiveReportFilterItem = MyBase.MoveDown( exectuveReportFilterItemMovingDown )
 		
 		If Not execItemMoved Is Nothing Then
-			If execItemMoved.Sequence = Integer.MaxValue Then
+			If execItemMoved.Sequence = Integer.MinValue Then
 				execItemMoved.Sequence = GetNextSequenceNumber()
 			End If
 			Dim j As Integer = exectuveReportFilterItemMovingDown.Sequence
