@@ -415,7 +415,7 @@ Partial Public Class Job
             If IsSortedBySequenceAscending() = False Then Return Nothing
             Dim JobMovedUp As Job = MyBase.MoveDown(JobMovingDown)
             If JobMovedUp Is Nothing = False Then
-                If JobMovedUp.SubJobSequence = Integer.MaxValue Then JobMovedUp.SubJobSequence = GetNextSequenceNumber()
+                If JobMovedUp.SubJobSequence = Integer.MinValue Then JobMovedUp.SubJobSequence = GetNextSequenceNumber()
                 Dim temp As Integer? = JobMovingDown.SubJobSequence
                 JobMovingDown.SubJobSequence = JobMovedUp.SubJobSequence
                 JobMovedUp.SubJobSequence = temp
