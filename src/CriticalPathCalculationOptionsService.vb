@@ -89,6 +89,7 @@ and the last Activity with a Service of ""{Me.EndActivityDescription}"""
     ' The source must be a CriticalPathCalculationOptionsService, otherwise DirectCast throws.
     ' Copying through the properties raises their change notifications.
     Dim sourceAsActivityDateCalc = DirectCast(source, CriticalPathCalculationOptionsService)
+    MyBase.Copy(source)
     Me.StartService = sourceAsActivityDateCalc.StartService
     Me.EndService = sourceAsActivityDateCalc.EndService
   End Sub
