@@ -576,10 +576,15 @@ Partial Public MustInherit Class Activity
             m_SortByCompletionDate = SortingSupporter(Of Activity).Create(
             CompletionDateDescriptor.Name, ListSortDirection.Descending)
 
-            If Threading.Interlocked.CompareExchange(ExtraWeakCache.Target, m_SortByCompletionDate, Nothing) IsNot Nothing Then
-                ' If a sorter was already cached, that one is returned instead of the new one.
-                m_SortByCompletionDate = ExtraWeakCache.Target
-            End If
+            SyncLock ExtraWeakCache
+                Dim cached As Object = ExtraWeakCache.Target
+                If cached Is Nothing Then
+                    ExtraWeakCache.Target = m_SortByCompletionDate
+                Else
+                    ' If a sorter was already cached, that one is returned instead of the new one.
+                    m_SortByCompletionDate = cached
+                End If
+            End SyncLock
         End If
 
         Return m_SortByCompletionDate
@@ -596,9 +601,14 @@ Partial Public MustInherit Class Activity
             m_SortBySequence = SortingSupporter(Of Activity).Create(
             SequenceDescriptor.Name, ListSortDirection.Ascending)
 
-            If Threading.Interlocked.CompareExchange(SecondaryWeakCache.Target, m_SortBySequence, Nothing) IsNot Nothing Then
-                m_SortBySequence = SecondaryWeakCache.Target
-            End If
+            SyncLock SecondaryWeakCache
+                Dim cached As Object = SecondaryWeakCache.Target
+                If cached Is Nothing Then
+                    SecondaryWeakCache.Target = m_SortBySequence
+                Else
+                    m_SortBySequence = cached
+                End If
+            End SyncLock
         End If
 
         Return m_SortBySequence
