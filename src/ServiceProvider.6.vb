@@ -546,9 +546,14 @@ Partial Public Class ServiceProvider
         ' Target reads Nothing both before the first call and after a collection.
         If GetSortByOrganisationPreferredNameAscending Is Nothing Then
             GetSortByOrganisationPreferredNameAscending = SortingSupporter(Of ServiceProvider).Create(Organisation.OrganisationPreferredNameDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
-            If Interlocked.CompareExchange(s_ClientPreferredNamesSortingSupporter.Target, GetSortByOrganisationPreferredNameAscending, Nothing) IsNot Nothing Then
-                GetSortByOrganisationPreferredNameAscending = DirectCast(s_ClientPreferredNamesSortingSupporter.Target, SortingSupporter(Of ServiceProvider))
-            End If
+            SyncLock s_ClientPreferredNamesSortingSupporter
+                Dim cached As Object = s_ClientPreferredNamesSortingSupporter.Target
+                If cached Is Nothing Then
+                    s_ClientPreferredNamesSortingSupporter.Target = GetSortByOrganisationPreferredNameAscending
+                Else
+                    GetSortByOrganisationPreferredNameAscending = DirectCast(cached, SortingSupporter(Of ServiceProvider))
+                End If
+            End SyncLock
         End If
 
         Return GetSortByOrganisationPreferredNameAscending
