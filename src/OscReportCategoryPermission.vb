@@ -59,9 +59,14 @@ Public Class OscReportCategoryPermission
             ' created again in both cases.
             If root Is Nothing Then
                 root = SortingSupporter(Of ReportCategory).Create(ReportCategory.NameDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
-                If System.Threading.Interlocked.CompareExchange(RootPermissionNameAscendingSortingSupporter.Target, root, Nothing) IsNot Nothing Then
-                    root = DirectCast(RootPermissionNameAscendingSortingSupporter.Target, SortingSupporter(Of ReportCategory))
-                End If
+                SyncLock RootPermissionNameAscendingSortingSupporter
+                    Dim cached As Object = RootPermissionNameAscendingSortingSupporter.Target
+                    If cached Is Nothing Then
+                        RootPermissionNameAscendingSortingSupporter.Target = root
+                    Else
+                        root = DirectCast(cached, SortingSupporter(Of ReportCategory))
+                    End If
+                End SyncLock
             End If
             Return root
         End Function
