@@ -342,4 +342,36 @@ Public Class CoreTests
         Assert.Equal({"West", "North", "east"}, descending.Select(Function(r) r.Description))
     End Sub
 
+    <Fact>
+    Public Sub ActivitiesMarkedNotApplicableAreSetAndSpreadAlongTheirWorkchainOnlyWhenAsked()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        Dim framing As New JobActivity With {.Service = New Service With {.Description = "Framing"}, .ShouldWorkChainPropagateCompletionNA = True}
+        Dim roofing As New JobActivity With {.Service = New Service With {.Description = "Roofing"}}
+        Dim fencing As New JobActivity With {.Service = New Service With {.Description = "Fencing"}}
+        job.Activities.Add(framing) : job.Activities.Add(roofing) : job.Activities.Add(fencing)
+        framing.WorkChainNextActivity = roofing
+
+        Activity.NARange(New List(Of Activity) From {fencing}, False)
+        Assert.True(fencing.NotApplicable)
+        Assert.True(fencing.IsComplete)
+
+        Activity.NARange(New List(Of Activity) From {framing}, True)
+        Assert.True(framing.NotApplicable)
+        Assert.True(roofing.NotApplicable)
+    End Sub
+
+    <Fact>
+    Public Sub GivingALoadedClientTheSalespersonItAlreadyHasLeavesItUnchanged()
+        Dim jane As New TestPerson With {.FirstName = "Jane", .LastName = "Doe"}
+        Dim client As New Client
+        client.BeginLoadEntity()
+        client.Salesperson = jane
+        client.EndLoadEntity()
+        Assert.Equal(IPersistenceState.PersistenceStateEnum.Clean, client.PersistenceState)
+
+        client.Salesperson = jane
+        Assert.Equal(IPersistenceState.PersistenceStateEnum.Clean, client.PersistenceState)
+        Assert.False(client.IsDirty)
+    End Sub
+
 End Class
