@@ -194,4 +194,46 @@ Public Class OwnTypesTests
         Assert.False(DocumentTemplate.ValidDocumentExtension(".DOCX"))
     End Sub
 
+    <Fact>
+    Public Sub DefectCategories_AFailedReloadLeavesTheCategoriesAlreadyLoaded()
+        BusinessEntityBase.DefineColumnProperties(GetType(DefectCategory))
+        Dim categories As New DataTable
+        categories.Columns.Add(DefectCategory.DefectCategoryIDDescriptor.DatabaseColumnName, GetType(Guid))
+        categories.Columns.Add(DefectCategory.NameDescriptor.DatabaseColumnName, GetType(String))
+        categories.Columns.Add(DefectCategory.IsDefaultNewDescriptor.DatabaseColumnName, GetType(Boolean))
+        categories.Rows.Add(Guid.NewGuid(), "Paint", True)
+        SqlTests.LoadFrom({categories}, Function(conn, trans) DefectCategory.Load(conn, trans, True))
+
+        ' The reload fails on the database; the cache must not be left empty for the calls that follow.
+        Assert.Throws(Of InvalidOperationException)(Sub() SqlTests.LoadFrom({categories}, Function(conn, trans) DefectCategory.Load(conn, trans, True), failure:=New InvalidOperationException("The server went away.")))
+
+        Assert.Equal("Paint", DefectCategory.GetDefaultNewDefectCategory()?.Name)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentHistoricFile_AVersionWithNoRecordedCreatorStillLoads()
+        Dim versions As New DataTable
+        versions.Columns.Add(DocumentHistoricFile.HistoricFileIDDescriptor.DatabaseColumnName, GetType(Guid))
+        versions.Columns.Add(DocumentHistoricFile.VersionDescriptor.DatabaseColumnName, GetType(Integer))
+        versions.Columns.Add(DocumentHistoricFile.OnSitePathDescriptor.DatabaseColumnName, GetType(String))
+        versions.Columns.Add(DocumentHistoricFile.CreatedByDescriptor.DatabaseColumnName, GetType(String))
+        versions.Rows.Add(Guid.NewGuid(), 1, "Docs\JB00001\Plan.pdf", DBNull.Value)
+
+        Dim loaded = SqlTests.LoadFrom({versions}, Function(conn, trans) DocumentHistoricFile.Load(New Document, conn, trans))
+
+        Assert.Equal(1, loaded.Single().Version)
+        Assert.Null(loaded.Single().CreatedBy)
+    End Sub
+
+    <Fact>
+    Public Sub SystemControls_LoadTheirLabelTooltipAndOfflineSetting()
+        Dim sql As New List(Of String)
+        SqlTests.LoadFrom({New DataTable}, Function(conn, trans) SystemControl.Load(conn, trans), sql)
+
+        Dim selected = sql.Single()
+        Assert.Contains("[" & CustomisableControl.LabelDescriptor.DatabaseColumnName & "]", selected)
+        Assert.Contains("[" & CustomisableControl.TooltipDescriptor.DatabaseColumnName & "]", selected)
+        Assert.Contains("[" & CustomisableControl.IsEditableOfflineDescriptor.DatabaseColumnName & "]", selected)
+    End Sub
+
 End Class

@@ -256,9 +256,10 @@ Public Class SqlTests
     End Sub
 
     ''' <summary>Runs a load of src with the stand-in giving it the tables as result sets, and keeps the SQL of its commands.</summary>
-    Private Shared Function LoadFrom(Of T)(tables As DataTable(), load As Func(Of SqlConnection, SqlTransaction, T), Optional sql As List(Of String) = Nothing) As T
-        SqlLoadBuilderBase.CommandReader = Function(command)
+    Friend Shared Function LoadFrom(Of T)(tables As DataTable(), load As Func(Of SqlConnection, SqlTransaction, T), Optional sql As List(Of String) = Nothing, Optional failure As Exception = Nothing) As T
+        SqlLoadBuilderBase.CommandReader = Function(command) As IDataReader
                                                sql?.Add(command.CommandText)
+                                               If failure IsNot Nothing Then Throw failure
                                                Return New DataTableReader(tables)
                                            End Function
         Try
