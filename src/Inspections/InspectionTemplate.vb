@@ -327,7 +327,7 @@ Namespace Inspections
       End Function
 
       Protected Overrides Function GetDeletePermissionId(businessEntity As InspectionTemplate, permissionAssister As PermissionAssister) As String
-        Dim permissionId As String = MyBase.GetEditPermissionId(businessEntity, permissionAssister)
+        Dim permissionId As String = MyBase.GetDeletePermissionId(businessEntity, permissionAssister)
         If permissionId Is Nothing Then
           permissionId = PermissionCodeEnum.ManageSettings.ToString
         End If
