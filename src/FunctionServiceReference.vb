@@ -402,10 +402,10 @@ Public Class FunctionServiceReference
     ' The sorter is only weakly held, so it is rebuilt whenever it has been collected.
     If retr Is Nothing Then
       retr = SortingSupporter(Of FunctionServiceReference).Create(FunctionServiceReference.SequenceDescriptor.Name, ListSortDirection.Ascending)
-      Dim existingValue As Object = System.Threading.Interlocked.CompareExchange(m_SortBySequenceAscending.Target, retr, Nothing)
-      If existingValue IsNot Nothing Then
-        retr = CType(m_SortBySequenceAscending.Target, SortingSupporter(Of FunctionServiceReference))
-      End If
+      SyncLock m_SortBySequenceAscending
+        Dim existingValue As Object = m_SortBySequenceAscending.Target
+        If existingValue Is Nothing Then m_SortBySequenceAscending.Target = retr Else retr = CType(existingValue, SortingSupporter(Of FunctionServiceReference))
+      End SyncLock
     End If
     Return retr
   End Function
