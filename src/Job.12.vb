@@ -446,9 +446,10 @@ Partial Public Class Job
         Dim sortDescription As SortingSupporter(Of Job) = _weakJobCache.Target
         If sortDescription Is Nothing Then
             sortDescription = SortingSupporter(Of Job).Create(DatabuildCodeDescriptor.Name, ListSortDirection.Ascending)
-            If Threading.Interlocked.CompareExchange(_weakJobCache.Target, sortDescription, Nothing) IsNot Nothing Then
-                sortDescription = _weakJobCache.Target
-            End If
+            SyncLock _weakJobCache
+                Dim cachedSorter As Object = _weakJobCache.Target
+                If cachedSorter Is Nothing Then _weakJobCache.Target = sortDescription Else sortDescription = cachedSorter
+            End SyncLock
         End If
         Return sortDescription
     End Function
@@ -464,9 +465,10 @@ Partial Public Class Job
         Dim sortDescription As SortingSupporter(Of Job) = _weakOptionsCache.Target
         If sortDescription Is Nothing Then
             sortDescription = SortingSupporter(Of Job).Create(SubJobSequenceDescrpitor.Name, ListSortDirection.Ascending)
-            If Threading.Interlocked.CompareExchange(_weakOptionsCache.Target, sortDescription, Nothing) IsNot Nothing Then
-                sortDescription = _weakOptionsCache.Target
-            End If
+            SyncLock _weakOptionsCache
+                Dim cachedSorter As Object = _weakOptionsCache.Target
+                If cachedSorter Is Nothing Then _weakOptionsCache.Target = sortDescription Else sortDescription = cachedSorter
+            End SyncLock
         End If
         Return sortDescription
     End Function
