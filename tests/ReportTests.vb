@@ -142,4 +142,55 @@ Public Class ReportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub NotStartedFilterItemTestsTheStartDateInSqlAsInMemory()
+        Dim frame As New Service With {.Description = "Frame"}
+        Dim item As New ExecutiveReportFilterItem With {.Service = frame, .ActivityState = ExecutiveReportFilterItem.ActivityStates.HasNotStarted}
+        ' Booked but not started, set as a load sets it.
+        Dim booked As New JobActivity With {.Service = frame}
+        booked.BeginLoadEntity()
+        booked.BookedStartDate = #3/2/2026#
+        booked.EndLoadEntity()
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        job.Activities.Add(booked)
+
+        Assert.True(item.DoesWorkflowMeetFilterItem(job))
+        Dim sql = item.GetWorkflowSqlFilterStatement("JobActivity", "JobID", "JobID", "j").SqlString
+        Assert.Contains("AND " & Activity.StartDateDescriptor.DatabaseColumnName & " IS NULL", sql)
+        Assert.DoesNotContain(Activity.BookedStartDateDescriptor.DatabaseColumnName, sql)
+    End Sub
+
+    <Fact>
+    Public Sub RevenueReportOpenedDuringAReloadEndsItsLoadWithTheReport()
+        ' Loaded once as Load fills it, so the report is no longer new.
+        Dim report As New ExecutiveWorkflowReport(ExecutiveWorkflowReport.ExecutiveWorkflowReportType.Job)
+        report.BeginLoadEntity()
+        report.MainFilter = New ExecutiveReportFilter
+        report.EndLoadEntity()
+
+        report.BeginReloadEntity()
+        report.IsRevenueReportEnabled = True
+        Assert.NotNull(report.RevenueReportDescription)
+        report.EndLoadEntity()
+
+        Assert.False(report.IsLoading)
+        Assert.False(report.RevenueReport.IsLoading)
+    End Sub
+
+    <Fact>
+    Public Sub SummaryRowRemovedAndPutBackIsNotDeletedOnSave()
+        Dim report As New ExecutiveSummaryReport
+        Dim row As New ExecutiveReportRow With {.Title = "Slabs"}
+        row.BeginLoadEntity()
+        row.EndLoadEntity()
+        report.Rows.AddFromDatabase(row)
+
+        report.Rows.Remove(row)
+        report.Rows.Add(row)
+
+        Assert.False(report.Rows.HasDeletedEntities)
+        Assert.NotEqual(IPersistenceState.PersistenceStateEnum.Deleted, row.PersistenceState)
+        Assert.Equal(1, row.Sequence)
+    End Sub
+
 End Class
