@@ -606,7 +606,7 @@ Partial Public MustInherit Class DocumentTemplate : Inherits OnSiteBusinessEntit
         Private Set(value As DateTime?)
             If Not Object.Equals(value, Me.m_LastGeneratedOn) Then
                 Me.m_LastGeneratedOn = value
-                OnPropertyChanged(ExecutiveReport.LastGeneratedOnDescriptor)
+                OnPropertyChanged(LastGeneratedOnDescriptor)
             End If
         End Set
     End Property
@@ -621,12 +621,12 @@ Partial Public MustInherit Class DocumentTemplate : Inherits OnSiteBusinessEntit
             ' so an over-long name is stored truncated.
             If Not String.IsNullOrEmpty(value) Then
                 value = value.Trim()
-                value = Left(value, ExecutiveReport.LastGeneratedByDescriptor.MaxLength)
+                value = Left(value, LastGeneratedByDescriptor.MaxLength)
             End If
             If Not String.Equals(Me.m_LastGeneratedBy, value) Then
                 Me.m_LastGeneratedBy = value
-                OnPropertyChanged(ExecutiveReport.LastGeneratedByDescriptor)
-                MyBase.ValidateStringProperty(ExecutiveReport.LastGeneratedByDescriptor, value)
+                OnPropertyChanged(LastGeneratedByDescriptor)
+                MyBase.ValidateStringProperty(LastGeneratedByDescriptor, value)
             End If
         End Set
     End Property
