@@ -198,7 +198,7 @@ Public Class MessageRecipient
     ' The sync-log action depends on PersistenceState when this function runs: Insert while
     ' still New, Update otherwise. The log entry uses the save's own connection and transaction.
     saveBuilder.AddPostSaveFunction(Function(sqlConn, sqlTrans)
-                                      OfflineSyncLog.InsertMessageRecipient(m_Message, Me, If(PersistenceState = IPersistenceState.PersistenceStateEnum.New, OfflineSyncLog.ActionEnum.Insert, OfflineSyncLog.ActionEnum.Update), sqlConn, sqlTrans)
+                                      Return OfflineSyncLog.InsertMessageRecipient(m_Message, Me, If(PersistenceState = IPersistenceState.PersistenceStateEnum.New, OfflineSyncLog.ActionEnum.Insert, OfflineSyncLog.ActionEnum.Update), sqlConn, sqlTrans)
                                     End Function)
     Return saveBuilder.GetSelf()
   End Function
