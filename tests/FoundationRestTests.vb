@@ -210,4 +210,13 @@ Public Class FoundationRestTests
         Assert.False(licence.IsSaving Or person.IsSaving)
     End Sub
 
+    <Fact>
+    Public Sub OneOffNonWorkDayOccursOnItsDateAfterBeingARepeatEveryTwoDays()
+        Dim shutdown As New NonWorkDayContactEvent With {.Name = "Site shutdown", .StartDate = #6/29/2026#, .RepeatCycle = NonWorkDayEvent.RepeatCycleEnum.Daily, .RepeatEvery = 2}
+        ' Made a one-off, the event keeps its RepeatEvery of 2.
+        shutdown.RepeatCycle = NonWorkDayEvent.RepeatCycleEnum.None
+        Assert.True(shutdown.IsOccurring(#6/29/2026#))
+        Assert.False(shutdown.IsOccurring(#7/1/2026#))
+    End Sub
+
 End Class

@@ -306,4 +306,20 @@ Public Class SqlTests
         Assert.Empty(inspection.GetCreatedDefectActivities(inspector, {}))
     End Sub
 
+    <Fact>
+    Public Sub CustomDateFieldWithARollingIntervalMatchesTheDatesInIt()
+        Dim dateField As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.Date}
+        Dim lastSevenDays As New DateRangePickerState With {.DateType = DateRangePickerState.DateTypeEnum.Interval, .PeriodInterval = DateRangePickerState.PeriodIntervalEnum.LastPeriod, .PeriodDuration = 7, .Active = True}
+        Dim options As New ClientLoadOptions
+        options.CustomFieldValues.Add(New CustomControlValueDatabaseFilter(dateField) With {.Value = lastSevenDays})
+        Dim filterSql = options.GetFilterTableSql()
+        ' The value lies within the interval's bounds; no row matches for being empty.
+        Dim bounds = filterSql.SqlParameters.Where(Function(p) TypeOf p.Value Is Date).ToList()
+        Assert.Equal(2, bounds.Count)
+        For Each bound In bounds
+            Assert.Contains("ccv." & CustomControlValue.DateDescriptor.DatabaseColumnName & If(bound Is bounds(0), " >= ", " < ") & bound.ParameterName, filterSql.SqlString)
+        Next
+        Assert.DoesNotContain("NOT EXISTS", filterSql.SqlString)
+    End Sub
+
 End Class
