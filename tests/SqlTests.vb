@@ -322,4 +322,13 @@ Public Class SqlTests
         Assert.DoesNotContain("NOT EXISTS", filterSql.SqlString)
     End Sub
 
+    <Fact>
+    Public Sub AcceptedVariationsAreFilteredOnlyByTheirApprovalCodesFlag()
+        Dim options As New JobVariationLoadOptions With {.VariationApprovals = New List(Of Code) From {JobVariation.AllAcceptedApprovals}}
+        Dim filterSql = options.GetFilterTableSql()
+        Assert.Contains("WHERE c." & Code.Integer2Descriptor.DatabaseColumnName & " = 0", filterSql.SqlString)
+        ' The group is no approval state of its own.
+        Assert.DoesNotContain("[" & JobVariation.ApprovalStateDescriptor.DatabaseColumnName & "] IN (", filterSql.SqlString)
+    End Sub
+
 End Class
