@@ -131,6 +131,17 @@ Public Class SmsTests
     End Sub
 
     <Fact>
+    Public Sub AMessageWithAnAccentIsSignedAsTheServiceChecksIt()
+        Dim since = Date.UtcNow.AddSeconds(-1)
+        Dim message As New SMSMessage("0412 555 002", "Caf" & ChrW(&HE9) & " order is ready")
+        SMSMessage.AddSMSMessageToQueue(message)
+        SMSMessage.ProcessAllQueuedSMSs()
+
+        Assert.True(message.Sent)
+        Assert.Equal(message.MessageText, SentReport(since).Data.Single(Function(d) d.Destination_address = "+61412555002").Content)
+    End Sub
+
+    <Fact>
     Public Sub CreateInspectionStartsInspectionsManagementWithTheJobsId()
         Dim program = FindStandIn("InspectionsManagement", "Inspections Management.exe")
         Dim received = Path.Combine(Path.GetDirectoryName(program), "received-commands.txt")
