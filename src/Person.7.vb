@@ -123,10 +123,10 @@ Partial Public Class Person
         Static finalResult As HashSet(Of String)
 
         If finalResult Is Nothing Then
-            finalResult = New HashSet(Of String)
+            Dim newSet = New HashSet(Of String)
 
             Dim addToHashSet = Sub(propertyDescriptor As BusinessEntityPropertyDescriptor)
-                                   finalResult.Add(propertyDescriptor.Name)
+                                   newSet.Add(propertyDescriptor.Name)
                                End Sub
 
             addToHashSet(Person.FirstNameDescriptor)
@@ -164,6 +164,7 @@ Partial Public Class Person
             addToHashSet(Person.ReferralSourceDescriptor)
 
             addToHashSet(Person.MessageContainerShortDescriptionDescriptor)
+            finalResult = newSet
         End If
 
         Return finalResult
