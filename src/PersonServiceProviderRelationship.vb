@@ -913,12 +913,13 @@ Public Class PersonServiceProviderRelationship
   ''' </summary>
   Private Shared Function GetGatewayBusinessCraftUnSettableProperties() As HashSet(Of String)
     If m_GatewayBusinessCraftUnSettablePropertyNameHashset Is Nothing Then
-      m_GatewayBusinessCraftUnSettablePropertyNameHashset = New HashSet(Of String)
-      Dim addAction As Action(Of BusinessEntityPropertyDescriptor) = Sub(propertyDescriptor As BusinessEntityPropertyDescriptor) m_GatewayBusinessCraftUnSettablePropertyNameHashset.Add(propertyDescriptor.Name)
+      Dim newSet = New HashSet(Of String)
+      Dim addAction As Action(Of BusinessEntityPropertyDescriptor) = Sub(propertyDescriptor As BusinessEntityPropertyDescriptor) newSet.Add(propertyDescriptor.Name)
 
       addAction(PersonRelationship.DescriptionDescriptor)
       addAction(PersonRelationship.Description2Descriptor)
       addAction(PersonRelationship.SameReturnRelationshipDescriptor)
+      m_GatewayBusinessCraftUnSettablePropertyNameHashset = newSet
 
     End If
 
