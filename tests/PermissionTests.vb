@@ -247,4 +247,31 @@ Public Class PermissionTests
         Assert.False(BusinessEntityBase.CanEditProperty(Function() column.DateRangePickerState)) ' edits are always refused
     End Sub
 
+    <Fact>
+    Public Sub PermissionGroup_AReloadKeepsAPermissionAddedButNotYetSaved()
+        Dim groupID = Guid.NewGuid()
+        Dim groups As New DataTable
+        groups.Columns.Add(CsPermissionGroup.PermissionGroupIDDescriptor.DatabaseColumnName, GetType(Guid))
+        groups.Columns.Add(CsPermissionGroup.SystemCodeDescriptor.DatabaseColumnName, GetType(String))
+        groups.Columns.Add(CsPermissionGroup.NameDescriptor.DatabaseColumnName, GetType(String))
+        groups.Rows.Add(groupID, DBNull.Value, "Estimators")
+        Dim loadGroups = Function()
+                             SqlLoadBuilderBase.CommandReader = Function(command)
+                                                                    Return New DataTableReader(If(command.CommandText.Contains("FROM " & GlobalPermissionGroup.GLOBAL_PERMISSION_GROUP_TABLE & " "), groups, New DataTable))
+                                                                End Function
+                             Try
+                                 Return GlobalPermissionGroup.Load(True, New SqlClient.SqlConnection)
+                             Finally
+                                 SqlLoadBuilderBase.CommandReader = Nothing
+                             End Try
+                         End Function
+        Dim estimators = loadGroups().Single(Function(g) g.PermissionGroupID = groupID)
+        estimators.InheritPermission(CsPermission.GetPermissionFromCode(PermissionCodeEnum.ViewJobs))
+
+        ' Another screen reloads the groups before this one is saved.
+        loadGroups()
+
+        Assert.True(estimators.HasPermission(PermissionCodeEnum.ViewJobs))
+    End Sub
+
 End Class
