@@ -81,7 +81,7 @@ Protected Overrides Function GetSaveBuilder() As SqlBuilder
     sqlBuilder.AddColumn(EntityTypeDomainNumberDescriptor, Me.EntityTypeDomainNumber)
     ' An EntityType whose CodeNumber is Integer.MinValue is saved as NULL rather than as that
     ' number. For example, CodeNumber -2147483648 becomes NULL and CodeNumber 5 is saved as 5.
-    sqlBuilder.AddColumn(EntityTypeDescriptor, Me.EntityType.CodeNumber).SaveIntegerMinValueAsNull = True
+    sqlBuilder.AddColumn(EntityTypeDescriptor, If(Me.EntityType Is Nothing, Integer.MinValue, Me.EntityType.CodeNumber)).SaveIntegerMinValueAsNull = True
     sqlBuilder.AddColumn(HasLabourCapacityDescriptor, Me.HasLabourCapacity)
     sqlBuilder.AddColumn(IsPlaceholderDescriptor, Me.IsPlaceholder)
     sqlBuilder.AddColumn(LabourCapacityDescriptor, Me.LabourCapacity)
