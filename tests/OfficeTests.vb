@@ -416,4 +416,38 @@ Public Class OfficeTests
         Assert.Equal(Email.EmailStateEnum.Failed, emails(1).EmailState)
     End Sub
 
+    <Fact>
+    Public Sub WordTemplateThroughOpenXmlLinksAHeaderBookmarkFromItsHeader()
+        Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim templateFile = Path.Combine(folder, "Letter.dotx")
+        Using doc = WordprocessingDocument.Create(templateFile, DocumentFormat.OpenXml.WordprocessingDocumentType.Template)
+            Dim mainPart = doc.AddMainDocumentPart()
+            Dim headerPart = mainPart.AddNewPart(Of HeaderPart)()
+            headerPart.Header = New W.Header(New W.Paragraph(New W.BookmarkStart With {.Name = "Site", .Id = "1"}, New W.Run(New W.Text("x")), New W.BookmarkEnd With {.Id = "1"}))
+            mainPart.Document = New W.Document(New W.Body(New W.Paragraph(New W.Run(New W.Text("Body"))),
+                                                          New W.SectionProperties(New W.HeaderReference With {.Type = W.HeaderFooterValues.Default, .Id = mainPart.GetIdOfPart(headerPart)})))
+        End Using
+        Dim connectivity = OnSiteBusinessEntityBase.Connectivity
+        Dim workingDirectory = connectivity.OnlineFilesWorkingDirectory
+        connectivity.OnlineFilesWorkingDirectory = folder
+        Dim generated = Path.Combine(folder, "Letter.docx")
+        Try
+            Dim template As New TestWordTemplate With {.TemplatePath = "Letter.dotx"}
+            template.TryGetReferenceValueFunction = Function(reference) If(reference = "Site", "1 Main St", Nothing)
+            template.TryGetReferenceHyperlinkFunction = Function(reference) If(reference = "Site", "https://maps.example/1", Nothing)
+            template.Generate(New WordDocumentTemplateGenerationOptions(), generated)
+        Finally
+            connectivity.OnlineFilesWorkingDirectory = workingDirectory
+        End Try
+
+        Using doc = WordprocessingDocument.Open(generated, False)
+            Dim header = doc.MainDocumentPart.HeaderParts.Single()
+            Dim link = header.Header.Descendants(Of W.Hyperlink)().Single()
+            Assert.Equal("1 Main St", link.InnerText)
+            ' The link's relationship belongs to the header, whose part resolves its id.
+            Assert.Equal("https://maps.example/1", header.HyperlinkRelationships.Single(Function(r) r.Id = link.Id.Value).Uri.ToString())
+        End Using
+    End Sub
+
 End Class

@@ -189,4 +189,19 @@ Public Class SplitClassTests
         Assert.Null(NonWorkDayCalendar.GlobalCalendars(New SqlClient.SqlConnection).FirstOrDefault(Function(c) c.Active And c.DefaultWorkflowTemplateCalendar))
     End Sub
 
+    ''' <summary>ServiceProvider with its save builder reachable (GetSaveBuilder is protected).</summary>
+    Private Class TestServiceProvider
+        Inherits ServiceProvider
+        Public Function SaveBuilder() As SqlBuilder
+            Return GetSaveBuilder()
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ServiceProvider_WithNoEntityType_GetsItsSaveBuilder()
+        ' The EntityType setter takes Nothing as well as a code of the entity types domain.
+        Dim provider As New TestServiceProvider With {.EntityType = Nothing}
+        Assert.Null(Record.Exception(Function() provider.SaveBuilder()))
+    End Sub
+
 End Class
