@@ -402,9 +402,14 @@ Public MustInherit Class ExecutiveReportColumn
       If column Is Nothing Then
         ' Integer.MinValue makes the placeholder sort before any real column.
         column = New ExecutiveReportColumnCustom With {.Title = "No Column", .Sequence = Integer.MinValue}
-        If Interlocked.CompareExchange(s_NoColumnColumn.Target, column, Nothing) IsNot Nothing Then
-          column = CType(s_NoColumnColumn.Target, ExecutiveReportColumn)
-        End If
+        SyncLock s_NoColumnColumn
+          Dim cached As Object = s_NoColumnColumn.Target
+          If cached Is Nothing Then
+            s_NoColumnColumn.Target = column
+          Else
+            column = cached
+          End If
+        End SyncLock
       End If
       Return column
     End Get
