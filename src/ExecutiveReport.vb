@@ -586,10 +586,15 @@ Public MustInherit Class ExecutiveReport
             result = SortingSupporter(Of ExecutiveReport).Create(sortByDescriptorNames.Select(Function(x) (x, System.ComponentModel.ListSortDirection.Ascending)).ToArray)
 
             'Update the weak reference to point to the newly created sorting supporter
-            If Threading.Interlocked.CompareExchange(reportTypeNameSortingSupporter.Target, result, Nothing) IsNot Nothing Then
-                'Another thread beat us to it. We will come back to use theirs
-                result = CType(reportTypeNameSortingSupporter.Target, SortingSupporter(Of ExecutiveReport))
-            End If
+            SyncLock reportTypeNameSortingSupporter
+                Dim cached As Object = reportTypeNameSortingSupporter.Target
+                If cached Is Nothing Then
+                    reportTypeNameSortingSupporter.Target = result
+                Else
+                    'Another thread beat us to it. We will come back to use theirs
+                    result = cached
+                End If
+            End SyncLock
         End If
 
         Return result
