@@ -1265,9 +1265,14 @@ Public Class Service
         If sortingSupporter Is Nothing Then
             sortingSupporter = Foundation.SortingSupporter(Of Service).Create(Service.DescriptionDescriptor.Name, ListSortDirection.Ascending)
 
-            If Interlocked.CompareExchange(s_SortDescription.Target, sortingSupporter, Nothing) IsNot Nothing Then
-                sortingSupporter = CType(s_SortDescription.Target, SortingSupporter(Of Service))
-            End If
+            SyncLock s_SortDescription
+                Dim cached As Object = s_SortDescription.Target
+                If cached Is Nothing Then
+                    s_SortDescription.Target = sortingSupporter
+                Else
+                    sortingSupporter = cached
+                End If
+            End SyncLock
         End If
         Return sortingSupporter
     End Function
