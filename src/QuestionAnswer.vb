@@ -248,7 +248,7 @@ Public Class QuestionAnswer
   Public Shared Function HasServiceQuestionBeenAnswered(serviceQuestion As ServiceQuestion, Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing) As Boolean
     ' Counts only rows where the answer is Completed. Rows that are only NotApplicable do not
     ' count.
-    Dim idDict As New List(Of (columnName As String, value As Object)) From
+    Dim columnNamesAndValues As New List(Of (columnName As String, value As Object)) From
     {
       New ValueTuple(Of String, Object)(QuestionDescriptor.DatabaseColumnName, serviceQuestion.PrimaryKey),
       New ValueTuple(Of String, Object)(CompletedDescriptor.DatabaseColumnName, True)
@@ -259,10 +259,10 @@ Public Class QuestionAnswer
       Using innerSqlConn = Connectivity.GetSqlConnection()
         innerSqlConn.Open()
         ' Any stops at the first table with a match.
-        Return QUESTION_ANSWER_DATABASE_TABLES.Any(Function(qat) OnSiteBusinessEntityBase.DoesValueOccurInTable(qat, idDict, innerSqlConn, Nothing, "dbo"))
+        Return QUESTION_ANSWER_DATABASE_TABLES.Any(Function(qat) OnSiteBusinessEntityBase.DoesValueOccurInTable(qat, columnNamesAndValues, innerSqlConn, Nothing, "dbo"))
       End Using
     Else
-      Return QUESTION_ANSWER_DATABASE_TABLES.Any(Function(qat) OnSiteBusinessEntityBase.DoesValueOccurInTable(qat, idDict, sqlConn, sqlTrans, "dbo"))
+      Return QUESTION_ANSWER_DATABASE_TABLES.Any(Function(qat) OnSiteBusinessEntityBase.DoesValueOccurInTable(qat, columnNamesAndValues, sqlConn, sqlTrans, "dbo"))
     End If
   End Function
 
