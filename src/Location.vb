@@ -17,7 +17,7 @@ Public Class Location
     Public Shared ReadOnly SequenceDescriptor As BusinessEntityPropertyDescriptor =
         BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Location, Int32)(Function(a) a.Sequence)
     Public Shared ReadOnly IsActiveDescriptor As BusinessEntityPropertyDescriptor =
-        BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Location, Boolean)(Function(rn) rn.IsActive)
+        BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of Location, Boolean)(Function(a) a.IsActive)
 
 #End Region
 
@@ -144,7 +144,7 @@ Public Class Location
         ' is filled by the reference query below and stays empty for a defect with no
         ' locations.
         Dim defectActivityInspectionDefectRefs = defects.ToDictionary(Function(da) da.PrimaryKey,
-                                                                      Function(rnn) Tuple.Create(rnn, New Collections.Concurrent.ConcurrentBag(Of Location)))
+                                                                      Function(da) Tuple.Create(da, New Collections.Concurrent.ConcurrentBag(Of Location)))
 
         ' CInt rounds half to even, so index i goes to batch round(i/1000). Indices 0–500 form
         ' batch 0 (501 items), 501–1499 batch 1, and 1500–2500 batch 2 (1001 items). Each
@@ -160,7 +160,7 @@ Public Class Location
                 ' Each reference row below is looked up in this dictionary by its location ID.
                 ' A row whose location is not in this set throws KeyNotFoundException, so the
                 ' load options must return every location linked to these defects.
-                Dim foundLocations = Load(filterOptions, sqlConn, sqlTrans).ToDictionary(Function(rn) rn.LocationID)
+                Dim foundLocations = Load(filterOptions, sqlConn, sqlTrans).ToDictionary(Function(location) location.LocationID)
 
                 Dim referenceQuery As New NewOnSiteSqlLoadBuilder(Of Location)
                 referenceQuery.SqlTable = "DefectActivityLocation"

@@ -475,16 +475,16 @@ Public Class StoredSearchFilter
     ''' Descriptor names are matched against permissionAssister.Name in the permission rules,
     ''' and their column names are put directly into SQL text.
     ''' </summary>
-    Public Shared ReadOnly StoredSearchFilterIDDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Guid)(Function(csfc) csfc.StoredSearchFilterID)
+    Public Shared ReadOnly StoredSearchFilterIDDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Guid)(Function(sf) sf.StoredSearchFilterID)
     Public Shared ReadOnly IdentifierDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Guid)(Function(sf) sf.Identifier)
     Public Shared ReadOnly FilterOwnerDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, IPrimaryKey(Of Guid))(Function(sf) sf.FilterOwner)
-    Public Shared ReadOnly IsMultiStoredSearchFilterDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Boolean)(Function(csf) csf.IsMultiStoredSearchFilter)
-    Public Shared ReadOnly NameDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, String)(Function(x) x.Name)
-    Public Shared ReadOnly DescriptionDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, String)(Function(x) x.Description)
-    Public Shared ReadOnly IsDefaultSearchDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Boolean)(Function(csf) csf.IsDefaultSearch)
-    Public Shared ReadOnly SequenceDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Integer?)(Function(csf) csf.Sequence)
-    Public Shared ReadOnly FilterOwnerTypeDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, FilterOwnerTypeEnum)(Function(csf) csf.FilterOwnerType)
-    Public Shared ReadOnly StoredFilterRestoreExpressionsDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, BusinessEntityCollection(Of StoredSearchFilterExpression))(Function(csf) csf.StoredFilterRestoreExpressions)
+    Public Shared ReadOnly IsMultiStoredSearchFilterDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Boolean)(Function(sf) sf.IsMultiStoredSearchFilter)
+    Public Shared ReadOnly NameDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, String)(Function(sf) sf.Name)
+    Public Shared ReadOnly DescriptionDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, String)(Function(sf) sf.Description)
+    Public Shared ReadOnly IsDefaultSearchDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Boolean)(Function(sf) sf.IsDefaultSearch)
+    Public Shared ReadOnly SequenceDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Integer?)(Function(sf) sf.Sequence)
+    Public Shared ReadOnly FilterOwnerTypeDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, FilterOwnerTypeEnum)(Function(sf) sf.FilterOwnerType)
+    Public Shared ReadOnly StoredFilterRestoreExpressionsDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, BusinessEntityCollection(Of StoredSearchFilterExpression))(Function(sf) sf.StoredFilterRestoreExpressions)
     Public Shared ReadOnly IsQuickSearchDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilter, Boolean)(Function(sf) sf.IsQuickSearch)
 #End Region
 

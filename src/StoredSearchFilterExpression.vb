@@ -30,7 +30,7 @@ Public MustInherit Class StoredSearchFilterExpression
 #Region "Defined"
 
     Public Shared ReadOnly StoredSearchFilterExpressionIDDescriptor As BusinessEntityPropertyDescriptor = _
-        BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilterExpression, Guid)(Function(csfc) csfc.StoredSearchFilterExpressionID)
+        BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilterExpression, Guid)(Function(cfe) cfe.StoredSearchFilterExpressionID)
 
     Public Shared ReadOnly IdentifierDescriptor As BusinessEntityPropertyDescriptor = _
         BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of StoredSearchFilterExpression, String)(Function(cfe) cfe.Identifier)
