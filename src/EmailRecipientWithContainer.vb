@@ -6,7 +6,7 @@ Imports FenvoRix.Foundation
 Public Class EmailRecipientWithContainer
     Implements IDataKey
 
-    Private ReadOnly m_EmailContainer As EmailRecipient
+    Private ReadOnly m_EmailRecipient As EmailRecipient
 
     Private m_CategorySuffixes As CategorySuffixType?
     Private ReadOnly _SourceEmailRecipientContainer As IEmailRecipientContainer
@@ -31,12 +31,12 @@ Public Class EmailRecipientWithContainer
 
     Public Sub New(ByVal creatingObject As IEmailRecipientContainer, ByVal parentObject As IEmailRecipient, ByVal email As String)
         _SourceEmailRecipientContainer = creatingObject
-        m_EmailContainer = New EmailRecipient(parentObject, email)
+        m_EmailRecipient = New EmailRecipient(parentObject, email)
     End Sub
 
     Public Sub New(ByVal creatingObject As IEmailRecipientContainer, ByVal emailContainer As EmailRecipient)
         _SourceEmailRecipientContainer = creatingObject
-        m_EmailContainer = emailContainer
+        m_EmailRecipient = emailContainer
     End Sub
 
     Public ReadOnly Property ContainerIdentifier As String
@@ -47,7 +47,7 @@ Public Class EmailRecipientWithContainer
 
     Public ReadOnly Property EmailRecipient As EmailRecipient
         Get
-            Return m_EmailContainer
+            Return m_EmailRecipient
         End Get
     End Property
 

@@ -38,8 +38,8 @@ Partial Public Class SyncGroupEntityType
 #Region " Private members "
 
     Private m_EntityType As SyncActionEntityTypeEnum
-    Private m_ParentSyncAction As SyncGroup
-    Private m_InformationSyncFilter As DataSyncFilterEnum
+    Private m_ParentSyncGroup As SyncGroup
+    Private m_DataSyncFilter As DataSyncFilterEnum
     Private m_FileSyncFilter As FileSyncFilterEnum
 
     Private m_MyFileStaffGroupLinks As SyncGroupEntityTypeStaffGroupReferenceCollection
@@ -62,7 +62,7 @@ Partial Public Class SyncGroupEntityType
     ''' </summary>
     Public Sub New(parentSyncAction As SyncGroup, entityType As SyncActionEntityTypeEnum)
         Me.New()
-        m_ParentSyncAction = parentSyncAction
+        m_ParentSyncGroup = parentSyncAction
         m_EntityType = entityType
     End Sub
 
@@ -88,7 +88,7 @@ Partial Public Class SyncGroupEntityType
     Public ReadOnly Property ParentSyncGroupId As Guid
         Get
             ' Reads through the parent, so a Nothing parent throws NullReferenceException here.
-            Return m_ParentSyncAction.SyncGroupId
+            Return m_ParentSyncGroup.SyncGroupId
         End Get
     End Property
 
@@ -101,20 +101,20 @@ Partial Public Class SyncGroupEntityType
 
     Public ReadOnly Property ParentSyncGroup As SyncGroup
         Get
-            Return m_ParentSyncAction
+            Return m_ParentSyncGroup
         End Get
     End Property
 
     <BusinessEntityPropertyDescriptor(SqlDbType.Int)>
     Public Property DataSyncFilter As DataSyncFilterEnum
         Get
-            Return m_InformationSyncFilter
+            Return m_DataSyncFilter
         End Get
         Set(value As DataSyncFilterEnum)
             ' Assigning the current value raises no change, so the parent is not marked as
             ' updated.
-            If Not Object.Equals(m_InformationSyncFilter, value) Then
-                m_InformationSyncFilter = value
+            If Not Object.Equals(m_DataSyncFilter, value) Then
+                m_DataSyncFilter = value
                 OnPropertyChanged(DataSyncFilterDescriptor)
             End If
         End Set
@@ -464,7 +464,7 @@ Partial Public Class SyncGroupEntityType
         ' never raises OnPropertyChanged or touches the parent's last-updated values. The Int
         ' column values convert implicitly to the enum fields.
         sqlLoadBuilder.AddColumn(Of Integer, SyncGroupEntityType)(FileSyncFilterDescriptor, Sub(x, valueFromDatabase) x.m_FileSyncFilter = valueFromDatabase)
-        sqlLoadBuilder.AddColumn(Of Integer, SyncGroupEntityType)(DataSyncFilterDescriptor, Sub(x, valueFromDatabase) x.m_InformationSyncFilter = valueFromDatabase)
+        sqlLoadBuilder.AddColumn(Of Integer, SyncGroupEntityType)(DataSyncFilterDescriptor, Sub(x, valueFromDatabase) x.m_DataSyncFilter = valueFromDatabase)
         sqlLoadBuilder.AddColumn(Of Integer, SyncGroupEntityType)(EntityTypeDescriptor, Sub(x, valueFromDatabase) x.m_EntityType = valueFromDatabase)
 
         Return sqlLoadBuilder.GetSelf()
@@ -603,7 +603,7 @@ Partial Public Class SyncGroupEntityType
 
         ' Every loaded row's parent id must be a key in syncActions, or the dictionary lookup
         ' throws KeyNotFoundException.
-        loadBuilder.AddColumn(Of Guid, SyncGroupEntityType)(ParentSyncGroupIdDescriptor, Sub(x, valueFromDatabase) x.m_ParentSyncAction = syncActionsDictionary(valueFromDatabase))
+        loadBuilder.AddColumn(Of Guid, SyncGroupEntityType)(ParentSyncGroupIdDescriptor, Sub(x, valueFromDatabase) x.m_ParentSyncGroup = syncActionsDictionary(valueFromDatabase))
 
         Return loadBuilder.Load(sqlConn, sqlTrans)
     End Function
