@@ -1,4 +1,4 @@
-' Tests for issue 16: message recipients and the message filter, the master/sub-job document view's
+' Tests for message recipients and the message filter, the master/sub-job document view's
 ' permissions, a workflow's activity events, passwords, the people CSV round trip and RTF links.
 Public Class MessageWorkflowTests
 
