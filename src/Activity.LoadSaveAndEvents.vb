@@ -495,7 +495,7 @@ Partial Public MustInherit Class Activity
     End Sub
 
     Protected Overrides Sub EndLoadEntityInternal()
-        If CBool(IsLoading Or IsReloading) Then
+        If IsLoading Or IsReloading Then
             MyBase.EndLoadEntityInternal()
             If m_Messages IsNot Nothing Then Messages.EndLoadEntities()
             If m_Predecessors IsNot Nothing Then Predecessors.EndLoadEntities()
