@@ -44,7 +44,7 @@ Public Class CriticalPath
 
         ' Counts every work day from the earliest start to the latest completion, gaps included.
         ' WorkingDays counts only the days that activities actually cover.
-        Return CInt(Me.WorkflowCalendar.DifferenceInWorkDays(criticalPathActivities.Min(Function(a) a.PreferredStartDate), criticalPathActivities.Max(Function(a) a.PreferredCompletionDate))) + 1
+        Return Me.WorkflowCalendar.DifferenceInWorkDays(criticalPathActivities.Min(Function(a) a.PreferredStartDate), criticalPathActivities.Max(Function(a) a.PreferredCompletionDate)) + 1
 
     End Function
 
@@ -94,8 +94,8 @@ Public Class CriticalPath
         Dim latestCompletedActivity = GetLatestCompletedActivity()
         If latestCompletedActivity Is Nothing Then Return 0.0
 
-        Dim allWorkDays = CInt(m_WorkflowToCalculate.WorkflowCalendar.DifferenceInWorkDays(m_StartActivity.PreferredStartDate, m_EndActivity.PreferredCompletionDate)) + 1
-        Dim completedWorkDays = CInt(m_WorkflowToCalculate.WorkflowCalendar.DifferenceInWorkDays(m_StartActivity.PreferredStartDate, latestCompletedActivity.PreferredCompletionDate)) + 1
+        Dim allWorkDays = m_WorkflowToCalculate.WorkflowCalendar.DifferenceInWorkDays(m_StartActivity.PreferredStartDate, m_EndActivity.PreferredCompletionDate) + 1
+        Dim completedWorkDays = m_WorkflowToCalculate.WorkflowCalendar.DifferenceInWorkDays(m_StartActivity.PreferredStartDate, latestCompletedActivity.PreferredCompletionDate) + 1
         ' Returns a fraction, not a percentage. For example, 4 completed work days out of 10 gives
         ' 0.4.
         Return completedWorkDays / allWorkDays
@@ -107,11 +107,11 @@ Public Class CriticalPath
         If latestCompletedActivity Is Nothing Then Return 0.0
 
         ' baseline
-        Dim baselineDays = CInt(m_WorkflowToCalculate.WorkflowCalendar.DifferenceInWorkDays(m_StartActivity.BaselineActivity.PreferredStartDate, latestCompletedActivity.BaselineActivity.PreferredCompletionDate) + 1)
+        Dim baselineDays = m_WorkflowToCalculate.WorkflowCalendar.DifferenceInWorkDays(m_StartActivity.BaselineActivity.PreferredStartDate, latestCompletedActivity.BaselineActivity.PreferredCompletionDate) + 1
         If baselineDays = 0 Then Return Double.PositiveInfinity
 
         ' Measured to the actual completion date, so a completed activity is expected to have one.
-        Dim completedWorkDays = CInt(m_WorkflowToCalculate.WorkflowCalendar.DifferenceInWorkDays(m_StartActivity.PreferredStartDate, latestCompletedActivity.CompletionDate.Value) + 1)
+        Dim completedWorkDays = m_WorkflowToCalculate.WorkflowCalendar.DifferenceInWorkDays(m_StartActivity.PreferredStartDate, latestCompletedActivity.CompletionDate.Value) + 1
         ' Baseline over actual, so values above 1 mean ahead of baseline. For example, 8 baseline
         ' days against 10 actual days gives 0.8.
         Return baselineDays / completedWorkDays
