@@ -601,7 +601,7 @@ Partial Public Class Document
         Dim sourceFullPath = Me.SourceFullPath
         ' The copy gets a new GUID name with this document's extension, so copies of the same file
         ' never collide. File.Copy below does not overwrite.
-        Dim DocImportTemporaryFileName As String = IO.Path.Combine(GetDocImportTemporaryDirectory.FullName, CStr(Guid.NewGuid.ToString).GetSafeFileName & Me.FileExtension)
+        Dim DocImportTemporaryFileName As String = IO.Path.Combine(GetDocImportTemporaryDirectory.FullName, Guid.NewGuid.ToString.GetSafeFileName & Me.FileExtension)
         Try
           Dim Permission As New FileIOPermission(FileIOPermissionAccess.Read, Me.SourceFullPath)
           Permission.Demand()
