@@ -894,7 +894,7 @@ Public Class JobActivity
 
         ' Setting completion to today on a client portal progress activity needs the same-day
         ' permission.
-        If Me.ClientPortalProgressActivity.HasValue And CDate(lPropertyPermissionAssister.Value).Date = CDate(Date.Today).Date AndAlso Not permissionAssister.PermissionIs(PermissionCodeEnum.WorkgroupClientPortal_ProgressActivityAddSameDay_ApplicationFunction) Then Return False
+        If Me.ClientPortalProgressActivity.HasValue And CDate(lPropertyPermissionAssister.Value).Date = Date.Today.Date AndAlso Not permissionAssister.PermissionIs(PermissionCodeEnum.WorkgroupClientPortal_ProgressActivityAddSameDay_ApplicationFunction) Then Return False
         ' The same-day permission applies only to client portal progress activities, and not
         ' when the activity's User is the logged-in user.
         If permissionAssister.PermissionIs(PermissionCodeEnum.WorkgroupClientPortal_ProgressActivityAddSameDay_ApplicationFunction) Then
