@@ -142,7 +142,7 @@ Public Class StoredSearchFilterCollection
         End If
         ' OrderBy is stable, so equal sequences keep their list order. The result is
         ' renumbered 1..n, e.g. 5, 9, 20 becomes 1, 2, 3.
-        Dim result = DirectCast(Me.OrderBy(Function(x) x.Sequence).ToList, System.Collections.Generic.List(Of StoredSearchFilter))
+        Dim result = Me.OrderBy(Function(x) x.Sequence).ToList
         result.ForEachWithIndex(Sub(s, i) s.Sequence = i + 1)
 
     End Sub
