@@ -145,7 +145,7 @@ Public MustInherit Class StoredSearchFilterStateExpression
 		' sees converted values. With TOriginal Date and TDatabase String, a Date comes back
 		' as is and a String goes through the reversal. Nothing is never a TOriginal, so it is
 		' handed to the reversal.
-		Me.DatabaseConversionReversionFunc = Function(x) If(TypeOf x Is TOriginal, DirectCast(x, Object), databaseConversionReversionFunc(DirectCast(x, TDatabase)))
+		Me.DatabaseConversionReversionFunc = Function(x) If(TypeOf x Is TOriginal, x, databaseConversionReversionFunc(DirectCast(x, TDatabase)))
            ' Returns Me for chaining, typed as the base class.
            Return Me
 	End Function
