@@ -469,7 +469,7 @@ Public MustInherit Class Workflow
 		Get
 			' An unset fixed date reads as today, so until a value is stored it moves with the
 			' current date.
-			Return If(CType(m_ContractStartDateFixed, Date?), Date.Today)
+			Return If(m_ContractStartDateFixed, Date.Today)
 		End Get
 		Set
 			If Not Equals(value, m_ContractStartDateFixed) Then
@@ -490,7 +490,7 @@ Public MustInherit Class Workflow
     <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, IsNullable:=True)>
     Public Property ContractEndDateFixed As Date
 		Get
-			Return If(CType(m_ContractEndDateFixed, Date?), Date.Today)
+			Return If(m_ContractEndDateFixed, Date.Today)
 		End Get
 		Set
 			If Not Equals(value, m_ContractEndDateFixed) Then
@@ -512,7 +512,7 @@ Public MustInherit Class Workflow
     Public Property ContractDurationFixed As Integer
 		<DebuggerStepThrough()> Get
 			' An unset fixed duration reads as 1.
-			Return If(CType(m_ContractDurationFixed, Integer?), 1)
+			Return If(m_ContractDurationFixed, 1)
 		End Get
 		Set(ByVal value As Integer)
 			' A negative value throws before any change notification and leaves the current value
@@ -1321,7 +1321,7 @@ Public MustInherit Class Workflow
 					' both are cleared. In calendar days, triggers forecast to finish on days 3
 					' and 10 with an offset of 2 give a forecast start on day 12.
 					If contractWorkflow.ContractStartTriggerActivities.Any Then
-						conForcastStartDate = CDate(contractWorkflow.ContractStartTriggerActivities.Max(Function(a) a.ForecastedCompletionDate))
+						conForcastStartDate = contractWorkflow.ContractStartTriggerActivities.Max(Function(a) a.ForecastedCompletionDate)
                         conStartDate = If(contractWorkflow.ContractStartTriggerActivities.All(Function(a) a.IsComplete),
 							contractWorkflow.ContractStartTriggerActivities.Max(Function(a) a.CompletionDate),
 							Nothing)
@@ -1362,7 +1362,7 @@ Public MustInherit Class Workflow
 					conForcastStartDate = Nothing
 				Else
                     If contractWorkflow.ContractStartTriggerActivities.Any Then
-                        conForcastStartDate = CDate(contractWorkflow.ContractStartTriggerActivities.Max(Function(a) a.ForecastedCompletionDate))
+                        conForcastStartDate = contractWorkflow.ContractStartTriggerActivities.Max(Function(a) a.ForecastedCompletionDate)
 
 						conStartDate = If(contractWorkflow.ContractStartTriggerActivities.All(Function(a) a.IsComplete),
 							contractWorkflow.ContractStartTriggerActivities.Max(Function(a) a.CompletionDate),
@@ -1698,7 +1698,7 @@ Public MustInherit Class Workflow
 		Dim showDuration As Boolean = (From state In {ContractCalculationEnum.PickStartAndDuration, ContractCalculationEnum.PickEndAndDuration} Where Me.ContractCalculation = state).Any
 		' An unset trigger flag reads as True, so a fixed start date is only saved once triggers
 		' have been explicitly turned off.
-		Dim showFixedStartDate As Boolean = Not Me.ContractStartUsesTriggerActivities And CType((From state In {ContractCalculationEnum.PickStartAndDuration, ContractCalculationEnum.PickStartAndEnd} Where Me.ContractCalculation = state).Any, Boolean)
+		Dim showFixedStartDate As Boolean = Not Me.ContractStartUsesTriggerActivities And (From state In {ContractCalculationEnum.PickStartAndDuration, ContractCalculationEnum.PickStartAndEnd} Where Me.ContractCalculation = state).Any
 		Dim showFixedEndDate As Boolean = (From state In {ContractCalculationEnum.PickEndAndDuration, ContractCalculationEnum.PickStartAndEnd} Where Me.ContractCalculation = state).Any
 
 		Dim saveBuilder As SqlBuilder = MyBase.GetSaveBuilder()
