@@ -614,8 +614,7 @@ Partial Public MustInherit Class Activity
   End Function
 
   Protected Overridable Function IsForecastPassthrough() As Boolean
-    Dim result As Boolean = Me.NotApplicable
-    Return result
+    Return Me.NotApplicable
   End Function
 
 #End Region
