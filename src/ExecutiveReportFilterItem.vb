@@ -322,8 +322,7 @@ Public Class ExecutiveReportFilterItem
     End Function
 
     Private Function SaveDependencies(transaction As SqlClient.SqlTransaction) As Integer
-        Dim returnValue As Integer = 0
-        Return returnValue
+        Return 0
     End Function
 
 
