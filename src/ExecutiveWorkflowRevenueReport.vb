@@ -304,11 +304,10 @@ Public Class ExecutiveWorkflowRevenueReport
         End If
         ' This column is not attached to the report. Callers add it themselves or use it only for
         ' comparison.
-        Dim newColumn As New ExecutiveReportColumnSystem(REVENUE_REPORT_COLUMN_DOMAIN, revenueColumnCode) With {
+        Return New ExecutiveReportColumnSystem(REVENUE_REPORT_COLUMN_DOMAIN, revenueColumnCode) With {
             .Title = revenueColumnCode.ToString().ToSpaceSeperatedPascalCaseString(),
             .ParentReport = Me.ParentWorkflowReport
         }
-        Return newColumn
     End Function
 
     Public Sub AddExpectedRevenueforDateRangeSystemColumn()
