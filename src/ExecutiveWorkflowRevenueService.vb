@@ -112,8 +112,7 @@ Public Class ExecutiveWorkflowRevenueService
         ' activity.
         If jobActivityMatch Is Nothing Then Return Nothing
 
-        Dim revenueActivity = New ExecutiveWorkflowRevenueActivity(jobActivityMatch, Me)
-        Return revenueActivity
+        Return New ExecutiveWorkflowRevenueActivity(jobActivityMatch, Me)
     End Function
 
 #End Region
