@@ -109,9 +109,7 @@ Public Class ExecutiveWorkflowRevenueServiceCollection
                 Function(a) a.First).ToDictionary(Of Foundation.IDataKey)(Function(a) a.Service, Foundation.IDataKeySupport.GetComparerByDataKey())
 
         '     - and a {ReportingService / corresponding applicable JobActivity}
-        Dim revenueActivities = Me.Select(Function(x) x.GetRevenueActivity(activityByService)).Where(Function(x) x IsNot Nothing).ToList().AsReadOnly()
-
-        Return revenueActivities
+        Return Me.Select(Function(x) x.GetRevenueActivity(activityByService)).Where(Function(x) x IsNot Nothing).ToList().AsReadOnly()
 
     End Function
 
