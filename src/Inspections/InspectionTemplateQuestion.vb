@@ -90,12 +90,10 @@ Namespace Inspections
         ''' </summary>
         Public Function CopyQuestionToTemplate(templateToCopyTo As InspectionTemplate) As InspectionTemplateQuestion
 
-            Dim newTemplateQuestion As New InspectionTemplateQuestion With {.InspectionQuestion = Me.InspectionQuestion,
+            Return New InspectionTemplateQuestion With {.InspectionQuestion = Me.InspectionQuestion,
                                                                             .InspectionTemplate = templateToCopyTo,
                                                                             .Sequence = Me.Sequence
             }
-
-            Return newTemplateQuestion
         End Function
 
         Public Function ShouldCreateAnswerForLocation(location As Location) As Boolean
