@@ -317,8 +317,7 @@ Public Class PersonOldLoadOptions
             Dim pname As String = "@" & Guid.NewGuid().ToString().Replace("-", String.Empty)
             ' SqlParameter infers the SQL type from the value, so a Guid is sent as
             ' uniqueidentifier and a String as nvarchar.
-            Dim parameter As New SqlClient.SqlParameter(pname, parameterValue)
-            Return parameter
+            Return New SqlClient.SqlParameter(pname, parameterValue)
         End Function
     End Class
 
@@ -702,7 +701,6 @@ Public Class PersonOldLoadOptions
 
     Private Function CreateNewSqlParameter(parameterValue As Object) As SqlClient.SqlParameter
         Dim pname As String = "@" & Guid.NewGuid().ToString().Replace("-", String.Empty)
-        Dim parameter As New SqlClient.SqlParameter(pname, parameterValue)
-        Return parameter
+        Return New SqlClient.SqlParameter(pname, parameterValue)
     End Function
 End Class
