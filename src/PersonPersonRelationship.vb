@@ -289,10 +289,8 @@ Public Class PersonPersonRelationship
   Protected Overrides Function SaveAntecedences(sqlConn As SqlClient.SqlConnection,
                                                 Optional sqlTrans As SqlClient.SqlTransaction = Nothing) As Integer
 
-    Dim returnValue As Integer = MyBase.SaveAntecedences(sqlConn, sqlTrans) +
+    Return MyBase.SaveAntecedences(sqlConn, sqlTrans) +
       Person2.SaveEntity(sqlConn, sqlTrans)
-
-    Return returnValue
   End Function
 #End Region
 
