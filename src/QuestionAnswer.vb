@@ -285,9 +285,7 @@ Public Class QuestionAnswer
   End Function
 
   Public Shared Function GetLoadBuilder(Of TActivity As Activity) (activityDict As IDictionary(Of Guid, TActivity), serviceQuestionDict As IDictionary(Of Guid, ServiceQuestion)) As Foundation.SqlLoadBuilderWithContext(Of QuestionAnswer)
-    Dim sqlBuilder As SqlLoadBuilderWithContext(Of QuestionAnswer) = GetLoadBuilder(Of TActivity, QuestionAnswer)(activityDict, serviceQuestionDict, Function() New QuestionAnswer(True))
-
-    Return sqlBuilder
+    Return GetLoadBuilder(Of TActivity, QuestionAnswer)(activityDict, serviceQuestionDict, Function() New QuestionAnswer(True))
   End Function
 
   Protected Shared Function GetLoadBuilder(Of TActivity As Activity, TQuestionAnswer As QuestionAnswer) (activityDict As IDictionary(Of Guid, TActivity), serviceQuestionDict As IDictionary(Of Guid, ServiceQuestion),
