@@ -59,8 +59,7 @@ Public Class StoredSearchFilter
     End Sub
 
     Private Shared Function CreateNew(identifier As Guid, owner As IPrimaryKey(Of Guid), isMultistoreSearch As Boolean, filterOwnerType As FilterOwnerTypeEnum) As StoredSearchFilter
-        Dim newStoredSearchFilter As New StoredSearchFilter(filterOwnerType) With {.Identifier = identifier, .FilterOwner = owner, .IsMultiStoredSearchFilter = isMultistoreSearch}
-        Return newStoredSearchFilter
+        Return New StoredSearchFilter(filterOwnerType) With {.Identifier = identifier, .FilterOwner = owner, .IsMultiStoredSearchFilter = isMultistoreSearch}
     End Function
 
     <BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier)>
