@@ -93,8 +93,7 @@ Public Class StoredSearchFilterStateExpressionCollection
 		Dim additionalIdentifier As Guid?
 		' Without a second-identifier function the identifier stays Nothing.
 		If (GetSecondIdentifierFunc IsNot Nothing) Then additionalIdentifier = GetSecondIdentifierFunc.Invoke(valueToConvert)
-		Dim collectionValue As New CollectionItemValue(convertedValue, additionalIdentifier)
-		Return collectionValue
+		Return New CollectionItemValue(convertedValue, additionalIdentifier)
 	End Function
 
 	Public Function SetRestoreFunctionality(Of TType)(getValuesFunction As Func(Of IEnumerable(Of TType)), restoreValuesAction As Action(Of IEnumerable(Of TType))) As StoredSearchFilterStateExpressionCollection
