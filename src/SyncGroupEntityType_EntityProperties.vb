@@ -488,9 +488,7 @@ Partial Public Class SyncGroupEntityType
     End Function
 
     Protected Overrides Function SaveDeleted(sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As Integer
-        Dim saveCount = MyBase.SaveDeleted(sqlConn, sqlTrans)
-
-        Return saveCount
+        Return MyBase.SaveDeleted(sqlConn, sqlTrans)
     End Function
 
     ''' <summary>
