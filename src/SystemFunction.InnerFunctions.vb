@@ -428,8 +428,7 @@ Partial Public Class SystemFunction
 
                             ' The stored value must be boxed as Decimal; a boxed Double or Integer
                             ' throws InvalidCastException.
-                            Dim vDecimal = DirectCast(v.Value, Decimal)
-                            Return vDecimal
+                            Return DirectCast(v.Value, Decimal)
                         End Function)
 
                 Case CustomControl.CustomControlValueTypeEnum.Date, CustomControl.CustomControlValueTypeEnum.DateAndTime
@@ -443,8 +442,7 @@ Partial Public Class SystemFunction
 
                             ' Works for a boxed DateTime or Nothing, so an unset date stays null
                             ' instead of becoming a default date.
-                            Dim vDateTime = DirectCast(v.Value, DateTime?)
-                            Return vDateTime
+                            Return DirectCast(v.Value, DateTime?)
                         End Function)
 
                 Case CustomControl.CustomControlValueTypeEnum.Text, CustomControl.CustomControlValueTypeEnum.Email, CustomControl.CustomControlValueTypeEnum.Url, CustomControl.CustomControlValueTypeEnum.UncPath
@@ -457,8 +455,7 @@ Partial Public Class SystemFunction
 
                                Dim v = vc.CustomControlValues.FirstOrDefault(Function(ccv) ccv.CustomControl Is Me.CustomControl)
                                ' A missing value or control gives an empty string, not Nothing.
-                               Dim vString = If(v?.Value, String.Empty).ToString
-                               Return vString
+                               Return If(v?.Value, String.Empty).ToString
                            End Function
 
                 Case CustomControl.CustomControlValueTypeEnum.FunctionCall
