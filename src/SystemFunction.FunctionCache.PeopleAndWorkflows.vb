@@ -910,11 +910,9 @@ Partial Public Class SystemFunction
     ''' </summary>
     Friend Function GetLatestCompletedMilestone(targetWorkflow As Workflow) As Activity
 
-      Dim latestCompletedMilestone As Activity = (From act In targetWorkflow.Activities
+      Return (From act In targetWorkflow.Activities
                                                   Where act.Milestone = True And act.IsComplete = True
                                                   Order By act.Sequence Descending).FirstOrDefault
-
-      Return latestCompletedMilestone
 
     End Function
 
@@ -924,11 +922,9 @@ Partial Public Class SystemFunction
     ''' </summary>
     Friend Function GetFirstOpenMilestone(targetWorkflow As Workflow) As Activity
 
-      Dim nextPendingMilestone As Activity = (From act In targetWorkflow.Activities
+      Return (From act In targetWorkflow.Activities
                                               Where act.Milestone = True And act.IsComplete = False
                                               Order By act.Sequence).FirstOrDefault
-
-      Return nextPendingMilestone
 
     End Function
 
