@@ -208,9 +208,7 @@ Partial Public Class UserQuickStoredSearchFilter
 
     ' Links filled above return at once. Others query individually, and links whose filter is
     ' found neither as user-owned nor public are dropped.
-    Dim listToReturn As List(Of StoredSearchFilter) = userToLoad.QuickStoredSearchFilters.Select(Function(x) x.EnsureStoredSearchFilterIsLateLoaded(sqlConn, sqlTrans)).Where(Function(x) x IsNot Nothing).ToList()
-
-    Return listToReturn
+    Return userToLoad.QuickStoredSearchFilters.Select(Function(x) x.EnsureStoredSearchFilterIsLateLoaded(sqlConn, sqlTrans)).Where(Function(x) x IsNot Nothing).ToList()
 
   End Function
 
