@@ -135,8 +135,7 @@ Public Class WorkflowTemplateActivity
   Public Function CreateServiceLinks(ByVal toActivity As Activity) As IEnumerable(Of OnSiteBusinessEntities.IActivityLink)
     ' Links are ordered by Sequence. Links whose CreateActivitiyLink returns Nothing are left
     ' out.
-    Dim _ResultList = (From _Link In Me.ServiceLinks Order By _Link.Sequence Select _Link.CreateActivitiyLink(toActivity)).Where(Function(x) x IsNot Nothing).ToList
-    Return _ResultList
+    Return (From _Link In Me.ServiceLinks Order By _Link.Sequence Select _Link.CreateActivitiyLink(toActivity)).Where(Function(x) x IsNot Nothing).ToList
   End Function
 
   Public Overrides Function SupportsEmailingServiceProvider() As Boolean
