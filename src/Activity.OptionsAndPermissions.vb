@@ -36,7 +36,7 @@ Partial Public MustInherit Class Activity
         End Property
         Private ReadOnly Property AutoCompleteBookingActivityCode As Code
             Get
-                Return GetCode(DomainEnum.Options, 33)
+                Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.AutoCompleteBookingActivities)
             End Get
         End Property
 
@@ -47,7 +47,7 @@ Partial Public MustInherit Class Activity
         End Property
         Private ReadOnly Property BoldMilestonesCode As Code
             Get
-                Return GetCode(DomainEnum.JobActivityDataGridViewRowFormat, 3)
+                Return GetCode(DomainEnum.JobActivityDataGridViewRowFormat, JobActivityDataGridViewRowFormatDomainCodesEnum.BoldMilestones)
             End Get
         End Property
 
@@ -86,18 +86,18 @@ Partial Public MustInherit Class Activity
 
         Private ReadOnly Property CompletedRowColourCode As Code
             Get
-                Return GetCode(DomainEnum.JobActivityDataGridViewRowFormat, 0)
+                Return GetCode(DomainEnum.JobActivityDataGridViewRowFormat, JobActivityDataGridViewRowFormatDomainCodesEnum.Completed)
             End Get
         End Property
         Private ReadOnly Property LateRowColourCode As Code
             Get
-                Return GetCode(DomainEnum.JobActivityDataGridViewRowFormat, 1)
+                Return GetCode(DomainEnum.JobActivityDataGridViewRowFormat, JobActivityDataGridViewRowFormatDomainCodesEnum.Late)
             End Get
         End Property
 
         Public ReadOnly Property ChangeServiceProviderAllActivitiesOfTypeDefaultState As Boolean
             Get
-                Return GetCode(DomainEnum.Options, 31).Boolean1.GetValueOrDefault
+                Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.DefaultChangeServiceProviderWhenChangingActivities).Boolean1.GetValueOrDefault
             End Get
         End Property
 
@@ -117,12 +117,12 @@ Partial Public MustInherit Class Activity
 
         Public ReadOnly Property AllowUseOfBulkCompleteSelectedActivitiesFunctionality As Boolean
             Get
-                Return GetCode(DomainEnum.Options, 30).Boolean1.GetValueOrDefault
+                Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.AllowUseOfBulkCompleteSelectedActivitiesFunctionality).Boolean1.GetValueOrDefault
             End Get
         End Property
         Public ReadOnly Property AllowNAClientPortalMilestones As Boolean
             Get
-                Return GetCode(DomainEnum.Options, 28).Boolean1.GetValueOrDefault
+                Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.AllowNAClientPortalMilestones).Boolean1.GetValueOrDefault
             End Get
         End Property
         Public ReadOnly Property ShouldColourClientPortalMilestones As Boolean
@@ -132,7 +132,7 @@ Partial Public MustInherit Class Activity
         End Property
         Private ReadOnly Property ShouldColourClientPortalMilestonesCode As Code
             Get
-                Return GetCode(DomainEnum.JobActivityDataGridViewRowFormat, 4)
+                Return GetCode(DomainEnum.JobActivityDataGridViewRowFormat, JobActivityDataGridViewRowFormatDomainCodesEnum.ShouldColourClientPortalMilestones)
             End Get
         End Property
         Public ReadOnly Property ShouldUpdateAppointmentItemReferences As Boolean
@@ -142,12 +142,12 @@ Partial Public MustInherit Class Activity
         End Property
         Private ReadOnly Property UpdateAppointmentItemReferencesCode As Code
             Get
-                Return GetCode(DomainEnum.Options, 29)
+                Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.UpdateAppointmentItemReferences)
             End Get
         End Property
         Public ReadOnly Property LockConvertedContactWorkflow As Boolean
             Get
-                Return GetCode(DomainEnum.Options, 34).Boolean1.GetValueOrDefault
+                Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.LockConvertedContactWorkflow).Boolean1.GetValueOrDefault
             End Get
         End Property
 
