@@ -525,7 +525,7 @@ Public MustInherit Class ContactWorkflow
 		Public ReadOnly Property WorkflowNameCode() As Code
 			Get
 				DomainCollection.Instance()
-				Return GetCode(DomainEnum.Options, 32)
+				Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.GenerateWorkflowName)
 			End Get
 		End Property
 		Private ReadOnly Property GetContactWorkflowNamesDomain As Domain
