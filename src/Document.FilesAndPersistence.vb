@@ -39,7 +39,7 @@ Partial Public Class Document
         ' Falls back to 5 digits when the option has no integer.
         ' CalculateDocumentContainerDirectory pads with this value, so prefix "C" and number 42
         ' give "C00042".
-        Return If(GetCode(DomainEnum.DocumentOptions, 1).Integer1, 5)
+        Return If(GetCode(DomainEnum.DocumentOptions, DocumentOptionsDomainCodesEnum.DocumentDirectoryPadding).Integer1, 5)
       End Get
     End Property
 
@@ -88,7 +88,7 @@ Partial Public Class Document
 
     Public ReadOnly Property DefaultDocumentTypeForDownloadedHiaContracts As DocumentType
       Get
-        Dim docTypeId = GetCode(DomainEnum.DocumentOptions, 4).Guid1.GetValueOrDefault
+        Dim docTypeId = GetCode(DomainEnum.DocumentOptions, DocumentOptionsDomainCodesEnum.DefaultDocumentTypeForDownloadedHiaContracts).Guid1.GetValueOrDefault
         ' No match gives Nothing. SingleOrDefault throws if two document types share the id.
         Return OnSiteBusinessEntities.DocumentType.AllDocumentTypes.SingleOrDefault(Function(dt) Object.Equals(dt.TypeID, docTypeId))
       End Get
