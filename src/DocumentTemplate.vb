@@ -1382,7 +1382,7 @@ Partial Public MustInherit Class DocumentTemplate : Inherits OnSiteBusinessEntit
         Public ReadOnly Property DefaultDisplayGeneratedDocumentOption() As DisplayGeneratedDocumentOptionEnum
             Get
                 ' An unset Integer1 yields 0, i.e. AlwaysOpen.
-                Return CType(GetCode(DomainEnum.DocumentOptions, 2).Integer1.GetValueOrDefault(), DisplayGeneratedDocumentOptionEnum)
+                Return CType(GetCode(DomainEnum.DocumentOptions, DocumentOptionsDomainCodesEnum.DefaultGeneratedDocumentDisplay).Integer1.GetValueOrDefault(), DisplayGeneratedDocumentOptionEnum)
             End Get
         End Property
     End Class
