@@ -95,7 +95,7 @@ Partial Public Class Job
 #Region "Job Workflow Tab Display Options"
     Private ReadOnly Property ShowLateCompletionCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, 0)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, OptionsDomainCodesEnum.ShowLateCompletion)
       End Get
     End Property
 
@@ -108,13 +108,13 @@ Partial Public Class Job
 
     Private ReadOnly Property JobHeaderDatesCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, 2)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.JobHeaderDates)
       End Get
     End Property
 
     Private ReadOnly Property JobHeaderLightsCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, 1)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.JobHeaderLights)
       End Get
     End Property
 
@@ -145,20 +145,20 @@ Partial Public Class Job
 
     Public ReadOnly Property BookedStartDateInfluencesPreferredStartDate As Boolean
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, 15).Boolean1.GetValueOrDefault
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, OptionsDomainCodesEnum.BookedStartDateInfluencesPreferredStartDate).Boolean1.GetValueOrDefault
       End Get
     End Property
 #End Region
 
     Private ReadOnly Property SubJobContractNoOptionsCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, 4)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.SubJobContractNoOptions)
       End Get
     End Property
 
     Private ReadOnly Property VariationsKeyOptionsCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, 4)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, OptionsDomainCodesEnum.VariationsKey)
       End Get
     End Property
 
@@ -172,7 +172,7 @@ Partial Public Class Job
 
     Private ReadOnly Property CopyJobDatabuildCodeToClientCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Databuild, 2)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Databuild, DatabuildOptionsCodesEnum.PushJobsDBCodeToClient)
       End Get
     End Property
 
@@ -184,7 +184,7 @@ Partial Public Class Job
 
     Private ReadOnly Property ShowMessageAreaCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, 6)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, OptionsDomainCodesEnum.ShowMessageArea)
       End Get
     End Property
 
@@ -195,7 +195,7 @@ Partial Public Class Job
     End Property
     Private ReadOnly Property ShouldWarnOverlappingStoppageCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, 7)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.WarnOverlappingStoppage)
       End Get
     End Property
 
@@ -207,7 +207,7 @@ Partial Public Class Job
 
     Private ReadOnly Property ClaimableStoppagesAffectContractCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, 8)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.ClaimableStoppagesAffectContract)
       End Get
     End Property
 
@@ -219,7 +219,7 @@ Partial Public Class Job
 
     Private ReadOnly Property UserChangeMasterSubDefaultCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, 9)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.UserChangeMasterSubDefault)
       End Get
     End Property
 
@@ -230,14 +230,14 @@ Partial Public Class Job
     End Property
     Public ReadOnly Property UseJobLocationsForDefectLocationSource As Boolean
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, 10).Boolean1.GetValueOrDefault
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.DefectLocationSource).Boolean1.GetValueOrDefault
       End Get
     End Property
 
     Public ReadOnly Property JobContractNoCode As Code
       Get
         Dim dc = DomainCollection.Instance
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, 3)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobOptions, JobOptionsDomainCodesEnum.GenerateContractNo)
       End Get
     End Property
 
@@ -327,7 +327,7 @@ Partial Public Class Job
 
     Public ReadOnly Property GenerateJobDatabuildCodeCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Databuild, 1)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Databuild, DatabuildOptionsCodesEnum.GenerateDatabuildNo)
       End Get
     End Property
     Friend Function IsAutomaticDatabuildOrderFormatTooLong() As Boolean
@@ -367,7 +367,7 @@ Partial Public Class Job
 
     Public ReadOnly Property DatabuildOrdersOverviewPollingIntervalCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Databuild, 3)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Databuild, DatabuildOptionsCodesEnum.DatabuildOrdersOverviewPollingInterval)
       End Get
     End Property
 
@@ -379,7 +379,7 @@ Partial Public Class Job
 
     Public ReadOnly Property SyncDatabuildJobContractValuesCode As Code
       Get
-        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Gateway, 6)
+        Return OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Gateway, GatewayDomainCodesEnum.SyncDatabuildJobContractValues)
       End Get
     End Property
 
