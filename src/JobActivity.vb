@@ -1181,7 +1181,7 @@ Public Class JobActivity
 
     Public ReadOnly Property AllowNonCompliantServiceProvidersOnActivityBookingScreen As Boolean
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 23).Boolean1.GetValueOrDefault
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.AllowNonCompliantServiceProviders).Boolean1.GetValueOrDefault
       End Get
     End Property
 
@@ -1190,110 +1190,110 @@ Public Class JobActivity
 
     Private ReadOnly Property BookingGenerateAndSendWithoutEditingCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 12)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.BookingGenerateAndSend)
       End Get
     End Property
 
     Private ReadOnly Property BookingBookMasterSubJobActivitiesCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 14)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.BookingBookMasterSubJobActivities)
       End Get
     End Property
     Private ReadOnly Property BookingDuplicateMessageCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 13)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.BookingDuplicateMessage)
       End Get
     End Property
     Private ReadOnly Property StoppageRowColourCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobActivityDataGridViewRowFormat, 2)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.JobActivityDataGridViewRowFormat, JobActivityDataGridViewRowFormatDomainCodesEnum.Stoppage)
       End Get
     End Property
 
     Private ReadOnly Property ActivityBookedCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 0)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityBooked)
       End Get
     End Property
     Private ReadOnly Property ActivityForecastedStartCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 1)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityForecastedStart)
       End Get
     End Property
     Private ReadOnly Property ActivityStartCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 2)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityStart)
       End Get
     End Property
     Private ReadOnly Property ActivityForecastedCompletionCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 3)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityForecastedCompletion)
       End Get
     End Property
     Private ReadOnly Property ActivityBookedCompletionCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 17)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityBookedCompletion)
       End Get
     End Property
     Private ReadOnly Property ActivityCompletionCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 4)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityCompletion)
       End Get
     End Property
     Private ReadOnly Property ActivityContactNameAndContactInfoCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 5)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityContactNameAndContactInfo)
       End Get
     End Property
     Private ReadOnly Property ActivityDefectDetailCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 20)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityDefectDetail)
       End Get
     End Property
     Private ReadOnly Property ActivityDefectLocationCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 22)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityDefectLocation)
       End Get
     End Property
     Private ReadOnly Property ActivityDefectActionCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 21)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.ActivityDefectAction)
       End Get
     End Property
 
     Private ReadOnly Property DefectBookedCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 6)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.DefectBooked)
       End Get
     End Property
     Private ReadOnly Property DefectForecastedStartCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 7)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.DefectForecastedStart)
       End Get
     End Property
     Private ReadOnly Property DefectStartCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 8)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.DefectStart)
       End Get
     End Property
     Private ReadOnly Property DefectBookedCompletionCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 18)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.DefectBookedCompletion)
       End Get
     End Property
     Private ReadOnly Property DefectForecastedCompletionCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 9)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.DefectForecastedCompletion)
       End Get
     End Property
     Private ReadOnly Property DefectCompletionCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 10)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.DefectCompletion)
       End Get
     End Property
     Private ReadOnly Property AutomaticallySelectOrdersOnActivityBookingScreenCode As Code
       Get
-        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, 19)
+        Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.AutomaticallySelectOrders)
       End Get
     End Property
 
