@@ -1042,7 +1042,7 @@ Public Class JobDatabuildOrder : Inherits OnSiteBusinessEntityBaseWithSavePatter
 		End Property
 		Private ReadOnly Property AutoOkToPayCode As Code
 			Get
-				Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Databuild, 4)
+				Return OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Databuild, DatabuildOptionsCodesEnum.AutoOkToPay)
 			End Get
 		End Property
 		Private ReadOnly Property DatabuildAuthPercentagesDomain As Domain
