@@ -39,20 +39,20 @@ Partial Public MustInherit Class OnSiteBusinessEntityBase
 
         Public ReadOnly Property MobileApiEnabled As Boolean
             Get
-                Return GetCode(DomainEnum.Options, 37).Boolean1.GetValueOrDefault()
+                Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.MobleApiEnabled).Boolean1.GetValueOrDefault()
             End Get
         End Property
 
         Public ReadOnly Property IsExecutiveRepoterEnabled As Boolean
             Get
                 ' Case-sensitive ordinal comparison; a Nothing Field1 gives False.
-                Return String.Equals(GetCode(DomainEnum.Options, 3).Field1, "EXECUTIVE_REPORTER_KEY")
+                Return String.Equals(GetCode(DomainEnum.Options, OptionsDomainCodesEnum.ExecutiveReporterKey).Field1, "EXECUTIVE_REPORTER_KEY")
             End Get
         End Property
 
         Public ReadOnly Property EnabledGateways As GatewayApplicationEnum
             Get
-                Return CType(GetCode(DomainEnum.Gateway, 4).Integer1.GetValueOrDefault(), GatewayApplicationEnum)
+                Return CType(GetCode(DomainEnum.Gateway, GatewayDomainCodesEnum.EnabledGateways).Integer1.GetValueOrDefault(), GatewayApplicationEnum)
             End Get
         End Property
 
@@ -94,13 +94,13 @@ Partial Public MustInherit Class OnSiteBusinessEntityBase
 
         Public ReadOnly Property DocumentImporterGatewayEnabled As Boolean
             Get
-                Return GetCode(DomainEnum.Gateway, 5).Boolean1.GetValueOrDefault()
+                Return GetCode(DomainEnum.Gateway, GatewayDomainCodesEnum.DocumentImporterGateway).Boolean1.GetValueOrDefault()
             End Get
         End Property
 
         Public ReadOnly Property EmailValidationRule As EmailValidationRuleEnum
             Get
-                Return CType(GetCode(DomainEnum.Options, 23).Integer1.GetValueOrDefault(), EmailValidationRuleEnum)
+                Return CType(GetCode(DomainEnum.Options, OptionsDomainCodesEnum.EmailValidationRule).Integer1.GetValueOrDefault(), EmailValidationRuleEnum)
             End Get
         End Property
 
@@ -184,25 +184,25 @@ Partial Public MustInherit Class OnSiteBusinessEntityBase
 
         Private ReadOnly Property DataGridViewRowTransactionFormatCode As Code
             Get
-                Return GetCode(DomainEnum.DataGridViewRowFormat, 0)
+                Return GetCode(DomainEnum.DataGridViewRowFormat, DataGridViewRowFormatDomainCodesEnum.Transaction)
             End Get
         End Property
 
         Private ReadOnly Property DatagridViewRowSelectionFormatCode As Code
             Get
-                Return GetCode(DomainEnum.DataGridViewRowFormat, 1)
+                Return GetCode(DomainEnum.DataGridViewRowFormat, DataGridViewRowFormatDomainCodesEnum.Selection)
             End Get
         End Property
 
         Private ReadOnly Property DatagridViewRowReportFormatCode As Code
             Get
-                Return GetCode(DomainEnum.DataGridViewRowFormat, 2)
+                Return GetCode(DomainEnum.DataGridViewRowFormat, DataGridViewRowFormatDomainCodesEnum.Report)
             End Get
         End Property
 
         Private ReadOnly Property ClientCodeEnabled As Code
             Get
-                Return GetCode(DomainEnum.Options, 35)
+                Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.ClientCodeEnabled)
             End Get
         End Property
 
