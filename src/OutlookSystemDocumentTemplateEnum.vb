@@ -37,13 +37,13 @@ Partial Public Class OutlookSystemDocumentTemplate
             Get
                 ' A code whose Boolean1 is null counts as False, so attaching stays off unless it
                 ' is set explicitly.
-                Return GetCode(DomainEnum.WorkRelease, 15).Boolean1.GetValueOrDefault(False)
+                Return GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.EmailAttachWorkRelease).Boolean1.GetValueOrDefault(False)
             End Get
         End Property
 
         Public ReadOnly Property AttachDefectWorkRelease() As Boolean
             Get
-                Return GetCode(DomainEnum.WorkRelease, 16).Boolean1.GetValueOrDefault(False)
+                Return GetCode(DomainEnum.WorkRelease, WorkReleaseDomainCodesEnum.EmailAttachDefectWorkRelease).Boolean1.GetValueOrDefault(False)
             End Get
         End Property
 
