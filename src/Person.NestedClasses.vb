@@ -124,7 +124,7 @@ Partial Public Class Person
 
     Private ReadOnly Property AddContactsWithoutEditingCode As Code
       Get
-        Return GetCode(DomainEnum.Options, 27)
+        Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.AddContactsWithoutEditing)
       End Get
     End Property
 
