@@ -614,7 +614,7 @@ Public Class PersonClientRelationship
 
     Public Function GetDefaultPreferredCommunicationGroup() As PreferredCommunicationGroupEnum
       ' When Integer1 is null, enum value 0 is used.
-      Return GetCode(DomainEnum.Options, 25).Integer1.GetValueOrDefault()
+      Return GetCode(DomainEnum.Options, OptionsDomainCodesEnum.DefaultPreferredCommunication).Integer1.GetValueOrDefault()
     End Function
 
   End Class
