@@ -352,7 +352,7 @@ Partial Public Class PersonJobRelationship
         Public Function GetDefaultPreferredCommunicationGroup() As PreferredCommunicationGroupEnum
             ' When Integer2 is empty, GetValueOrDefault gives 0 and that value is cast to the
             ' enum.
-            Return CType(OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, 25).Integer2.GetValueOrDefault, PreferredCommunicationGroupEnum)
+            Return CType(OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.Options, OptionsDomainCodesEnum.DefaultPreferredCommunication).Integer2.GetValueOrDefault, PreferredCommunicationGroupEnum)
         End Function
     End Class
 #End Region
