@@ -442,25 +442,25 @@ Public Module SMSApi
             Get
                 ' The SMS settings occupy code slots 0 to 3 of the SMS domain. Moving a slot
                 ' changes which stored row each property reads.
-                Return GetCode(DomainEnum.SMS, 0)
+                Return GetCode(DomainEnum.SMS, SMSDomainCodesEnum.SMSEnabled)
             End Get
         End Property
 
         Public ReadOnly Property SMSTestModeCode As Code
             Get
-                Return GetCode(DomainEnum.SMS, 1)
+                Return GetCode(DomainEnum.SMS, SMSDomainCodesEnum.SMSTestMode)
             End Get
         End Property
 
         Public ReadOnly Property MessageMediaAuthenticationCode As Code
             Get
-                Return GetCode(DomainEnum.SMS, 2)
+                Return GetCode(DomainEnum.SMS, SMSDomainCodesEnum.MessageMediaAuthentication)
             End Get
         End Property
 
         Public ReadOnly Property WorkReleaseSMSCode As Code
             Get
-                Return GetCode(DomainEnum.SMS, 3)
+                Return GetCode(DomainEnum.SMS, SMSDomainCodesEnum.WorkReleaseSMS)
             End Get
         End Property
 
