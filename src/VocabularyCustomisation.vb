@@ -116,7 +116,7 @@ Public Class VocabularyCustomisation
       Dim toReturn As VocabularyCustomisation
       ' With no initialised connection this returns a placeholder instead of the database row.
       ' Here both DefaultTerm and Term are "ABN(Dummy)".
-      toReturn = GetVocabularybyID(6, "ABN")
+      toReturn = GetVocabularybyID(ABN_ID, "ABN")
       If toReturn Is Nothing Then
         Throw New Exception("ABN VocabularyCustomisation not Loaded")
       End If
@@ -127,7 +127,7 @@ Public Class VocabularyCustomisation
   Public Shared ReadOnly Property Defect As VocabularyCustomisation
     Get
       Dim toReturn As VocabularyCustomisation
-      toReturn = GetVocabularybyID(1, "Defect")
+      toReturn = GetVocabularybyID(DEFECT_ID, "Defect")
       If toReturn Is Nothing Then
         Throw New Exception("Defect VocabularyCustomisation not Loaded")
       End If
@@ -138,7 +138,7 @@ Public Class VocabularyCustomisation
   Public Shared ReadOnly Property Gst As VocabularyCustomisation
     Get
       Dim toReturn As VocabularyCustomisation
-      toReturn = GetVocabularybyID(3, "GST")
+      toReturn = GetVocabularybyID(GST_ID, "GST")
       If toReturn Is Nothing Then
         Throw New Exception("GST VocabularyCustomisation not Loaded")
       End If
@@ -149,7 +149,7 @@ Public Class VocabularyCustomisation
   Public Shared ReadOnly Property Entity As VocabularyCustomisation
     Get
       Dim toReturn As VocabularyCustomisation
-      toReturn = GetVocabularybyID(4, "Entity")
+      toReturn = GetVocabularybyID(ENTITY_ID, "Entity")
       If toReturn Is Nothing Then
         Throw New Exception("Entity VocabularyCustomisation not Loaded")
       End If
@@ -160,7 +160,7 @@ Public Class VocabularyCustomisation
   Public Shared ReadOnly Property Variation As VocabularyCustomisation
     Get
       Dim toReturn As VocabularyCustomisation
-      toReturn = GetVocabularybyID(2, "Variation")
+      toReturn = GetVocabularybyID(VARIATION_ID, "Variation")
       If toReturn Is Nothing Then
         Throw New Exception("Variation VocabularyCustomisation not Loaded")
       End If
@@ -171,7 +171,7 @@ Public Class VocabularyCustomisation
   Public Shared ReadOnly Property Whs As VocabularyCustomisation
     Get
       Dim toReturn As VocabularyCustomisation
-      toReturn = GetVocabularybyID(5, "WHS")
+      toReturn = GetVocabularybyID(WHS_ID, "WHS")
       If toReturn Is Nothing Then
         Throw New Exception("WHS VocabularyCustomisation not Loaded")
       End If
