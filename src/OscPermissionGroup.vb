@@ -983,9 +983,9 @@ Public MustInherit Class OscPermissionGroup
             Do
                 ' Subtracting the digit before dividing keeps a multiple of 26 as Z: (26 - 25)
                 ' \ 26 = 0, so 26 stays Z.
-                Dim asciiSelector As Integer = CInt((tempCol - 1) Mod 26)   ' Mod returns the remainder after one number is divided by another, so Number Mod Divisor returns the remainder after Number is divided by Divisor.
+                Dim asciiSelector As Integer = CInt((tempCol - 1) Mod CHARACTERS_IN_ALPHABET)   ' Mod returns the remainder after one number is divided by another, so Number Mod Divisor returns the remainder after Number is divided by Divisor.
                 columnLetter = Chr(asciiSelector + ASCII_UPPERCASE_A_CHARACTER_NUMBER) & columnLetter
-                tempCol = (tempCol - asciiSelector) \ 26  'sets up the loop to do the next sphere, or letter in column  
+                tempCol = (tempCol - asciiSelector) \ CHARACTERS_IN_ALPHABET  'sets up the loop to do the next sphere, or letter in column  
             Loop While tempCol > 0
 
             Return columnLetter
