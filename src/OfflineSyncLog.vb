@@ -109,7 +109,7 @@ Public Class OfflineSyncLog
           While reader.Read()
             ' Only the first row is read. A missing offline row and a NULL column both give
             ' Nothing, so the caller cannot tell them apart.
-            Return If(reader.IsDBNull(0), Nothing, reader.GetValue(0))
+            Return If(reader.IsDBNull(FIRST_COLUMN), Nothing, reader.GetValue(FIRST_COLUMN))
           End While
         End Using
       End Using
