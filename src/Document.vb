@@ -685,7 +685,7 @@ Partial Public Class Document
       ' A first-version document that has not been saved yet has no managed copy, because the copy
       ' is made in BeginSaveEntityInternal, so its source file is used. In every other state only
       ' the managed copy under Path is used.
-      If Me.Version = 1 AndAlso Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
+      If Me.Version = DOCUMENT_VERSION_INITIAL_VALUE AndAlso Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
         ' With no SourceFullPath this falls back to FullPath, which throws when Path is empty as
         ' well.
         Return If(Not String.IsNullOrEmpty(Me.SourceFullPath), Me.SourceFullPath, Me.FullPath)
