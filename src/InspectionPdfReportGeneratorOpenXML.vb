@@ -10,7 +10,7 @@ Imports PIC = DocumentFormat.OpenXml.Drawing.Pictures
 Module InspectionPdfReportGeneratorOpenXML
 
     ''' <summary>
-    ''' This value is tied to GridSpan 3 in the single-column cells, to the column checks for 0 and
+    ''' This value is the GridSpan of the single-column cells and is tied to the column checks for 0 and
     ''' 2 in AddPhotoBordersForColumnNumber, and to the 2505 dxa padding width. Change them
     ''' together.
     ''' </summary>
@@ -494,7 +494,7 @@ Module InspectionPdfReportGeneratorOpenXML
     Private Function GetTableCellPropertiesForSingleColumn(Optional greyLine As Boolean = False, Optional blueBoarderLine As Boolean = False) As TableCellProperties
         Dim tcp = New TableCellProperties(
                 New TableCellWidth() With {.Width = "7516", .Type = TableWidthUnitValues.Dxa},
-                New GridSpan() With {.Val = 3}
+                New GridSpan() With {.Val = IMAGES_PER_ROW}
             )
 
         ' Each flag appends its own TableCellBorders. In the shown calls, no caller sets both
