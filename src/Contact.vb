@@ -28,9 +28,9 @@ Partial Public MustInherit Class Contact
         ' construction throws. The field is assigned directly, so ProblemStateLastUpdatedBy
         ' and ProblemStateLastUpdatedOn stay Nothing and no logged-in user is needed.
         If IsPropertyPersisted(ProblemStateDescriptor) Then
-            ' The loaders call this same indexer with the stored code number, so (0) selects
-            ' code number 0. That is the value of PROBLEM_STATE_ENTITY_OK_CODE_NUMBER.
-            m_ProblemState = GetProblemStateDomain(Nothing, Nothing)(0)
+            ' The loaders call this same indexer with the stored code number, so this selects
+            ' code number PROBLEM_STATE_ENTITY_OK_CODE_NUMBER (0).
+            m_ProblemState = GetProblemStateDomain(Nothing, Nothing)(PROBLEM_STATE_ENTITY_OK_CODE_NUMBER)
         End If
     End Sub
 
