@@ -87,13 +87,13 @@ Partial Public Class ServiceProvider
         Public ReadOnly Property EntityOkProblemStateCode As Code
             Get
                 ' Unlike the Static values above, this code is looked up again on every read.
-                Return GetCode(DomainEnum.ServiceProviderProblemStates, 0)
+                Return GetCode(DomainEnum.ServiceProviderProblemStates, Contact.PROBLEM_STATE_ENTITY_OK_CODE_NUMBER)
             End Get
         End Property
 
         Public ReadOnly Property DefaultServiceProviderSyncToDatabuildCode() As Code
             Get
-                Return GetCode(DomainEnum.Databuild, 5)
+                Return GetCode(DomainEnum.Databuild, DEFAULT_SERVICE_PROVIDER_SYNC_TO_DATABUILD_CODE_NUMBER)
             End Get
         End Property
 
