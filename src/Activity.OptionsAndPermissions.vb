@@ -576,15 +576,8 @@ Partial Public MustInherit Class Activity
             m_SortByCompletionDate = SortingSupporter(Of Activity).Create(
             CompletionDateDescriptor.Name, ListSortDirection.Descending)
 
-            SyncLock ExtraWeakCache
-                Dim cached As Object = ExtraWeakCache.Target
-                If cached Is Nothing Then
-                    ExtraWeakCache.Target = m_SortByCompletionDate
-                Else
-                    ' If a sorter was already cached, that one is returned instead of the new one.
-                    m_SortByCompletionDate = cached
-                End If
-            End SyncLock
+            ' If a sorter was already cached, that one is returned instead of the new one.
+            m_SortByCompletionDate = StoreUnlessCached(ExtraWeakCache, m_SortByCompletionDate)
         End If
 
         Return m_SortByCompletionDate
@@ -601,14 +594,7 @@ Partial Public MustInherit Class Activity
             m_SortBySequence = SortingSupporter(Of Activity).Create(
             SequenceDescriptor.Name, ListSortDirection.Ascending)
 
-            SyncLock SecondaryWeakCache
-                Dim cached As Object = SecondaryWeakCache.Target
-                If cached Is Nothing Then
-                    SecondaryWeakCache.Target = m_SortBySequence
-                Else
-                    m_SortBySequence = cached
-                End If
-            End SyncLock
+            m_SortBySequence = StoreUnlessCached(SecondaryWeakCache, m_SortBySequence)
         End If
 
         Return m_SortBySequence

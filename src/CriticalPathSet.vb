@@ -180,14 +180,9 @@ Public Class CriticalPathSet
     Dim result As SortingSupporter(Of CriticalPathSet) = DirectCast(SortByNameAscending.Target, SortingSupporter(Of CriticalPathSet))
     ' The cached sorter may have been collected, so it is rebuilt whenever Target is Nothing.
     If result Is Nothing Then
-      SyncLock SortByNameAscending
-        ' If another thread stored a sorter first, that instance is returned instead of a new one.
-        result = DirectCast(SortByNameAscending.Target, SortingSupporter(Of CriticalPathSet))
-        If result Is Nothing Then
-          result = SortingSupporter(Of CriticalPathSet).Create(NameDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
-          SortByNameAscending.Target = result
-        End If
-      End SyncLock
+      result = SortingSupporter(Of CriticalPathSet).Create(NameDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
+      ' If another thread stored a sorter first, that instance is returned instead of this one.
+      result = StoreUnlessCached(SortByNameAscending, result)
     End If
     Return result
   End Function

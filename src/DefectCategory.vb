@@ -371,14 +371,7 @@ Public Class DefectCategory
         ' The sorter is held only weakly, so it is rebuilt after being collected.
         If returnSorter Is Nothing Then
             returnSorter = SortingSupporter(Of DefectCategory).Create(NameDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
-            SyncLock s_SortByNameAscending
-                Dim currentSorter As SortingSupporter(Of DefectCategory) = s_SortByNameAscending.Target
-                If currentSorter Is Nothing Then
-                    s_SortByNameAscending.Target = returnSorter
-                Else
-                    returnSorter = currentSorter
-                End If
-            End SyncLock
+            returnSorter = StoreUnlessCached(s_SortByNameAscending, returnSorter)
         End If
         Return returnSorter
     End Function

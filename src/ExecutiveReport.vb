@@ -586,15 +586,8 @@ Public MustInherit Class ExecutiveReport
             result = SortingSupporter(Of ExecutiveReport).Create(sortByDescriptorNames.Select(Function(x) (x, System.ComponentModel.ListSortDirection.Ascending)).ToArray)
 
             'Update the weak reference to point to the newly created sorting supporter
-            SyncLock reportTypeNameSortingSupporter
-                Dim cached As Object = reportTypeNameSortingSupporter.Target
-                If cached Is Nothing Then
-                    reportTypeNameSortingSupporter.Target = result
-                Else
-                    'Another thread beat us to it. We will come back to use theirs
-                    result = cached
-                End If
-            End SyncLock
+            'If another thread beat us to it, we use theirs
+            result = StoreUnlessCached(reportTypeNameSortingSupporter, result)
         End If
 
         Return result

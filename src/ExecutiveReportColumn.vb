@@ -402,14 +402,7 @@ Public MustInherit Class ExecutiveReportColumn
       If column Is Nothing Then
         ' Integer.MinValue makes the placeholder sort before any real column.
         column = New ExecutiveReportColumnCustom With {.Title = "No Column", .Sequence = Integer.MinValue}
-        SyncLock s_NoColumnColumn
-          Dim cached As Object = s_NoColumnColumn.Target
-          If cached Is Nothing Then
-            s_NoColumnColumn.Target = column
-          Else
-            column = cached
-          End If
-        End SyncLock
+        column = StoreUnlessCached(s_NoColumnColumn, column)
       End If
       Return column
     End Get

@@ -151,16 +151,7 @@ Public Class ExecutiveWorkflowRevenueServiceBase
             s = SortingSupporter(Of ExecutiveWorkflowRevenueService).Create(SequenceDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
 
             ' If a supporter was already stored, that one is held and returned instead.
-            Dim wr As WeakReference = _SequenceSortingSupporterWeakReference
-            SyncLock wr
-                Dim existing As SortingSupporter(Of ExecutiveWorkflowRevenueService) = DirectCast(wr.Target, SortingSupporter(Of ExecutiveWorkflowRevenueService))
-                If existing IsNot Nothing Then
-                    'Use this instead
-                    s = existing
-                Else
-                    wr.Target = s
-                End If
-            End SyncLock
+            s = StoreUnlessCached(_SequenceSortingSupporterWeakReference, s)
         End If
         Return s
     End Function

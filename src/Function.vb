@@ -382,15 +382,7 @@ Public MustInherit Class [Function]
         If result Is Nothing Then
             result = SortingSupporter(Of [Function]).Create([Function].NameDescriptor.Name, ComponentModel.ListSortDirection.Ascending)
 
-            SyncLock mAscendingNameSort
-                Dim original = DirectCast(mAscendingNameSort.Target, SortingSupporter(Of [Function]))
-
-                If original IsNot Nothing Then
-                    result = original
-                Else
-                    mAscendingNameSort.Target = result
-                End If
-            End SyncLock
+            result = StoreUnlessCached(mAscendingNameSort, result)
         End If
         Return result
     End Function

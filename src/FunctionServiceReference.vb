@@ -402,10 +402,7 @@ Public Class FunctionServiceReference
     ' The sorter is only weakly held, so it is rebuilt whenever it has been collected.
     If retr Is Nothing Then
       retr = SortingSupporter(Of FunctionServiceReference).Create(FunctionServiceReference.SequenceDescriptor.Name, ListSortDirection.Ascending)
-      SyncLock m_SortBySequenceAscending
-        Dim existingValue As Object = m_SortBySequenceAscending.Target
-        If existingValue Is Nothing Then m_SortBySequenceAscending.Target = retr Else retr = CType(existingValue, SortingSupporter(Of FunctionServiceReference))
-      End SyncLock
+      retr = StoreUnlessCached(m_SortBySequenceAscending, retr)
     End If
     Return retr
   End Function

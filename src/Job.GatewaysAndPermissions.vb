@@ -446,10 +446,7 @@ Partial Public Class Job
         Dim sortDescription As SortingSupporter(Of Job) = _weakJobCache.Target
         If sortDescription Is Nothing Then
             sortDescription = SortingSupporter(Of Job).Create(DatabuildCodeDescriptor.Name, ListSortDirection.Ascending)
-            SyncLock _weakJobCache
-                Dim cachedSorter As Object = _weakJobCache.Target
-                If cachedSorter Is Nothing Then _weakJobCache.Target = sortDescription Else sortDescription = cachedSorter
-            End SyncLock
+            sortDescription = StoreUnlessCached(_weakJobCache, sortDescription)
         End If
         Return sortDescription
     End Function
@@ -465,10 +462,7 @@ Partial Public Class Job
         Dim sortDescription As SortingSupporter(Of Job) = _weakOptionsCache.Target
         If sortDescription Is Nothing Then
             sortDescription = SortingSupporter(Of Job).Create(SubJobSequenceDescrpitor.Name, ListSortDirection.Ascending)
-            SyncLock _weakOptionsCache
-                Dim cachedSorter As Object = _weakOptionsCache.Target
-                If cachedSorter Is Nothing Then _weakOptionsCache.Target = sortDescription Else sortDescription = cachedSorter
-            End SyncLock
+            sortDescription = StoreUnlessCached(_weakOptionsCache, sortDescription)
         End If
         Return sortDescription
     End Function

@@ -59,14 +59,7 @@ Public Class OscReportCategoryPermission
             ' created again in both cases.
             If root Is Nothing Then
                 root = SortingSupporter(Of ReportCategory).Create(ReportCategory.NameDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
-                SyncLock RootPermissionNameAscendingSortingSupporter
-                    Dim cached As Object = RootPermissionNameAscendingSortingSupporter.Target
-                    If cached Is Nothing Then
-                        RootPermissionNameAscendingSortingSupporter.Target = root
-                    Else
-                        root = DirectCast(cached, SortingSupporter(Of ReportCategory))
-                    End If
-                End SyncLock
+                root = StoreUnlessCached(RootPermissionNameAscendingSortingSupporter, root)
             End If
             Return root
         End Function

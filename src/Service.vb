@@ -1265,14 +1265,7 @@ Public Class Service
         If sortingSupporter Is Nothing Then
             sortingSupporter = Foundation.SortingSupporter(Of Service).Create(Service.DescriptionDescriptor.Name, ListSortDirection.Ascending)
 
-            SyncLock s_SortDescription
-                Dim cached As Object = s_SortDescription.Target
-                If cached Is Nothing Then
-                    s_SortDescription.Target = sortingSupporter
-                Else
-                    sortingSupporter = cached
-                End If
-            End SyncLock
+            sortingSupporter = StoreUnlessCached(s_SortDescription, sortingSupporter)
         End If
         Return sortingSupporter
     End Function

@@ -546,14 +546,7 @@ Partial Public Class ServiceProvider
         ' Target reads Nothing both before the first call and after a collection.
         If GetSortByOrganisationPreferredNameAscending Is Nothing Then
             GetSortByOrganisationPreferredNameAscending = SortingSupporter(Of ServiceProvider).Create(Organisation.OrganisationPreferredNameDescriptor.Name, System.ComponentModel.ListSortDirection.Ascending)
-            SyncLock s_ClientPreferredNamesSortingSupporter
-                Dim cached As Object = s_ClientPreferredNamesSortingSupporter.Target
-                If cached Is Nothing Then
-                    s_ClientPreferredNamesSortingSupporter.Target = GetSortByOrganisationPreferredNameAscending
-                Else
-                    GetSortByOrganisationPreferredNameAscending = DirectCast(cached, SortingSupporter(Of ServiceProvider))
-                End If
-            End SyncLock
+            GetSortByOrganisationPreferredNameAscending = StoreUnlessCached(s_ClientPreferredNamesSortingSupporter, GetSortByOrganisationPreferredNameAscending)
         End If
 
         Return GetSortByOrganisationPreferredNameAscending

@@ -348,13 +348,8 @@ Public Class ServiceType
 
         Dim sortBy = CType(weakRefSortBy.Target, SortingSupporter(Of ServiceType))
         If sortBy Is Nothing Then
-            SyncLock weakRefSortBy
-                sortBy = CType(weakRefSortBy.Target, SortingSupporter(Of ServiceType))
-                If sortBy Is Nothing Then
-                    sortBy = SortingSupporter(Of ServiceType).Create(DescriptionDescriptor.Name, ListSortDirection.Ascending)
-                    weakRefSortBy.Target = sortBy
-                End If
-            End SyncLock
+            sortBy = SortingSupporter(Of ServiceType).Create(DescriptionDescriptor.Name, ListSortDirection.Ascending)
+            sortBy = StoreUnlessCached(weakRefSortBy, sortBy)
         End If
         Return sortBy
     End Function
