@@ -38,13 +38,7 @@ Public Class CustomControlValueCollection
         Dim id As Guid = item.CustomControl.CustomControlID
         Dim indexed As CustomControlValue = Nothing
         If Me.m_CustomControlValueDictionary.TryGetValue(id, indexed) AndAlso indexed Is item Then
-            Dim remaining As CustomControlValue = Nothing
-            For Each other As CustomControlValue In Me
-                If other.CustomControl.CustomControlID = id Then
-                    remaining = other
-                    Exit For
-                End If
-            Next
+            Dim remaining As CustomControlValue = Me.FirstOrDefault(Function(other) other.CustomControl.CustomControlID = id)
             If remaining Is Nothing Then
                 Me.m_CustomControlValueDictionary.TryRemove(id, Nothing)
             Else

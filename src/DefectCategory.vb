@@ -267,9 +267,7 @@ Public Class DefectCategory
                             s_AllDefectCategories = Nothing
                         Else
                             s_AllDefectCategories.Clear()
-                            For Each previousCategory As DefectCategory In previousCategories
-                                s_AllDefectCategories.Add(previousCategory)
-                            Next
+                            s_AllDefectCategories.AddRange(previousCategories)
                         End If
                         Throw
                     End Try
