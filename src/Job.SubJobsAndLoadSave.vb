@@ -109,7 +109,7 @@ Partial Public Class Job
             From ccv As CustomControlValue _
             In CustomControlValues _
             Where ccv.CustomControl.CopyToNewSubJob _
-            Select ccv)
+            Select New CustomControlValue(ccv.CustomControl, newSubJob) With {.Value = ccv.Value})
 
         ' Add the sub-job
         ' NOTE: This must be here and after the copy, becuase calling "AddSubJob" looks for a ContractNo, and if it isnt included then a new one gets generated.

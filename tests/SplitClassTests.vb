@@ -63,6 +63,23 @@ Public Class SplitClassTests
     End Sub
 
     <Fact>
+    Public Sub AddNewSubJob_CopiesTheMastersMarkedCustomFieldValuesIntoValuesOfItsOwn()
+        Dim master As New Job With {.ContractNo = "M1"}
+        Dim lot As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.Text, .CopyToNewSubJob = True}
+        master.CustomControlValues.Add(New CustomControlValue(lot, master) With {.Value = "Lot 7"})
+        Dim subJob As New Job
+
+        master.AddNewSubJob(subJob)
+
+        Dim copied = subJob.CustomControlValues.Single()
+        Assert.NotSame(master.CustomControlValues.Single(), copied)
+        Assert.Same(subJob, copied.CustomControlValueContainer)
+        Assert.Equal("Lot 7", copied.Value)
+        copied.Value = "Lot 8"
+        Assert.Equal("Lot 7", master.CustomControlValues.Single().Value)
+    End Sub
+
+    <Fact>
     Public Sub ReferenceLoad_LinksTheWorkChainOfLoadedActivitiesBothWays()
         Dim service As New Service
         Dim first As New JobActivity With {.Service = service}
