@@ -349,10 +349,9 @@ Partial Public MustInherit Class Activity
         'LinkedAppointmentItemReference
         If IsPropertyUsed(LinkedAppointmentItemReferenceDescriptor, IsPropertyUsedIntentEnum.Save) Then
             EnsureLinkedAppointmentItemReferenceIsLateLoaded(sqlConn, sqlTrans)
-            ' Appointments already unlinked and parked in the delete bucket are deleted along with
-            ' the current one.
-            If LinkedAppointmentItemReference IsNot Nothing Then SaveDeleted(LinkedAppointmentItemReference, sqlConn, sqlTrans)
-            If m_LinkedAppointmentItemReferenceDeleteBucket IsNot Nothing Then m_LinkedAppointmentItemReferenceDeleteBucket.ForEach(Sub(itm) OnSiteBusinessEntityBaseWithSavePattern.SaveDeleted(itm, sqlConn, sqlTrans))
+            ' Appointments already unlinked and parked in the delete bucket are deleted here; the
+            ' current one is deleted last, below.
+            If m_LinkedAppointmentItemReferenceDeleteBucket IsNot Nothing Then SaveDeleted += m_LinkedAppointmentItemReferenceDeleteBucket.Sum(Function(itm) OnSiteBusinessEntityBaseWithSavePattern.SaveDeleted(itm, sqlConn, sqlTrans))
         End If
         'QuestionAnswers
         QuestionAnswers.RemoveAll()
