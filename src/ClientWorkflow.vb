@@ -88,6 +88,10 @@ Public Class ClientWorkflow
   End Property
   
   Private m_ConvertedJob As Job
+  ''' <summary>
+  ''' The key read from the ConvertedJobID column or set with ConvertedJob; the save writes it.
+  ''' </summary>
+  Private m_ConvertedJobID As Guid?
   <BusinessEntityPropertyDescriptor(SqlDbType.UniqueIdentifier, DatabaseColumnName:="ConvertedJobID", IsNullable:=True)>
   Public Property ConvertedJob As Job
     <DebuggerStepThrough>
@@ -98,6 +102,7 @@ Public Class ClientWorkflow
       If value IsNot m_ConvertedJob Then
         OnPropertyChanging()
         m_ConvertedJob = value
+        m_ConvertedJobID = value?.JobID
         OnPropertyChanged(ConvertedJobDescriptor)
       End If
     End Set
@@ -278,6 +283,7 @@ Public Class ClientWorkflow
     ' as it is read.
     loadBuilder.AddColumn(Of String, ClientWorkflow)(GatewayProblemDescriptor, Sub(cw, valueFromDatabase) cw.GatewayProblem = valueFromDatabase)
     loadBuilder.AddColumn(Of GatewayApplicationEnum, ClientWorkflow)(GatewayWithProblemDescriptor, Sub(cw, valueFromDatabase) cw.GatewayWithProblem = valueFromDatabase)
+    loadBuilder.AddColumn(Of Guid?, ClientWorkflow)(ConvertedJobDescriptor, Sub(cw, valueFromDatabase) cw.m_ConvertedJobID = valueFromDatabase)
 
     Return loadBuilder.GetSelf
   End Function
@@ -288,7 +294,7 @@ Public Class ClientWorkflow
     saveBuilder.AddColumn(GatewayProblemDescriptor, Me.GatewayProblem)
     saveBuilder.AddColumn(GatewayWithProblemDescriptor, Me.GatewayWithProblem)
     ' A workflow with no job sends Guid.Empty, which SaveGuidEmptyAsNull writes as NULL.
-    saveBuilder.AddColumn(ConvertedJobDescriptor, If(Me.ConvertedJob?.JobID, Guid.Empty)).SaveGuidEmptyAsNull = True
+    saveBuilder.AddColumn(ConvertedJobDescriptor, If(m_ConvertedJobID, Guid.Empty)).SaveGuidEmptyAsNull = True
 
     ' The sync log entry is written only for new workflows, as a pre-save step on the same
     ' connection and transaction.

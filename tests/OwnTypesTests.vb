@@ -236,4 +236,27 @@ Public Class OwnTypesTests
         Assert.Contains("[" & CustomisableControl.IsEditableOfflineDescriptor.DatabaseColumnName & "]", selected)
     End Sub
 
+    <Fact>
+    Public Sub ClientWorkflow_LoadedConvertedWorkflowSavesItsConvertedJobBack()
+        Dim client As New Client
+        Dim jobID = Guid.NewGuid()
+        Dim rows As New DataTable
+        rows.Columns.Add(ContactWorkflow.WorkflowIDDescriptor.DatabaseColumnName, GetType(Guid))
+        rows.Columns.Add(ClientWorkflow.ClientDescriptor.DatabaseColumnName, GetType(Guid))
+        rows.Columns.Add(ClientWorkflow.ConvertedJobDescriptor.DatabaseColumnName, GetType(Guid))
+        rows.Rows.Add(Guid.NewGuid(), client.PrimaryKey, jobID)
+        Dim builder = SqlTests.LoadFrom({New DataTable}, Function(conn, trans) ClientWorkflow.GetLoadBuilder(New Dictionary(Of Guid, Client) From {{client.PrimaryKey, client}}, conn, trans))
+        Dim loaded = builder.Load(rows.CreateDataReader()).Single()
+        loaded.GatewayProblem = "Timed out"
+        ' As after the late load of the detailed description, which the save reads (it needs a server).
+        GetType(ContactWorkflow).GetField("m_IsDetailedDescriptionInitialised", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(loaded, True)
+        Dim getSaveBuilder = GetType(ClientWorkflow).GetMethod("GetSaveBuilder", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim savedJobID = Function() DirectCast(getSaveBuilder.Invoke(loaded, Nothing), SqlBuilder).GetCommand(ClientWorkflow.CLIENT_WORKFLOW_DATABASE_TABLE).Parameters("@" & ClientWorkflow.ConvertedJobDescriptor.DatabaseColumnName).Value
+        Assert.Equal(jobID, savedJobID())
+        ' A job set on it takes the place of the one read.
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        loaded.ConvertedJob = job
+        Assert.Equal(job.JobID, savedJobID())
+    End Sub
+
 End Class
