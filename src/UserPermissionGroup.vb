@@ -66,6 +66,8 @@ Public Class UserPermissionGroup
 
         allUsersExceptController.ForEach(Sub(u) bec.AddFromDataBase(u.PermissionGroup))
 
+        LoadReferences(bec, Function() New UserPermissionGroup(New User), sqlConn, sqlTrans)
+
     End Sub
 
     ''' <summary>

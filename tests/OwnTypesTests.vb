@@ -259,4 +259,16 @@ Public Class OwnTypesTests
         Assert.Equal(job.JobID, savedJobID())
     End Sub
 
+    <Fact>
+    Public Sub UserPermissionGroups_LoadReadsTheirPermissionsFromTheDatabase()
+        Dim users As New List(Of User) From {New User With {.FirstName = "Ann", .LastName = "Lee"}}
+        Dim sql As New List(Of String)
+        ' The read fails at the database; what matters is that it was made.
+        Assert.Throws(Of InvalidOperationException)(Sub() SqlTests.LoadFrom({New DataTable}, Function(conn, trans)
+                                                                                               UserPermissionGroup.Load(users, conn, trans)
+                                                                                               Return 0
+                                                                                           End Function, sql, New InvalidOperationException("The server went away.")))
+        Assert.Matches("FROM " & UserPermissionGroup.USER_PERMISSION_REFERENCE_TABLE & "\s", sql.Single())
+    End Sub
+
 End Class
