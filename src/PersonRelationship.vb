@@ -353,8 +353,8 @@ Public MustInherit Class PersonRelationship : Inherits OnSiteBusinessEntityBaseW
         column.IsPrimaryKeyColumn = True
 
         AddPostSaveFunctionToColumn(sb.AddColumn(DescriptionDescriptor, Me.Description), DescriptionDescriptor)
-        AddPostSaveFunctionToColumn(sb.AddColumn(Description2Descriptor, Me.Description2), DescriptionDescriptor)
-        AddPostSaveFunctionToColumn(sb.AddColumn(SameReturnRelationshipDescriptor, Me.SameReturnRelationship), DescriptionDescriptor)
+        AddPostSaveFunctionToColumn(sb.AddColumn(Description2Descriptor, Me.Description2), Description2Descriptor)
+        AddPostSaveFunctionToColumn(sb.AddColumn(SameReturnRelationshipDescriptor, Me.SameReturnRelationship), SameReturnRelationshipDescriptor)
         AddPostSaveFunctionToColumn(sb.AddColumn(PreferredCommunicationGroupDescriptor, Me.PreferredCommunicationGroup), PreferredCommunicationGroupDescriptor)
 
         ' The whole record is logged as an Insert only for an unsaved entity while offline.
