@@ -167,10 +167,20 @@ Public Class CustomControlValueDatabaseFilter
             Select Case databaseFilter.CustomField.ValueType
                 Case CustomControl.CustomControlValueTypeEnum.Text, CustomControl.CustomControlValueTypeEnum.Email, CustomControl.CustomControlValueTypeEnum.Url, CustomControl.CustomControlValueTypeEnum.UncPath
                     bob.Replace("<ValueColumn>", CustomControlValue.TextDescriptor.DatabaseColumnName)
-                    ' Text-like fields match on substring, while dates and numbers need an exact
-                    ' match.
+                    ' Text-like fields match on substring, while single dates and numbers need an
+                    ' exact match.
                     bob.Replace("<Condition>", "LIKE '%' + <CustomFieldValue> + '%'")
                 Case CustomControl.CustomControlValueTypeEnum.Date, CustomControl.CustomControlValueTypeEnum.DateAndTime
+                    ' A date range, as DeSerialise makes for these fields, is matched on its bounds,
+                    ' which are written in as literals like the other values here.
+                    Dim dateRange = TryCast(databaseFilter.Value, DateRangePickerState)
+                    If dateRange IsNot Nothing Then
+                        Dim dateQuery = dateRange.GetSqlDateQuery("ccv.<ValueColumn>")
+                        For Each bound In dateQuery.SqlParameters.OrderByDescending(Function(p) p.ParameterName.Length)
+                            dateQuery.SqlString = dateQuery.SqlString.Replace(bound.ParameterName, DataHelperModule.GetSqlValueAsString(bound.Value))
+                        Next
+                        bob.Replace("ccv.<ValueColumn> <Condition>", dateQuery.SqlString)
+                    End If
                     bob.Replace("<ValueColumn>", CustomControlValue.DateDescriptor.DatabaseColumnName)
                     bob.Replace("<Condition>", "= <CustomFieldValue>")
                 Case CustomControl.CustomControlValueTypeEnum.Number, CustomControl.CustomControlValueTypeEnum.Currency

@@ -248,6 +248,16 @@ Public Class SqlTests
     End Sub
 
     <Fact>
+    Public Sub CustomDateFieldFilterRestoredFromItsStoredRangeMatchesTheDatesInTheRange()
+        Dim dateField As New CustomControl(CustomControl.CustomControlTypeEnum.Field) With {.ValueType = CustomControl.CustomControlValueTypeEnum.Date}
+        Dim june As New DateRangePickerState With {.DateType = DateRangePickerState.DateTypeEnum.BetweenDates, .Date1 = #6/1/2025#, .Date2 = #6/30/2025#, .Active = True}
+        ' As a stored search filter restores it: the range is read back from its text.
+        Dim filters As New List(Of CustomControlValueDatabaseFilter) From {New CustomControlValueDatabaseFilter(dateField, DateRangePickerState.Serialise(june))}
+        Dim column = "ccv." & CustomControlValue.DateDescriptor.DatabaseColumnName
+        Assert.Contains(column & " >= '2025-06-01T00:00:00.000' AND " & column & " < '2025-07-01T00:00:00.000')", CustomControlValueDatabaseFilter.GetCustomFieldFilter(filters, "c", "ClientID", "ClientCustomControlValue"))
+    End Sub
+
+    <Fact>
     Public Sub UpgradeDropsAColumnsDefaultBeforeTheColumn()
         ' Script 60 drops SyncGroup's flag columns, which were made with DEFAULT 0.
         Dim table As New CsSqlScript.SqlTable With {.TableName = "SyncGroup"}
