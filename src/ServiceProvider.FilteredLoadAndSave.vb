@@ -501,11 +501,11 @@ Partial Public Class ServiceProvider
     Dim sqlSb As New StringBuilder(256)
     sqlSb.AppendLine("SELECT COUNT(*) ")
     sqlSb.AppendLine("FROM ServiceProvider")
-    ' This counts rows whose trading name equals this one. It also counts rows whose organisation
-    ' name equals it while their own trading name is empty.
+    ' This counts other providers' rows whose trading name equals this one. It also counts their
+    ' rows whose organisation name equals it while their own trading name is empty.
     sqlSb.AppendFormat("WHERE {0} <> @{0} AND ", ServiceProviderIDDescriptor.DatabaseColumnName)
-    sqlSb.AppendFormat("({0} = @{0}) OR ", OrganisationTradingAsNameDescriptor.DatabaseColumnName)
-    sqlSb.AppendFormat("({0} = @{1} AND ({1} IS NULL OR {1} = ''))", OrganisationNameDescriptor.DatabaseColumnName, OrganisationTradingAsNameDescriptor.DatabaseColumnName)
+    sqlSb.AppendFormat("(({0} = @{0}) OR ", OrganisationTradingAsNameDescriptor.DatabaseColumnName)
+    sqlSb.AppendFormat("({0} = @{1} AND ({1} IS NULL OR {1} = '')))", OrganisationNameDescriptor.DatabaseColumnName, OrganisationTradingAsNameDescriptor.DatabaseColumnName)
     Using sqlComm As New SqlCommand(sqlSb.ToString, sqlConn, sqlTrans)
       sqlComm.Parameters.AddDescriptor(ServiceProviderIDDescriptor).Value = ServiceProviderID
       sqlComm.Parameters.AddDescriptor(OrganisationTradingAsNameDescriptor).Value = OrganisationTradingAsName
