@@ -106,6 +106,16 @@ Public Class JobVariationLoadOptions
     GetPopulatedQueryBuilder.AddNumberRangeFilter(JobVariation.CostExGstDescriptor, VariationCostEx)
     GetPopulatedQueryBuilder.AddNumberRangeFilter(JobVariation.MarkUpPercentageDescriptor, VariationMarkUp)
     GetPopulatedQueryBuilder.AddNumberRangeFilter(JobVariation.GstDescriptor, VariationGst)
+    ' The marked-up cost and the final cost have no column of their own, so their ranges are
+    ' put on the stored cost, mark-up and GST, worked out as JobVariation works them out.
+    Dim markedUpCostExGst As String = String.Format("ROUND(<PrimaryTableAlias>.[{0}] * (1 + <PrimaryTableAlias>.[{1}]), 3)", JobVariation.CostExGstDescriptor.DatabaseColumnName, JobVariation.MarkUpPercentageDescriptor.DatabaseColumnName)
+    For Each costRange In {(VariationMarkUpEx, markedUpCostExGst), (VariationFinalCost, markedUpCostExGst & " + <PrimaryTableAlias>.[" & JobVariation.GstDescriptor.DatabaseColumnName & "]")}
+      If costRange.Item1 IsNot Nothing AndAlso costRange.Item1.Active Then
+        Dim costCondition As SqlStringWithParameters = costRange.Item1.GetSqlNumberQuery(costRange.Item2)
+        GetPopulatedQueryBuilder.AddFilter(costCondition.SqlString)
+        GetPopulatedQueryBuilder.FilterParameters.AddRange(costCondition.SqlParameters)
+      End If
+    Next
 
 
     If Not VariationCreatedBy.IsNullOrEmpty() Then

@@ -341,4 +341,18 @@ Public Class SqlTests
         Assert.DoesNotContain("[" & JobVariation.ApprovalStateDescriptor.DatabaseColumnName & "] IN (", filterSql.SqlString)
     End Sub
 
+    <Fact>
+    Public Sub VariationsAreFilteredOnTheirMarkedUpAndFinalCostRanges()
+        Dim options As New JobVariationLoadOptions With {
+            .VariationMarkUpEx = New NumberRangePickerState With {.Active = True, .RangeType = NumberRangePickerState.RangeTypeEnum.GreaterThan, .Number1 = 1000D},
+            .VariationFinalCost = New NumberRangePickerState With {.Active = True, .RangeType = NumberRangePickerState.RangeTypeEnum.LessThan, .Number1 = 5000D}}
+        Dim filterSql = options.GetFilterTableSql()
+        ' Neither has a column: each is worked out from the stored cost, mark-up and GST.
+        Dim markedUp = "ROUND(w.[CostExGst] * (1 + w.[MarkUpPercentage]), 3)"
+        Dim bounds = filterSql.SqlParameters.ToList()
+        Assert.Contains("(" & markedUp & " > " & bounds(0).ParameterName & ")", filterSql.SqlString)
+        Assert.Contains("(" & markedUp & " + w.[Gst] < " & bounds(1).ParameterName & ")", filterSql.SqlString)
+        Assert.Equal({1000D, 5000D}, bounds.Select(Function(p) CDec(p.Value)))
+    End Sub
+
 End Class
