@@ -173,10 +173,10 @@ Public Class CombinedDisplayActivityGroup
             ' In both branches, activities without a service provider are dropped whenever the
             ' option has a value.
             activities = activities.Where(Function(x) x.ServiceProvider IsNot Nothing).
-                Where(Function(x) x.ServiceProvider.ProblemState Is ServiceProvider.Options.EntityOkProblemStateCode)
+                Where(Function(x) x.ServiceProvider.ProblemState IsNot ServiceProvider.Options.EntityOkProblemStateCode)
         ElseIf m_ActivityFilterOptions.ActivityServiceProviderHasProblem IsNot Nothing Then
             activities = activities.Where(Function(x) x.ServiceProvider IsNot Nothing).
-                Where(Function(x) x.ServiceProvider.ProblemState IsNot ServiceProvider.Options.EntityOkProblemStateCode)
+                Where(Function(x) x.ServiceProvider.ProblemState Is ServiceProvider.Options.EntityOkProblemStateCode)
 
         End If
 

@@ -193,4 +193,27 @@ Public Class ReportTests
         Assert.Equal(1, row.Sequence)
     End Sub
 
+    <Fact>
+    Public Sub ActivitySearchByProviderProblemKeepsTheActivitiesOfProvidersInThatState()
+        ' A problem state change stamps the logged-on user, who is read from the database at logon: stand one in.
+        Dim loggedOn = GetType(User).GetField("s_CurrentlyLoggedInUser", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim previous = loggedOn.GetValue(Nothing)
+        loggedOn.SetValue(Nothing, New User With {.LogonName = "ivy"})
+        Dim fine As New ServiceProvider, troubled As New ServiceProvider
+        Try
+            fine.ProblemState = ServiceProvider.Options().EntityOkProblemStateCode
+            troubled.ProblemState = OnSiteBusinessEntityBase.OnSiteBusinessEntityBaseOptions.GetCode(DomainEnum.ServiceProviderProblemStates, 1)
+        Finally
+            loggedOn.SetValue(Nothing, previous)
+        End Try
+        Dim job As New Job With {.AllowWorkflowStatusRecalculation = False}
+        job.Activities.Add(New JobActivity With {.Service = New Service With {.Description = "Framing"}, .ServiceProvider = fine})
+        job.Activities.Add(New JobActivity With {.Service = New Service With {.Description = "Roofing"}, .ServiceProvider = troubled})
+        Dim shown = Function(hasProblem As Boolean) New CombinedDisplayActivityGroup(job, New ActivitySearchFilterState.ActivitySearchFilterLoadOptions With {.ActivityServiceProviderHasProblem = hasProblem}).
+                        GetDynamicActivities().Select(Function(a) CType(a, Activity).Description)
+
+        Assert.Equal({"Roofing"}, shown(True))
+        Assert.Equal({"Framing"}, shown(False))
+    End Sub
+
 End Class
