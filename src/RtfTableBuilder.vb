@@ -40,7 +40,7 @@ Public Class RtfTableBuilder(Of TObject)
     ''' </summary>
     Protected Overrides Function StartRow() As String
         Dim toRet As New Text.StringBuilder(128)
-        toRet.AppendLine("\ltrrow")
+        toRet.AppendLine("\trowd\ltrrow")
         Dim RowCount As Integer = 0
         For Each colCountPlaceHolder In Me.Columns
             toRet.AppendLine("\clbrdrt\brdrw15\brdrs")

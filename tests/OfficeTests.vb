@@ -450,4 +450,19 @@ Public Class OfficeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AppointmentTableStartsEachRowFromAFreshRowDefinition()
+        Dim appointment = DirectCast(New Outlook.Application().CreateItem(Outlook.OlItemType.olAppointmentItem), Outlook.AppointmentItem)
+        Using helper = OutlookObjectWrapper.GetNewOutlookDocumentTemplateGenerationHelper(appointment)
+            Dim table = helper.GetNewTableGenerator(Of Job)()
+            table.Columns.Add(("Contract No", Function(j) j.ContractNo))
+            table.Columns.Add(("Site", Function(j) j.Address.Address1))
+            Dim rows = table.GenerateHtmlTable({New Job With {.ContractNo = "J1"}, New Job With {.ContractNo = "J2"}}).Split({"\row"}, StringSplitOptions.None).Select(Function(r) r.Trim()).Where(Function(r) r <> "").ToList()
+
+            ' The header and a row per job, each defining its two cells anew.
+            Assert.Equal(3, rows.Count)
+            Assert.All(rows, Sub(r) Assert.StartsWith("\trowd", r))
+        End Using
+    End Sub
+
 End Class
