@@ -320,7 +320,7 @@ Public MustInherit Class ExecutiveReport
     End Sub
     Public Sub UpdateLastUpdatedOnAuditing(updatingUser As User)
         If Not IsLoading Then
-            UpdateLastUpdatedOnAuditing(updatingUser.FullName)
+            UpdateLastUpdatedOnAuditing(If(updatingUser Is Nothing, "System", updatingUser.FullName))
         End If
     End Sub
 

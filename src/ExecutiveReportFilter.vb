@@ -239,7 +239,7 @@ Public Class ExecutiveReportFilter
 	End Function
 
 	Public Sub UpdateLastUpdatedOnAuditing(Optional newLastUpdatedBy As String = Nothing, Optional newLastUpdatedOn As Date? = Nothing)
-		If newLastUpdatedBy Is Nothing Then newLastUpdatedBy = User.CurrentlyLoggedInUser.FullName
+		If newLastUpdatedBy Is Nothing Then newLastUpdatedBy = If(User.CurrentlyLoggedInUser Is Nothing, "System", User.CurrentlyLoggedInUser.FullName)
 		If Not newLastUpdatedOn.HasValue Then newLastUpdatedOn = DateTime.Now()
 
 		Me.LastUpdatedBy = newLastUpdatedBy

@@ -216,4 +216,22 @@ Public Class ReportTests
         Assert.Equal({"Framing"}, shown(False))
     End Sub
 
+    <Fact>
+    Public Sub AReportOrItsFilterUpdatedWithNoUserLoggedInRecordsSystem()
+        Dim filter As New ExecutiveReportFilter
+        Dim report As New ExecutiveSummaryReport
+        ' Last updated by Ann, as a load sets it.
+        filter.BeginLoadEntity()
+        filter.LastUpdatedBy = "Ann"
+        filter.EndLoadEntity()
+        report.BeginLoadEntity()
+        report.LastUpdatedBy = "Ann"
+        report.EndLoadEntity()
+
+        filter.Name = "North jobs"
+        report.UpdateLastUpdatedOnAuditing()
+
+        Assert.Equal({"System", "System"}, {filter.LastUpdatedBy, report.LastUpdatedBy})
+    End Sub
+
 End Class
