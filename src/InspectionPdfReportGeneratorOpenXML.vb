@@ -620,7 +620,7 @@ Module InspectionPdfReportGeneratorOpenXML
                                   ByRef docPropertyId As UInt32Value) As Run
         Try
             Dim aspektW As Double
-            Using stream = New FileStream(document.PreferredFullFilePath, FileMode.Open)
+            Using stream = New FileStream(document.PreferredFullFilePath, FileMode.Open, FileAccess.Read)
                 Dim bmpImage = New Windows.Media.Imaging.BitmapImage
                 bmpImage.BeginInit()
                 bmpImage.StreamSource = stream
@@ -640,7 +640,7 @@ Module InspectionPdfReportGeneratorOpenXML
             Dim imgPart As ImagePart = mainDocumentPart.AddImagePart(ImagePartType.Jpeg)
             ' The file is opened a second time because the first stream was handed to BitmapImage
             ' and closed with its Using block.
-            Using stream = New FileStream(document.PreferredFullFilePath, FileMode.Open)
+            Using stream = New FileStream(document.PreferredFullFilePath, FileMode.Open, FileAccess.Read)
                 imgPart.FeedData(stream)
             End Using
 
