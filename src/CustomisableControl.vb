@@ -169,8 +169,8 @@ Public MustInherit Class CustomisableControl
         If permissionAssister.PermissionRequest.HasFlag(PermissionRequestEnum.ReadOnly) AndAlso
             DirectCast(permissionAssister, PropertyPermissionAssister).Name = CustomisableControl.BusinessRequirementDescriptor.Name Then
 
-            ' A read-only request for the requirement level is refused when the data is required.
-            If DataValidationDescriptor.IsDataRequired Then Return False
+            ' A read-only request for the requirement level is refused, whatever the data requirement.
+            Return False
         End If
         Return True
     End Function
