@@ -412,8 +412,8 @@ Partial Public Class SyncGroupEntityType
 
     Protected Overrides Sub CancelSaveEntityInternal()
         MyBase.CancelSaveEntityInternal()
-        If m_MyDataStaffGroupLinks IsNot Nothing Then m_MyDataStaffGroupLinks.EndSaveEntities()
-        If m_MyFileStaffGroupLinks IsNot Nothing Then m_MyFileStaffGroupLinks.EndSaveEntities()
+        If m_MyDataStaffGroupLinks IsNot Nothing Then m_MyDataStaffGroupLinks.CancelSaveEntities()
+        If m_MyFileStaffGroupLinks IsNot Nothing Then m_MyFileStaffGroupLinks.CancelSaveEntities()
     End Sub
 
     Protected Overrides Sub EndLoadEntityInternal()

@@ -211,6 +211,20 @@ Public Class FoundationRestTests
     End Sub
 
     <Fact>
+    Public Sub CancelledSaveKeepsTheStaffGroupLinksPendingForTheRetry()
+        Dim settings As New SyncGroupEntityType(New SyncGroup, SyncGroupEntityType.SyncActionEntityTypeEnum.Job)
+        Dim added As New StaffGroup
+        Dim dropped As New StaffGroup
+        settings.MyDataStaffGroupLinks.Add(added)
+        settings.MyFileStaffGroupLinks.AddFromDatabase(dropped)
+        settings.MyFileStaffGroupLinks.Remove(dropped)
+        settings.BeginSaveEntity()
+        settings.CancelSaveEntity()
+        Assert.Equal({added}, settings.MyDataStaffGroupLinks.InsertBucket)
+        Assert.Equal({dropped}, settings.MyFileStaffGroupLinks.DeletedObjects)
+    End Sub
+
+    <Fact>
     Public Sub OneOffNonWorkDayOccursOnItsDateAfterBeingARepeatEveryTwoDays()
         Dim shutdown As New NonWorkDayContactEvent With {.Name = "Site shutdown", .StartDate = #6/29/2026#, .RepeatCycle = NonWorkDayEvent.RepeatCycleEnum.Daily, .RepeatEvery = 2}
         ' Made a one-off, the event keeps its RepeatEvery of 2.
